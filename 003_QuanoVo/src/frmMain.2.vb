@@ -71,7 +71,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         SaveFormPosition(Me)
     End Sub
 
@@ -369,7 +369,7 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub moSearchList_RecordHasBeenSelected(ByRef IP As String, User As String, Password As String, AccountID As String, AccountName As String)
+    Private Sub moSearchList_RecordHasBeenSelected(ByRef IP As String, User As String, Password As String, AccountID As String, AccountName As String) Handles moSearchList.RecordHasBeenSelected
         ' Clears the previous host's data before filling in the chosen record, then connects
         ' straight away.
         ClearTheForm()
