@@ -226,7 +226,6 @@ Module modDataInAndOut
             NVC.Add("config_stat", MyStructure.configstat)
             NVC.Add("cpu_cores", MyStructure.cpu_core)
             NVC.Add("heartbeat", MyStructure.heartbeat)
-            NVC.Add("id", MyStructure.id)
             NVC.Add("memory", MyStructure.memory)
             NVC.Add("operating_system", MyStructure.operatingsystem)
             NVC.Add("overall", MyStructure.overall)
