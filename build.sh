@@ -53,7 +53,7 @@ case "${1:-build}" in
             dotnet build 003_QuanoVo/tests/QuanoVo.Tests.vbproj -c Release -o "$OUT/quanovo-tests" -nologo -v q
             cp "$OUT"/quanovo/lib*.so "$OUT/quanovo-tests/" 2>/dev/null || true
             runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472)
-            (cd "$OUT/quanovo-tests" && PATH="$OUT/schtasks:$PATH" xrun mono "$runner/xunit.console.exe" QuanoVo.Tests.dll -parallel none) || status=1
+            (cd "$OUT/quanovo-tests" && PATH="$OUT/schtasks:$PATH" xrun mono "$runner/xunit.console.exe" QuanoVo.Tests.dll -parallel none -noshadow) || status=1
         fi
         if [ -d tests/EvteTo.VimAutomation.Tests ]; then
             dotnet test tests/EvteTo.VimAutomation.Tests -c Release -nologo || status=1

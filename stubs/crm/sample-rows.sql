@@ -20,4 +20,4 @@ REPLACE INTO `accounts_contacts` (`id`, `contact_id`, `account_id`) VALUES
   ('ac000000-0000-4000-8000-000000000002', 'c0000000-0000-4000-8000-000000000002', 'a0000000-0000-4000-8000-000000000002');
 
 REPLACE INTO `gr_addon_versions` (`id`, `name`, `major`, `minor`, `build`, `revision`, `file_to_download`) VALUES
-  ('v0000000-0000-4000-8000-000000000001', 'QuanoVo', 99, 0, 0, 0, @update_url);
+  ('v0000000-0000-4000-8000-000000000001', 'QuanoVo', 1, 0, 0, 0, @update_url);
