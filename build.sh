@@ -52,7 +52,10 @@ case "${1:-build}" in
         if [ -d 003_QuanoVo/tests ]; then
             dotnet build 003_QuanoVo/tests/QuanoVo.Tests.vbproj -c Release -o "$OUT/quanovo-tests" -nologo -v q
             cp "$OUT"/quanovo/lib*.so "$OUT/quanovo-tests/" 2>/dev/null || true
-            runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472)
+            # The runner takes the program's policy for exceptions on the finalizer thread (see App.config).
+            runner="$OUT/xunit-runner"
+            cp -r ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/. "$runner"
+            sed -i 's|<runtime>|&<legacyUnhandledExceptionPolicy enabled="1" />|' "$runner/xunit.console.exe.config"
             (cd "$OUT/quanovo-tests" && PATH="$OUT/schtasks:$PATH" xrun mono "$runner/xunit.console.exe" QuanoVo.Tests.dll -parallel none -noshadow) || status=1
         fi
         if [ -d tests/EvteTo.VimAutomation.Tests ]; then

@@ -36,9 +36,10 @@ Partial Public Class frmMain
                     End If
                 Next
 
-                ' Only a 13-column list gets the tools-state pass. It overrides whatever colour
-                ' the first pass gave column 12, and a state not listed below stays uncoloured.
-                If MyList.Columns.Count = 13 Then
+                ' Only the VM list (13 columns, 14 with the UUID) gets the tools-state pass. It
+                ' overrides whatever colour the first pass gave column 12, and a state not listed
+                ' below stays uncoloured.
+                If MyList.Columns.Count >= 13 Then
                     myItem.SubItems(12).BackColor = SystemColors.Window                             'Default vm ware tools state to no color
                     Select Case myItem.SubItems(12).Text
                         Case "BlkLst"
