@@ -9,12 +9,12 @@ using EvteTo.VimAutomation.ViCore.Util10;
 using EvteTo.VimAutomation.ViCore.Util10.Common;
 using EvteTo.VimAutomation.ViCore.Util10.Settings.Common;
 using EvteTo.VimAutomation.ViCore.Util10Ps;
-using EvteTo.VimAutomation.ViCore.Util10Ps.Common;
+using BaseCmdlet = EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
 {
    [Cmdlet(VerbsCommon.Set, "PowerCLIConfiguration", SupportsShouldProcess = true, ConfirmImpact = ConfirmImpact.High)]
-   [OutputType(typeof(PowerCLIConfiguration))]
+   [OutputType(typeof(ModuleConfiguration))]
    public class SetVIToolkitConfiguration : PSCmdlet
    {
       /// <summary>
@@ -176,10 +176,10 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
          // check for required rights if scope is system
          if (!_scopeSpecified ||
              SettingsScope.IsFlagSpecified(Scope,
-                                           ConfigurationScope.System))
+                                           ConfigurationScope.AllUsers))
          {
-            // Runs when Scope is omitted (System is the default) or when the given flags include
-            // System. A User-only scope needs no administrator rights.
+            // Runs when Scope is omitted (AllUsers is the default) or when the given flags include
+            // AllUsers. A User-only scope needs no administrator rights.
             if (!SecurityHelper.IsCurrentUserAdministrator())
             {
                throw ExceptionHelper.NewInvalidArgument("Core_SetVIToolkitConfiguration_ProcessRecord_InvalidScope", null, new string[1]);
@@ -207,9 +207,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
          // server is removed.
          if (ShouldProcess(actionMessage, actionMessage, actionCaption))
          {
-            // Without -Scope the change goes to System scope, matching the administrator check in
+            // Without -Scope the change goes to AllUsers scope, matching the administrator check in
             // BeginProcessing, which also runs when Scope is not given.
-            ConfigurationScope scope = _scopeSpecified ? Scope : ConfigurationScope.System;
+            ConfigurationScope scope = _scopeSpecified ? Scope : ConfigurationScope.AllUsers;
 
             // get interop
             var viCoreService = ViCoreServiceFactory.ViCoreService;

@@ -1,6 +1,5 @@
 using System;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
-using EvteTo.VimAutomation.Sdk.Types.V1.Interop.VimService;
 
 namespace EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling
 {

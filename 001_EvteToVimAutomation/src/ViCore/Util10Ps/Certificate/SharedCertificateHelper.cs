@@ -90,7 +90,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.Certificate
             System.Management.Automation.Host.PSHostUserInterface hostUi)
         {
             var userChoices = FillUserChoices();
-            var defaultChoice = PromptAction.No;
+            var defaultChoice = PromptAction.Deny;
 
             // With no host UI there is nothing to ask, so the result is always the deny choice.
             if (hostUi != null)
@@ -156,7 +156,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.Certificate
             switch (selectedAction)
             {
                 // Deny and stop
-                case PromptAction.No:
+                case PromptAction.Deny:
                     // Denying behaves exactly like the Fail action: an error naming the host and
                     // thumbprint, and no connection.
                     FailWithInvalidCertificate(host, certificateThumbprint);
@@ -165,17 +165,17 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.Certificate
                     break;
 
                 // Accept session
-                case PromptAction.AcceptSession:
+                case PromptAction.Once:
                     TrustedCertificateStore.AddSessionCertificateException(host, certificateThumbprint);
                     break;
 
                 // Accept user 
-                case PromptAction.AcceptUser:
+                case PromptAction.Always:
                     TrustedCertificateStore.AddUserCertificateException(host, certificateThumbprint);
                     break;
 
                 // Accept for all users
-                case PromptAction.AcceptAll:
+                case PromptAction.All:
                     TrustedCertificateStore.AddCertificateExceptionForAllUsers(host, certificateThumbprint);
                     break;
             }
@@ -226,20 +226,20 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.Certificate
                 userChoices = new ChoiceDescription[4];
                 // This slot is filled only for administrators, so non-administrators are never
                 // offered the all-users choice.
-                userChoices[(int)PromptAction.AcceptAll] = new ChoiceDescription(
+                userChoices[(int)PromptAction.All] = new ChoiceDescription(
                     Strings.Common_SharedCertificateHelper_PromptForInvalidCertificate_AcceptForAllUsers,
                     Strings.Common_SharedCertificateHelper_PromptForInvalidCertificate_AcceptForAllUsers_Help);
             }
 
-            userChoices[(int)PromptAction.No] = new ChoiceDescription(
+            userChoices[(int)PromptAction.Deny] = new ChoiceDescription(
                 Strings.Common_SharedCertificateHelper_PromptForInvalidCertificate_Deny,
                 Strings.Common_SharedCertificateHelper_PromptForInvalidCertificate_Deny_Help);
 
-            userChoices[(int)PromptAction.AcceptSession] = new ChoiceDescription(
+            userChoices[(int)PromptAction.Once] = new ChoiceDescription(
                 Strings.Common_SharedCertificateHelper_PromptForInvalidCertificate_AcceptOnce,
                 Strings.Common_SharedCertificateHelper_PromptForInvalidCertificate_AcceptOnce_Help);
 
-            userChoices[(int)PromptAction.AcceptUser] = new ChoiceDescription(
+            userChoices[(int)PromptAction.Always] = new ChoiceDescription(
                 Strings.Common_SharedCertificateHelper_PromptForInvalidCertificate_AcceptPermanently,
                 Strings.Common_SharedCertificateHelper_PromptForInvalidCertificate_AcceptPermanently_Help);
 
@@ -249,6 +249,12 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.Certificate
         private static bool IsCurrentUserAdministrator()
         {
             var isAdministrator = false;
+
+            // WindowsPrincipal exists only on Windows; elsewhere root is the administrator.
+            if (!OperatingSystem.IsWindows())
+            {
+                return Environment.IsPrivilegedProcess;
+            }
 
             var currentDomain = Thread.GetDomain();
             // Without the WindowsPrincipal policy, Thread.CurrentPrincipal may not be a

@@ -1,0 +1,294 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using System.Management.Automation;
+using System.Runtime.ExceptionServices;
+using EvteTo.VimAutomation.Sdk.Impl.V1;
+using EvteTo.VimAutomation.Sdk.Interop.V1;
+using EvteTo.VimAutomation.Sdk.Interop.V1.Task;
+using EvteTo.VimAutomation.Sdk.Types.V1;
+using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+using EvteTo.VimAutomation.Sdk.Util10;
+
+namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
+{
+   /// <summary>
+   /// The pipeline every command of the module runs: validation hooks, the objects of the command's
+   /// parameters, the connections to work on (the Server parameter or else the default ones), the
+   /// work per connection (in parallel for a ParallelConnectionExecutor), errors through the error
+   /// service, and the results of the tasks the work started.
+   /// </summary>
+   public abstract class BaseCmdlet : PSCmdlet, IErrorWriter
+   {
+      protected string _opName;
+      protected readonly MessageHelper _messageHelper;
+
+      protected BaseCmdlet()
+      {
+         _messageHelper = new MessageHelper(this);
+      }
+
+      protected MessageHelper MessageHelper
+      {
+         get { return _messageHelper; }
+      }
+
+      /// <summary>
+      /// Types of the task results that are written out; null writes every result.
+      /// </summary>
+      protected virtual Type[] AffectedObjectTypes
+      {
+         get { return null; }
+      }
+
+      /// <summary>
+      /// True to write the started tasks instead of waiting for their results.
+      /// </summary>
+      protected virtual bool ShouldRunAsync
+      {
+         get { return false; }
+      }
+
+      /// <summary>
+      /// The connections of the command's Server parameter, or null when it was not given.
+      /// </summary>
+      public virtual List<VIConnection> ConnectionListFromParameter
+      {
+         get { return null; }
+      }
+
+      protected abstract void GetMoListFromCmdletParameter(out IList<VIObjectCoreInterop> moList, out string parameterName, out bool isServerParameterObnOnly);
+
+      protected abstract List<TaskInterop> DoWork(VIConnection connection, List<VIObjectCoreInterop> moList);
+
+      protected virtual List<VIConnection> TryGetDefaultConnectionList()
+      {
+         return new List<VIConnection>();
+      }
+
+      protected virtual void TryValidateParameterList_OnBeginProcessing()
+      {
+      }
+
+      /// <summary>
+      /// False skips the current pipeline object.
+      /// </summary>
+      protected virtual bool TryValidateParameterListEx_OnProcessRecord()
+      {
+         return true;
+      }
+
+      protected virtual void BeforeDoWork(VIConnection connection, List<VIObjectCoreInterop> moList)
+      {
+      }
+
+      protected virtual void DoWrite(object obj, string connectionId)
+      {
+         WriteObject(obj, true);
+      }
+
+      protected virtual void BeginProcessingErrorHandled()
+      {
+         TryValidateParameterList_OnBeginProcessing();
+      }
+
+      protected virtual void ProcessRecordErrorHandled()
+      {
+         if (!TryValidateParameterListEx_OnProcessRecord())
+         {
+            return;
+         }
+
+         GetMoListFromCmdletParameter(out var moList, out _, out _);
+         var connections = ConnectionListFromParameter ?? TryGetDefaultConnectionList();
+
+         var tasks = this is ParallelConnectionExecutor executor
+            ? RunWorkers(executor, GroupByConnection(moList, connections))
+            : RunSequentially(GroupByConnection(moList, connections));
+
+         WriteTaskResults(tasks);
+      }
+
+      protected virtual void EndProcessingErrorHandled()
+      {
+      }
+
+      protected sealed override void BeginProcessing()
+      {
+         using (ErrorServiceImpl.Enter(this))
+         {
+            BeginProcessingErrorHandled();
+         }
+      }
+
+      protected sealed override void ProcessRecord()
+      {
+         using (ErrorServiceImpl.Enter(this))
+         {
+            ProcessRecordErrorHandled();
+         }
+      }
+
+      protected sealed override void EndProcessing()
+      {
+         using (ErrorServiceImpl.Enter(this))
+         {
+            EndProcessingErrorHandled();
+         }
+      }
+
+      void IErrorWriter.WriteError(VimException exception)
+      {
+         WriteError(exception.ErrorRecord);
+      }
+
+      void IErrorWriter.ThrowTerminatingError(VimException exception)
+      {
+         ThrowTerminatingError(exception.ErrorRecord);
+      }
+
+      /// <summary>
+      /// Without objects the work runs once on each connection; objects go, in their order, to the
+      /// connection their Uid names (null when it is not in the list).
+      /// </summary>
+      private static List<KeyValuePair<string, (VIConnection Connection, List<VIObjectCoreInterop> MoList)>> GroupByConnection(
+         IList<VIObjectCoreInterop> moList, List<VIConnection> connections)
+      {
+         var groups = new List<KeyValuePair<string, (VIConnection, List<VIObjectCoreInterop>)>>();
+         if (moList == null || moList.Count == 0)
+         {
+            foreach (var connection in connections ?? new List<VIConnection>())
+            {
+               groups.Add(new KeyValuePair<string, (VIConnection, List<VIObjectCoreInterop>)>(connection.Uid, (connection, null)));
+            }
+            return groups;
+         }
+
+         foreach (var mo in moList)
+         {
+            string connectionId = DistinguishedName.GetConnectionDn(mo.Uid);
+            int index = groups.FindIndex(g => g.Key == connectionId);
+            if (index < 0)
+            {
+               var connection = connections?.FirstOrDefault(c => c.Uid == connectionId);
+               groups.Add(new KeyValuePair<string, (VIConnection, List<VIObjectCoreInterop>)>(
+                  connectionId, (connection, new List<VIObjectCoreInterop>())));
+               index = groups.Count - 1;
+            }
+            groups[index].Value.Item2.Add(mo);
+         }
+         return groups;
+      }
+
+      private List<TaskInterop> RunSequentially(List<KeyValuePair<string, (VIConnection Connection, List<VIObjectCoreInterop> MoList)>> groups)
+      {
+         var tasks = new List<TaskInterop>();
+         foreach (var group in groups)
+         {
+            try
+            {
+               BeforeDoWork(group.Value.Connection, group.Value.MoList);
+               var started = DoWork(group.Value.Connection, group.Value.MoList);
+               if (started != null)
+               {
+                  tasks.AddRange(started);
+               }
+            }
+            catch (VimException e)
+            {
+               // A failure on one connection is written and the other connections still run.
+               CoreServiceFactory.CoreService.ErrorService.ProcessError(e);
+            }
+         }
+         return tasks;
+      }
+
+      private List<TaskInterop> RunWorkers(ParallelConnectionExecutor executor,
+         List<KeyValuePair<string, (VIConnection Connection, List<VIObjectCoreInterop> MoList)>> groups)
+      {
+         var sink = new ThreadSafeList();
+         var workers = groups.Select(g => executor.CreateWorker(sink, g.Key, g.Value.MoList)).ToList();
+         var running = workers.Select(w => System.Threading.Tasks.Task.Run(() => w.DoWork())).ToArray();
+
+         // Output is written while the workers run, since only this thread may write.
+         while (!System.Threading.Tasks.Task.WaitAll(running.Cast<System.Threading.Tasks.Task>().ToArray(), 50))
+         {
+            WriteSink(executor, sink);
+         }
+         WriteSink(executor, sink);
+
+         var tasks = new List<TaskInterop>();
+         foreach (var run in running)
+         {
+            if (run.IsFaulted)
+            {
+               var error = run.Exception.InnerException;
+               if (error is VimException vimException)
+               {
+                  CoreServiceFactory.CoreService.ErrorService.ProcessError(vimException);
+                  continue;
+               }
+               ExceptionDispatchInfo.Capture(error).Throw();
+            }
+            if (run.Result != null)
+            {
+               tasks.AddRange(run.Result);
+            }
+         }
+         return tasks;
+      }
+
+      private static void WriteSink(ParallelConnectionExecutor executor, ThreadSafeList sink)
+      {
+         foreach (var item in sink.TakeAll())
+         {
+            if (item is CmdletWorker.WorkerError error)
+            {
+               CoreServiceFactory.CoreService.ErrorService.ProcessErrorEnsureNonTerminating(error.Exception);
+            }
+            else
+            {
+               executor.WriteOutput(item);
+            }
+         }
+      }
+
+      /// <summary>
+      /// With RunAsync the tasks are written; otherwise each is waited for and its results of the
+      /// affected types are written.
+      /// </summary>
+      private void WriteTaskResults(List<TaskInterop> tasks)
+      {
+         foreach (var task in tasks)
+         {
+            if (ShouldRunAsync)
+            {
+               WriteObject(task);
+               continue;
+            }
+
+            try
+            {
+               task.Wait();
+            }
+            catch (VimException e)
+            {
+               CoreServiceFactory.CoreService.ErrorService.ProcessError(e);
+               continue;
+            }
+
+            var results = task.Result is IEnumerable list && !(task.Result is string)
+               ? list.Cast<object>()
+               : new[] { task.Result };
+            foreach (var result in results.Where(r => r != null))
+            {
+               if (AffectedObjectTypes == null || AffectedObjectTypes.Any(t => t.IsInstanceOfType(result)))
+               {
+                  DoWrite(result, DistinguishedName.GetConnectionDn(task.Uid));
+               }
+            }
+         }
+      }
+   }
+}

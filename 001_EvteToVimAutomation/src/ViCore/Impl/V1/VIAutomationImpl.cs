@@ -1,0 +1,143 @@
+using System.Net;
+using EvteTo.Vim;
+using EvteTo.VimAutomation.Sdk.Types.V1;
+using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
+using EvteTo.VimAutomation.ViCore.Interop.V1;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+
+namespace EvteTo.VimAutomation.ViCore.Impl.V1
+{
+   internal class VIAutomationImpl : VIAutomation
+   {
+      public VIAutomationImpl(string protocol, string serverName, int port)
+      {
+         Protocol = protocol;
+         ServerName = serverName;
+         Port = port;
+         Server = new VIServerImpl(this);
+         ConnectivityService = new ConnectivityServiceImpl(this);
+      }
+
+      internal string Protocol { get; }
+
+      internal string ServerName { get; }
+
+      internal int Port { get; }
+
+      internal string User { get; set; }
+
+      public string ConnectionId { get; internal set; }
+
+      public VIServerInterop Server { get; }
+
+      public ConnectivityService ConnectivityService { get; }
+
+      public VimClient VimClient { get; internal set; }
+   }
+
+   internal class ConnectivityServiceImpl : ConnectivityService
+   {
+      private readonly VIAutomationImpl _client;
+
+      public ConnectivityServiceImpl(VIAutomationImpl client)
+      {
+         _client = client;
+      }
+
+      public bool Connect(string user, string password, IServerCertificateValidationManager certificateValidator)
+      {
+         var vim = new VimClientImpl();
+         try
+         {
+            vim.Connect(string.Format("{0}://{1}:{2}/sdk", _client.Protocol, _client.ServerName, _client.Port));
+         }
+         catch (WebException e)
+         {
+            throw new VimException("Core_ConnectivityService_Connect_ServerUnreachable", ErrorCategory.ConnectionError,
+               string.Format(Strings.Core_ConnectivityService_Connect_ServerUnreachable, _client.ServerName), innerException: e);
+         }
+
+         // The certificate is checked before any credentials are sent.
+         if (certificateValidator != null &&
+             !certificateValidator.ValidateServerCertificate(_client.ServerName, vim.ServerCertificateThumbprint))
+         {
+            vim.Disconnect();
+            return false;
+         }
+
+         UserSession session;
+         try
+         {
+            session = vim.Login(user, password);
+         }
+         catch (VimFaultException e)
+         {
+            vim.Disconnect();
+            throw new VimException("Core_ConnectivityService_Connect_" + e.FaultName,
+               e.FaultName == "InvalidLogin" ? ErrorCategory.AuthenticationError : ErrorCategory.ConnectionError,
+               e.Message, innerException: e);
+         }
+
+         _client.VimClient = vim;
+         _client.User = session.UserName;
+         _client.ConnectionId = DistinguishedName.AppendRdn(null, "VIServer",
+            session.UserName + "@" + _client.ServerName + ":" + _client.Port);
+         return true;
+      }
+   }
+
+   /// <summary>
+   /// The server object of a client; its Uid is the connection id.
+   /// </summary>
+   internal class VIServerImpl : VIServerInterop
+   {
+      private readonly VIAutomationImpl _client;
+
+      public VIServerImpl(VIAutomationImpl client)
+      {
+         _client = client;
+      }
+
+      public string Name
+      {
+         get { return _client.ServerName; }
+      }
+
+      public int Port
+      {
+         get { return _client.Port; }
+      }
+
+      public string User
+      {
+         get { return _client.User; }
+      }
+
+      public bool IsConnected
+      {
+         get { return _client.VimClient?.SessionSecret != null; }
+      }
+
+      public string Id
+      {
+         get { return _client.ConnectionId; }
+      }
+
+      public string Uid
+      {
+         get { return _client.ConnectionId; }
+      }
+
+      // Left out of what PowerShell shows.
+      VIAutomation VIObjectCoreInterop.Client
+      {
+         get { return _client; }
+      }
+
+      public override string ToString()
+      {
+         return Name;
+      }
+   }
+}

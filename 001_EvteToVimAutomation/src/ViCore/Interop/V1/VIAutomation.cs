@@ -1,0 +1,67 @@
+using System;
+using EvteTo.Vim;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+using EvteTo.VimAutomation.ViCore.Types.V1;
+
+namespace EvteTo.VimAutomation.ViCore.Interop.V1
+{
+   /// <summary>
+   /// The client of one connection to a management server and the services that work through it.
+   /// </summary>
+   public interface VIAutomation
+   {
+      /// <summary>
+      /// The distinguished name of the connection, which the Uids of its objects start with.
+      /// </summary>
+      string ConnectionId { get; }
+
+      VIServerInterop Server { get; }
+
+      ConnectivityService ConnectivityService { get; }
+
+      VimClient VimClient { get; }
+   }
+
+   public interface ConnectivityService
+   {
+      /// <summary>
+      /// Reaches the server, checks the certificate it presents and logs in; false when the
+      /// certificate was refused, which the validator has already reported.
+      /// </summary>
+      bool Connect(string user, string password, IServerCertificateValidationManager certificateValidator);
+   }
+
+   /// <summary>
+   /// Creates the clients and keeps the open connections of the process.
+   /// </summary>
+   public interface ClientManager
+   {
+      /// <summary>
+      /// Connects and logs in; null when the server's certificate was refused.
+      /// </summary>
+      VIServerInterop ConnectViServer(string protocol, string server, int port, string user, string password,
+         IServerCertificateValidationManager certificateValidator);
+
+      VIAutomation GetClientByConnectionId(string connectionId);
+
+      VIServerInterop[] GetConnectedServers();
+   }
+
+   public interface ViCoreService
+   {
+      ClientManager ClientManager { get; }
+
+      IServerCertificateValidationManager GetServerCertificateValidationManager(
+         Func<BadCertificateAction, IServerCertificateValidationManager, bool> invalidCertificateActionCallback,
+         IInvalidCertificateMediator mediator);
+
+      /// <summary>
+      /// Stores the given settings (null: unchanged) at each scope of the flags and returns the
+      /// settings of those scopes.
+      /// </summary>
+      ModuleConfiguration[] SetVIToolkitConfiguration(ProxyPolicy? proxyPolicy, DefaultVIServerMode? defaultServerMode,
+         bool? participateInCeip, ProxyPolicy? ceipDataTransferProxyPolicy, bool? displayDeprecationWarnings,
+         BadCertificateAction? invalidCertificateAction, int? webOperationTimeoutSeconds, string vmConsoleWindowBrowser,
+         bool vmConsoleWindowBrowserSpecified, ConfigurationScope scope);
+   }
+}

@@ -1,0 +1,62 @@
+using System.Collections.Generic;
+using System.Linq;
+using System.Management.Automation;
+using System.Management.Automation.Host;
+using EvteTo.VimAutomation.ViCore.Interop.V1;
+using EvteTo.VimAutomation.ViCore.Types.V1;
+using EvteTo.VimAutomation.ViCore.Util10;
+
+namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
+{
+   /// <summary>
+   /// The default servers of a session: $global:DefaultVIServers, newest first, and
+   /// $global:DefaultVIServer, the newest.
+   /// </summary>
+   public static class SessionStateManager
+   {
+      private const string DefaultServersVariable = "global:DefaultVIServers";
+      private const string DefaultServerVariable = "global:DefaultVIServer";
+
+      public static VIServerInterop[] GetDefaultVISeversFromPSVariable(SessionState sessionState)
+      {
+         object value = sessionState.PSVariable.GetValue(DefaultServersVariable);
+         var items = LanguagePrimitives.GetEnumerable(value)?.Cast<object>() ?? new[] { value };
+         return items.Select(item => item is PSObject psObject ? psObject.BaseObject : item)
+            .OfType<VIServerInterop>()
+            .ToArray();
+      }
+
+      /// <summary>
+      /// Puts the servers first; in Single mode the last of them replaces all others.
+      /// </summary>
+      public static void AddServerToDefaultVIServersPSVariables(List<VIServerInterop> servers, SessionState sessionState, PSHost host)
+      {
+         var defaults = SettingsManager.DefaultVIServerMode == DefaultVIServerMode.Single
+            ? new List<VIServerInterop>()
+            : GetDefaultVISeversFromPSVariable(sessionState).ToList();
+         foreach (var server in servers)
+         {
+            defaults.RemoveAll(s => s.Uid == server.Uid);
+            defaults.Insert(0, server);
+         }
+         if (SettingsManager.DefaultVIServerMode == DefaultVIServerMode.Single)
+         {
+            defaults.RemoveRange(1, defaults.Count - 1);
+         }
+         SetDefaultServers(sessionState, defaults);
+      }
+
+      public static void RemoveServerFromDefaultVISeversPSVariable(VIServer server, SessionState sessionState, PSHost host)
+      {
+         var defaults = GetDefaultVISeversFromPSVariable(sessionState).ToList();
+         defaults.RemoveAll(s => s.Uid == server.Uid);
+         SetDefaultServers(sessionState, defaults);
+      }
+
+      private static void SetDefaultServers(SessionState sessionState, List<VIServerInterop> defaults)
+      {
+         sessionState.PSVariable.Set(DefaultServersVariable, defaults.ToArray());
+         sessionState.PSVariable.Set(DefaultServerVariable, defaults.FirstOrDefault());
+      }
+   }
+}
