@@ -35,7 +35,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10
       internal static string Folder(ConfigurationScope scope)
       {
          var root = scope == ConfigurationScope.User ? Environment.SpecialFolder.ApplicationData : Environment.SpecialFolder.CommonApplicationData;
-         return Path.Combine(Environment.GetFolderPath(root), "EvteTo", "VimAutomation");
+         return Path.Combine(Environment.GetFolderPath(root, Environment.SpecialFolderOption.DoNotVerify), "EvteTo", "VimAutomation");
       }
 
       public static ModuleConfiguration Get(ConfigurationScope scope)

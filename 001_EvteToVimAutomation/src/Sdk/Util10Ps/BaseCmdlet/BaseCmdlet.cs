@@ -212,7 +212,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          var running = workers.Select(w => System.Threading.Tasks.Task.Run(() => w.DoWork())).ToArray();
 
          // Output is written while the workers run, since only this thread may write.
-         while (!System.Threading.Tasks.Task.WaitAll(running.Cast<System.Threading.Tasks.Task>().ToArray(), 50))
+         var all = (IAsyncResult)System.Threading.Tasks.Task.WhenAll(running);
+         while (!all.AsyncWaitHandle.WaitOne(50))
          {
             WriteSink(executor, sink);
          }
