@@ -39,7 +39,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
             defaults.RemoveAll(s => s.Uid == server.Uid);
             defaults.Insert(0, server);
          }
-         if (SettingsManager.DefaultVIServerMode == DefaultVIServerMode.Single)
+         if (SettingsManager.DefaultVIServerMode == DefaultVIServerMode.Single && defaults.Count > 1)
          {
             defaults.RemoveRange(1, defaults.Count - 1);
          }
