@@ -33,6 +33,8 @@ Partial Public Class frmMain
             sSql &= "   LEFT JOIN `sugarcrm`.`contacts` ON (`accounts_contacts`.`contact_id` = `contacts`.`id`) "
             sSql &= "   LEFT JOIN `sugarcrm`.`contacts_cstm` ON (`accounts_contacts`.`contact_id` = `contacts_cstm`.`id_c`) "
             moSearchList = New SearchList_Class(lstSearch, txtCustomer, sSql)
+            ' Under Mono a tool-strip text box is only as wide as its text; the search box keeps its designed width.
+            txtCustomer.TextBox.MinimumSize = New Size(150, 0)
 
             If My.Application.CommandLineArgs.Contains("auto") Then
                 DoTheFullConnect()
