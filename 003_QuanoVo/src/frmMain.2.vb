@@ -265,7 +265,7 @@ Partial Public Class frmMain
                 If lstVMs.Items.Count > 0 Then
                     SetStatus("Sending VMs to Server...", Color.Yellow)
                     For Each myItem As ListViewItem In lstVMs.Items
-                        Dim MyVM As Esxi_VM
+                        Dim MyVM As New Esxi_VM
                         MyVM.Name = myItem.SubItems(0).Text                 ' Name
                         MyVM.ServerID = MyServer.id
                         MyVM.configstat = myItem.SubItems(4).Text
@@ -293,7 +293,7 @@ Partial Public Class frmMain
 50:             If lstDataStore.Items.Count > 0 Then
                     SetStatus("Sending DataStores to Server...", Color.Yellow)
                     For Each myItem As ListViewItem In lstDataStore.Items
-                        Dim Myds As Esxi_DataStore
+                        Dim Myds As New Esxi_DataStore
                         Myds.Name = myItem.SubItems(0).Text                 ' Name
                         Myds.Health = myItem.SubItems(1).Text
                         Myds.Capacity = myItem.SubItems(2).Text
@@ -318,7 +318,7 @@ Partial Public Class frmMain
                         ' Only rows typed HARDWARE, in any case, are uploaded. Other sensor rows
                         ' stay local.
                         If myItem.SubItems(0).Text.ToUpper = "HARDWARE" Then
-                            Dim MySensor As Esxi_Sensor
+                            Dim MySensor As New Esxi_Sensor
                             MySensor.Type = myItem.SubItems(0).Text
                             MySensor.Health = myItem.SubItems(1).Text
                             MySensor.Name = myItem.SubItems(2).Text
