@@ -24,15 +24,7 @@ Partial Public Class frmMain
             TimerVersion.Enabled = True
 
             ' The list shows Customer, Station, IP, UserName, Password and AccountID, in that order.
-            Dim sSql As String = ""
-            sSql &= "  SELECT `accounts`.`name` AS `AccountName`, `contacts`.`first_name` AS `ContactName` "
-            sSql &= "       , `contacts_cstm`.`internet_ip_address_c` AS `IP`, `contacts_cstm`.`windows_logon_name_c` AS `UserName` "
-            sSql &= "       , `contacts_cstm`.`windows_logon_password_c` AS `UserPassword`, `accounts`.`id` AS `AccountID` "
-            sSql &= "  FROM `sugarcrm`.`accounts` "
-            sSql &= "   LEFT JOIN `sugarcrm`.`accounts_contacts` ON (`accounts`.`id` = `accounts_contacts`.`account_id`) "
-            sSql &= "   LEFT JOIN `sugarcrm`.`contacts` ON (`accounts_contacts`.`contact_id` = `contacts`.`id`) "
-            sSql &= "   LEFT JOIN `sugarcrm`.`contacts_cstm` ON (`accounts_contacts`.`contact_id` = `contacts_cstm`.`id_c`) "
-            moSearchList = New SearchList_Class(lstSearch, txtCustomer, sSql)
+            moSearchList = New SearchList_Class(lstSearch, txtCustomer, SingleRecordSelect())
             ' Under Mono a tool-strip text box is only as wide as its text; the search box keeps its designed width.
             txtCustomer.TextBox.MinimumSize = New Size(150, 0)
 

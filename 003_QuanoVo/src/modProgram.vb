@@ -178,6 +178,22 @@ Module modProgram
     End Function
 
     ''' <summary>
+    ''' The accounts with their contacts: account name, contact name, IP, user name, password and
+    ''' account ID, in that order. GetSingleRecord adds its WHERE; the customer search lists them all.
+    ''' </summary>
+    Public Function SingleRecordSelect() As String
+        Dim sSql As String = ""
+        sSql &= "  SELECT `accounts`.`name` AS `AccountName`, `contacts`.`first_name` AS `ContactName` "
+        sSql &= "       , `contacts_cstm`.`internet_ip_address_c` AS `IP`, `contacts_cstm`.`windows_logon_name_c` AS `UserName` "
+        sSql &= "       , `contacts_cstm`.`windows_logon_password_c` AS `UserPassword`, `accounts`.`id` AS `AccountID` "
+        sSql &= "  FROM `sugarcrm`.`accounts` "
+        sSql &= "   LEFT JOIN `sugarcrm`.`accounts_contacts` ON (`accounts`.`id` = `accounts_contacts`.`account_id`) "
+        sSql &= "   LEFT JOIN `sugarcrm`.`contacts` ON (`accounts_contacts`.`contact_id` = `contacts`.`id`) "
+        sSql &= "   LEFT JOIN `sugarcrm`.`contacts_cstm` ON (`accounts_contacts`.`contact_id` = `contacts_cstm`.`id_c`) "
+        Return sSql
+    End Function
+
+    ''' <summary>
     ''' Reads the key fields from MyStructure and overwrites the other fields from the first row
     ''' only. ContactID is never changed. On no rows or an error it returns False, and the structure
     ''' keeps its passed-in values.
@@ -186,14 +202,7 @@ Module modProgram
         Dim Gotten As Boolean = False
         Dim MyData As New DataTable
         Try
-            Dim sSql As String = ""
-            sSql &= "  SELECT `accounts`.`name` AS `AccountName`, `contacts`.`first_name` AS `ContactName` "
-            sSql &= "       , `contacts_cstm`.`internet_ip_address_c` AS `IP`, `contacts_cstm`.`windows_logon_name_c` AS `UserName` "
-            sSql &= "       , `contacts_cstm`.`windows_logon_password_c` AS `UserPassword`, `accounts`.`id` AS `AccountID` "
-            sSql &= "  FROM `sugarcrm`.`accounts` "
-            sSql &= "   LEFT JOIN `sugarcrm`.`accounts_contacts` ON (`accounts`.`id` = `accounts_contacts`.`account_id`) "
-            sSql &= "   LEFT JOIN `sugarcrm`.`contacts` ON (`accounts_contacts`.`contact_id` = `contacts`.`id`) "
-            sSql &= "   LEFT JOIN `sugarcrm`.`contacts_cstm` ON (`accounts_contacts`.`contact_id` = `contacts_cstm`.`id_c`) "
+            Dim sSql As String = SingleRecordSelect()
 
             If ByIpAddress Then
                 sSql &= "  WHERE (`accounts`.`id` = '" & EscapeSqlText(MyStructure.AccountID) & "' AND "
