@@ -18,7 +18,7 @@ Public Class CrmDatabaseTests
         Return If(Rows.Count = 0, {}, Rows(0).ItemArray.Select(Function(o) CObj(o.ToString)).ToArray())
     End Function
 
-    ' A host of the sample inventory under a uuid of its own, so its rows are this test's alone.
+    ' A host of the test inventory under a uuid of its own, so its rows are this test's alone.
     Private Function HostWithNewUuid(ByRef sUuid As String) As frmMain
         Dim sNew As String = Guid.NewGuid.ToString
         sUuid = sNew

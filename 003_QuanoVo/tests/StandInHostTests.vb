@@ -1,10 +1,10 @@
 ''' <summary>
-''' Connects the main window to the platform stand-in as a user does: a fresh copy of the sample
+''' Connects the main window to the platform stand-in as a user does: a fresh copy of the test
 ''' inventory for each test, so what one test changes on the host stays its own.
 ''' </summary>
 Friend Module StandInHost
     Public Function ConnectedForm(Optional sPassword As String = "StandIn#1", Optional sInventoryEdit As Func(Of String, String) = Nothing) As frmMain
-        Dim sXml As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "inventory.xml"))
+        Dim sXml As String = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "test-inventory.xml"))
         Dim sPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "inventory-" & Guid.NewGuid.ToString & ".xml")
         IO.File.WriteAllText(sPath, If(sInventoryEdit Is Nothing, sXml, sInventoryEdit(sXml)))
         Environment.SetEnvironmentVariable("EVTETO_VIM_INVENTORY", sPath)
