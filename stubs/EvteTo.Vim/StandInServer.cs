@@ -59,102 +59,7 @@ namespace EvteTo.Vim
          Thumbprint = Text(server, "thumbprint");
          var a = server.Element("about");
          about = new AboutInfo { Name = Text(a, "name"), FullName = Text(a, "fullName"), Vendor = Text(a, "vendor"), Version = Text(a, "version"), Build = Text(a, "build") };
-         foreach (var h in server.Elements("host"))
-         {
-            Add(new HostSystem(null, new ManagedObjectReference("HostSystem", Text(h, "id")))
-            {
-               Name = Text(h, "name"),
-               OverallStatus = Parse(Text(h, "status"), ManagedEntityStatus.green),
-               Summary = new HostListSummary
-               {
-                  Config = new HostConfigSummary { Name = Text(h, "name"), Product = about },
-                  Hardware = new HostHardwareSummary
-                  {
-                     Vendor = Text(h, "vendor"),
-                     Model = Text(h, "model"),
-                     Uuid = Text(h, "uuid"),
-                     MemorySize = (long)Number(h, "memoryMB") * 1024 * 1024,
-                     CpuModel = Text(h, "cpuModel"),
-                     CpuMhz = (int)Number(h, "cpuMhz"),
-                     NumCpuPkgs = (short)Number(h, "cpuPackages"),
-                     NumCpuCores = (short)Number(h, "cpuCores"),
-                     NumCpuThreads = (short)Number(h, "cpuThreads"),
-                  },
-               },
-               Runtime = new HostRuntimeInfo
-               {
-                  HealthSystemRuntime = new HealthSystemRuntime
-                  {
-                     SystemHealthInfo = new HostSystemHealthInfo
-                     {
-                        NumericSensorInfo = h.Elements("sensor").Select(s => new HostNumericSensorInfo
-                        {
-                           Name = Text(s, "name"),
-                           SensorType = Text(s, "type"),
-                           HealthState = Health(s),
-                           CurrentReading = (long)Number(s, "reading"),
-                           UnitModifier = (int)Number(s, "unitModifier"),
-                           BaseUnits = Text(s, "units"),
-                        }).ToArray(),
-                     },
-                     HardwareStatusInfo = new HostHardwareStatusInfo
-                     {
-                        CpuStatusInfo = Elements(h, "cpu"),
-                        MemoryStatusInfo = Elements(h, "memory"),
-                        StorageStatusInfo = Elements(h, "storage"),
-                     },
-                  },
-               },
-            });
-         }
-         foreach (var d in server.Elements("datastore"))
-         {
-            var moRef = new ManagedObjectReference("Datastore", Text(d, "id"));
-            Add(new Datastore(null, moRef)
-            {
-               Name = Text(d, "name"),
-               OverallStatus = Parse(Text(d, "status"), ManagedEntityStatus.green),
-               Summary = new DatastoreSummary
-               {
-                  Datastore = moRef,
-                  Name = Text(d, "name"),
-                  Url = Text(d, "url"),
-                  Type = Text(d, "type"),
-                  Accessible = true,
-                  Capacity = Bytes(d, "capacityGB"),
-                  FreeSpace = Bytes(d, "freeGB"),
-                  Uncommitted = Bytes(d, "uncommittedGB"),
-               },
-               Info = new DatastoreInfo { Name = Text(d, "name"), Url = Text(d, "url"), FreeSpace = Bytes(d, "freeGB"), Timestamp = Date(Text(d, "updated")) },
-            });
-         }
-         foreach (var v in server.Elements("vm"))
-         {
-            var current = v.Descendants("snapshot").LastOrDefault();
-            Add(new VirtualMachine(null, new ManagedObjectReference("VirtualMachine", Text(v, "id")))
-            {
-               Name = Text(v, "name"),
-               OverallStatus = Parse(Text(v, "status"), ManagedEntityStatus.green),
-               ConfigStatus = Parse(Text(v, "configStatus"), ManagedEntityStatus.green),
-               GuestHeartbeatStatus = Parse(Text(v, "heartbeat"), ManagedEntityStatus.gray),
-               Datastore = (Text(v, "datastores") ?? "").Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)
-                  .Select(id => new ManagedObjectReference("Datastore", id)).ToArray(),
-               Config = new VirtualMachineConfigInfo
-               {
-                  Name = Text(v, "name"),
-                  GuestFullName = Text(v, "guestOS"),
-                  Uuid = Text(v, "uuid"),
-                  Hardware = new VirtualHardware { NumCPU = (int)Number(v, "cpus"), NumCoresPerSocket = (int)Number(v, "coresPerSocket"), MemoryMB = (int)Number(v, "memoryMB") },
-               },
-               Guest = new GuestInfo { GuestFullName = Text(v, "guestOS"), ToolsVersionStatus2 = Text(v, "tools"), ToolsRunningStatus = Text(v, "toolsRunning") },
-               Runtime = new VirtualMachineRuntimeInfo { PowerState = Parse(Text(v, "power"), VirtualMachinePowerState.poweredOff), ToolsInstallerMounted = false },
-               Snapshot = current == null ? null : new VirtualMachineSnapshotInfo
-               {
-                  CurrentSnapshot = new ManagedObjectReference("VirtualMachineSnapshot", Text(current, "id")),
-                  RootSnapshotList = Snapshots(v),
-               },
-            });
-         }
+         ReadInventory(server);
          Add(new LicenseManager(null, licenseManager)
          {
             Licenses = server.Elements("license").Select(l => new LicenseManagerLicenseInfo
@@ -179,6 +84,108 @@ namespace EvteTo.Vim
                CompleteTime = Date(Text(t, "completed")),
             });
          }
+      }
+
+      private HostSystem NewHost(XElement h)
+      {
+         return new HostSystem(null, new ManagedObjectReference("HostSystem", Text(h, "id")))
+         {
+            Name = Text(h, "name"),
+            OverallStatus = Parse(Text(h, "status"), ManagedEntityStatus.green),
+            Summary = new HostListSummary
+            {
+               Config = new HostConfigSummary { Name = Text(h, "name"), Product = about },
+               Hardware = new HostHardwareSummary
+               {
+                  Vendor = Text(h, "vendor"),
+                  Model = Text(h, "model"),
+                  Uuid = Text(h, "uuid"),
+                  MemorySize = (long)Number(h, "memoryMB") * 1024 * 1024,
+                  CpuModel = Text(h, "cpuModel"),
+                  CpuMhz = (int)Number(h, "cpuMhz"),
+                  NumCpuPkgs = (short)Number(h, "cpuPackages"),
+                  NumCpuCores = (short)Number(h, "cpuCores"),
+                  NumCpuThreads = (short)Number(h, "cpuThreads"),
+               },
+            },
+            Runtime = new HostRuntimeInfo
+            {
+               ConnectionState = Parse(Text(h, "connectionState"), HostSystemConnectionState.connected),
+               InMaintenanceMode = Text(h, "maintenance") == "true",
+               HealthSystemRuntime = new HealthSystemRuntime
+               {
+                  SystemHealthInfo = new HostSystemHealthInfo
+                  {
+                     NumericSensorInfo = h.Elements("sensor").Select(s => new HostNumericSensorInfo
+                     {
+                        Name = Text(s, "name"),
+                        SensorType = Text(s, "type"),
+                        HealthState = Health(s),
+                        CurrentReading = (long)Number(s, "reading"),
+                        UnitModifier = (int)Number(s, "unitModifier"),
+                        BaseUnits = Text(s, "units"),
+                     }).ToArray(),
+                  },
+                  HardwareStatusInfo = new HostHardwareStatusInfo
+                  {
+                     CpuStatusInfo = Elements(h, "cpu"),
+                     MemoryStatusInfo = Elements(h, "memory"),
+                     StorageStatusInfo = Elements(h, "storage"),
+                  },
+               },
+            },
+         };
+      }
+
+      private static Datastore NewDatastore(XElement d)
+      {
+         var moRef = new ManagedObjectReference("Datastore", Text(d, "id"));
+         return new Datastore(null, moRef)
+         {
+            Name = Text(d, "name"),
+            OverallStatus = Parse(Text(d, "status"), ManagedEntityStatus.green),
+            Summary = new DatastoreSummary
+            {
+               Datastore = moRef,
+               Name = Text(d, "name"),
+               Url = Text(d, "url"),
+               Type = Text(d, "type"),
+               Accessible = true,
+               Capacity = Bytes(d, "capacityGB"),
+               FreeSpace = Bytes(d, "freeGB"),
+               Uncommitted = Bytes(d, "uncommittedGB"),
+            },
+            Info = new DatastoreInfo { Name = Text(d, "name"), Url = Text(d, "url"), FreeSpace = Bytes(d, "freeGB"), Timestamp = Date(Text(d, "updated")) },
+         };
+      }
+
+      private static VirtualMachine NewVm(XElement v)
+      {
+         var current = v.Descendants("snapshot").LastOrDefault();
+         return new VirtualMachine(null, new ManagedObjectReference("VirtualMachine", Text(v, "id")))
+         {
+            Name = Text(v, "name"),
+            OverallStatus = Parse(Text(v, "status"), ManagedEntityStatus.green),
+            ConfigStatus = Parse(Text(v, "configStatus"), ManagedEntityStatus.green),
+            GuestHeartbeatStatus = Parse(Text(v, "heartbeat"), ManagedEntityStatus.gray),
+            Datastore = (Text(v, "datastores") ?? "").Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)
+               .Select(id => new ManagedObjectReference("Datastore", id)).ToArray(),
+            Config = new VirtualMachineConfigInfo
+            {
+               Name = Text(v, "name"),
+               GuestFullName = Text(v, "guestOS"),
+               Uuid = Text(v, "uuid"),
+               Template = Text(v, "template") == "true",
+               Hardware = new VirtualHardware { NumCPU = (int)Number(v, "cpus"), NumCoresPerSocket = (int)Number(v, "coresPerSocket"), MemoryMB = (int)Number(v, "memoryMB") },
+            },
+            Guest = new GuestInfo { GuestFullName = Text(v, "guestOS"), ToolsVersionStatus2 = Text(v, "tools"), ToolsRunningStatus = Text(v, "toolsRunning") },
+            Runtime = new VirtualMachineRuntimeInfo { PowerState = Parse(Text(v, "power"), VirtualMachinePowerState.poweredOff), ToolsInstallerMounted = false },
+            Snapshot = current == null ? null : new VirtualMachineSnapshotInfo
+            {
+               CurrentSnapshot = new ManagedObjectReference("VirtualMachineSnapshot", Text(current, "id")),
+               RootSnapshotList = Snapshots(v),
+            },
+         };
       }
 
       internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager };
@@ -213,11 +220,13 @@ namespace EvteTo.Vim
          }
       }
 
-      internal IEnumerable<ManagedObjectReference> References(Type viewType)
+      // The objects of the type, all of them or those under the begin entity.
+      internal IEnumerable<ManagedObjectReference> References(Type viewType, ManagedObjectReference beginEntity)
       {
          lock (this)
          {
-            return objects.Values.Where(o => viewType.IsInstanceOfType(o)).Select(o => o.MoRef).ToList();
+            var candidates = beginEntity == null ? objects.Keys : Descendants(beginEntity);
+            return candidates.Where(moRef => viewType.IsInstanceOfType(objects[moRef])).ToList();
          }
       }
 

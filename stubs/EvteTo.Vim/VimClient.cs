@@ -76,11 +76,12 @@ namespace EvteTo.Vim
          return LoggedIn().Fetch(moRef, this);
       }
 
-      // Every entity of the type; a filter maps property paths to regular expressions their values must match.
+      // Every entity of the type, or those under the begin entity; a filter maps property paths to regular expressions
+      // their values must match.
       public List<EntityViewBase> FindEntityViews(Type viewType, ManagedObjectReference beginEntity, NameValueCollection filter, string[] properties)
       {
          var server = LoggedIn();
-         return server.References(viewType)
+         return server.References(viewType, beginEntity)
             .Select(moRef => (EntityViewBase)server.Fetch(moRef, this))
             .Where(view => filter == null || filter.AllKeys.All(path => Regex.IsMatch(Convert.ToString(PropertyAt(view, path)) ?? "", filter[path])))
             .ToList();
