@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using EvteTo.VimAutomation.Sdk.Interop.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
 
 namespace EvteTo.VimAutomation.Sdk.Impl.V1
 {
@@ -34,8 +35,15 @@ namespace EvteTo.VimAutomation.Sdk.Impl.V1
          return new Leave();
       }
 
+      /// <summary>
+      /// The callback of an open ErrorCallbackScope decides first.
+      /// </summary>
       public void ProcessError(VimException exception)
       {
+         if (ErrorCallbackScope.Handle(exception))
+         {
+            return;
+         }
          var writer = Current(exception);
          if (exception.Severity == VimExceptionSeverity.Terminating)
          {

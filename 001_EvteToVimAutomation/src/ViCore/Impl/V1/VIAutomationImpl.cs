@@ -3,8 +3,10 @@ using EvteTo.Vim;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
+using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
@@ -17,6 +19,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          Port = port;
          Server = new VIServerImpl(this);
          ConnectivityService = new ConnectivityServiceImpl(this);
+         InventoryService = new InventoryServiceImpl(this);
+         StorageService = new StorageServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -32,6 +36,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public VIServerInterop Server { get; }
 
       public ConnectivityService ConnectivityService { get; }
+
+      public InventoryService InventoryService { get; }
+
+      public StorageService StorageService { get; }
 
       public VimClient VimClient { get; internal set; }
    }

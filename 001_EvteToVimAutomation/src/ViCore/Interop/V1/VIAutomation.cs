@@ -1,6 +1,7 @@
 using System;
 using EvteTo.Vim;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 using EvteTo.VimAutomation.ViCore.Types.V1;
 
 namespace EvteTo.VimAutomation.ViCore.Interop.V1
@@ -18,6 +19,10 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       VIServerInterop Server { get; }
 
       ConnectivityService ConnectivityService { get; }
+
+      InventoryService InventoryService { get; }
+
+      StorageService StorageService { get; }
 
       VimClient VimClient { get; }
    }

@@ -18,11 +18,16 @@ namespace EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException
       SecurityError,
    }
 
+   /// <summary>
+   /// Only Terminating ends the command; SEVERITY_ERROR_NOT_RECOVERABLE is an error the command
+   /// cannot mend itself, written like any other error.
+   /// </summary>
    public enum VimExceptionSeverity
    {
       Warning,
       Error,
       Terminating,
+      SEVERITY_ERROR_NOT_RECOVERABLE,
    }
 
    /// <summary>

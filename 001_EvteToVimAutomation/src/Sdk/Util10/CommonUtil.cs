@@ -1,0 +1,36 @@
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace EvteTo.VimAutomation.Sdk.Util10
+{
+   public static class CommonUtil
+   {
+      /// <summary>
+      /// True for null and for a collection without items.
+      /// </summary>
+      public static bool IsEmpty(this IEnumerable collection)
+      {
+         return collection == null || !collection.GetEnumerator().MoveNext();
+      }
+
+      /// <summary>
+      /// The items of the list as the narrower type; null stays null.
+      /// </summary>
+      public static List<TTo> DowncastList<TFrom, TTo>(List<TFrom> list)
+      {
+         return list?.Cast<TTo>().ToList();
+      }
+
+      /// <summary>
+      /// Puts each item into the first list whose item type it is of; an item of none is left out.
+      /// </summary>
+      public static void DispatchItemsByType(IEnumerable items, params IList[] lists)
+      {
+         foreach (var item in items ?? new object[0])
+         {
+            lists.FirstOrDefault(list => list.GetType().GetGenericArguments()[0].IsInstanceOfType(item))?.Add(item);
+         }
+      }
+   }
+}

@@ -1,0 +1,20 @@
+using System;
+using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+
+namespace EvteTo.VimAutomation.Sdk.Util10.ErrorHandling
+{
+   public static class ExceptionHelper
+   {
+      /// <summary>
+      /// An error the module raises itself: its text is the resource of the error id formatted with
+      /// args, its type exceptionType (VimException, or a subclass with VimException's constructor).
+      /// </summary>
+      public static VimException CreateClientSideException(string errorId, ErrorCategory category, object targetObject,
+         Exception innerException, Type exceptionType, ResourceService resourceService, string recommendedAction, params object[] args)
+      {
+         string message = resourceService.GetString(errorId, args ?? new object[0]);
+         return (VimException)Activator.CreateInstance(exceptionType, errorId, category, message, VimExceptionSeverity.Error,
+            targetObject, innerException, recommendedAction, null);
+      }
+   }
+}

@@ -1,0 +1,41 @@
+using System.Collections.Generic;
+using System.Linq;
+using EvteTo.VimAutomation.ViCore.Interop.V1;
+using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
+
+namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
+{
+   internal class StorageServiceImpl : VimServiceBase, StorageService
+   {
+      public StorageServiceImpl(VIAutomation client) : base(client)
+      {
+      }
+
+      public IEnumerable<DatastoreClusterInterop> GetDatastoreClusterStream(string[] id, string[] name)
+      {
+         return Find<DatastoreClusterInterop>(typeof(Vim.StoragePod), id, name, null, true);
+      }
+
+      public IEnumerable<DatastoreClusterInterop> GetDatastoreClusterStream(VIObjectInterop[] relatedObject, string[] name)
+      {
+         if (relatedObject == null)
+         {
+            return GetDatastoreClusterStream((string[])null, name);
+         }
+         return relatedObject.SelectMany(related => related is VIContainerInterop
+            ? Find<DatastoreClusterInterop>(typeof(Vim.StoragePod), null, name, new[] { related }, true)
+            : Named(ToObjects<DatastoreClusterInterop>(DatastoresOf(related).Select(datastore => GetView(datastore).Parent)), name));
+      }
+
+      /// <summary>
+      /// A VM's or template's datastores, or the datastore itself.
+      /// </summary>
+      private IEnumerable<Vim.ManagedObjectReference> DatastoresOf(VIObjectInterop related)
+      {
+         var view = GetView(related);
+         return view is Vim.VirtualMachine vm ? vm.Datastore : new[] { view.MoRef };
+      }
+   }
+}

@@ -1,0 +1,76 @@
+using EvteTo.VimAutomation.Sdk.Types.V1;
+using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
+using EvteTo.VimAutomation.ViCore.Interop.V1;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
+
+namespace EvteTo.VimAutomation.ViCore.Impl.V1.Task
+{
+   /// <summary>
+   /// A task that a service started on the server. Wait ends when the task does, with the task's fault
+   /// as the module's error; Result is the task's result, an entity as the module's object.
+   /// </summary>
+   public class TaskImpl : TaskInterop
+   {
+      private readonly VIAutomation _client;
+      private readonly Vim.ManagedObjectReference _moRef;
+
+      public TaskImpl(VIAutomation client, Vim.ManagedObjectReference moRef)
+      {
+         _client = client;
+         _moRef = moRef;
+      }
+
+      public string Id
+      {
+         get { return _moRef.ToString(); }
+      }
+
+      public string Uid
+      {
+         get { return DistinguishedName.AppendRdn(_client.ConnectionId, "Task", Id); }
+      }
+
+      public TaskState State
+      {
+         get
+         {
+            switch (Info.State)
+            {
+               case Vim.TaskInfoState.success:
+                  return TaskState.Success;
+               case Vim.TaskInfoState.error:
+                  return TaskState.Error;
+               default:
+                  return TaskState.Running;
+            }
+         }
+      }
+
+      public object Result
+      {
+         get
+         {
+            var result = Info.Result;
+            return result is Vim.ManagedObjectReference moRef
+               ? ViewConverter.ToObject(_client, VimServiceBase.Call(() => _client.VimClient.GetView(moRef, null))) ?? result
+               : result;
+         }
+      }
+
+      // Left out of what PowerShell shows.
+      VIAutomation VIObjectCoreInterop.Client
+      {
+         get { return _client; }
+      }
+
+      private Vim.TaskInfo Info
+      {
+         get { return ((Vim.Task)VimServiceBase.Call(() => _client.VimClient.GetView(_moRef, null))).Info; }
+      }
+
+      public void Wait()
+      {
+         VimServiceBase.Call(() => _client.VimClient.WaitForTask(_moRef));
+      }
+   }
+}

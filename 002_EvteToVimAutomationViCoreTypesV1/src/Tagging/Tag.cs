@@ -1,0 +1,11 @@
+using EvteTo.VimAutomation.Sdk.Types.V1;
+
+namespace EvteTo.VimAutomation.ViCore.Types.V1.Tagging
+{
+   /// <summary>
+   /// A tag that can be assigned to inventory objects.
+   /// </summary>
+   public interface Tag : VIObject
+   {
+   }
+}
