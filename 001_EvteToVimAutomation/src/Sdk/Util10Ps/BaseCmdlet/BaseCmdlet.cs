@@ -23,10 +23,12 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    {
       protected string _opName;
       protected readonly MessageHelper _messageHelper;
+      protected readonly OutputHelper _outputHelper;
 
       protected BaseCmdlet()
       {
          _messageHelper = new MessageHelper(this);
+         _outputHelper = new OutputHelper(this);
       }
 
       protected MessageHelper MessageHelper
@@ -102,6 +104,13 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
          GetMoListFromCmdletParameter(out var moList, out _, out _);
          var connections = ConnectionListFromParameter ?? TryGetDefaultConnectionList();
+         var onConnections = ObnArgumentTransformationAttribute.OnConnections(moList, connections);
+         if (moList?.Count > 0 && onConnections.Count == 0)
+         {
+            // Every object was found by name on other servers: there is nothing to work on.
+            return;
+         }
+         moList = onConnections;
 
          var tasks = this is ParallelConnectionExecutor executor
             ? RunWorkers(executor, GroupByConnection(moList, connections))
@@ -240,7 +249,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          return tasks;
       }
 
-      private static void WriteSink(ParallelConnectionExecutor executor, ThreadSafeList sink)
+      private void WriteSink(ParallelConnectionExecutor executor, ThreadSafeList sink)
       {
          foreach (var item in sink.TakeAll())
          {
@@ -250,6 +259,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             }
             else
             {
+               _outputHelper.Add(item);
                executor.WriteOutput(item);
             }
          }
@@ -286,6 +296,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             {
                if (AffectedObjectTypes == null || AffectedObjectTypes.Any(t => t.IsInstanceOfType(result)))
                {
+                  _outputHelper.Add(result);
                   DoWrite(result, DistinguishedName.GetConnectionDn(task.Uid));
                }
             }

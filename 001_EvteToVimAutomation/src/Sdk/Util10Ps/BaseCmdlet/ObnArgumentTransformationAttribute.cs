@@ -2,6 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Management.Automation;
+using System.Runtime.CompilerServices;
+using VIObjectCoreInterop = EvteTo.VimAutomation.Sdk.Interop.V1.VIObjectCoreInterop;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
@@ -10,13 +12,18 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 {
    /// <summary>
    /// Object by name: a parameter of these types also takes names, with wildcards, and gets the
-   /// objects of those names. A connection type's names are matched against the open connections.
+   /// objects of those names. A connection type's names are matched against the open connections;
+   /// the names of the inventory's types (every type the inventory service knows) are looked up on
+   /// the connected servers, and the base keeps the objects on the command's servers (OnConnections).
    /// A plain name (no wildcard) that matches nothing stops the command when Critical is set and is
    /// dropped otherwise; a pattern that matches nothing gives nothing.
    /// </summary>
    [AttributeUsage(AttributeTargets.Property | AttributeTargets.Field)]
    public class ObnArgumentTransformationAttribute : ArgumentTransformationAttribute
    {
+      // The objects found by name, which the base keeps only on the command's servers.
+      private static readonly ConditionalWeakTable<object, object> FoundByName = new ConditionalWeakTable<object, object>();
+
       private readonly Type[] _types;
 
       public ObnArgumentTransformationAttribute(params Type[] types)
@@ -48,7 +55,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       private IEnumerable<object> FindByName(string name)
       {
          var pattern = WildcardPattern.Get(name, WildcardOptions.IgnoreCase);
-         var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().ToList();
+         var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(InventoryObjects(name)).ToList();
          if (found.Count == 0 && Critical && !WildcardPattern.ContainsWildcardCharacters(name))
          {
             throw new ArgumentTransformationMetadataException(string.Format(
@@ -65,6 +72,29 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          }
          return ViCoreServiceFactory.ViCoreService.ClientManager.GetConnectedServers()
             .Where(server => _types.Any(t => t.IsInstanceOfType(server)));
+      }
+
+      private IEnumerable<object> InventoryObjects(string name)
+      {
+         if (_types.All(t => typeof(VIConnection).IsAssignableFrom(t)))
+         {
+            return Enumerable.Empty<object>();
+         }
+         var found = ViCoreServiceFactory.ViCoreService.ClientManager.GetConnectedServers()
+            .SelectMany(server => server.Client.InventoryService.GetInventory(null, new[] { name }, null, true))
+            .Where(obj => _types.Any(t => t.IsInstanceOfType(obj)))
+            .ToList();
+         found.ForEach(obj => FoundByName.AddOrUpdate(obj, null));
+         return found;
+      }
+
+      /// <summary>
+      /// The objects, less those found by name on servers other than the connections.
+      /// </summary>
+      public static IList<VIObjectCoreInterop> OnConnections(IList<VIObjectCoreInterop> moList, List<VIConnection> connections)
+      {
+         return moList?.Where(mo => !FoundByName.TryGetValue(mo, out _)
+            || connections.Any(c => c.Uid == DistinguishedName.GetConnectionDn(mo.Uid))).ToList();
       }
    }
 }

@@ -1,8 +1,19 @@
+using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
+using System.Management.Automation;
+using System.Reflection;
 using EvteTo.VimAutomation.Sdk.Types.V1;
+using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+using EvteTo.VimAutomation.Sdk.Util10;
+using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Types.V1;
+using EvteTo.VimAutomation.ViCore.Util10Ps.Provider;
+using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 using SdkObjectCore = EvteTo.VimAutomation.Sdk.Interop.V1.VIObjectCoreInterop;
 using SdkTaskInterop = EvteTo.VimAutomation.Sdk.Interop.V1.Task.TaskInterop;
 using TaskInterop = EvteTo.VimAutomation.ViCore.Interop.V1.Task.TaskInterop;
@@ -23,6 +34,65 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
          // Objects that came from a connection outside the chosen ones carry their own client.
          var client = (connection as VIServerInterop)?.Client ?? list?.FirstOrDefault()?.Client;
          return DoWork(client, list)?.Cast<SdkTaskInterop>().ToList();
+      }
+
+      /// <summary>
+      /// Settles the ViParameter parameters first: a placeholder of Framework.DefaultValue becomes the
+      /// value of the context (for a parameter of the current parameter set) or nothing (all
+      /// objects); a Mandatory one of the current set that is then empty ends the command.
+      /// </summary>
+      protected override void ProcessRecordErrorHandled()
+      {
+         foreach (var property in GetType().GetProperties())
+         {
+            var viParameter = property.GetCustomAttribute<ViParameterAttribute>();
+            if (viParameter == null)
+            {
+               continue;
+            }
+            bool inSet = property.GetCustomAttributes<ParameterAttribute>().Any(p =>
+               p.ParameterSetName == ParameterSetName || p.ParameterSetName == ParameterAttribute.AllParameterSets);
+            object value = property.GetValue(this);
+            if (value is DefaultMoValue || value is DefaultMoValue[])
+            {
+               value = inSet ? ContextValue(property) : null;
+               property.SetValue(this, value);
+            }
+            if (inSet && viParameter.Mandatory && (value == null || (value is IEnumerable items && items.IsEmpty())))
+            {
+               throw new VimException("Core_BaseCmdlet_ViParameterMandatory", ErrorCategory.InvalidArgument,
+                  string.Format(Strings.Core_BaseCmdlet_ViParameterMandatory, property.Name), VimExceptionSeverity.Terminating);
+            }
+         }
+         base.ProcessRecordErrorHandled();
+      }
+
+      /// <summary>
+      /// The value of a parameter left out: the host of the context for a VmHostContextParameter,
+      /// else nothing.
+      /// </summary>
+      private object ContextValue(PropertyInfo property)
+      {
+         if (!property.IsDefined(typeof(VmHostContextParameterAttribute)))
+         {
+            return null;
+         }
+         var hosts = (ConnectionListFromParameter ?? TryGetDefaultConnectionList()).OfType<VIServerInterop>()
+            .Select(server => server.Client.InventoryService.GetVMHostStream(null, null, true, null, null, null, null, null).Take(2).ToList())
+            .Where(found => found.Count == 1)
+            .Select(found => found[0])
+            .ToList();
+         if (hosts.Count == 0)
+         {
+            return null;
+         }
+         if (!property.PropertyType.IsArray)
+         {
+            return hosts[0];
+         }
+         var array = Array.CreateInstance(property.PropertyType.GetElementType(), hosts.Count);
+         Array.Copy(hosts.ToArray(), array, hosts.Count);
+         return array;
       }
 
       /// <summary>

@@ -1,0 +1,15 @@
+using System;
+
+namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
+{
+   /// <summary>
+   /// A parameter the base settles before the work: a placeholder of Framework.DefaultValue ("not
+   /// given") becomes the object of the context or nothing, and a Mandatory one that is then empty
+   /// ends the command.
+   /// </summary>
+   [AttributeUsage(AttributeTargets.Property)]
+   public class ViParameterAttribute : Attribute
+   {
+      public bool Mandatory { get; set; }
+   }
+}

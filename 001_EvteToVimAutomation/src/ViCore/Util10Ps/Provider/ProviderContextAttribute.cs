@@ -1,0 +1,15 @@
+using System;
+
+namespace EvteTo.VimAutomation.ViCore.Util10Ps.Provider
+{
+   /// <summary>
+   /// A parameter whose value, when left out, is the object of the provider location the session
+   /// stands in (SearchUp: or the nearest one above it). The module has no provider of the inventory
+   /// so far, so such a parameter left out stays "not given" (see ViParameterAttribute).
+   /// </summary>
+   [AttributeUsage(AttributeTargets.Property)]
+   public class ProviderContextAttribute : Attribute
+   {
+      public bool SearchUp { get; set; }
+   }
+}
