@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Management.Automation;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework;
-using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Helpers;
-using EvteTo.VimAutomation.ViCore.Cmdlets.Utilities;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking;
@@ -23,7 +21,6 @@ using EvteTo.VimAutomation.ViCore.Util10Ps.Utils.VersionAgnostic;
 using EvteTo.VimAutomation.Sdk.Util10;
 using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
-using ViCore.Util10Ps;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
 {
