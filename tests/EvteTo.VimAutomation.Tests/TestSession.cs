@@ -18,7 +18,8 @@ namespace EvteTo.VimAutomation.Tests
 {
    /// <summary>
    /// Each test gets its own settings folder (the User scope) and opens PowerShell sessions that
-   /// import the built module; the stand-in servers come from test-inventory.xml.
+   /// import the built module; the stand-in servers come from its own copy of test-inventory.xml, so
+   /// what one test changes on them stays its own.
    /// </summary>
    public abstract class TestSession : IDisposable
    {
@@ -31,7 +32,9 @@ namespace EvteTo.VimAutomation.Tests
 
       protected TestSession()
       {
-         Environment.SetEnvironmentVariable("EVTETO_VIM_INVENTORY", Path.Combine(AppContext.BaseDirectory, "test-inventory.xml"));
+         string inventory = Path.Combine(_settings, "test-inventory.xml");
+         File.Copy(Path.Combine(AppContext.BaseDirectory, "test-inventory.xml"), inventory);
+         Environment.SetEnvironmentVariable("EVTETO_VIM_INVENTORY", inventory);
          Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _settings);
       }
 
