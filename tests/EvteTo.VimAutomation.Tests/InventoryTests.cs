@@ -54,7 +54,7 @@ class Related : DatacenterRelatedObject, ClusterRelatedObject, VMHostRelatedObje
       {
          var result = Run(Connected(), "Get-VMHost | ForEach-Object { $_.Name + ' ' + $_.State }");
 
-         Assert.Equal(new[] { "esx01.lab Connected", "esx02.lab Maintenance", "esx03.lab NotResponding", "paris01 Disconnected", "solo.lab Connected" },
+         Assert.Equal(new[] { "node01.lab Connected", "node02.lab Maintenance", "node03.lab NotResponding", "paris01 Disconnected", "solo.lab Connected" },
             Names(result));
       }
 
@@ -70,7 +70,7 @@ class Related : DatacenterRelatedObject, ClusterRelatedObject, VMHostRelatedObje
       [InlineData("Get-Cluster -Location Lab", new[] { "Cluster01", "Cluster02" })]
       [InlineData("Get-Cluster -Location Lab -NoRecursion", new[] { "Cluster01" })]
       [InlineData("Get-VMHost -Location Lab -NoRecursion", new[] { "solo.lab" })]
-      [InlineData("Get-VMHost -Location Branch, Paris", new[] { "esx03.lab", "paris01" })]
+      [InlineData("Get-VMHost -Location Branch, Paris", new[] { "node03.lab", "paris01" })]
       [InlineData("Get-DatastoreCluster -Location Paris", new string[0])]
       public void LocationsAreSearchedThroughOrForTheirChildren(string command, string[] expected)
       {
@@ -82,13 +82,13 @@ class Related : DatacenterRelatedObject, ClusterRelatedObject, VMHostRelatedObje
       [InlineData("Get-Datacenter -VM app01 -Cluster Cluster02", new[] { "Lab" })]
       [InlineData("Get-Datacenter -VM app01 -VMHost paris01", new string[0])]
       [InlineData("Get-Cluster -VM app01, solo-vm", new[] { "Cluster01" })]
-      [InlineData("Get-Cluster -VMHost esx03.lab, esx01.lab", new[] { "Cluster01", "Cluster02" })]
-      [InlineData("Get-VMHost esx03.lab | Get-Cluster", new[] { "Cluster02" })]
+      [InlineData("Get-Cluster -VMHost node03.lab, node01.lab", new[] { "Cluster01", "Cluster02" })]
+      [InlineData("Get-VMHost node03.lab | Get-Cluster", new[] { "Cluster02" })]
       [InlineData("Get-VMHost -VM solo-vm", new[] { "solo.lab" })]
-      [InlineData("Get-VMHost -Datastore Pod01", new[] { "esx01.lab", "esx02.lab" })]
-      [InlineData("Get-VMHost -Datastore shared1 -State Maintenance", new[] { "esx02.lab" })]
-      [InlineData("Get-VMHost -ResourcePool Production", new[] { "esx01.lab" })]
-      [InlineData("Get-VMHost -DistributedSwitch DSwitch01", new[] { "esx01.lab", "esx03.lab" })]
+      [InlineData("Get-VMHost -Datastore Pod01", new[] { "node01.lab", "node02.lab" })]
+      [InlineData("Get-VMHost -Datastore shared1 -State Maintenance", new[] { "node02.lab" })]
+      [InlineData("Get-VMHost -ResourcePool Production", new[] { "node01.lab" })]
+      [InlineData("Get-VMHost -DistributedSwitch DSwitch01", new[] { "node01.lab", "node03.lab" })]
       [InlineData("Get-DatastoreCluster -Template tpl01", new[] { "Pod01" })]
       [InlineData("Get-DatastoreCluster -Datastore local1", new string[0])]
       public void RelatedObjectsFilterTheResult(string command, string[] expected)
@@ -103,7 +103,7 @@ class Related : DatacenterRelatedObject, ClusterRelatedObject, VMHostRelatedObje
       [InlineData("Get-Cluster nosuch, Cluster0*", new[] { "Cluster01", "Cluster02" }, "nosuch")]
       [InlineData("Get-Datacenter Lab -Location Europe", new string[0], "Lab")]
       [InlineData("Get-DatastoreCluster none*", new string[0], "none*")]
-      [InlineData("Get-VMHost -Id HostSystem-host-2, HostSystem-host-99", new[] { "esx01.lab" }, "HostSystem-host-99")]
+      [InlineData("Get-VMHost -Id HostSystem-host-2, HostSystem-host-99", new[] { "node01.lab" }, "HostSystem-host-99")]
       [InlineData("Get-Datacenter -Id Folder-group-d2", new string[0], "Folder-group-d2")]
       [InlineData("Get-DatastoreCluster -Id StoragePod-group-p1, StoragePod-x", new[] { "Pod01" }, "StoragePod-x")]
       public void NamesAndIdsThatMatchNothingAreReportedOnce(string command, string[] expected, string missing)
@@ -135,12 +135,12 @@ class Related : DatacenterRelatedObject, ClusterRelatedObject, VMHostRelatedObje
       [Theory]
       [InlineData("Get-Datacenter", "Paris")]
       [InlineData("Get-Cluster", "Cluster02")]
-      [InlineData("Get-VMHost", "esx02.lab")]
+      [InlineData("Get-VMHost", "node02.lab")]
       [InlineData("Get-DatastoreCluster", "Pod01")]
       public void RelatedObjectsOfOtherModulesGiveTheirObjectsOfTheKind(string command, string expected)
       {
          var result = Run(Connected(), RelatedClass +
-            "$related = [Related]::new(@(Get-Datacenter Paris; Get-Cluster Cluster02; Get-VMHost esx02.lab; Get-DatastoreCluster Pod01)); " +
+            "$related = [Related]::new(@(Get-Datacenter Paris; Get-Cluster Cluster02; Get-VMHost node02.lab; Get-DatastoreCluster Pod01)); " +
             command + " -RelatedObject $related");
 
          Assert.Equal(new[] { expected }, Names(result));
@@ -152,7 +152,7 @@ class Related : DatacenterRelatedObject, ClusterRelatedObject, VMHostRelatedObje
          var session = NewSession();
          Run(session, Connect + ";" + ConnectLocalhost);
 
-         Assert.Equal(new[] { "esx01.lab", "esx02.lab", "esx03.lab", "other.lab", "solo.lab" }, Names(Run(session, "Get-VMHost -Location Lab")));
+         Assert.Equal(new[] { "node01.lab", "node02.lab", "node03.lab", "other.lab", "solo.lab" }, Names(Run(session, "Get-VMHost -Location Lab")));
          Assert.Equal(new[] { "other.lab" }, Names(Run(session, "Get-VMHost -Location Lab -Server localhost")));
          Assert.Empty(Run(session, "Get-Cluster -Location Lab -Server localhost").Output);
       }
