@@ -58,7 +58,7 @@ namespace EvteTo.VimAutomation.Tests
       [Fact]
       public void PromptDenyFails()
       {
-         Host.Answer = (int)PromptAction.Deny;
+         Host.Answer = 'D';
          var result = Run(NewSession(), "& $SetConfig -InvalidCertificateAction Prompt -Scope Session -Confirm:$false | Out-Null; " + Connect);
 
          Assert.Empty(result.Output);
@@ -68,7 +68,7 @@ namespace EvteTo.VimAutomation.Tests
       [Fact]
       public void PromptAcceptOnceTrustsForTheSessionOnly()
       {
-         Host.Answer = (int)PromptAction.Once;
+         Host.Answer = 'O';
          const string script = "& $SetConfig -InvalidCertificateAction Prompt -Scope Session -Confirm:$false | Out-Null; " + Connect;
          var session = NewSession();
 
@@ -82,7 +82,7 @@ namespace EvteTo.VimAutomation.Tests
       [Fact]
       public void PromptAcceptPermanentlyTrustsInLaterSessions()
       {
-         Host.Answer = (int)PromptAction.Always;
+         Host.Answer = 'P';
          const string script = "& $SetConfig -InvalidCertificateAction Prompt -Scope Session -Confirm:$false | Out-Null; " + Connect;
 
          Assert.Single(Run(NewSession(), script).Output);

@@ -77,13 +77,13 @@ namespace EvteTo.VimAutomation.Tests
    }
 
    /// <summary>
-   /// A host whose user picks Answer at every choice prompt.
+   /// A host whose user answers every choice prompt with the hot key Answer, as at the console.
    /// </summary>
    public class AnsweringHost : PSHost
    {
       private readonly AnsweringUI _ui = new AnsweringUI();
 
-      public int Answer { get => _ui.Answer; set => _ui.Answer = value; }
+      public char Answer { get => _ui.Answer; set => _ui.Answer = value; }
 
       public int Prompts => _ui.Prompts;
 
@@ -101,13 +101,13 @@ namespace EvteTo.VimAutomation.Tests
 
       private class AnsweringUI : PSHostUserInterface
       {
-         public int Answer;
+         public char Answer;
          public int Prompts;
 
          public override int PromptForChoice(string caption, string message, Collection<ChoiceDescription> choices, int defaultChoice)
          {
             Prompts++;
-            return Answer;
+            return choices.IndexOf(choices.Single(c => c.Label.Contains("&" + Answer, StringComparison.OrdinalIgnoreCase)));
          }
 
          public override PSHostRawUserInterface RawUI => null;
