@@ -56,7 +56,7 @@ case "${1:-build}" in
             runner="$OUT/xunit-runner"
             cp -r ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/. "$runner"
             sed -i 's|<runtime>|&<legacyUnhandledExceptionPolicy enabled="1" />|' "$runner/xunit.console.exe.config"
-            (cd "$OUT/quanovo-tests" && PATH="$OUT/schtasks:$PATH" xrun mono "$runner/xunit.console.exe" QuanoVo.Tests.dll -parallel none -noshadow) || status=1
+            (cd "$OUT/quanovo-tests" && PATH="$OUT/schtasks:$PATH" xrun mono "$runner/xunit.console.exe" QuanoVo.Tests.exe -parallel none -noshadow) || status=1
         fi
         if [ -d tests/EvteTo.VimAutomation.Tests ]; then
             dotnet test tests/EvteTo.VimAutomation.Tests -c Release -nologo || status=1

@@ -126,7 +126,7 @@ Partial Public Class frmMain
                 Exists = False
                 Dim client As System.Net.WebClient
                 client = New System.Net.WebClient
-                client.DownloadFile("https://sugarcrm.zaldatia.example/zips/Tools/RENRAVO-ESXi/RENRAVO-ESXi-Install.exe", sSavedAs)
+                client.DownloadFile(System.Configuration.ConfigurationManager.OpenExeConfiguration(GetType(frmMain).Assembly.Location).AppSettings.Settings("UpdateUrl").Value, sSavedAs)
                 client.Dispose()
                 client = Nothing
                 Wait(1)
@@ -359,7 +359,7 @@ Partial Public Class frmMain
 
     Private Sub RemoveUnconfiguredDisks()
         Try
-            For Each itm As ListViewItem In lstSensors.Items
+            For Each itm As ListViewItem In lstSensors.Items.Cast(Of ListViewItem).ToArray()
                 If itm.SubItems(2).Text.Contains("Unconfigured Disk") Then
                     itm.Remove()
                 End If

@@ -82,7 +82,7 @@ Partial Public Class frmMain
     Private Sub ShowOrHideInError(bOnlyErrors As Boolean)
         GetServerInfo(Srv)
         If bOnlyErrors Then
-            For Each itm As ListViewItem In lstSensors.Items
+            For Each itm As ListViewItem In lstSensors.Items.Cast(Of ListViewItem).ToArray()
                 If itm.SubItems(ListCol_Sensor.Health).Text.ToLower.Trim = "green" Then itm.Remove()
             Next
         End If

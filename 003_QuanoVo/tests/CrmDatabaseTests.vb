@@ -97,4 +97,26 @@ Public Class CrmDatabaseTests
             RESTUpdate("gr_addon_versions", Row("id"), New Specialized.NameValueCollection From {{"major", Row("major")}, {"file_to_download", Row("file_to_download")}}, "id")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub UpdateButtonFetchesAndStartsTheInstallerItsSettingNames()
+        Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim sHome As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString)).FullName
+        Dim oConfig = Configuration.ConfigurationManager.OpenExeConfiguration(IO.Path.Combine(sDir, "QuanoVo.exe"))
+        Dim sGiven As String = oConfig.AppSettings.Settings("UpdateUrl").Value
+        Try
+            oConfig.AppSettings.Settings("UpdateUrl").Value = "file://" & IO.Path.GetFullPath(IO.Path.Combine(sDir, "../crm/RENRAVO-ESXi-Install.exe"))
+            oConfig.Save()
+            ' The update ends the program that runs it, so the window is opened in a process of its own (UpdateButtonStart).
+            Dim Info As New ProcessStartInfo("mono", "QuanoVo.Tests.exe") With {.WorkingDirectory = sDir, .UseShellExecute = False}
+            Info.EnvironmentVariables("HOME") = sHome
+            Assert.True(Process.Start(Info).WaitForExit(60000))
+            Assert.True(IO.File.Exists(IO.Path.Combine(sHome, "Downloads", "RENRAVO-ESXi-Install.exe")))
+            Assert.True(WaitFor(Function() IO.File.Exists(IO.Path.Combine(sHome, "Downloads", "RENRAVO-ESXi-Install.exe.log"))))
+        Finally
+            oConfig.AppSettings.Settings("UpdateUrl").Value = sGiven
+            oConfig.Save()
+            IO.Directory.Delete(sHome, True)
+        End Try
+    End Sub
 End Class

@@ -44,6 +44,18 @@ Public Class StandInHostTests
     End Sub
 
     <Fact>
+    Public Sub OnlyShowErrorsAndTheDiskRemovalLookAtEveryRow()
+        Dim sDisk As String = "<hardware kind=""storage"" name=""Unconfigured Disk 4 on RAID Controller 0"" health=""unknown"" summary=""Unconfigured""/>"
+        Using f As frmMain = ConnectedForm(sInventoryEdit:=Function(sXml) sXml.Replace(sDisk, sDisk & sDisk.Replace("Disk 4", "Disk 5")))
+            f.cmdShowErrors.PerformClick()
+            Assert.Equal({"System Board 1 Fan 3", "Unconfigured Disk 4 on RAID Controller 0", "Unconfigured Disk 5 on RAID Controller 0"},
+                         f.lstSensors.Items.Cast(Of ListViewItem).Select(Function(itm) itm.SubItems(2).Text).OrderBy(Function(s) s))
+            f.ToolStripStatusLabel9.PerformClick()
+            Assert.Equal({"System Board 1 Fan 3"}, f.lstSensors.Items.Cast(Of ListViewItem).Select(Function(itm) itm.SubItems(2).Text))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ServerInfoShowsHostSensorsAndLicences()
         Using f As frmMain = ConnectedForm()
             f.ToolStripButton1.PerformClick()
