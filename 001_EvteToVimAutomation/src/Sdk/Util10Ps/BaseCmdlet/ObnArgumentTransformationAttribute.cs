@@ -13,8 +13,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    /// <summary>
    /// Object by name: a parameter of these types also takes names, with wildcards, and gets the
    /// objects of those names. A connection type's names are matched against the open connections;
-   /// the names of the inventory's types (every type the inventory service knows) are looked up on
-   /// the connected servers, and the base keeps the objects on the command's servers (OnConnections).
+   /// other names go to the Finders on each connected server (the inventory's types: every kind of
+   /// ViewConverter), and the base keeps the objects on the command's servers (OnConnections).
    /// A plain name (no wildcard) that matches nothing stops the command when Critical is set and is
    /// dropped otherwise; a pattern that matches nothing gives nothing.
    /// </summary>
@@ -23,6 +23,16 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    {
       // The objects found by name, which the base keeps only on the command's servers.
       private static readonly ConditionalWeakTable<object, object> FoundByName = new ConditionalWeakTable<object, object>();
+
+      /// <summary>
+      /// What looks up the objects of a name (with wildcards) on one server; the objects of the
+      /// parameter's types are kept. A family whose objects are not in the inventory adds its finder.
+      /// </summary>
+      public static readonly List<Func<VIAutomation, string, IEnumerable<object>>> Finders =
+         new List<Func<VIAutomation, string, IEnumerable<object>>>
+         {
+            (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
+         };
 
       private readonly Type[] _types;
 
@@ -55,7 +65,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       private IEnumerable<object> FindByName(string name)
       {
          var pattern = WildcardPattern.Get(name, WildcardOptions.IgnoreCase);
-         var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(InventoryObjects(name)).ToList();
+         var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(FoundObjects(name)).ToList();
          if (found.Count == 0 && Critical && !WildcardPattern.ContainsWildcardCharacters(name))
          {
             throw new ArgumentTransformationMetadataException(string.Format(
@@ -74,14 +84,14 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             .Where(server => _types.Any(t => t.IsInstanceOfType(server)));
       }
 
-      private IEnumerable<object> InventoryObjects(string name)
+      private IEnumerable<object> FoundObjects(string name)
       {
          if (_types.All(t => typeof(VIConnection).IsAssignableFrom(t)))
          {
             return Enumerable.Empty<object>();
          }
          var found = ViCoreServiceFactory.ViCoreService.ClientManager.GetConnectedServers()
-            .SelectMany(server => server.Client.InventoryService.GetInventory(null, new[] { name }, null, true))
+            .SelectMany(server => Finders.SelectMany(find => find(server.Client, name)))
             .Where(obj => _types.Any(t => t.IsInstanceOfType(obj)))
             .ToList();
          found.ForEach(obj => FoundByName.AddOrUpdate(obj, null));
