@@ -30,6 +30,14 @@ namespace EvteTo.VimAutomation.ViCore.Util10
       }
 
       /// <summary>
+      /// The DisplayDeprecationWarnings setting; on unless it is set off.
+      /// </summary>
+      public static bool DisplayObsoleteWarnings
+      {
+         get { return Get(ConfigurationScope.Session).DisplayDeprecationWarnings ?? Get(ConfigurationScope.User).DisplayDeprecationWarnings ?? Get(ConfigurationScope.AllUsers).DisplayDeprecationWarnings ?? true; }
+      }
+
+      /// <summary>
       /// The folder of a scope's files, for the trusted certificates too.
       /// </summary>
       internal static string Folder(ConfigurationScope scope)

@@ -58,7 +58,23 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          get { return null; }
       }
 
-      protected abstract void GetMoListFromCmdletParameter(out IList<VIObjectCoreInterop> moList, out string parameterName, out bool isServerParameterObnOnly);
+      /// <summary>
+      /// Whether the command writes warnings about the obsolete parameters it was given.
+      /// </summary>
+      protected virtual bool DisplayObsoleteWarnings
+      {
+         get { return true; }
+      }
+
+      /// <summary>
+      /// The objects the command's parameters name; a command that takes none leaves the list null.
+      /// </summary>
+      protected virtual void GetMoListFromCmdletParameter(out IList<VIObjectCoreInterop> moList, out string parameterName, out bool isServerParameterObnOnly)
+      {
+         moList = null;
+         parameterName = null;
+         isServerParameterObnOnly = false;
+      }
 
       protected abstract List<TaskInterop> DoWork(VIConnection connection, List<VIObjectCoreInterop> moList);
 
@@ -83,6 +99,20 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
       }
 
+      /// <summary>
+      /// Settles what the parameters leave open before the objects of a pipeline input are read.
+      /// </summary>
+      protected virtual void BindParameters()
+      {
+      }
+
+      /// <summary>
+      /// Drops what the command kept for the length of the pipeline.
+      /// </summary>
+      protected virtual void ClearPipelineScopedCache()
+      {
+      }
+
       protected virtual void DoWrite(object obj, string connectionId)
       {
          WriteObject(obj, true);
@@ -100,6 +130,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             return;
          }
 
+         BindParameters();
          GetMoListFromCmdletParameter(out var moList, out _, out _);
          var connections = ConnectionListFromParameter ?? TryGetDefaultConnectionList();
 
@@ -112,6 +143,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       protected virtual void EndProcessingErrorHandled()
       {
+         ClearPipelineScopedCache();
       }
 
       protected sealed override void BeginProcessing()

@@ -20,6 +20,32 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          _cmdlet.WriteError(exception.ErrorRecord);
       }
 
+      /// <summary>
+      /// Writes the message, if any, to the debug stream.
+      /// </summary>
+      public void LogDebug(string message)
+      {
+         if (message != null)
+         {
+            _cmdlet.WriteDebug(message);
+         }
+      }
+
+      public void ThrowTerminatingError(VimException exception)
+      {
+         _cmdlet.ThrowTerminatingError(exception.ErrorRecord);
+      }
+
+      /// <summary>
+      /// Ends the command with an error of the module that carries the exception and the connection it
+      /// came from.
+      /// </summary>
+      public void ThrowTerminatingError(System.Exception exception, string connectionId)
+      {
+         ThrowTerminatingError(new VimException(exception.GetType().Name, ErrorCategory.NotSpecified, exception.Message,
+            VimExceptionSeverity.Terminating, innerException: exception, connectionId: connectionId));
+      }
+
       public void ThrowNotConnectedError()
       {
          throw new VimException("Core_BaseCmdlet_NotConnectedError", ErrorCategory.ConnectionError,

@@ -63,7 +63,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             return Enumerable.Empty<VIConnection>();
          }
-         return ViCoreServiceFactory.ViCoreService.ClientManager.GetConnectedServers()
+         var clientManager = ViCoreServiceFactory.ViCoreService.ClientManager;
+         return clientManager.GetConnectedServers().Cast<VIConnection>().Concat(clientManager.GetConnectedSrmServers())
             .Where(server => _types.Any(t => t.IsInstanceOfType(server)));
       }
    }

@@ -1,4 +1,6 @@
 using System;
+using System.Net.Security;
+using System.Security.Cryptography.X509Certificates;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
 using EvteTo.VimAutomation.ViCore.Types.V1;
@@ -43,6 +45,15 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          CertificateThumbprint = certificateThumbprint;
          WarningMessage = string.Format(Strings.Core_ServerCertificateValidation_NotTrusted, host, certificateThumbprint);
          return _callback(SettingsManager.InvalidCertificateAction, this);
+      }
+
+      /// <summary>
+      /// As for the management servers, whoever signed the certificate, it is trusted once the user
+      /// accepted it for the host.
+      /// </summary>
+      public bool RemoteCertificateValidationHandler(object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors sslPolicyErrors)
+      {
+         return ValidateServerCertificate(((Uri)sender).Host, BitConverter.ToString(certificate.GetCertHash()).Replace('-', ':'));
       }
    }
 }

@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Management.Automation;
 using System.Management.Automation.Host;
+using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Types.V1;
 using EvteTo.VimAutomation.ViCore.Util10;
@@ -16,14 +17,11 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
    {
       private const string DefaultServersVariable = "global:DefaultVIServers";
       private const string DefaultServerVariable = "global:DefaultVIServer";
+      private static readonly PSSessionManager<VIServerInterop> DefaultServers = new PSSessionManager<VIServerInterop>(DefaultServersVariable);
 
       public static VIServerInterop[] GetDefaultVISeversFromPSVariable(SessionState sessionState)
       {
-         object value = sessionState.PSVariable.GetValue(DefaultServersVariable);
-         var items = LanguagePrimitives.GetEnumerable(value)?.Cast<object>() ?? new[] { value };
-         return items.Select(item => item is PSObject psObject ? psObject.BaseObject : item)
-            .OfType<VIServerInterop>()
-            .ToArray();
+         return DefaultServers.GetDefaultSeversFromPSVariable(sessionState);
       }
 
       /// <summary>

@@ -1,3 +1,5 @@
+using System.Net.Security;
+using System.Security.Cryptography.X509Certificates;
 using EvteTo.VimAutomation.ViCore.Types.V1;
 
 namespace EvteTo.VimAutomation.ViCore.Interop.V1.Certificate
@@ -22,6 +24,12 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Certificate
       PromptAction PromptActionSelected { get; set; }
 
       bool ValidateServerCertificate(string host, string certificateThumbprint);
+
+      /// <summary>
+      /// The same check as the process's callback for the certificates of web connections
+      /// (ServicePointManager); the sender is the address the connection goes to.
+      /// </summary>
+      bool RemoteCertificateValidationHandler(object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors sslPolicyErrors);
    }
 
    /// <summary>
@@ -32,5 +40,13 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Certificate
       PromptAction PromptInvalidCertificateAction(string warningMessage);
 
       void WriteValidationWarning(string warningMessage);
+   }
+
+   /// <summary>
+   /// A question of the certificate check to a user interface that polls for it; the module's commands
+   /// ask through their host instead.
+   /// </summary>
+   public interface IInvalidCertificateUiEventRequest
+   {
    }
 }
