@@ -14,7 +14,7 @@ namespace EvteTo.Vim
          new Dictionary<string, Dictionary<string, StandInServer>>();
 
       private readonly Dictionary<ManagedObjectReference, ViewBase> objects = new Dictionary<ManagedObjectReference, ViewBase>();
-      private readonly Dictionary<string, UserSession> sessions = new Dictionary<string, UserSession>();
+      private readonly Sessions sessions = new Sessions();
       private readonly AboutInfo about;
       private readonly ManagedObjectReference licenseManager = new ManagedObjectReference("LicenseManager", "ha-license-manager");
       private int lastId = 1000;
@@ -32,6 +32,13 @@ namespace EvteTo.Vim
       // library), or null. Each file is read once, so the servers keep their state for the life of the process.
       public static StandInServer Find(string address)
       {
+         Servers().TryGetValue(address, out var found);
+         return found;
+      }
+
+      // The servers of the inventory file, by address.
+      internal static Dictionary<string, StandInServer> Servers()
+      {
          string path = Environment.GetEnvironmentVariable("EVTETO_VIM_INVENTORY");
          if (string.IsNullOrEmpty(path))
          {
@@ -46,8 +53,7 @@ namespace EvteTo.Vim
                   .ToDictionary(server => server.Address, StringComparer.OrdinalIgnoreCase);
                Inventories[path] = servers;
             }
-            servers.TryGetValue(address, out var found);
-            return found;
+            return servers;
          }
       }
 
@@ -166,6 +172,7 @@ namespace EvteTo.Vim
             }).ToArray(),
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
+         AddRecoveryServers(server);
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));
@@ -181,37 +188,20 @@ namespace EvteTo.Vim
          }
       }
 
-      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager };
+      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager };
 
       internal UserSession Login(string userName, string password)
       {
-         lock (this)
+         if (userName != UserName || password != Password)
          {
-            if (userName != UserName || password != Password)
-            {
-               throw new VimFaultException("InvalidLogin", "Cannot complete login due to an incorrect user name or password.");
-            }
-            var session = new UserSession { Key = Guid.NewGuid().ToString(), UserName = userName, LoginTime = DateTime.UtcNow };
-            sessions[session.Key] = session;
-            return session;
+            throw new VimFaultException("InvalidLogin", "Cannot complete login due to an incorrect user name or password.");
          }
+         return sessions.Start(userName);
       }
 
-      internal void Logout(string key)
-      {
-         lock (this)
-         {
-            sessions.Remove(key);
-         }
-      }
+      internal void Logout(string key) => sessions.End(key);
 
-      internal bool HasSession(string key)
-      {
-         lock (this)
-         {
-            return key != null && sessions.ContainsKey(key);
-         }
-      }
+      internal bool HasSession(string key) => sessions.Find(key) != null;
 
       internal IEnumerable<ManagedObjectReference> References(Type viewType)
       {
