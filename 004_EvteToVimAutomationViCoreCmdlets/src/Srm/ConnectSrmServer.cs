@@ -9,7 +9,6 @@ using EvteTo.VimAutomation.ViCore.Interop.V1.Srm;
 using EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet;
 using EvteTo.VimAutomation.ViCore.Util10Ps.Certificate;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
-using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 using EvteTo.VimAutomation.Sdk.Util10;
 using EvteTo.VimAutomation.Sdk.Util10Ps;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
@@ -112,6 +111,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Srm
       {
          get { return null; }
       }
+
+      public override System.Collections.Generic.List<EvteTo.VimAutomation.Sdk.Types.V1.VIConnection> ConnectionListFromParameter => GetConnectionListFromParameter(Server);
 
       protected override void ProcessRecordErrorHandled()
       {

@@ -2,12 +2,15 @@ using System.Collections.Generic;
 using System.Linq;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Srm;
+using EvteTo.VimAutomation.ViCore.Util10;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
    internal class ClientManagerImpl : ClientManager
    {
       private readonly List<VIAutomation> _clients = new List<VIAutomation>();
+      private readonly SessionScoped<List<SrmClientInterop>> _srmClients = new SessionScoped<List<SrmClientInterop>>();
 
       public VIServerInterop ConnectViServer(string protocol, string server, int port, string user, string password,
          IServerCertificateValidationManager certificateValidator)
@@ -40,6 +43,32 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          lock (_clients)
          {
             return _clients.Select(c => c.Server).Where(s => s.IsConnected).ToArray();
+         }
+      }
+
+      public SrmServerInterop AddSrmClient(SrmClientInterop client)
+      {
+         var clients = _srmClients.Value;
+         lock (clients)
+         {
+            var open = clients.FirstOrDefault(c => c.ConnectionId == client.ConnectionId && c.Server.IsConnected);
+            if (open != null)
+            {
+               client.ConnectivityService.Disconnect();
+               return open.Server;
+            }
+            clients.RemoveAll(c => c.ConnectionId == client.ConnectionId);
+            clients.Add(client);
+            return client.Server;
+         }
+      }
+
+      public SrmServerInterop[] GetConnectedSrmServers()
+      {
+         var clients = _srmClients.Value;
+         lock (clients)
+         {
+            return clients.Select(c => c.Server).Where(s => s.IsConnected).ToArray();
          }
       }
    }

@@ -74,9 +74,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          catch (VimFaultException e)
          {
             vim.Disconnect();
-            throw new VimException("Core_ConnectivityService_Connect_" + e.FaultName,
-               e.FaultName == "InvalidLogin" ? ErrorCategory.AuthenticationError : ErrorCategory.ConnectionError,
-               e.Message, innerException: e);
+            throw LoginFailed(e);
          }
 
          _client.VimClient = vim;
@@ -84,6 +82,16 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          _client.ConnectionId = DistinguishedName.AppendRdn(null, "VIServer",
             session.UserName + "@" + _client.ServerName + ":" + _client.Port);
          return true;
+      }
+
+      /// <summary>
+      /// The error of a login that a server (of either kind) refused.
+      /// </summary>
+      internal static VimException LoginFailed(VimFaultException e)
+      {
+         return new VimException("Core_ConnectivityService_Connect_" + e.FaultName,
+            e.FaultName == "InvalidLogin" ? ErrorCategory.AuthenticationError : ErrorCategory.ConnectionError,
+            e.Message, innerException: e);
       }
    }
 

@@ -1,7 +1,9 @@
 using System;
 using System.Collections.Generic;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
+using EvteTo.VimAutomation.ViCore.Impl.V1.Srm;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Srm;
 using EvteTo.VimAutomation.ViCore.Types.V1;
 using EvteTo.VimAutomation.ViCore.Util10;
 using EvteTo.VimAutomation.ViCore.Util10.Settings.Common;
@@ -11,6 +13,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
    internal class ViCoreServiceImpl : ViCoreService
    {
       public ClientManager ClientManager { get; } = new ClientManagerImpl();
+
+      public SrmComponent SrmComponent { get; } = new SrmComponentImpl();
 
       public IServerCertificateValidationManager GetServerCertificateValidationManager(
          Func<BadCertificateAction, IServerCertificateValidationManager, bool> invalidCertificateActionCallback,

@@ -1,6 +1,7 @@
 using System;
 using EvteTo.Vim;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Srm;
 using EvteTo.VimAutomation.ViCore.Types.V1;
 
 namespace EvteTo.VimAutomation.ViCore.Interop.V1
@@ -45,11 +46,25 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       VIAutomation GetClientByConnectionId(string connectionId);
 
       VIServerInterop[] GetConnectedServers();
+
+      /// <summary>
+      /// Keeps a logged-in recovery-server client for the PowerShell session and returns the server to
+      /// use: the session's connection of the same id when it is open (and the new login ends), else
+      /// the client's.
+      /// </summary>
+      SrmServerInterop AddSrmClient(SrmClientInterop client);
+
+      /// <summary>
+      /// The open recovery-server connections of the PowerShell session.
+      /// </summary>
+      SrmServerInterop[] GetConnectedSrmServers();
    }
 
    public interface ViCoreService
    {
       ClientManager ClientManager { get; }
+
+      SrmComponent SrmComponent { get; }
 
       IServerCertificateValidationManager GetServerCertificateValidationManager(
          Func<BadCertificateAction, IServerCertificateValidationManager, bool> invalidCertificateActionCallback,
