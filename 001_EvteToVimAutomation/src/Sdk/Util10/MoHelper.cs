@@ -4,17 +4,19 @@ using System.Linq;
 
 namespace EvteTo.VimAutomation.Sdk.Util10
 {
-   /// <summary>
-   /// The inside (interop) view of objects that cmdlets take as their public types: the objects the
-   /// module hands out implement both. Null stays null.
-   /// </summary>
    public static class MoHelper
    {
+      /// <summary>
+      /// The object as the given type of the module (public and Interop types are one object).
+      /// </summary>
       public static T ConvertToVersion<T>(object obj)
       {
-         return obj == null ? default : (T)obj;
+         return (T)obj;
       }
 
+      /// <summary>
+      /// The objects as the given type; null stays null.
+      /// </summary>
       public static List<T> ConvertToVersion<T>(IEnumerable objects)
       {
          return objects?.Cast<T>().ToList();

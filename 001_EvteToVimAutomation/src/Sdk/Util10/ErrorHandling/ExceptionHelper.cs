@@ -6,6 +6,15 @@ namespace EvteTo.VimAutomation.Sdk.Util10.ErrorHandling
    public static class ExceptionHelper
    {
       /// <summary>
+      /// The error ends the whole command, whichever connection's work raised it.
+      /// </summary>
+      public static VimException MakeDistributedTerminatingError(VimException exception)
+      {
+         exception.Severity = VimExceptionSeverity.Terminating;
+         return exception;
+      }
+
+      /// <summary>
       /// An error the module raises itself: its text is the resource of the error id formatted with
       /// args, its type exceptionType (VimException, or a subclass with VimException's constructor).
       /// </summary>
