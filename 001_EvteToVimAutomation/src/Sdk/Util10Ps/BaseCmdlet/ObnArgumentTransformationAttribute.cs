@@ -32,6 +32,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          new List<Func<VIAutomation, string, IEnumerable<object>>>
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
+            (client, name) => client.ContentLibraryService.GetContentLibraryItemStream(new[] { name }, null),
          };
 
       private readonly Type[] _types;

@@ -4,11 +4,11 @@ using EvteTo.VimAutomation.ViCore.Interop.V1;
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
    /// <summary>
-   /// An inventory object as the module hands it out: the server's view as it was when read, with the
+   /// An object of a server as the module hands it out: the server's view as it was when read, with the
    /// client of its connection. Its Id is the view's managed object reference ("Type-value"), its Uid
    /// that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/").
    /// </summary>
-   public abstract class VIObjectImpl<TView> : VIObjectInterop where TView : Vim.ManagedEntity
+   public abstract class VIObjectImpl<TView> : VIObjectInterop where TView : Vim.ViewBase
    {
       private readonly VIAutomation _client;
 
@@ -21,9 +21,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
       internal TView View { get; }
 
-      public string Name
+      public virtual string Name
       {
-         get { return View.Name; }
+         get { return (View as Vim.ManagedEntity)?.Name; }
       }
 
       public string Id

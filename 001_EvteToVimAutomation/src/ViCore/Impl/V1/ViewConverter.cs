@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using EvteTo.VimAutomation.ViCore.Impl.V1.ContentLibrary;
 using EvteTo.VimAutomation.ViCore.Impl.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Host.Networking;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Inventory;
@@ -29,6 +30,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
             [typeof(Vim.StoragePod)] = (client, view) => new DatastoreClusterImpl(client, (Vim.StoragePod)view),
             [typeof(Vim.DistributedVirtualSwitch)] = (client, view) => new DistributedSwitchImpl(client, (Vim.DistributedVirtualSwitch)view),
             [typeof(Vim.DistributedVirtualPortgroup)] = (client, view) => new DistributedPortGroupImpl(client, (Vim.DistributedVirtualPortgroup)view),
+            [typeof(Vim.ContentLibrary)] = (client, view) => new ContentLibraryImpl(client, (Vim.ContentLibrary)view),
+            [typeof(Vim.ContentLibraryItem)] = (client, view) => new ContentLibraryItemImpl(client, (Vim.ContentLibraryItem)view),
          };
 
       /// <summary>

@@ -25,6 +25,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      ContentLibraryService ContentLibraryService { get; }
+
       VimClient VimClient { get; }
    }
 
@@ -70,6 +72,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       ClientManager ClientManager { get; }
 
       SrmComponent SrmComponent { get; }
+
+      /// <summary>
+      /// The client's service of the given type (one of the service properties of VIAutomation).
+      /// </summary>
+      object GetClientService(VIAutomation client, Type serviceType);
 
       IServerCertificateValidationManager GetServerCertificateValidationManager(
          Func<BadCertificateAction, IServerCertificateValidationManager, bool> invalidCertificateActionCallback,

@@ -53,6 +53,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return Call(() => (Vim.ManagedEntity)Client.VimClient.GetView(moRef, null));
       }
 
+      /// <summary>
+      /// The view of any object of the server, an entity or not.
+      /// </summary>
+      protected Vim.ViewBase FetchView(MoRef moRef)
+      {
+         return Call(() => Client.VimClient.GetView(moRef, null));
+      }
+
       protected Vim.ManagedEntity GetView(VIObjectInterop obj)
       {
          return GetView(ViewConverter.ToMoRef(obj.Id));
@@ -162,10 +170,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       private T ById<T>(Type viewType, string id) where T : class
       {
          var moRef = ViewConverter.ToMoRef(id);
-         Vim.ManagedEntity view = null;
+         Vim.ViewBase view = null;
          try
          {
-            view = moRef == null ? null : GetView(moRef);
+            view = moRef == null ? null : FetchView(moRef);
          }
          catch (ManagedObjectNotFound)
          {
