@@ -79,6 +79,7 @@ namespace EvteTo.Vim
          });
          AddRecoveryServers(server);
          AddContentLibraries(server);
+         AddCommandManagers(server);
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));
