@@ -2,7 +2,6 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
-using EvteTo.VimAutomation.Common.Logging;
 using EvteTo.VimAutomation.ViCore.Types.V1.EsxCli;
 using EvteTo.VimAutomation.Sdk.Util10Ps.ObjectCustomization;
 using System.Management.Automation;

@@ -25,6 +25,14 @@ namespace EvteTo.VimAutomation.Sdk.Util10
       }
 
       /// <summary>
+      /// True for a collection with items.
+      /// </summary>
+      public static bool HasValue(this IEnumerable collection)
+      {
+         return !collection.IsEmpty();
+      }
+
+      /// <summary>
       /// The items of the list as the narrower type; null stays null.
       /// </summary>
       public static List<TTo> DowncastList<TFrom, TTo>(this List<TFrom> list)

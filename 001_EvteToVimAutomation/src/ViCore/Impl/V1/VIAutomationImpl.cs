@@ -6,6 +6,7 @@ using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+using EvteTo.VimAutomation.ViCore.Interop.V1.EsxCli.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
@@ -22,6 +23,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
          ContentLibraryService = new ContentLibraryServiceImpl(this);
+         EsxCliService = new EsxCliServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -43,6 +45,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public StorageService StorageService { get; }
 
       public ContentLibraryService ContentLibraryService { get; }
+
+      public EsxCliService EsxCliService { get; }
 
       public VimClient VimClient { get; internal set; }
    }

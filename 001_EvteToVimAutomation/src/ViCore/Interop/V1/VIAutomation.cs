@@ -1,6 +1,7 @@
 using System;
 using EvteTo.Vim;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+using EvteTo.VimAutomation.ViCore.Interop.V1.EsxCli.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Srm;
 using EvteTo.VimAutomation.ViCore.Types.V1;
@@ -26,6 +27,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       StorageService StorageService { get; }
 
       ContentLibraryService ContentLibraryService { get; }
+
+      EsxCliService EsxCliService { get; }
 
       VimClient VimClient { get; }
    }
