@@ -49,28 +49,19 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.EsxCli
    /// (one EsxCliNamedArgumentCollection) or with their values in the order of Input, where a null
    /// value leaves its argument out.
    /// </summary>
-   public class NamedArgumentMethodInfo : MethodInfo
+   public class NamedArgumentMethodInfo : SimpleMethodInfo
    {
       public NamedArgumentMethodInfo(string name, ElementInfo output, ElementInfo[] input)
+         : base(name, output, input, (target, arguments) => ((EsxCliElementInterop)target).Invoke(name, Named(input, arguments)))
       {
-         Name = name;
-         Output = output;
-         Input = input;
       }
 
-      public string Name { get; }
-
-      public ElementInfo Output { get; }
-
-      public ElementInfo[] Input { get; }
-
-      public object Invoke(object target, object[] arguments)
+      private static EsxCliNamedArgumentCollection Named(ElementInfo[] input, object[] arguments)
       {
-         var named = arguments.Length == 1 && arguments[0] is EsxCliNamedArgumentCollection collection
+         return arguments.Length == 1 && arguments[0] is EsxCliNamedArgumentCollection collection
             ? collection
-            : new EsxCliNamedArgumentCollection((Input ?? new ElementInfo[0]).Zip(arguments, (element, value) => (element.Name, value))
+            : new EsxCliNamedArgumentCollection((input ?? new ElementInfo[0]).Zip(arguments, (element, value) => (element.Name, value))
                .Where(argument => argument.value != null).ToDictionary(argument => argument.Name, argument => argument.value));
-         return ((EsxCliElementInterop)target).Invoke(Name, named);
       }
    }
 
