@@ -54,6 +54,8 @@ namespace EvteTo.Vim
       public string Vendor { get; set; }
       public string Version { get; set; }
       public string Build { get; set; }
+      // VirtualCenter for a management server, HostAgent for a host's own endpoint.
+      public string ApiType { get; set; }
    }
 
    public partial class ServiceContent : DynamicData

@@ -64,7 +64,7 @@ namespace EvteTo.Vim
          Password = Text(server, "password");
          Thumbprint = Text(server, "thumbprint");
          var a = server.Element("about");
-         about = new AboutInfo { Name = Text(a, "name"), FullName = Text(a, "fullName"), Vendor = Text(a, "vendor"), Version = Text(a, "version"), Build = Text(a, "build") };
+         about = new AboutInfo { Name = Text(a, "name"), FullName = Text(a, "fullName"), Vendor = Text(a, "vendor"), Version = Text(a, "version"), Build = Text(a, "build"), ApiType = Text(a, "apiType") ?? "HostAgent" };
          ReadInventory(server);
          Add(new LicenseManager(null, licenseManager)
          {
