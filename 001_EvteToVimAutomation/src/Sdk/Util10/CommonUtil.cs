@@ -27,9 +27,17 @@ namespace EvteTo.VimAutomation.Sdk.Util10
       /// <summary>
       /// The items of the list as the narrower type; null stays null.
       /// </summary>
-      public static List<TTo> DowncastList<TFrom, TTo>(List<TFrom> list)
+      public static List<TTo> DowncastList<TFrom, TTo>(this List<TFrom> list)
       {
          return list?.Cast<TTo>().ToList();
+      }
+
+      /// <summary>
+      /// The list, or an empty one for null.
+      /// </summary>
+      public static List<T> NullToDefault<T>(this List<T> list)
+      {
+         return list ?? new List<T>();
       }
 
       /// <summary>

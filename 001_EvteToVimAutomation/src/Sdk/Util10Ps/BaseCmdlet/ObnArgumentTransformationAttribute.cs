@@ -32,6 +32,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          new List<Func<VIAutomation, string, IEnumerable<object>>>
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
+            EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
          };
 
       private readonly Type[] _types;
@@ -59,7 +60,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
                result.Add(value);
             }
          }
-         return result.ToArray();
+         // One object also binds to a parameter that takes one.
+         return result.Count == 1 ? result[0] : result.ToArray();
       }
 
       private IEnumerable<object> FindByName(string name)

@@ -53,6 +53,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          _client = client;
       }
 
+      public string ServerAddress
+      {
+         get { return _client.ServerName; }
+      }
+
       public bool Connect(string user, string password, IServerCertificateValidationManager certificateValidator)
       {
          var vim = new VimClientImpl();

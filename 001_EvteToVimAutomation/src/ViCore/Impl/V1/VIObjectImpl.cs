@@ -4,32 +4,21 @@ using EvteTo.VimAutomation.ViCore.Interop.V1;
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
    /// <summary>
-   /// An inventory object as the module hands it out: the server's view as it was when read, with the
-   /// client of its connection. Its Id is the view's managed object reference ("Type-value"), its Uid
-   /// that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/").
+   /// An object the module hands out, with the client of its connection: Id is its id on its server,
+   /// Uid that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/").
    /// </summary>
-   public abstract class VIObjectImpl<TView> : VIObjectInterop where TView : Vim.ManagedEntity
+   public abstract class VIObjectCoreImpl : VIObjectCoreInterop
    {
       private readonly VIAutomation _client;
 
-      protected VIObjectImpl(VIAutomation client, TView view, string typeName)
+      protected VIObjectCoreImpl(VIAutomation client, string id, string typeName)
       {
          _client = client;
-         View = view;
-         Uid = DistinguishedName.AppendRdn(client.ConnectionId, typeName, Id);
+         Id = id;
+         Uid = DistinguishedName.AppendRdn(client.ConnectionId, typeName, id);
       }
 
-      internal TView View { get; }
-
-      public string Name
-      {
-         get { return View.Name; }
-      }
-
-      public string Id
-      {
-         get { return View.MoRef.ToString(); }
-      }
+      public string Id { get; }
 
       public string Uid { get; }
 
@@ -47,6 +36,25 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public override int GetHashCode()
       {
          return Uid.GetHashCode();
+      }
+   }
+
+   /// <summary>
+   /// An inventory object as the module hands it out: the server's view as it was when read. Its Id is
+   /// the view's managed object reference ("Type-value").
+   /// </summary>
+   public abstract class VIObjectImpl<TView> : VIObjectCoreImpl, VIObjectInterop where TView : Vim.ManagedEntity
+   {
+      protected VIObjectImpl(VIAutomation client, TView view, string typeName) : base(client, view.MoRef.ToString(), typeName)
+      {
+         View = view;
+      }
+
+      internal TView View { get; }
+
+      public string Name
+      {
+         get { return View.Name; }
       }
 
       public override string ToString()

@@ -31,6 +31,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
    public interface ConnectivityService
    {
       /// <summary>
+      /// The address of the server, as it was given to connect.
+      /// </summary>
+      string ServerAddress { get; }
+
+      /// <summary>
       /// Reaches the server, checks the certificate it presents and logs in; false when the
       /// certificate was refused, which the validator has already reported.
       /// </summary>

@@ -109,6 +109,15 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       }
 
       /// <summary>
+      /// The connections of the command's Server parameter (a property of that name holding servers),
+      /// or null when it was not given.
+      /// </summary>
+      public override List<VIConnection> ConnectionListFromParameter
+      {
+         get { return GetConnectionListFromParameter(GetType().GetProperty("Server")?.GetValue(this) as VIServer[]); }
+      }
+
+      /// <summary>
       /// The connections of a Server parameter, or null when it was not given.
       /// </summary>
       protected internal static List<VIConnection> GetConnectionListFromParameter(VIServer[] servers)

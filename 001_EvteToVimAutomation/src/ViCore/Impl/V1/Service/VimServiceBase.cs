@@ -174,10 +174,19 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          {
             return found;
          }
+         ReportNotFound(id);
+         return null;
+      }
+
+      /// <summary>
+      /// Reports the id as ManagedObjectNotFound through the error service, so a callback scope may
+      /// collect it.
+      /// </summary>
+      protected static void ReportNotFound(string id)
+      {
          CoreServiceFactory.CoreService.ErrorService.ProcessError(ExceptionHelper.CreateClientSideException(
             "Core_VimService_ById_ManagedObjectNotFound", ErrorCategory.ObjectNotFound, id, null, typeof(ManagedObjectNotFound),
             ResourceHelper.ResourceService, null, id));
-         return null;
       }
 
       /// <summary>
