@@ -399,7 +399,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
                   }
                }
                // Filter(If -Tag is specified) the DatastoreClusters relatedTo the specified scope(Location, VM, Template, Datastore) and get the stream of DatastoreClusters
-               var datastoreClusterQuery = GetDatastoreClusterStream(relatedObjectList, _name);
+               var datastoreClusterQuery = relatedObjectList.Count == 0
+                  ? Client.StorageService.GetDatastoreClusterStream((VIObjectInterop[])null, _name)
+                  : GetDatastoreClusterStream(relatedObjectList, _name);
                var filteredDatastoreClusterQuery =
                   Client.InventoryService.TaggingService.FilterStreamByTag(datastoreClusterQuery,
                      tagList);
