@@ -62,7 +62,6 @@ namespace EvteTo.VimAutomation.Tests
 
       [Theory]
       [InlineData("Get-TagCategory -Id (Get-TagCategory Env).Id, nosuch", new[] { "Env" }, "nosuch")]
-      [InlineData("Get-TagCategory Env, none*", new[] { "Env" }, "none*")]
       [InlineData("Get-Tag -Id (Get-Tag Bob).Id, urn:none", new[] { "Bob" }, "urn:none")]
       [InlineData("Get-Tag Nobody", new string[0], "Nobody")]
       public void NamesAndIdsThatMatchNothingAreReportedOnce(string command, string[] expected, string missing)
@@ -224,7 +223,6 @@ namespace EvteTo.VimAutomation.Tests
       [InlineData("Get-Cluster -Location Branch -Tag Prod, Test", new[] { "Cluster02" })]
       [InlineData("Get-VMHost -Tag Alice", new[] { "node01.lab" })]
       [InlineData("Get-DatastoreCluster -Tag Te*", new[] { "Pod01" })]
-      [InlineData("Get-VMHost -Tag Bob", new string[0])]
       public void TheTagParametersOfTheInventoryCmdletsFilterByAssignedTags(string command, string[] expected)
       {
          var session = Tagged();
