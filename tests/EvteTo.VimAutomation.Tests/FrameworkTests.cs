@@ -1,14 +1,21 @@
 using System.Linq;
+using System.Text.RegularExpressions;
+using EvteTo.VimAutomation.Sdk.Types.V1;
+using EvteTo.VimAutomation.ViCore.Interop.V1;
 using Xunit;
 
 namespace EvteTo.VimAutomation.Tests
 {
    /// <summary>
-   /// The rules of the base pipeline, through commands shaped like the module's (TestCmdlets.cs).
+   /// The rules of the base pipeline, through the module's parallel commands and a sequential
+   /// command shaped like the module's (TestCmdlets.cs).
    /// </summary>
    public class FrameworkTests : TestSession
    {
-      private string[] Names(Result result) => result.Output.Select(o => (string)o.BaseObject).OrderBy(n => n).ToArray();
+      // The server of each object written: the name itself, or the server in the object's Uid.
+      private string[] Names(Result result) => result.Output
+         .Select(o => o.BaseObject as string ?? Regex.Match(((VIObjectCore)o.BaseObject).Uid, "@(.*):").Groups[1].Value)
+         .OrderBy(n => n).ToArray();
 
       [Theory]
       [InlineData("127.*", new[] { "127.0.0.1" })]
@@ -34,23 +41,26 @@ namespace EvteTo.VimAutomation.Tests
          Assert.Contains("nosuchserver", result.Streams.Error.Single().ToString());
       }
 
-      [Theory]
-      [InlineData("Get-TestServerName")]
-      [InlineData("Get-TestServerNameParallel")]
-      public void AnErrorOnOneServerIsNonTerminating(string command)
+      [Fact]
+      public void AnErrorOnOneServerIsNonTerminating()
       {
          var session = NewSession();
-         Run(session, Connect + ";" + ConnectLocalhost);
+         var servers = Run(session, Connect + ";" + ConnectLocalhost).Output;
 
-         var result = Run(session, command + " -FailOn 127.0.0.1");
-
+         var result = Run(session, "Get-TestServerName -FailOn 127.0.0.1");
          Assert.Equal(new[] { "localhost" }, Names(result));
          Assert.Equal(new[] { "Test_Failure" }, result.ErrorIds);
+
+         // The server ends the session of 127.0.0.1, so the parallel work fails there alone.
+         ((VIObjectCoreInterop)servers[0].BaseObject).Client.VimClient.Logout();
+         result = Run(session, "Get-Datacenter");
+         Assert.Equal(new[] { "localhost" }, Names(result));
+         Assert.Equal(new[] { "Core_VimService_NotAuthenticated" }, result.ErrorIds);
       }
 
       [Theory]
       [InlineData("Get-TestServerName")]
-      [InlineData("Get-TestServerNameParallel")]
+      [InlineData("Get-Datacenter Lab")]
       public void WithoutServerTheDefaultServersAreUsed(string command)
       {
          var session = NewSession();
