@@ -1,48 +1,57 @@
+using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.ContentLibrary;
-using EvteTo.VimAutomation.ViCore.Types.V1.ContentLibrary;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.ContentLibrary
 {
-   public class ContentLibraryImpl : VIObjectImpl<Vim.ContentLibrary>, ContentLibraryInterop
+   // The server's content libraries and their items, as they were when read.
+
+   public class ContentLibraryImpl : VIObjectCoreImpl, ContentLibraryInterop
    {
-      public ContentLibraryImpl(VIAutomation client, Vim.ContentLibrary view) : base(client, view, "ContentLibrary")
+      public ContentLibraryImpl(VIAutomation client, Vim.ContentLibrary view) : base(client, view.MoRef.ToString(), "ContentLibrary")
       {
+         Name = view.Name;
       }
 
-      public override string Name
+      public string Name { get; }
+
+      public override string ToString()
       {
-         get { return View.Name; }
+         return Name;
       }
    }
 
    /// <summary>
-   /// Its library is read from the server when asked for; the item's view also names the template that a
-   /// deploy of the item copies.
+   /// Its library is read from the server when asked for; the server's item also names the template that
+   /// a deploy of the item copies.
    /// </summary>
-   public class ContentLibraryItemImpl : VIObjectImpl<Vim.ContentLibraryItem>, ContentLibraryItemInterop
+   public class ContentLibraryItemImpl : VIObjectCoreImpl, ContentLibraryItemInterop
    {
-      public ContentLibraryItemImpl(VIAutomation client, Vim.ContentLibraryItem view) : base(client, view, "ContentLibraryItem")
+      private readonly Vim.ManagedObjectReference _library;
+
+      public ContentLibraryItemImpl(VIAutomation client, Vim.ContentLibraryItem view) : base(client, view.MoRef.ToString(), "ContentLibraryItem")
       {
+         Name = view.Name;
+         ItemType = view.Type;
+         _library = view.Library;
       }
 
-      public override string Name
-      {
-         get { return View.Name; }
-      }
+      public string Name { get; }
 
-      public string ItemType
-      {
-         get { return View.Type; }
-      }
+      public string ItemType { get; }
 
       public Types.V1.ContentLibrary.ContentLibrary ContentLibrary
       {
          get
          {
             var client = ((VIObjectCoreInterop)this).Client;
-            return (ContentLibraryInterop)ViewConverter.ToObject(client, Service.VimServiceBase.Call(() => client.VimClient.GetView(View.Library, null)));
+            return (ContentLibraryInterop)ViewConverter.ToObject(client, VimServiceBase.Call(() => client.VimClient.GetView(_library, null)));
          }
+      }
+
+      public override string ToString()
+      {
+         return Name;
       }
    }
 }
