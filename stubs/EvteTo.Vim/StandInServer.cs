@@ -80,6 +80,7 @@ namespace EvteTo.Vim
          AddRecoveryServers(server);
          AddContentLibraries(server);
          AddCommandManagers(server);
+         AddDatastoreBrowsers(server);
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));
