@@ -9,6 +9,7 @@ using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Provider;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Types.V1;
@@ -68,30 +69,36 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       }
 
       /// <summary>
-      /// The value of a parameter left out: the host of the context for a VmHostContextParameter,
-      /// else nothing.
+      /// The value of a parameter left out: for a ProviderContext parameter the object of the current
+      /// location, when that is in a drive of the inventory and the object fits the parameter (or, with
+      /// SearchUp, the nearest object above it that fits); else the host of the context for a
+      /// VmHostContextParameter; else nothing.
       /// </summary>
       private object ContextValue(PropertyInfo property)
       {
-         if (!property.IsDefined(typeof(VmHostContextParameterAttribute)))
+         var type = property.PropertyType.IsArray ? property.PropertyType.GetElementType() : property.PropertyType;
+         var context = property.GetCustomAttribute<ProviderContextAttribute>();
+         var location = SessionState.Path.CurrentLocation;
+         var item = context != null && location.Drive is InventoryDriveInfo drive ? drive.GetContextItem(location.ProviderPath, type, context.SearchUp) : null;
+         if (item == null && !property.IsDefined(typeof(VmHostContextParameterAttribute)))
          {
             return null;
          }
-         var hosts = (ConnectionListFromParameter ?? TryGetDefaultConnectionList()).OfType<VIServerInterop>()
+         var found = item != null ? new List<object> { item } : (ConnectionListFromParameter ?? TryGetDefaultConnectionList()).OfType<VIServerInterop>()
             .Select(server => server.Client.InventoryService.GetVMHostStream(null, null, true, null, null, null, null, null).Take(2).ToList())
-            .Where(found => found.Count == 1)
-            .Select(found => found[0])
+            .Where(hosts => hosts.Count == 1)
+            .Select(hosts => (object)hosts[0])
             .ToList();
-         if (hosts.Count == 0)
+         if (found.Count == 0)
          {
             return null;
          }
          if (!property.PropertyType.IsArray)
          {
-            return hosts[0];
+            return found[0];
          }
-         var array = Array.CreateInstance(property.PropertyType.GetElementType(), hosts.Count);
-         Array.Copy(hosts.ToArray(), array, hosts.Count);
+         var array = Array.CreateInstance(type, found.Count);
+         Array.Copy(found.ToArray(), array, found.Count);
          return array;
       }
 

@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
+using EvteTo.VimAutomation.ViCore.Impl.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
@@ -27,6 +28,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return relatedObject.SelectMany(related => related is VIContainerInterop
             ? Find<DatastoreClusterInterop>(typeof(Vim.StoragePod), null, name, new[] { related }, true)
             : Named(ToObjects<DatastoreClusterInterop>(DatastoresOf(related).Select(datastore => GetView(datastore).Parent)), name));
+      }
+
+      public IEnumerable<VIObjectCoreInterop> GetDatastoreItems(DatastoreInterop datastore, string datastorePath, bool recursive)
+      {
+         var browser = (Vim.HostDatastoreBrowser)FetchView(((Vim.Datastore)GetView(datastore)).Browser);
+         return Call(() => browser.SearchDatastore(datastorePath, recursive)).SelectMany(folder => folder.File.Select(file => file is Vim.FolderFileInfo
+            ? new DatastoreFolderImpl(Client, datastore, folder.FolderPath, file.Path)
+            : (VIObjectCoreInterop)new DatastoreFileImpl(Client, folder.FolderPath, file.Path)));
       }
 
       /// <summary>

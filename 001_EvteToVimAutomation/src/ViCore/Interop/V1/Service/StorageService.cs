@@ -18,5 +18,12 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
       /// holding a datastore, or holding a datastore of a VM or template; all of them when null.
       /// </summary>
       IEnumerable<DatastoreClusterInterop> GetDatastoreClusterStream(VIObjectInterop[] relatedObject, string[] name);
+
+      /// <summary>
+      /// The files and folders (DatastoreItem objects) in the datastore's folder of the datastore path
+      /// ("[datastore] folder", "[datastore]" for its top), and with recursive those of every folder
+      /// under it.
+      /// </summary>
+      IEnumerable<VIObjectCoreInterop> GetDatastoreItems(DatastoreInterop datastore, string datastorePath, bool recursive);
    }
 }

@@ -226,9 +226,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider.DatastoreProvider
                   InventoryViewService.GetMoChildList(containers, false));
             }
 
-            // Strips a leading "[name] " from a datastore folder path; "[ds1] dir/sub" becomes
-            // "dir/sub".
-            Regex datastoreNamePrefix = new Regex("\\[.*]\\s*", RegexOptions.Compiled);
+            // Strips the datastore path of the parent from a datastore folder path, a leading
+            // "[name] " for a datastore; "[ds1] dir/sub" becomes "dir/sub", and "sub" under "[ds1] dir".
+            Regex datastoreNamePrefix = new Regex(parent.Value is DatastoreFolder ? "^" + Regex.Escape(parent.Value.Id) + "/?" : "\\[.*]\\s*", RegexOptions.Compiled);
 
             if (children != null)
             {
