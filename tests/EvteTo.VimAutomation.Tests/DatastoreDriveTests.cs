@@ -1,0 +1,80 @@
+using System.Linq;
+using Xunit;
+
+namespace EvteTo.VimAutomation.Tests
+{
+   /// <summary>
+   /// The datastore provider on the 127.0.0.1 server of test-inventory.xml: the drive "store" over the
+   /// default server's datacenters, the drive "ds" over the datastore local1 (notes.txt, vm1/vm1.vmdk,
+   /// vm1/logs/run.log), and the object of the current location as the value of parameters left out.
+   /// </summary>
+   public class DatastoreDriveTests : TestSession
+   {
+      private const string Drives = "New-PSDrive store -PSProvider Datastore -Root \\ | Out-Null; " +
+         "New-PSDrive ds -PSProvider Datastore -Root \\ -Location (Get-Item store:\\Lab\\local1) | Out-Null; ";
+
+      private static string[] Lines(Result result) => result.Output.Select(o => o.ToString()).ToArray();
+
+      private Result RunInDrives(string command)
+      {
+         var session = NewSession();
+         Run(session, Connect);
+         return Run(session, Drives + command);
+      }
+
+      [Fact]
+      public void ADriveOverADatastoreWalksItsFoldersAndFiles()
+      {
+         var result = RunInDrives("dir ds:\\ | % Name; (Get-Item ds:\\vm1\\vm1.vmdk).Id; Test-Path ds:\\vm1\\logs\\run.log");
+
+         Assert.Equal(new[] { "vm1", "notes.txt", "[local1] vm1/vm1.vmdk", "True" }, Lines(result));
+      }
+
+      [Theory]
+      [InlineData("ds:\\", "True")]
+      [InlineData("ds:\\vm1\\logs", "True")]
+      [InlineData("ds:\\vm1\\nosuch", "False")]
+      [InlineData("ds:\\nosuch\\run.log", "False")]
+      [InlineData("ds:\\vm1 -PathType Container", "True")]
+      [InlineData("ds:\\vm1\\vm1.vmdk -PathType Container", "False")]
+      [InlineData("store:\\Europe\\Paris -PathType Container", "True")]
+      [InlineData("store:\\Lab\\Pod01", "False")]
+      [InlineData("store:\\Lab\\shared1", "True")]
+      [InlineData("store:\\Lab\\local1\\vm1\\logs\\run.log", "True")]
+      [InlineData("store:\\Paris", "False")]
+      public void PathsAreWalkedThroughFoldersDatacentersAndDatastores(string path, string exists)
+      {
+         Assert.Equal(new[] { exists }, Lines(RunInDrives("Test-Path " + path)));
+      }
+
+      [Theory]
+      [InlineData("dir ds:\\vm1 -Recurse", new[] { "ds:/vm1/vm1.vmdk", "ds:/vm1/logs", "ds:/vm1/logs/run.log" })]
+      [InlineData("dir store:\\Lab\\local1 -Recurse -Filter *.log", new[] { "store:/Lab/local1/vm1/logs/run.log" })]
+      [InlineData("dir store:\\Europe -Recurse", new[] { "store:/Europe/Paris" })]
+      public void ChildItemsKeepThePathsOfTheirFolders(string command, string[] paths)
+      {
+         var result = RunInDrives(command + " | % { $_.PSDrive.Name + ':/' + ($_.PSPath -replace '^.*::', '' -replace '\\\\', '/') }");
+
+         Assert.Equal(paths.OrderBy(p => p), Lines(result).OrderBy(p => p));
+      }
+
+      [Theory]
+      [InlineData("cd store:\\Lab; (Get-VMHost -NoRecursion).Name", new[] { "solo.lab" })]
+      [InlineData("cd store:\\Europe; (Get-Datacenter).Name", new[] { "Paris" })]
+      [InlineData("cd ds:\\vm1; (Get-VMHost).Count", new[] { "5" })]
+      public void ParametersLeftOutTakeTheObjectOfTheCurrentLocation(string command, string[] expected)
+      {
+         Assert.Equal(expected, Lines(RunInDrives(command)));
+      }
+
+      [Fact]
+      public void ADriveNeedsADatastoreOrADefaultServer()
+      {
+         var result = RunInDrives("New-PSDrive x -PSProvider Datastore -Root \\ -Location (Get-VMHost solo.lab)");
+         Assert.Contains("must be a datastore", result.Streams.Error.Single().ToString());
+
+         result = Run(NewSession(), "New-PSDrive x -PSProvider Datastore -Root \\");
+         Assert.Equal(new[] { "Core_BaseCmdlet_NotConnectedError" }, result.ErrorIds);
+      }
+   }
+}
