@@ -17,7 +17,7 @@ namespace EvteTo.Vim
       // and VMs stand directly in it, as a host's own inventory does, holds them in the datacenter "ha-datacenter".
       private void ReadInventory(XElement server)
       {
-         var root = AddEntity(new Folder(null, Ref("Folder", "group-d1")) { Name = "Datacenters" }, null);
+         var root = AddEntity(new Folder(null, Ref("Folder", "group-d1")) { Name = "Datacenters", ChildType = FolderChildTypes[""] }, null);
          if (server.Elements("datacenter").Any() || server.Elements("folder").Any())
          {
             ReadChildren(server, kind => root, null);
@@ -33,7 +33,7 @@ namespace EvteTo.Vim
       {
          var dc = AddEntity(new Datacenter(null, Ref("Datacenter", id ?? Text(e, "id"))) { Name = id ?? Text(e, "name") }, parent);
          var folders = new[] { "vm", "host", "datastore", "network" }.ToDictionary(kind => kind,
-            kind => AddEntity(new Folder(null, Ref("Folder", "group-" + kind[0] + NewId())) { Name = kind }, dc));
+            kind => AddEntity(new Folder(null, Ref("Folder", "group-" + kind[0] + NewId())) { Name = kind, ChildType = FolderChildTypes[kind] }, dc));
          dc.VmFolder = folders["vm"].MoRef;
          dc.HostFolder = folders["host"].MoRef;
          dc.DatastoreFolder = folders["datastore"].MoRef;
@@ -72,7 +72,8 @@ namespace EvteTo.Vim
                   links.Add(() => ds.Host = HostIds(child, dc).Select(host => new DatastoreHostMount { Key = host }).ToArray());
                   break;
                case "datastoreCluster":
-                  var pod = AddEntity(new StoragePod(null, Ref("StoragePod", Text(child, "id"))) { Name = Text(child, "name") }, parentFor("datastore"));
+                  var pod = AddEntity(new StoragePod(null, Ref("StoragePod", Text(child, "id"))) { Name = Text(child, "name"), ChildType = FolderChildTypes["pod"] },
+                     parentFor("datastore"));
                   ReadChildren(child, kind => pod, dc);
                   break;
                case "distributedSwitch":
@@ -140,7 +141,7 @@ namespace EvteTo.Vim
          Text(e, "hosts")?.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries).Select(id => Ref("HostSystem", id))
          ?? Descendants(dc.MoRef).Where(moRef => objects[moRef] is HostSystem);
 
-      // The entity goes into its parent's children when the parent is a folder.
+      // The entity goes into its parent's children when the parent is a folder; a new folder holds its parent's kinds.
       private T AddEntity<T>(T entity, ManagedEntity parent) where T : ManagedEntity
       {
          if (parent != null)
@@ -150,6 +151,10 @@ namespace EvteTo.Vim
          if (parent is Folder folder)
          {
             folder.ChildEntity = folder.ChildEntity.Append(entity.MoRef).ToArray();
+            if (entity is Folder child && child.ChildType == null)
+            {
+               child.ChildType = folder.ChildType;
+            }
          }
          Add(entity);
          return entity;

@@ -78,6 +78,7 @@ namespace EvteTo.Vim
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
          AddRecoveryServers(server);
+         AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));
@@ -195,7 +196,7 @@ namespace EvteTo.Vim
          };
       }
 
-      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager };
+      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager, SessionManager = sessionManager };
 
       internal UserSession Login(string userName, string password)
       {
@@ -227,6 +228,10 @@ namespace EvteTo.Vim
          {
             var view = (ViewBase)DynamicData.Copy(Lookup(moRef));
             view.Client = client;
+            if (view is SessionManager manager)
+            {
+               manager.CurrentSession = (UserSession)DynamicData.Copy(sessions.Find(client.SessionSecret));
+            }
             return view;
          }
       }

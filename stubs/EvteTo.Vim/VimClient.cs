@@ -70,10 +70,12 @@ namespace EvteTo.Vim
          return Server;
       }
 
-      // The properties argument names what to fetch; the stand-in always fetches every property.
+      // The properties argument names what to fetch (null: every property). The session manager answers without a
+      // session.
       public ViewBase GetView(ManagedObjectReference moRef, string[] properties)
       {
-         return LoggedIn().Fetch(moRef, this);
+         var server = moRef?.Type == nameof(SessionManager) && Server != null ? Server : LoggedIn();
+         return Only(server.Fetch(moRef, this), properties);
       }
 
       // Every entity of the type, or those under the begin entity; a filter maps property paths to regular expressions
@@ -84,6 +86,7 @@ namespace EvteTo.Vim
          return server.References(viewType, beginEntity)
             .Select(moRef => (EntityViewBase)server.Fetch(moRef, this))
             .Where(view => filter == null || filter.AllKeys.All(path => Regex.IsMatch(Convert.ToString(PropertyAt(view, path)) ?? "", filter[path])))
+            .Select(view => Only(view, properties))
             .ToList();
       }
 
