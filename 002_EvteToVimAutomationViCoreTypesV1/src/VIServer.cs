@@ -3,10 +3,13 @@ using EvteTo.VimAutomation.Sdk.Types.V1;
 namespace EvteTo.VimAutomation.ViCore.Types.V1
 {
    /// <summary>
-   /// A connection to a management server, as Connect-VIServer writes it.
+   /// A connection to a management server, as Connect-VIServer writes it; it is also an object of
+   /// that server (Get-View gives its service instance).
    /// </summary>
-   public interface VIServer : VIConnection
+   public interface VIServer : VIConnection, VIObject
    {
+      new string Name { get; }
+
       int Port { get; }
 
       string User { get; }

@@ -25,6 +25,14 @@ namespace EvteTo.VimAutomation.Sdk.Util10
       }
 
       /// <summary>
+      /// The value, or a new empty one for null.
+      /// </summary>
+      public static T NullToDefault<T>(this T value) where T : class, new()
+      {
+         return value ?? new T();
+      }
+
+      /// <summary>
       /// The items of the list as the narrower type; null stays null.
       /// </summary>
       public static List<TTo> DowncastList<TFrom, TTo>(List<TFrom> list)

@@ -1,4 +1,5 @@
 using EvteTo.VimAutomation.Sdk.Types.V1;
+using EvteTo.VimAutomation.ViCore.Types.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Types.V1.Host;
 using EvteTo.VimAutomation.ViCore.Types.V1.Inventory;
 
@@ -27,6 +28,12 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue
    {
       public static readonly DefaultFolderValue Instance = new DefaultFolderValue();
       public static readonly DefaultFolderValue[] ArrayInstance = { Instance };
+   }
+
+   public sealed class DefaultDatastoreValue : DefaultMoValue, Datastore
+   {
+      public static readonly DefaultDatastoreValue Instance = new DefaultDatastoreValue();
+      public static readonly DefaultDatastoreValue[] ArrayInstance = { Instance };
    }
 
    /// <summary>

@@ -8,7 +8,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10.ErrorHandling
       /// <summary>
       /// The error ends the whole command, whichever connection's work raised it.
       /// </summary>
-      public static VimException MakeDistributedTerminatingError(VimException exception)
+      public static T MakeDistributedTerminatingError<T>(T exception) where T : VimException
       {
          exception.Severity = VimExceptionSeverity.Terminating;
          return exception;

@@ -38,6 +38,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          }
       }
 
+      public string GetClientConnectionId(string host, int port, string user)
+      {
+         return ConnectivityServiceImpl.ConnectionIdOf(host, port, user);
+      }
+
       public VIServerInterop[] GetConnectedServers()
       {
          lock (_clients)

@@ -21,6 +21,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          ConnectivityService = new ConnectivityServiceImpl(this);
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
+         MoService = new MoServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -40,6 +41,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public InventoryService InventoryService { get; }
 
       public StorageService StorageService { get; }
+
+      public MoService MoService { get; }
 
       public VimClient VimClient { get; internal set; }
    }
@@ -77,7 +80,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          UserSession session;
          try
          {
-            session = vim.Login(user, password);
+            // Without a password the user may be the key of a session to take over.
+            session = (password == null ? vim.UseSession(user) : null) ?? vim.Login(user, password);
          }
          catch (VimFaultException e)
          {
@@ -87,9 +91,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
          _client.VimClient = vim;
          _client.User = session.UserName;
-         _client.ConnectionId = DistinguishedName.AppendRdn(null, "VIServer",
-            session.UserName + "@" + _client.ServerName + ":" + _client.Port);
+         _client.ConnectionId = ConnectionIdOf(_client.ServerName, _client.Port, session.UserName);
          return true;
+      }
+
+      internal static string ConnectionIdOf(string server, int port, string user)
+      {
+         return DistinguishedName.AppendRdn(null, "VIServer", user + "@" + server + ":" + port);
       }
 
       /// <summary>

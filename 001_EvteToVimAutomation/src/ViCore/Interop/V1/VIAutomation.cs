@@ -25,6 +25,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      MoService MoService { get; }
+
       VimClient VimClient { get; }
    }
 
@@ -49,6 +51,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
          IServerCertificateValidationManager certificateValidator);
 
       VIAutomation GetClientByConnectionId(string connectionId);
+
+      /// <summary>
+      /// The connection id of the user's connection to the server at host and port, open or not.
+      /// </summary>
+      string GetClientConnectionId(string host, int port, string user);
 
       VIServerInterop[] GetConnectedServers();
 

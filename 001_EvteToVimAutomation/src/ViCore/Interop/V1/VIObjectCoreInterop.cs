@@ -10,7 +10,7 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       VIAutomation Client { get; }
    }
 
-   public interface VIServerInterop : VIServer, VIObjectCoreInterop
+   public interface VIServerInterop : VIServer, VIObjectInterop
    {
    }
 }

@@ -1,9 +1,14 @@
 using System.Collections.Generic;
 using System.Linq;
+using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
+using EvteTo.VimAutomation.ViCore.Impl.V1.Task;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 {
@@ -27,6 +32,18 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return relatedObject.SelectMany(related => related is VIContainerInterop
             ? Find<DatastoreClusterInterop>(typeof(Vim.StoragePod), null, name, new[] { related }, true)
             : Named(ToObjects<DatastoreClusterInterop>(DatastoresOf(related).Select(datastore => GetView(datastore).Parent)), name));
+      }
+
+      public TaskInterop MoveDatastore(DatastoreInterop datastore, VIObjectInterop destination)
+      {
+         var target = destination.Client == Client ? TryGetView(ViewConverter.ToMoRef(destination.Id)) : null;
+         if (target == null)
+         {
+            throw ExceptionHelper.CreateClientSideException("Core_StorageService_MoveDatastore_DestinationNotFound", ErrorCategory.ObjectNotFound,
+               destination, null, typeof(DestinationNotFoundException), ResourceHelper.ResourceService, null, destination.Name, Client.Server.Name);
+         }
+         var folder = target is Vim.Datacenter datacenter ? (Vim.Folder)GetView(datacenter.DatastoreFolder) : (Vim.Folder)target;
+         return new TaskImpl(Client, Call(() => folder.MoveIntoFolder_Task(new[] { ViewConverter.ToMoRef(datastore.Id) })));
       }
 
       /// <summary>

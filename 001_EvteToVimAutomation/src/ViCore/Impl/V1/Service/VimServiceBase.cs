@@ -58,6 +58,22 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return GetView(ViewConverter.ToMoRef(obj.Id));
       }
 
+      /// <summary>
+      /// The view of the reference with the named properties (all when null), or null when the server
+      /// holds no such object.
+      /// </summary>
+      protected Vim.ViewBase TryGetView(MoRef moRef, string[] properties = null)
+      {
+         try
+         {
+            return moRef == null ? null : Call(() => Client.VimClient.GetView(moRef, properties));
+         }
+         catch (ManagedObjectNotFound)
+         {
+            return null;
+         }
+      }
+
       protected IEnumerable<Vim.ManagedEntity> FindViews(Type viewType, MoRef beginEntity)
       {
          return Call(() => Client.VimClient.FindEntityViews(viewType, beginEntity, null, null)).Cast<Vim.ManagedEntity>();
@@ -161,15 +177,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       private T ById<T>(Type viewType, string id) where T : class
       {
-         var moRef = ViewConverter.ToMoRef(id);
-         Vim.ManagedEntity view = null;
-         try
-         {
-            view = moRef == null ? null : GetView(moRef);
-         }
-         catch (ManagedObjectNotFound)
-         {
-         }
+         var view = TryGetView(ViewConverter.ToMoRef(id));
          if (viewType.IsInstanceOfType(view) && ViewConverter.ToObject(Client, view) is T found)
          {
             return found;

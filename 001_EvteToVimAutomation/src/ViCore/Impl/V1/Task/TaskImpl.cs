@@ -1,3 +1,4 @@
+using System.Linq;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
@@ -7,7 +8,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Task
 {
    /// <summary>
    /// A task that a service started on the server. Wait ends when the task does, with the task's fault
-   /// as the module's error; Result is the task's result, an entity as the module's object.
+   /// as the module's error; Result is the task's result, an entity (or each of a list of entities) as
+   /// the module's object.
    /// </summary>
    public class TaskImpl : TaskInterop
    {
@@ -51,9 +53,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Task
          get
          {
             var result = Info.Result;
-            return result is Vim.ManagedObjectReference moRef
-               ? ViewConverter.ToObject(_client, VimServiceBase.Call(() => _client.VimClient.GetView(moRef, null))) ?? result
-               : result;
+            return result is Vim.ManagedObjectReference[] moRefs
+               ? moRefs.Select(ObjectOf).ToArray()
+               : result is Vim.ManagedObjectReference moRef ? ObjectOf(moRef) : result;
          }
       }
 
@@ -66,6 +68,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Task
       private Vim.TaskInfo Info
       {
          get { return ((Vim.Task)VimServiceBase.Call(() => _client.VimClient.GetView(_moRef, null))).Info; }
+      }
+
+      private object ObjectOf(Vim.ManagedObjectReference moRef)
+      {
+         return ViewConverter.ToObject(_client, VimServiceBase.Call(() => _client.VimClient.GetView(moRef, null))) ?? (object)moRef;
       }
 
       public void Wait()

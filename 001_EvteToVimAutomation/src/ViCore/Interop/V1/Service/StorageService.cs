@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
 
 namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
 {
@@ -18,5 +19,12 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
       /// holding a datastore, or holding a datastore of a VM or template; all of them when null.
       /// </summary>
       IEnumerable<DatastoreClusterInterop> GetDatastoreClusterStream(VIObjectInterop[] relatedObject, string[] name);
+
+      /// <summary>
+      /// Starts moving the datastore into the folder or datastore cluster, or into the datastore folder of
+      /// the datacenter; its result is the moved datastore. A destination that the datastore's server does
+      /// not hold throws DestinationNotFoundException.
+      /// </summary>
+      TaskInterop MoveDatastore(DatastoreInterop datastore, VIObjectInterop destination);
    }
 }
