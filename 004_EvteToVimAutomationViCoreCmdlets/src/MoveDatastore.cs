@@ -7,7 +7,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
     using System.Management.Automation;
 
     using EvteTo.VimAutomation.Common;
-    using EvteTo.VimAutomation.ViCore.Cmdlets.Attributes;
     using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue;
     using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
     using EvteTo.VimAutomation.ViCore.Interop.V1;
@@ -17,7 +16,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
     using EvteTo.VimAutomation.ViCore.Types.V1;
     using EvteTo.VimAutomation.ViCore.Types.V1.DatastoreManagement;
 
-    using EvteTo.VimAutomation.ViCore.Util10.EntityListMap;
     using EvteTo.VimAutomation.Sdk.Types.V1;
     using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
     using EvteTo.VimAutomation.Sdk.Util10;
@@ -27,6 +25,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
     using EvteTo.VimAutomation.ViCore.Util10;
     using EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet;
     using EvteTo.VimAutomation.ViCore.Util10Ps.Provider;
+    using ExceptionHelper = EvteTo.VimAutomation.Sdk.Util10.ErrorHandling.ExceptionHelper;
 
     /// <summary>
     /// <para type="synopsis">

@@ -7,7 +7,6 @@ using System.Management.Automation.Language;
 using System.Reflection;
 using System.Runtime.CompilerServices;
 using System.Linq;
-using EvteTo.VimAutomation.Common.Types.V1;
 using EvteTo.VimAutomation.Common.Util10Ps;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Logging.SoapInterceptor;
