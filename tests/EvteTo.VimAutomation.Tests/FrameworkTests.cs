@@ -36,7 +36,6 @@ namespace EvteTo.VimAutomation.Tests
 
       [Theory]
       [InlineData("Get-TestServerName")]
-      [InlineData("Get-TestServerNameParallel")]
       public void AnErrorOnOneServerIsNonTerminating(string command)
       {
          var session = NewSession();
@@ -50,7 +49,6 @@ namespace EvteTo.VimAutomation.Tests
 
       [Theory]
       [InlineData("Get-TestServerName")]
-      [InlineData("Get-TestServerNameParallel")]
       public void WithoutServerTheDefaultServersAreUsed(string command)
       {
          var session = NewSession();

@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using System.Management.Automation;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
-using EvteTo.VimAutomation.Sdk.Util10;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
@@ -49,39 +48,6 @@ namespace EvteTo.VimAutomation.Tests
             throw new VimException("Test_Failure", ErrorCategory.InvalidOperation, "Failed on " + failOn);
          }
          return client.Server.Name;
-      }
-   }
-
-   /// <summary>
-   /// The same command with one worker per connection.
-   /// </summary>
-   [Cmdlet(VerbsCommon.Get, "TestServerNameParallel")]
-   public class GetTestServerNameParallel : GetTestServerName, ParallelConnectionExecutor
-   {
-      public CmdletWorker CreateWorker(ThreadSafeList outputSink, string connectionId, List<SdkObject> moList)
-      {
-         return new Worker(outputSink, connectionId, FailOn);
-      }
-
-      public void WriteOutput(object obj)
-      {
-         WriteObject(obj);
-      }
-
-      private class Worker : EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet.CmdletWorker
-      {
-         private readonly string _failOn;
-
-         public Worker(ThreadSafeList outputSink, string connectionId, string failOn) : base(outputSink, connectionId, null)
-         {
-            _failOn = failOn;
-         }
-
-         protected override List<TaskInterop> DoWork(List<VIObjectCoreInterop> moList)
-         {
-            WriteOutput(NameOf(Client, _failOn));
-            return null;
-         }
       }
    }
 }

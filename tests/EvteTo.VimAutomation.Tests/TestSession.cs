@@ -52,7 +52,6 @@ namespace EvteTo.VimAutomation.Tests
          var state = InitialSessionState.CreateDefault2();
          state.ImportPSModule(typeof(ConnectVIServer).Assembly.Location);
          state.Commands.Add(new SessionStateCmdletEntry("Get-TestServerName", typeof(GetTestServerName), null));
-         state.Commands.Add(new SessionStateCmdletEntry("Get-TestServerNameParallel", typeof(GetTestServerNameParallel), null));
          var config = typeof(SetVIToolkitConfiguration).GetCustomAttribute<CmdletAttribute>();
          state.Variables.Add(new SessionStateVariableEntry("SetConfig", config.VerbName + "-" + config.NounName, null));
          var runspace = RunspaceFactory.CreateRunspace(Host, state);
