@@ -13,8 +13,8 @@ using SdkObject = EvteTo.VimAutomation.Sdk.Interop.V1.VIObjectCoreInterop;
 namespace EvteTo.VimAutomation.Tests
 {
    /// <summary>
-   /// A command shaped like the module's: it writes the name of each server it works on, and
-   /// fails on the server FailOn names.
+   /// A command shaped like the module's sequential ones: it writes the name of each server it
+   /// works on, and fails on the server FailOn names.
    /// </summary>
    [Cmdlet(VerbsCommon.Get, "TestServerName")]
    public class GetTestServerName : BaseCmdlet
@@ -37,17 +37,12 @@ namespace EvteTo.VimAutomation.Tests
 
       protected override List<TaskInterop> DoWork(VIAutomation client, List<VIObjectCoreInterop> moList)
       {
-         WriteObject(NameOf(client, FailOn));
-         return null;
-      }
-
-      internal static string NameOf(VIAutomation client, string failOn)
-      {
-         if (client.Server.Name == failOn)
+         if (client.Server.Name == FailOn)
          {
-            throw new VimException("Test_Failure", ErrorCategory.InvalidOperation, "Failed on " + failOn);
+            throw new VimException("Test_Failure", ErrorCategory.InvalidOperation, "Failed on " + FailOn);
          }
-         return client.Server.Name;
+         WriteObject(client.Server.Name);
+         return null;
       }
    }
 }

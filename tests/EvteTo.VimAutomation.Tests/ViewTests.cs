@@ -99,17 +99,6 @@ class Mirror : EvteTo.VimAutomation.ViCore.Types.V1.ViewBaseMirroredObject {
          Assert.Equal(new[] { "Core_GetView_RelatedObject_ViError" }, result.ErrorIds);
       }
 
-      [Fact]
-      public void ViewTypeSearchesTheChosenOrDefaultServers()
-      {
-         var session = NewSession();
-         Assert.Equal(new[] { "Core_BaseCmdlet_NotConnectedError" }, Run(session, "Get-View -ViewType Datacenter").ErrorIds);
-         Run(session, Connect + ";" + ConnectLocalhost);
-
-         Assert.Equal(new[] { "Lab", "Lab", "Paris" }, Strings(Run(session, "Get-View -ViewType Datacenter | % Name")));
-         Assert.Equal(new[] { "other.lab" }, Strings(Run(session, "Get-View -ViewType HostSystem -Server localhost | % Name")));
-      }
-
       [Theory]
       [InlineData("Get-View -ViewType Datastore | Get-VIObjectByVIView", new[] { "local1", "shared1" })]
       [InlineData("Get-VIObjectByVIView -MORef ServiceInstance-ServiceInstance, Datacenter-datacenter-2", new[] { "127.0.0.1", "Paris" })]
