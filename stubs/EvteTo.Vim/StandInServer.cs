@@ -81,6 +81,7 @@ namespace EvteTo.Vim
          AddContentLibraries(server);
          AddCommandManagers(server);
          AddDatastoreBrowsers(server);
+         AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));
@@ -198,7 +199,7 @@ namespace EvteTo.Vim
          };
       }
 
-      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager };
+      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager, SessionManager = sessionManager };
 
       internal UserSession Login(string userName, string password)
       {
@@ -230,6 +231,10 @@ namespace EvteTo.Vim
          {
             var view = (ViewBase)DynamicData.Copy(Lookup(moRef));
             view.Client = client;
+            if (view is SessionManager manager)
+            {
+               manager.CurrentSession = (UserSession)DynamicData.Copy(sessions.Find(client.SessionSecret));
+            }
             return view;
          }
       }

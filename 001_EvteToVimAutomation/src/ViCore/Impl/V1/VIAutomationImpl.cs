@@ -22,6 +22,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          ConnectivityService = new ConnectivityServiceImpl(this);
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
+         MoService = new MoServiceImpl(this);
          ContentLibraryService = new ContentLibraryServiceImpl(this);
          EsxCliService = new EsxCliServiceImpl(this);
       }
@@ -43,6 +44,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public InventoryService InventoryService { get; }
 
       public StorageService StorageService { get; }
+
+      public MoService MoService { get; }
 
       public ContentLibraryService ContentLibraryService { get; }
 
@@ -89,7 +92,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          UserSession session;
          try
          {
-            session = vim.Login(user, password);
+            // Without a password the user may be the key of a session to take over.
+            session = (password == null ? vim.UseSession(user) : null) ?? vim.Login(user, password);
          }
          catch (VimFaultException e)
          {
@@ -99,9 +103,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
          _client.VimClient = vim;
          _client.User = session.UserName;
-         _client.ConnectionId = DistinguishedName.AppendRdn(null, "VIServer",
-            session.UserName + "@" + _client.ServerName + ":" + _client.Port);
+         _client.ConnectionId = ConnectionIdOf(_client.ServerName, _client.Port, session.UserName);
          return true;
+      }
+
+      internal static string ConnectionIdOf(string server, int port, string user)
+      {
+         return DistinguishedName.AppendRdn(null, "VIServer", user + "@" + server + ":" + port);
       }
 
       /// <summary>

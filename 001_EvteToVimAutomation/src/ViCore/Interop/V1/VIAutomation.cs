@@ -26,6 +26,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      MoService MoService { get; }
+
       ContentLibraryService ContentLibraryService { get; }
 
       EsxCliService EsxCliService { get; }
@@ -59,6 +61,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
          IServerCertificateValidationManager certificateValidator);
 
       VIAutomation GetClientByConnectionId(string connectionId);
+
+      /// <summary>
+      /// The connection id of the user's connection to the server at host and port, open or not.
+      /// </summary>
+      string GetClientConnectionId(string host, int port, string user);
 
       VIServerInterop[] GetConnectedServers();
 

@@ -21,9 +21,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public IEnumerable<ContentLibraryItemInterop> GetContentLibraryItemStream(string[] name, string[] itemType)
       {
-         var manager = (Vim.ContentLibraryManager)FetchView(Client.VimClient.ServiceContent.ContentLibraryManager);
-         var items = manager.Library.SelectMany(library => ((Vim.ContentLibrary)FetchView(library)).Item)
-            .Select(item => (ContentLibraryItemInterop)ViewConverter.ToObject(Client, FetchView(item)));
+         var manager = (Vim.ContentLibraryManager)TryGetView(Client.VimClient.ServiceContent.ContentLibraryManager);
+         var items = manager.Library.SelectMany(library => ((Vim.ContentLibrary)TryGetView(library)).Item)
+            .Select(item => (ContentLibraryItemInterop)ViewConverter.ToObject(Client, TryGetView(item)));
          return Named(items, name).Where(item => itemType.IsEmpty() || itemType.Contains(item.ItemType, StringComparer.OrdinalIgnoreCase));
       }
    }

@@ -22,7 +22,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public EsxCliInterop GetEsxCli(VMHostInterop vmHost)
       {
-         var manager = (Vim.HostCommandManager)FetchView(((Vim.HostSystem)GetView(vmHost)).CommandManager);
+         var manager = (Vim.HostCommandManager)TryGetView(((Vim.HostSystem)GetView(vmHost)).CommandManager);
          return new EsxCliImpl(manager.Namespace.Select(top => (EsxCliElement)new EsxCliElementImpl(this, manager, null, top)).ToList());
       }
 

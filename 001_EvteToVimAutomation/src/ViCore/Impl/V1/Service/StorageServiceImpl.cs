@@ -1,10 +1,15 @@
 using System.Collections.Generic;
 using System.Linq;
+using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
+using EvteTo.VimAutomation.ViCore.Impl.V1.Task;
 using EvteTo.VimAutomation.ViCore.Impl.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 {
@@ -30,9 +35,21 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             : Named(ToObjects<DatastoreClusterInterop>(DatastoresOf(related).Select(datastore => GetView(datastore).Parent)), name));
       }
 
+      public TaskInterop MoveDatastore(DatastoreInterop datastore, VIObjectInterop destination)
+      {
+         var target = destination.Client == Client ? TryGetView(ViewConverter.ToMoRef(destination.Id)) : null;
+         if (target == null)
+         {
+            throw ExceptionHelper.CreateClientSideException("Core_StorageService_MoveDatastore_DestinationNotFound", ErrorCategory.ObjectNotFound,
+               destination, null, typeof(DestinationNotFoundException), ResourceHelper.ResourceService, null, destination.Name, Client.Server.Name);
+         }
+         var folder = target is Vim.Datacenter datacenter ? (Vim.Folder)GetView(datacenter.DatastoreFolder) : (Vim.Folder)target;
+         return new TaskImpl(Client, Call(() => folder.MoveIntoFolder_Task(new[] { ViewConverter.ToMoRef(datastore.Id) })));
+      }
+
       public IEnumerable<VIObjectCoreInterop> GetDatastoreItems(DatastoreInterop datastore, string datastorePath, bool recursive)
       {
-         var browser = (Vim.HostDatastoreBrowser)FetchView(((Vim.Datastore)GetView(datastore)).Browser);
+         var browser = (Vim.HostDatastoreBrowser)TryGetView(((Vim.Datastore)GetView(datastore)).Browser);
          return Call(() => browser.SearchDatastore(datastorePath, recursive)).SelectMany(folder => folder.File.Select(file => file is Vim.FolderFileInfo
             ? new DatastoreFolderImpl(Client, datastore, folder.FolderPath, file.Path)
             : (VIObjectCoreInterop)new DatastoreFileImpl(Client, folder.FolderPath, file.Path)));

@@ -53,17 +53,25 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return Call(() => (Vim.ManagedEntity)Client.VimClient.GetView(moRef, null));
       }
 
-      /// <summary>
-      /// The view of any object of the server, an entity or not.
-      /// </summary>
-      protected Vim.ViewBase FetchView(MoRef moRef)
-      {
-         return Call(() => Client.VimClient.GetView(moRef, null));
-      }
-
       protected Vim.ManagedEntity GetView(VIObjectInterop obj)
       {
          return GetView(ViewConverter.ToMoRef(obj.Id));
+      }
+
+      /// <summary>
+      /// The view of the reference with the named properties (all when null), or null when the server
+      /// holds no such object.
+      /// </summary>
+      protected Vim.ViewBase TryGetView(MoRef moRef, string[] properties = null)
+      {
+         try
+         {
+            return moRef == null ? null : Call(() => Client.VimClient.GetView(moRef, properties));
+         }
+         catch (ManagedObjectNotFound)
+         {
+            return null;
+         }
       }
 
       protected IEnumerable<Vim.ManagedEntity> FindViews(Type viewType, MoRef beginEntity)
@@ -169,15 +177,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       private T ById<T>(Type viewType, string id) where T : class
       {
-         var moRef = ViewConverter.ToMoRef(id);
-         Vim.ViewBase view = null;
-         try
-         {
-            view = moRef == null ? null : FetchView(moRef);
-         }
-         catch (ManagedObjectNotFound)
-         {
-         }
+         var view = TryGetView(ViewConverter.ToMoRef(id));
          if (viewType.IsInstanceOfType(view) && ViewConverter.ToObject(Client, view) is T found)
          {
             return found;
