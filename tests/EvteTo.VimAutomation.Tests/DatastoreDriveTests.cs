@@ -62,6 +62,7 @@ namespace EvteTo.VimAutomation.Tests
       [InlineData("cd store:\\Lab; (Get-VMHost -NoRecursion).Name", new[] { "solo.lab" })]
       [InlineData("cd store:\\Europe; (Get-Datacenter).Name", new[] { "Paris" })]
       [InlineData("cd ds:\\vm1; (Get-VMHost).Count", new[] { "5" })]
+      [InlineData("cd ds:\\vm1\\logs; Move-Datastore -Destination Storage | % Name", new[] { "local1" })]
       public void ParametersLeftOutTakeTheObjectOfTheCurrentLocation(string command, string[] expected)
       {
          Assert.Equal(expected, Lines(RunInDrives(command)));

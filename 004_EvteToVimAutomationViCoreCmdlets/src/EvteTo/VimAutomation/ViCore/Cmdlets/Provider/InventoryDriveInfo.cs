@@ -51,7 +51,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
       public VIObjectCoreInterop GetContextItem(string path, Type type, bool searchUp)
       {
          VIObjectCoreInterop item = GetItem(path);
-         int parentEnd = path.TrimEnd('\\').LastIndexOf('\\');
+         int parentEnd = path.TrimEnd('\\', '/').LastIndexOfAny(new[] { '\\', '/' });
          if (type.IsInstanceOfType(item) || !searchUp || parentEnd < 0)
          {
             return type.IsInstanceOfType(item) ? item : null;
