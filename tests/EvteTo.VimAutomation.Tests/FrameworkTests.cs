@@ -61,5 +61,17 @@ namespace EvteTo.VimAutomation.Tests
          Assert.Equal(new[] { "127.0.0.1", "localhost" }, Names(Run(session, command)));
          Assert.Equal(new[] { "localhost" }, Names(Run(session, command + " -Server $global:DefaultVIServers[0]")));
       }
+
+      [Fact]
+      public void UidsGivenAsIdsNameTheirObjects()
+      {
+         var session = NewSession();
+         Run(session, Connect);
+
+         var result = Run(session, "Get-VMHost -Id (Get-VMHost solo.lab).Uid | % Name");
+
+         Assert.Equal(new[] { "solo.lab" }, Names(result));
+         Assert.Empty(result.ErrorIds);
+      }
    }
 }

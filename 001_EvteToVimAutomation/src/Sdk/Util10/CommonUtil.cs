@@ -24,6 +24,27 @@ namespace EvteTo.VimAutomation.Sdk.Util10
          return collection == null || !collection.GetEnumerator().MoveNext();
       }
 
+      public static bool HasValue(this IEnumerable collection)
+      {
+         return !collection.IsEmpty();
+      }
+
+      /// <summary>
+      /// The value, or a new one in place of null.
+      /// </summary>
+      public static T NullToDefault<T>(T value) where T : class, new()
+      {
+         return value ?? new T();
+      }
+
+      /// <summary>
+      /// Puts the value at the end of the array, which null stands for empty.
+      /// </summary>
+      public static void AppendValue<T>(ref T[] array, T value)
+      {
+         array = (array ?? new T[0]).Append(value).ToArray();
+      }
+
       /// <summary>
       /// The items of the list as the narrower type; null stays null.
       /// </summary>

@@ -24,11 +24,16 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       protected string _opName;
       protected readonly MessageHelper _messageHelper;
       protected readonly OutputHelper _outputHelper;
+      protected readonly ParameterBackupHelper _parameterBackupHelper;
+      protected readonly UidDispatchHelper _uidDispatchHelper = new UidDispatchHelper();
+      private readonly List<string> _obsoleteWarnings = new List<string>();
+      private readonly HashSet<string> _obsoleteWarningsShown = new HashSet<string>();
 
       protected BaseCmdlet()
       {
          _messageHelper = new MessageHelper(this);
          _outputHelper = new OutputHelper(this);
+         _parameterBackupHelper = new ParameterBackupHelper(this);
       }
 
       protected MessageHelper MessageHelper
@@ -115,6 +120,32 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
       }
 
+      /// <summary>
+      /// Queues a warning about an obsolete command or parameter; the queue is written before the
+      /// work of each record (a message registered with once only the first time), unless
+      /// DisplayObsoleteWarnings is off.
+      /// </summary>
+      protected void RegisterObsoleteWarning(string message, bool once)
+      {
+         if (!once || !_obsoleteWarningsShown.Contains(message))
+         {
+            _obsoleteWarnings.Add(message);
+         }
+      }
+
+      private void WriteObsoleteWarnings()
+      {
+         foreach (var message in _obsoleteWarnings.Distinct())
+         {
+            _obsoleteWarningsShown.Add(message);
+            if (DisplayObsoleteWarnings)
+            {
+               WriteWarning(message);
+            }
+         }
+         _obsoleteWarnings.Clear();
+      }
+
       protected virtual void DoWrite(object obj, string connectionId)
       {
          WriteObject(obj, true);
@@ -160,6 +191,9 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          using (ErrorServiceImpl.Enter(this))
          {
             BeginProcessingErrorHandled();
+            WriteObsoleteWarnings();
+            _uidDispatchHelper.Simplify(this);
+            _parameterBackupHelper.Backup();
          }
       }
 
@@ -167,7 +201,16 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
-            ProcessRecordErrorHandled();
+            try
+            {
+               WriteObsoleteWarnings();
+               _uidDispatchHelper.Simplify(this);
+               ProcessRecordErrorHandled();
+            }
+            finally
+            {
+               _parameterBackupHelper.Restore();
+            }
          }
       }
 

@@ -21,6 +21,15 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       }
 
       /// <summary>
+      /// Writes an error of the module that carries the exception and the connection it came from.
+      /// </summary>
+      public void WriteNonTerminatingError(System.Exception exception, string connectionId)
+      {
+         WriteNonTerminatingError(new VimException(exception.GetType().Name, ErrorCategory.NotSpecified, exception.Message,
+            innerException: exception, connectionId: connectionId));
+      }
+
+      /// <summary>
       /// Writes the message, if any, to the debug stream.
       /// </summary>
       public void LogDebug(string message)

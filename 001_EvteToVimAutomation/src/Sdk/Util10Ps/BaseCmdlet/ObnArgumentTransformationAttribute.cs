@@ -59,7 +59,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
                result.Add(value);
             }
          }
-         return result.ToArray();
+         // One object also binds to a parameter that takes one; PowerShell makes it an array for one that takes many.
+         return result.Count == 1 ? result[0] : result.ToArray();
       }
 
       private IEnumerable<object> FindByName(string name)

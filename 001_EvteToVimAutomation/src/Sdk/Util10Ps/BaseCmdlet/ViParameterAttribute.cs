@@ -11,5 +11,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    public class ViParameterAttribute : Attribute
    {
       public bool Mandatory { get; set; }
+
+      /// <summary>
+      /// The parameter set the attribute holds for; null for the sets of the parameter.
+      /// </summary>
+      public string ParameterSetName { get; set; }
    }
 }

@@ -4,34 +4,23 @@ using EvteTo.VimAutomation.ViCore.Interop.V1;
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
    /// <summary>
-   /// An inventory object as the module hands it out: the server's view as it was when read, with the
-   /// client of its connection. Its Id is the view's managed object reference ("Type-value"), its Uid
-   /// that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/").
+   /// An object of a server as the module hands it out, with the client of its connection; objects are
+   /// equal when their Uids are.
    /// </summary>
-   public abstract class VIObjectImpl<TView> : VIObjectInterop where TView : Vim.ManagedEntity
+   public abstract class VIObjectImpl : VIObjectInterop
    {
       private readonly VIAutomation _client;
 
-      protected VIObjectImpl(VIAutomation client, TView view, string typeName)
+      protected VIObjectImpl(VIAutomation client)
       {
          _client = client;
-         View = view;
-         Uid = DistinguishedName.AppendRdn(client.ConnectionId, typeName, Id);
       }
 
-      internal TView View { get; }
+      public abstract string Name { get; }
 
-      public string Name
-      {
-         get { return View.Name; }
-      }
+      public abstract string Id { get; }
 
-      public string Id
-      {
-         get { return View.MoRef.ToString(); }
-      }
-
-      public string Uid { get; }
+      public string Uid { get; protected set; }
 
       // Left out of what PowerShell shows.
       VIAutomation VIObjectCoreInterop.Client
@@ -52,6 +41,32 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public override string ToString()
       {
          return Name;
+      }
+   }
+
+   /// <summary>
+   /// An inventory object as the module hands it out: the server's view as it was when read, with the
+   /// client of its connection. Its Id is the view's managed object reference ("Type-value"), its Uid
+   /// that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/").
+   /// </summary>
+   public abstract class VIObjectImpl<TView> : VIObjectImpl where TView : Vim.ManagedEntity
+   {
+      protected VIObjectImpl(VIAutomation client, TView view, string typeName) : base(client)
+      {
+         View = view;
+         Uid = DistinguishedName.AppendRdn(client.ConnectionId, typeName, Id);
+      }
+
+      internal TView View { get; }
+
+      public override string Name
+      {
+         get { return View.Name; }
+      }
+
+      public override string Id
+      {
+         get { return View.MoRef.ToString(); }
       }
    }
 }

@@ -50,7 +50,8 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
             {
                continue;
             }
-            bool inSet = property.GetCustomAttributes<ParameterAttribute>().Any(p =>
+            bool inSet = (viParameter.ParameterSetName ?? ParameterSetName) == ParameterSetName
+               && property.GetCustomAttributes<ParameterAttribute>().Any(p =>
                p.ParameterSetName == ParameterSetName || p.ParameterSetName == ParameterAttribute.AllParameterSets);
             object value = property.GetValue(this);
             if (value is DefaultMoValue || value is DefaultMoValue[])

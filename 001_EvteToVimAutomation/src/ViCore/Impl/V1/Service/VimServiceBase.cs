@@ -42,6 +42,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          {
             throw new ManagedObjectNotFound("Core_VimService_" + fault.FaultName, ErrorCategory.ObjectNotFound, fault.Message, innerException: fault);
          }
+         catch (Vim.VimFaultException fault) when (fault.FaultName == "NotAuthenticated")
+         {
+            throw new NotAuthenticated("Core_VimService_" + fault.FaultName, ErrorCategory.AuthenticationError, fault.Message, innerException: fault);
+         }
          catch (Vim.VimFaultException fault)
          {
             throw new VimException("Core_VimService_" + fault.FaultName, ErrorCategory.InvalidOperation, fault.Message, innerException: fault);

@@ -1,3 +1,4 @@
+using System;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
@@ -13,11 +14,17 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Task
    {
       private readonly VIAutomation _client;
       private readonly Vim.ManagedObjectReference _moRef;
+      private readonly Func<object> _result;
 
-      public TaskImpl(VIAutomation client, Vim.ManagedObjectReference moRef)
+      /// <summary>
+      /// result, when given, reads what the task made once it succeeded, for a task whose own result
+      /// is empty (such as the new device of a reconfiguration).
+      /// </summary>
+      public TaskImpl(VIAutomation client, Vim.ManagedObjectReference moRef, Func<object> result = null)
       {
          _client = client;
          _moRef = moRef;
+         _result = result;
       }
 
       public string Id
@@ -51,6 +58,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Task
          get
          {
             var result = Info.Result;
+            if (_result != null)
+            {
+               return State == TaskState.Success ? _result() : null;
+            }
             return result is Vim.ManagedObjectReference moRef
                ? ViewConverter.ToObject(_client, VimServiceBase.Call(() => _client.VimClient.GetView(moRef, null))) ?? result
                : result;

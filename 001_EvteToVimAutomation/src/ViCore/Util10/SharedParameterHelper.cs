@@ -1,0 +1,38 @@
+using System.Text.RegularExpressions;
+using EvteTo.VimAutomation.Sdk.Types.V1;
+using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
+using EvteTo.VimAutomation.ViCore.Interop.V1;
+
+namespace EvteTo.VimAutomation.ViCore.Util10
+{
+   /// <summary>
+   /// Checks of parameter values that several commands share.
+   /// </summary>
+   public static partial class SharedParameterHelper
+   {
+      // The addresses the platform lets a user give an adapter: 00:50:56:00:00:00 to 00:50:56:3F:FF:FF.
+      private static readonly Regex StaticMacAddress = new Regex("^00:50:56:[0-3][0-9A-F](:[0-9A-F]{2}){2}$", RegexOptions.IgnoreCase);
+
+      public static void TryValidateStaticMacAddress(string macAddress)
+      {
+         if (!StaticMacAddress.IsMatch(macAddress))
+         {
+            throw ExceptionHelper.NewInvalidArgument("Core_SharedParameterHelper_TryValidateStaticMacAddress_InvalidMacAddress", "MacAddress", macAddress);
+         }
+      }
+
+      /// <summary>
+      /// The object (named name) must come from the client's connection.
+      /// </summary>
+      public static void AssertSameClient(VIObjectCoreInterop obj, string name, VIAutomation client)
+      {
+         if (obj.Client.ConnectionId != client.ConnectionId)
+         {
+            throw new VimException("Core_SharedParameterHelper_AssertSameClient_DifferentServers", ErrorCategory.InvalidArgument,
+               string.Format(Strings.Core_SharedParameterHelper_AssertSameClient_DifferentServers, name, obj.Client.Server.Name, client.Server.Name),
+               targetObject: obj);
+         }
+      }
+   }
+}
