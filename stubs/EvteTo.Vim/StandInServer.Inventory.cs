@@ -69,6 +69,7 @@ namespace EvteTo.Vim
                   break;
                case "datastore":
                   var ds = AddEntity(NewDatastore(child), parentFor("datastore"));
+                  ReadFiles(ds, child);
                   links.Add(() => ds.Host = HostIds(child, dc).Select(host => new DatastoreHostMount { Key = host }).ToArray());
                   break;
                case "datastoreCluster":
@@ -77,6 +78,9 @@ namespace EvteTo.Vim
                   break;
                case "distributedSwitch":
                   ReadSwitch(child, parentFor("network"), dc);
+                  break;
+               case "network":
+                  ReadNetwork(child, parentFor("network"), dc);
                   break;
             }
          }
@@ -116,6 +120,7 @@ namespace EvteTo.Vim
                : ((ComputeResource)Lookup(((ManagedEntity)Lookup(host)).Parent)).ResourcePool);
             pool.Vm = pool.Vm.Append(vm.MoRef).ToArray();
          });
+         links.Add(() => ReadDevices(vm, v, dc));
       }
 
       private void ReadSwitch(XElement s, Folder folder, Datacenter dc)
@@ -124,6 +129,7 @@ namespace EvteTo.Vim
          var portGroups = s.Elements("portGroup").Select(p =>
             AddEntity(new DistributedVirtualPortgroup(null, Ref("DistributedVirtualPortgroup", Text(p, "id"))) { Name = Text(p, "name") }, folder)).ToArray();
          dvs.Portgroup = portGroups.Select(p => p.MoRef).ToArray();
+         ReadPorts(dvs, s, portGroups);
          links.Add(() =>
          {
             var members = HostIds(s, dc).ToArray();

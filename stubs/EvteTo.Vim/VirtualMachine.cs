@@ -77,15 +77,16 @@ namespace EvteTo.Vim
                parent.ChildSnapshotList = parent.ChildSnapshotList.Concat(new[] { tree }).ToArray();
             }
             vm.Snapshot.CurrentSnapshot = tree.Snapshot;
+            Client.Server.AddSnapshot(vm, tree.Snapshot);
             return tree.Snapshot;
          });
 
       public ManagedObjectReference CreateSnapshot(string name, string description, bool memory, bool quiesce) =>
          (ManagedObjectReference)Client.WaitForTask(CreateSnapshot_Task(name, description, memory, quiesce));
 
-      // The stand-in keeps no disk files, so consolidating has nothing to do.
+      // The stand-in keeps no delta files of snapshots, so consolidating has nothing to do.
       public ManagedObjectReference RemoveAllSnapshots_Task(bool? consolidate) =>
-         RunTask<VirtualMachine>(nameof(RemoveAllSnapshots_Task), vm => vm.Snapshot = null);
+         RunTask<VirtualMachine>(nameof(RemoveAllSnapshots_Task), vm => Client.Server.RemoveSnapshots(vm));
 
       public void RemoveAllSnapshots(bool? consolidate) => Client.WaitForTask(RemoveAllSnapshots_Task(consolidate));
 
