@@ -12,6 +12,7 @@ using CDDriveInterop = EvteTo.VimAutomation.ViCore.Interop.V1.VirtualDevice.CDDr
 using VirtualMachineInterop = EvteTo.VimAutomation.ViCore.Interop.V1.Inventory.VirtualMachineInterop;
 using VIVirtualMachine = EvteTo.VimAutomation.ViCore.Types.V1.Inventory.VirtualMachine;
 using EvteTo.VimAutomation.Sdk.Types.V1;
+using CommonUtil = EvteTo.VimAutomation.Sdk.Util10.CommonUtil;
 using EvteTo.VimAutomation.ViCore.Util10;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands

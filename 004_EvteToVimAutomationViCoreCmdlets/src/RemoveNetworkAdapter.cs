@@ -13,6 +13,7 @@ using NetworkAdapterInterop = EvteTo.VimAutomation.ViCore.Interop.V1.VirtualDevi
 using VirtualMachineInterop = EvteTo.VimAutomation.ViCore.Interop.V1.Inventory.VirtualMachineInterop;
 using VIVirtualMachine = EvteTo.VimAutomation.ViCore.Types.V1.Inventory.VirtualMachine;
 using EvteTo.VimAutomation.Sdk.Types.V1;
+using CommonUtil = EvteTo.VimAutomation.Sdk.Util10.CommonUtil;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
 {

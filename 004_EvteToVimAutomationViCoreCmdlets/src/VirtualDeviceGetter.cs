@@ -25,6 +25,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands {
    using EvteTo.VimAutomation.ViCore.Util10Ps;
    using EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet;
    using VIObjectCoreInterop = EvteTo.VimAutomation.ViCore.Interop.V1.VIObjectCoreInterop;
+   using ExceptionHelper = EvteTo.VimAutomation.Sdk.Util10.ErrorHandling.ExceptionHelper;
    
    /// <summary>
    /// Base class for VirtualDevice Getter cmdlets. 

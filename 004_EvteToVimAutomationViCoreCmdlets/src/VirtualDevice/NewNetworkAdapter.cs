@@ -16,6 +16,9 @@ using EvteTo.VimAutomation.ViCore.Types.V1.VirtualDevice;
 using EvteTo.VimAutomation.ViCore.Util10;
 using EvteTo.VimAutomation.ViCore.Util10Ps;
 using VVirtualNetworkAdapterType = EvteTo.VimAutomation.ViCore.Types.V1.VirtualDevice.VirtualNetworkAdapterType;
+using CommonUtil = EvteTo.VimAutomation.Sdk.Util10.CommonUtil;
+using ExceptionHelper = EvteTo.VimAutomation.Sdk.Util10.ErrorHandling.ExceptionHelper;
+using SharedParameterHelper = EvteTo.VimAutomation.ViCore.Util10.SharedParameterHelper;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
 {

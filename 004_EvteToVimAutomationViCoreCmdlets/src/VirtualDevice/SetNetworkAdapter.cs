@@ -15,6 +15,7 @@ using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Base;
 using i = EvteTo.VimAutomation.ViCore.Interop.V1;
 using v = EvteTo.VimAutomation.ViCore.Types.V1;
 using s = EvteTo.VimAutomation.ViCore.Util10.SharedParameterHelper;
+using CommonUtil = EvteTo.VimAutomation.Sdk.Util10.CommonUtil;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
 {

@@ -21,6 +21,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          ConnectivityService = new ConnectivityServiceImpl(this);
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
+         VirtualDeviceService = new VirtualDeviceServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -40,6 +41,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public InventoryService InventoryService { get; }
 
       public StorageService StorageService { get; }
+
+      public VirtualDeviceService VirtualDeviceService { get; }
 
       public VimClient VimClient { get; internal set; }
    }
@@ -90,6 +93,15 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          _client.ConnectionId = DistinguishedName.AppendRdn(null, "VIServer",
             session.UserName + "@" + _client.ServerName + ":" + _client.Port);
          return true;
+      }
+
+      public void TryVerifyIsConnected()
+      {
+         if (!_client.Server.IsConnected)
+         {
+            throw new VimException("Core_ConnectivityService_TryVerifyIsConnected_NotConnected", ErrorCategory.ConnectionError,
+               string.Format(Strings.Core_ConnectivityService_TryVerifyIsConnected_NotConnected, _client.ServerName), VimExceptionSeverity.Terminating);
+         }
       }
 
       /// <summary>

@@ -25,6 +25,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      VirtualDeviceService VirtualDeviceService { get; }
+
       VimClient VimClient { get; }
    }
 
@@ -35,6 +37,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       /// certificate was refused, which the validator has already reported.
       /// </summary>
       bool Connect(string user, string password, IServerCertificateValidationManager certificateValidator);
+
+      /// <summary>
+      /// Ends the command with the not-connected error when the client has no session.
+      /// </summary>
+      void TryVerifyIsConnected();
    }
 
    /// <summary>

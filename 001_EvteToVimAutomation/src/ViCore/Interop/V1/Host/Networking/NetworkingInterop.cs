@@ -1,3 +1,5 @@
+using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
+using EvteTo.VimAutomation.ViCore.Interop.V1.VirtualDevice;
 using EvteTo.VimAutomation.ViCore.Types.V1.Host.Networking;
 
 namespace EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking
@@ -12,6 +14,13 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking
 
    public interface VirtualPortGroupBaseInterop : VirtualPortGroupBase, VIObjectInterop
    {
+      /// <summary>
+      /// Connects the adapter to this port group.
+      /// </summary>
+      TaskInterop AttachNetworkAdapter(NetworkAdapterInterop networkAdapter)
+      {
+         return Client.VirtualDeviceService.SetVirtualNetworkAdapter(networkAdapter, this);
+      }
    }
 
    public interface VirtualPortGroupInterop : VirtualPortGroup, VirtualPortGroupBaseInterop
