@@ -30,14 +30,6 @@ namespace EvteTo.VimAutomation.Sdk.Util10
       }
 
       /// <summary>
-      /// The value, or a new one in place of null.
-      /// </summary>
-      public static T NullToDefault<T>(T value) where T : class, new()
-      {
-         return value ?? new T();
-      }
-
-      /// <summary>
       /// Puts the value at the end of the array, which null stands for empty.
       /// </summary>
       public static void AppendValue<T>(ref T[] array, T value)
@@ -48,9 +40,17 @@ namespace EvteTo.VimAutomation.Sdk.Util10
       /// <summary>
       /// The items of the list as the narrower type; null stays null.
       /// </summary>
-      public static List<TTo> DowncastList<TFrom, TTo>(List<TFrom> list)
+      public static List<TTo> DowncastList<TFrom, TTo>(this List<TFrom> list)
       {
          return list?.Cast<TTo>().ToList();
+      }
+
+      /// <summary>
+      /// The list, or an empty one for null.
+      /// </summary>
+      public static List<T> NullToDefault<T>(this List<T> list)
+      {
+         return list ?? new List<T>();
       }
 
       /// <summary>

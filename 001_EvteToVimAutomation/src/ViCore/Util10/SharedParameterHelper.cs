@@ -23,16 +23,11 @@ namespace EvteTo.VimAutomation.ViCore.Util10
       }
 
       /// <summary>
-      /// The object (named name) must come from the client's connection.
+      /// The object (named name, as the error names it too) must come from the client's connection.
       /// </summary>
       public static void AssertSameClient(VIObjectCoreInterop obj, string name, VIAutomation client)
       {
-         if (obj.Client.ConnectionId != client.ConnectionId)
-         {
-            throw new VimException("Core_SharedParameterHelper_AssertSameClient_DifferentServers", ErrorCategory.InvalidArgument,
-               string.Format(Strings.Core_SharedParameterHelper_AssertSameClient_DifferentServers, name, obj.Client.Server.Name, client.Server.Name),
-               targetObject: obj);
-         }
+         AssertSameClient(obj, client);
       }
    }
 }

@@ -4,23 +4,24 @@ using EvteTo.VimAutomation.ViCore.Interop.V1;
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
    /// <summary>
-   /// An object of a server as the module hands it out, with the client of its connection; objects are
-   /// equal when their Uids are.
+   /// An object the module hands out, with the client of its connection: Id is its id on its server,
+   /// Uid that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/"). An
+   /// object inside another one puts its key under the other's name (parentDn) instead.
    /// </summary>
-   public abstract class VIObjectImpl : VIObjectInterop
+   public abstract class VIObjectCoreImpl : VIObjectCoreInterop
    {
       private readonly VIAutomation _client;
 
-      protected VIObjectImpl(VIAutomation client)
+      protected VIObjectCoreImpl(VIAutomation client, string id, string typeName, string parentDn = null, string key = null)
       {
          _client = client;
+         Id = id;
+         Uid = DistinguishedName.AppendRdn(parentDn ?? client.ConnectionId, typeName, key ?? id);
       }
 
-      public abstract string Name { get; }
+      public string Id { get; }
 
-      public abstract string Id { get; }
-
-      public string Uid { get; protected set; }
+      public string Uid { get; }
 
       // Left out of what PowerShell shows.
       VIAutomation VIObjectCoreInterop.Client
@@ -37,36 +38,29 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       {
          return Uid.GetHashCode();
       }
-
-      public override string ToString()
-      {
-         return Name;
-      }
    }
 
    /// <summary>
-   /// An inventory object as the module hands it out: the server's view as it was when read, with the
-   /// client of its connection. Its Id is the view's managed object reference ("Type-value"), its Uid
-   /// that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/").
+   /// An inventory object as the module hands it out: the server's view as it was when read. Its Id is
+   /// the view's managed object reference ("Type-value").
    /// </summary>
-   public abstract class VIObjectImpl<TView> : VIObjectImpl where TView : Vim.ManagedEntity
+   public abstract class VIObjectImpl<TView> : VIObjectCoreImpl, VIObjectInterop where TView : Vim.ManagedEntity
    {
-      protected VIObjectImpl(VIAutomation client, TView view, string typeName) : base(client)
+      protected VIObjectImpl(VIAutomation client, TView view, string typeName) : base(client, view.MoRef.ToString(), typeName)
       {
          View = view;
-         Uid = DistinguishedName.AppendRdn(client.ConnectionId, typeName, Id);
       }
 
       internal TView View { get; }
 
-      public override string Name
+      public string Name
       {
          get { return View.Name; }
       }
 
-      public override string Id
+      public override string ToString()
       {
-         get { return View.MoRef.ToString(); }
+         return Name;
       }
    }
 }

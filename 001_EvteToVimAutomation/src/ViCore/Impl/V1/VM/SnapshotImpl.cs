@@ -1,4 +1,3 @@
-using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.VM;
 
@@ -8,24 +7,18 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.VM
    /// A snapshot of a VM, from the VM's tree of snapshots: its Id is the snapshot's managed object
    /// reference ("VirtualMachineSnapshot-..."), its Uid that Id under the connection.
    /// </summary>
-   public class SnapshotImpl : VIObjectImpl, SnapshotInterop
+   public class SnapshotImpl : VIObjectCoreImpl, SnapshotInterop
    {
-      private readonly Vim.VirtualMachineSnapshotTree _tree;
-
-      public SnapshotImpl(VIAutomation client, Vim.VirtualMachineSnapshotTree tree) : base(client)
+      public SnapshotImpl(VIAutomation client, Vim.VirtualMachineSnapshotTree tree) : base(client, tree.Snapshot.ToString(), "Snapshot")
       {
-         _tree = tree;
-         Uid = DistinguishedName.AppendRdn(client.ConnectionId, "Snapshot", Id);
+         Name = tree.Name;
       }
 
-      public override string Name
-      {
-         get { return _tree.Name; }
-      }
+      public string Name { get; }
 
-      public override string Id
+      public override string ToString()
       {
-         get { return _tree.Snapshot.ToString(); }
+         return Name;
       }
    }
 }

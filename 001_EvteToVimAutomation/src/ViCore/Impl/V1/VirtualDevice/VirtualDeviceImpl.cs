@@ -14,28 +14,28 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.VirtualDevice
    /// parent's Id and the device's key; its Uid puts the key under the parent's Id, keyed
    /// "VirtualMachine" for VMs and templates alike ("/VIServer=.../VirtualMachine=VirtualMachine-1/HardDisk=2000/").
    /// </summary>
-   public abstract class VirtualDeviceImpl : VIObjectImpl, VirtualDeviceInterop
+   public abstract class VirtualDeviceImpl : VIObjectCoreImpl, VirtualDeviceInterop
    {
-      protected VirtualDeviceImpl(VIAutomation client, VIObjectInterop parent, Vim.VirtualDevice device, string typeName) : base(client)
+      protected VirtualDeviceImpl(VIAutomation client, VIObjectInterop parent, Vim.VirtualDevice device, string typeName)
+         : base(client, parent.Id + "/" + device.Key, typeName,
+            DistinguishedName.AppendRdn(client.ConnectionId, parent is SnapshotInterop ? "Snapshot" : "VirtualMachine", parent.Id), device.Key.ToString())
       {
          Parent = parent;
          Device = device;
-         Uid = DistinguishedName.AppendRdn(DistinguishedName.AppendRdn(client.ConnectionId,
-            parent is SnapshotInterop ? "Snapshot" : "VirtualMachine", parent.Id), typeName, device.Key.ToString());
       }
 
       internal Vim.VirtualDevice Device { get; }
 
       public VIObject Parent { get; }
 
-      public override string Name
+      public string Name
       {
          get { return Device.DeviceInfo.Label; }
       }
 
-      public override string Id
+      public override string ToString()
       {
-         get { return Parent.Id + "/" + Device.Key; }
+         return Name;
       }
 
       /// <summary>
