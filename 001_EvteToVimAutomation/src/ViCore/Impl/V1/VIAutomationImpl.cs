@@ -22,6 +22,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
          MoService = new MoServiceImpl(this);
+         VirtualDeviceService = new VirtualDeviceServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -43,6 +44,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public StorageService StorageService { get; }
 
       public MoService MoService { get; }
+      public VirtualDeviceService VirtualDeviceService { get; }
 
       public VimClient VimClient { get; internal set; }
    }
@@ -103,6 +105,15 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       internal static string ConnectionIdOf(string server, int port, string user)
       {
          return DistinguishedName.AppendRdn(null, "VIServer", user + "@" + server + ":" + port);
+      }
+
+      public void TryVerifyIsConnected()
+      {
+         if (!_client.Server.IsConnected)
+         {
+            throw new VimException("Core_ConnectivityService_TryVerifyIsConnected_NotConnected", ErrorCategory.ConnectionError,
+               string.Format(Strings.Core_ConnectivityService_TryVerifyIsConnected_NotConnected, _client.ServerName), VimExceptionSeverity.Terminating);
+         }
       }
 
       /// <summary>
