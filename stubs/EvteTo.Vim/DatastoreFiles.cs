@@ -1,10 +1,9 @@
-// Stands in for the platform's datastore browser: the files of each datastore, read from the <file path="folder/name"
-// sizeGB="..."/> elements of its <datastore> in the inventory (the folders of a datastore are the parts of its files'
-// paths), and the search of a datastore's folders by datastore path ("[datastore] folder/sub", "[datastore]" for its top).
+// Stands in for the platform's datastore browser: the search of a datastore's folders by datastore path ("[datastore]
+// folder/sub", "[datastore]" for its top) among the files of the datastore (datastoreFiles, VirtualDevices.cs), whose
+// folders are the parts of the files' paths.
 using System.Collections.Generic;
 using System.Linq;
 using System.Text.RegularExpressions;
-using System.Xml.Linq;
 
 namespace EvteTo.Vim
 {
@@ -41,7 +40,7 @@ namespace EvteTo.Vim
       public FileInfo[] File { get; set; }
    }
 
-   // A file of a folder (Path is its name there; on the server, its path in the datastore).
+   // A file of a folder: its name there and its size in bytes.
    public partial class FileInfo : DynamicData
    {
       public string Path { get; set; }
@@ -54,17 +53,13 @@ namespace EvteTo.Vim
 
    public partial class StandInServer
    {
-      private readonly Dictionary<ManagedObjectReference, List<FileInfo>> datastoreFiles = new Dictionary<ManagedObjectReference, List<FileInfo>>();
-
-      private void AddDatastoreBrowsers(XElement server)
+      private void AddDatastoreBrowsers()
       {
-         foreach (var d in server.Descendants("datastore"))
+         foreach (var datastore in objects.Values.OfType<Datastore>().ToList())
          {
-            var datastore = (Datastore)Lookup(Ref("Datastore", Text(d, "id")));
             var browser = new HostDatastoreBrowser(null, Ref("HostDatastoreBrowser", "browser-" + datastore.MoRef.Value)) { Datastore = datastore.MoRef };
             datastore.Browser = browser.MoRef;
             Add(browser);
-            datastoreFiles[datastore.MoRef] = d.Elements("file").Select(f => new FileInfo { Path = Text(f, "path"), FileSize = Bytes(f, "sizeGB") }).ToList();
          }
       }
 
@@ -74,7 +69,7 @@ namespace EvteTo.Vim
          {
             var datastore = (Datastore)Lookup(((HostDatastoreBrowser)Lookup(browserRef)).Datastore);
             var files = datastoreFiles[datastore.MoRef];
-            var folders = new HashSet<string>(files.SelectMany(file => Parents(file.Path))) { "" };
+            var folders = new HashSet<string>(files.Keys.SelectMany(Parents)) { "" };
             var path = Regex.Match(datastorePath ?? "", @"^\[(.*)\]\s*(.*)$");
             string folder = path.Groups[2].Value.Trim('/');
             if (!path.Success || path.Groups[1].Value != datastore.Name || !folders.Contains(folder))
@@ -86,8 +81,8 @@ namespace EvteTo.Vim
                .Select(f => new HostDatastoreBrowserSearchResults
                {
                   FolderPath = f == "" ? $"[{datastore.Name}]" : $"[{datastore.Name}] {f}",
-                  File = folders.Where(sub => sub != "" && Parent(sub) == f).Select(sub => (FileInfo)new FolderFileInfo { Path = FileName(sub) })
-                     .Concat(files.Where(file => Parent(file.Path) == f).Select(file => new FileInfo { Path = FileName(file.Path), FileSize = file.FileSize }))
+                  File = folders.Where(sub => sub != "" && Parent(sub) == f).OrderBy(sub => sub).Select(sub => (FileInfo)new FolderFileInfo { Path = FileName(sub) })
+                     .Concat(files.Where(file => Parent(file.Key) == f).OrderBy(file => file.Key).Select(file => new FileInfo { Path = FileName(file.Key), FileSize = file.Value }))
                      .ToArray(),
                }).ToArray();
          }

@@ -80,7 +80,7 @@ namespace EvteTo.Vim
          AddRecoveryServers(server);
          AddContentLibraries(server);
          AddCommandManagers(server);
-         AddDatastoreBrowsers(server);
+         AddDatastoreBrowsers();
          AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {

@@ -6,7 +6,8 @@ namespace EvteTo.VimAutomation.Tests
    /// <summary>
    /// The datastore provider on the 127.0.0.1 server of test-inventory.xml: the drive "store" over the
    /// default server's datacenters, the drive "ds" over the datastore local1 (notes.txt, vm1/vm1.vmdk,
-   /// vm1/logs/run.log), and the object of the current location as the value of parameters left out.
+   /// vm1/logs/run.log and the files of solo-vm's devices), and the object of the current location as
+   /// the value of parameters left out.
    /// </summary>
    public class DatastoreDriveTests : TestSession
    {
@@ -27,7 +28,7 @@ namespace EvteTo.VimAutomation.Tests
       {
          var result = RunInDrives("dir ds:\\ | % Name; (Get-Item ds:\\vm1\\vm1.vmdk).Id; Test-Path ds:\\vm1\\logs\\run.log");
 
-         Assert.Equal(new[] { "vm1", "notes.txt", "[local1] vm1/vm1.vmdk", "True" }, Lines(result));
+         Assert.Equal(new[] { "iso", "solo-vm", "vm1", "notes.txt", "[local1] vm1/vm1.vmdk", "True" }, Lines(result));
       }
 
       [Theory]

@@ -24,12 +24,17 @@ namespace EvteTo.VimAutomation.Sdk.Util10
          return collection == null || !collection.GetEnumerator().MoveNext();
       }
 
-      /// <summary>
-      /// True for a collection with items.
-      /// </summary>
       public static bool HasValue(this IEnumerable collection)
       {
          return !collection.IsEmpty();
+      }
+
+      /// <summary>
+      /// Puts the value at the end of the array, which null stands for empty.
+      /// </summary>
+      public static void AppendValue<T>(ref T[] array, T value)
+      {
+         array = (array ?? new T[0]).Append(value).ToArray();
       }
 
       /// <summary>

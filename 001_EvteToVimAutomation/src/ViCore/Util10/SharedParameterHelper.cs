@@ -1,4 +1,8 @@
 using System.Linq;
+using System.Text.RegularExpressions;
+using EvteTo.VimAutomation.Sdk.Types.V1;
+using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 
@@ -19,6 +23,25 @@ namespace EvteTo.VimAutomation.ViCore.Util10
             throw ExceptionHelper.NewInvalidArgument("Core_SharedParameterHelper_TryValidateDatastoreParentContainer_InvalidFolder",
                "Destination", folder.Name);
          }
+      }
+
+      // The addresses the platform lets a user give an adapter: 00:50:56:00:00:00 to 00:50:56:3F:FF:FF.
+      private static readonly Regex StaticMacAddress = new Regex("^00:50:56:[0-3][0-9A-F](:[0-9A-F]{2}){2}$", RegexOptions.IgnoreCase);
+
+      public static void TryValidateStaticMacAddress(string macAddress)
+      {
+         if (!StaticMacAddress.IsMatch(macAddress))
+         {
+            throw ExceptionHelper.NewInvalidArgument("Core_SharedParameterHelper_TryValidateStaticMacAddress_InvalidMacAddress", "MacAddress", macAddress);
+         }
+      }
+
+      /// <summary>
+      /// The object (named name, as the error names it too) must come from the client's connection.
+      /// </summary>
+      public static void AssertSameClient(VIObjectCoreInterop obj, string name, VIAutomation client)
+      {
+         AssertSameClient(obj, client);
       }
    }
 }

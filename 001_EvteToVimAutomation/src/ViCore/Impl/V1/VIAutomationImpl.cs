@@ -23,6 +23,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
          MoService = new MoServiceImpl(this);
+         VirtualDeviceService = new VirtualDeviceServiceImpl(this);
          ContentLibraryService = new ContentLibraryServiceImpl(this);
          EsxCliService = new EsxCliServiceImpl(this);
       }
@@ -46,6 +47,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public StorageService StorageService { get; }
 
       public MoService MoService { get; }
+      public VirtualDeviceService VirtualDeviceService { get; }
 
       public ContentLibraryService ContentLibraryService { get; }
 
@@ -110,6 +112,15 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       internal static string ConnectionIdOf(string server, int port, string user)
       {
          return DistinguishedName.AppendRdn(null, "VIServer", user + "@" + server + ":" + port);
+      }
+
+      public void TryVerifyIsConnected()
+      {
+         if (!_client.Server.IsConnected)
+         {
+            throw new VimException("Core_ConnectivityService_TryVerifyIsConnected_NotConnected", ErrorCategory.ConnectionError,
+               string.Format(Strings.Core_ConnectivityService_TryVerifyIsConnected_NotConnected, _client.ServerName), VimExceptionSeverity.Terminating);
+         }
       }
 
       /// <summary>

@@ -5,17 +5,18 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
    /// <summary>
    /// An object the module hands out, with the client of its connection: Id is its id on its server,
-   /// Uid that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/").
+   /// Uid that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/"). An
+   /// object inside another one puts its key under the other's name (parentDn) instead.
    /// </summary>
    public abstract class VIObjectCoreImpl : VIObjectCoreInterop
    {
       private readonly VIAutomation _client;
 
-      protected VIObjectCoreImpl(VIAutomation client, string id, string typeName)
+      protected VIObjectCoreImpl(VIAutomation client, string id, string typeName, string parentDn = null, string key = null)
       {
          _client = client;
          Id = id;
-         Uid = DistinguishedName.AppendRdn(client.ConnectionId, typeName, id);
+         Uid = DistinguishedName.AppendRdn(parentDn ?? client.ConnectionId, typeName, key ?? id);
       }
 
       public string Id { get; }

@@ -27,6 +27,7 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       StorageService StorageService { get; }
 
       MoService MoService { get; }
+      VirtualDeviceService VirtualDeviceService { get; }
 
       ContentLibraryService ContentLibraryService { get; }
 
@@ -47,6 +48,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       /// certificate was refused, which the validator has already reported.
       /// </summary>
       bool Connect(string user, string password, IServerCertificateValidationManager certificateValidator);
+
+      /// <summary>
+      /// Ends the command with the not-connected error when the client has no session.
+      /// </summary>
+      void TryVerifyIsConnected();
    }
 
    /// <summary>
