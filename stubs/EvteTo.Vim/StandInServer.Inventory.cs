@@ -86,7 +86,7 @@ namespace EvteTo.Vim
       private void ReadComputeResource(ComputeResource resource, Folder parent, IEnumerable<XElement> hosts, XElement pools)
       {
          AddEntity(resource, parent);
-         resource.Host = hosts.Select(h => AddEntity(NewHost(h), resource).MoRef).ToArray();
+         resource.Host = hosts.Select(h => ReadHostConfig(h, AddEntity(NewHost(h), resource)).MoRef).ToArray();
          var root = AddEntity(new ResourcePool(null, Ref("ResourcePool", "resgroup-" + NewId())) { Name = "Resources" }, resource);
          resource.ResourcePool = root.MoRef;
          ReadPools(pools, root);
@@ -122,7 +122,7 @@ namespace EvteTo.Vim
       {
          var dvs = AddEntity(new DistributedVirtualSwitch(null, Ref("DistributedVirtualSwitch", Text(s, "id"))) { Name = Text(s, "name") }, folder);
          var portGroups = s.Elements("portGroup").Select(p =>
-            AddEntity(new DistributedVirtualPortgroup(null, Ref("DistributedVirtualPortgroup", Text(p, "id"))) { Name = Text(p, "name") }, folder)).ToArray();
+            AddEntity(new DistributedVirtualPortgroup(null, Ref("DistributedVirtualPortgroup", Text(p, "id"))) { Name = Text(p, "name"), DistributedVirtualSwitch = dvs.MoRef }, folder)).ToArray();
          dvs.Portgroup = portGroups.Select(p => p.MoRef).ToArray();
          links.Add(() =>
          {

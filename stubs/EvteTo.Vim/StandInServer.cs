@@ -78,6 +78,7 @@ namespace EvteTo.Vim
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
          AddRecoveryServers(server);
+         ReadNfsExports(server);
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));

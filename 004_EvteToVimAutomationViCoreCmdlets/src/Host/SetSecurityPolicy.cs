@@ -14,14 +14,11 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
    using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
    using EvteTo.VimAutomation.ViCore.Types.V1.Host.Networking;
 
-   using EvteTo.VimAutomation.ViCore.Util10.EntityListMap;
-   using EvteTo.VimAutomation.ViCore.Util10.Utils;
    using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
    using EvteTo.VimAutomation.Sdk.Util10;
-   using EvteTo.VimAutomation.Sdk.Util10.Formatters;
    using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
-   using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Properties;
    using EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet;
+   using EvteTo.VimAutomation.ViCore.Util10Ps.Utils.VersionAgnostic;
    using Strings = EvteTo.VimAutomation.ViCore.Cmdlets.Resources.Strings;
 
    /// <summary>

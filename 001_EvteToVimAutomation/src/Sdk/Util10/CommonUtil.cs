@@ -25,9 +25,17 @@ namespace EvteTo.VimAutomation.Sdk.Util10
       }
 
       /// <summary>
+      /// True for a collection with items.
+      /// </summary>
+      public static bool HasValue(this IEnumerable collection)
+      {
+         return !collection.IsEmpty();
+      }
+
+      /// <summary>
       /// The items of the list as the narrower type; null stays null.
       /// </summary>
-      public static List<TTo> DowncastList<TFrom, TTo>(List<TFrom> list)
+      public static List<TTo> DowncastList<TFrom, TTo>(this List<TFrom> list)
       {
          return list?.Cast<TTo>().ToList();
       }

@@ -1,11 +1,9 @@
-using EvteTo.VimAutomation.Sdk.Types.V1;
-
 namespace EvteTo.VimAutomation.ViCore.Types.V1.Host.Networking
 {
    /// <summary>
    /// A distributed switch: one switch across its member hosts.
    /// </summary>
-   public interface DistributedSwitch : VIObject
+   public interface DistributedSwitch : VirtualSwitchBase
    {
    }
 }

@@ -8,10 +8,15 @@ namespace EvteTo.VimAutomation.ViCore.Types.V1.Host.Networking
    /// </summary>
    public interface VirtualPortGroupBase : VIObject
    {
+      VirtualSwitchBase VirtualSwitch { get; }
    }
 
+   /// <summary>
+   /// A port group of a standard switch; VLanId 0 is no VLAN.
+   /// </summary>
    public interface VirtualPortGroup : VirtualPortGroupBase
    {
+      int VLanId { get; }
    }
 
    public interface DistributedPortGroup : VirtualPortGroupBase

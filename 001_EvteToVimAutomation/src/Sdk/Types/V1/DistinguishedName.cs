@@ -1,3 +1,5 @@
+using System.Linq;
+
 namespace EvteTo.VimAutomation.Sdk.Types.V1
 {
    /// <summary>
@@ -9,6 +11,20 @@ namespace EvteTo.VimAutomation.Sdk.Types.V1
       public static string AppendRdn(string parentDn, string type, string value)
       {
          return (parentDn ?? "/") + type + "=" + value + "/";
+      }
+
+      public static bool IsDistinguishedName(string text)
+      {
+         return text != null && text.StartsWith("/") && text.EndsWith("/") && text.Contains("=");
+      }
+
+      /// <summary>
+      /// The value of the name's part of that type (of its last part when the type is null); null when it has none.
+      /// </summary>
+      public static string GetRdnValue(string dn, string type = null)
+      {
+         var parts = dn.Trim('/').Split('/').Select(part => part.Split(new[] { '=' }, 2)).Where(part => part.Length == 2);
+         return (type == null ? parts.LastOrDefault() : parts.FirstOrDefault(part => part[0] == type))?[1];
       }
 
       public static string GetConnectionDn(string dn)

@@ -24,11 +24,17 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       protected string _opName;
       protected readonly MessageHelper _messageHelper;
       protected readonly OutputHelper _outputHelper;
+      protected readonly ParameterBackupHelper _parameterBackupHelper;
+
+      // Obsolete warnings not written yet, and those written that are written once.
+      private readonly List<string> _obsoleteWarnings = new List<string>();
+      private readonly HashSet<string> _writtenOnce = new HashSet<string>();
 
       protected BaseCmdlet()
       {
          _messageHelper = new MessageHelper(this);
          _outputHelper = new OutputHelper(this);
+         _parameterBackupHelper = new ParameterBackupHelper(this);
       }
 
       protected MessageHelper MessageHelper
@@ -80,6 +86,18 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       protected abstract List<TaskInterop> DoWork(VIConnection connection, List<VIObjectCoreInterop> moList);
 
+      /// <summary>
+      /// A warning about an obsolete use of the command, written before its next input object is worked on (unless
+      /// DisplayObsoleteWarnings is off); once: at most once for the whole pipeline.
+      /// </summary>
+      protected void RegisterObsoleteWarning(string message, bool once)
+      {
+         if (!once || _writtenOnce.Add(message))
+         {
+            _obsoleteWarnings.Add(message);
+         }
+      }
+
       protected virtual List<VIConnection> TryGetDefaultConnectionList()
       {
          return new List<VIConnection>();
@@ -127,6 +145,11 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       protected virtual void ProcessRecordErrorHandled()
       {
+         foreach (var warning in DisplayObsoleteWarnings ? _obsoleteWarnings : new List<string>())
+         {
+            WriteWarning(warning);
+         }
+         _obsoleteWarnings.Clear();
          if (!TryValidateParameterListEx_OnProcessRecord())
          {
             return;
@@ -159,6 +182,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
+            _parameterBackupHelper.Backup();
             BeginProcessingErrorHandled();
          }
       }
@@ -167,7 +191,14 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
-            ProcessRecordErrorHandled();
+            try
+            {
+               ProcessRecordErrorHandled();
+            }
+            finally
+            {
+               _parameterBackupHelper.Restore();
+            }
          }
       }
 

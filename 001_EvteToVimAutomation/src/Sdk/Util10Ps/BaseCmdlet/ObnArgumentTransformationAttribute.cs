@@ -32,6 +32,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          new List<Func<VIAutomation, string, IEnumerable<object>>>
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
+            (client, name) => client.VirtualNetworkService.GetHostNetworkObjects(name),
          };
 
       private readonly Type[] _types;
@@ -42,6 +43,12 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       }
 
       public bool Critical { get; set; }
+
+      /// <summary>
+      /// The parameter whose object the names are looked up in: a name that matches nothing on the servers is left
+      /// as it is, for the command to look up there.
+      /// </summary>
+      public string ContextPrincipalName { get; set; }
 
       public override object Transform(EngineIntrinsics engineIntrinsics, object inputData)
       {
@@ -59,13 +66,18 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
                result.Add(value);
             }
          }
-         return result.ToArray();
+         // One object also binds to a parameter that takes one.
+         return result.Count == 1 ? result[0] : result.ToArray();
       }
 
       private IEnumerable<object> FindByName(string name)
       {
          var pattern = WildcardPattern.Get(name, WildcardOptions.IgnoreCase);
          var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(FoundObjects(name)).ToList();
+         if (found.Count == 0 && ContextPrincipalName != null)
+         {
+            return new object[] { name };
+         }
          if (found.Count == 0 && Critical && !WildcardPattern.ContainsWildcardCharacters(name))
          {
             throw new ArgumentTransformationMetadataException(string.Format(

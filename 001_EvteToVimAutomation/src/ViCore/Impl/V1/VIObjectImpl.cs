@@ -4,32 +4,25 @@ using EvteTo.VimAutomation.ViCore.Interop.V1;
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
    /// <summary>
-   /// An inventory object as the module hands it out: the server's view as it was when read, with the
-   /// client of its connection. Its Id is the view's managed object reference ("Type-value"), its Uid
-   /// that Id under the connection, keyed by the public type's name ("/VIServer=.../VMHost=Id/").
+   /// An object as the module hands it out, as it was when read, with the client of its connection. Its Uid is its Id
+   /// under the Uid of what it belongs to (its connection, or the object that holds it), keyed by the public type's
+   /// name ("/VIServer=.../VMHost=Id/").
    /// </summary>
-   public abstract class VIObjectImpl<TView> : VIObjectInterop where TView : Vim.ManagedEntity
+   public abstract class VIObjectImpl : VIObjectInterop
    {
       private readonly VIAutomation _client;
 
-      protected VIObjectImpl(VIAutomation client, TView view, string typeName)
+      protected VIObjectImpl(VIAutomation client, string parentUid, string typeName, string id, string name)
       {
          _client = client;
-         View = view;
-         Uid = DistinguishedName.AppendRdn(client.ConnectionId, typeName, Id);
+         Id = id;
+         Name = name;
+         Uid = DistinguishedName.AppendRdn(parentUid, typeName, id);
       }
 
-      internal TView View { get; }
+      public string Name { get; }
 
-      public string Name
-      {
-         get { return View.Name; }
-      }
-
-      public string Id
-      {
-         get { return View.MoRef.ToString(); }
-      }
+      public string Id { get; }
 
       public string Uid { get; }
 
@@ -53,5 +46,20 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       {
          return Name;
       }
+   }
+
+   /// <summary>
+   /// An inventory object: the server's view, whose Id is the view's managed object reference ("Type-value"), under
+   /// its connection.
+   /// </summary>
+   public abstract class VIObjectImpl<TView> : VIObjectImpl where TView : Vim.ManagedEntity
+   {
+      protected VIObjectImpl(VIAutomation client, TView view, string typeName)
+         : base(client, client.ConnectionId, typeName, view.MoRef.ToString(), view.Name)
+      {
+         View = view;
+      }
+
+      internal TView View { get; }
    }
 }

@@ -25,6 +25,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      VirtualNetworkService VirtualNetworkService { get; }
+
       VimClient VimClient { get; }
    }
 

@@ -109,6 +109,14 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       }
 
       /// <summary>
+      /// The action of a confirmation that sets these properties.
+      /// </summary>
+      protected string GetConfirmMessage(params string[] propertyNames)
+      {
+         return string.Format(Strings.Core_BaseCmdlet_GetConfirmMessage, string.Join(", ", propertyNames));
+      }
+
+      /// <summary>
       /// The connections of a Server parameter, or null when it was not given.
       /// </summary>
       protected internal static List<VIConnection> GetConnectionListFromParameter(VIServer[] servers)

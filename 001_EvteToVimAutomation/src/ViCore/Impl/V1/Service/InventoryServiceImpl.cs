@@ -60,5 +60,12 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       {
          return TaggingService.FilterStreamByTag(GetVMHostStream(null, name, location, recursive, datastore, state, resourcePool, vm), tag);
       }
+
+      public List<VMHostInterop> GetVMHost(IEnumerable<string> id, string[] name, IEnumerable<VIObjectInterop> location, bool recursive,
+         IEnumerable<StorageResourceInterop> datastore, VMHostState[] state, IEnumerable<ResourcePoolInterop> resourcePool,
+         IEnumerable<VirtualMachineInterop> vm, IEnumerable<TagInterop> tag)
+      {
+         return TaggingService.FilterStreamByTag(GetVMHostStream(id?.ToArray(), name, location, recursive, datastore, state, resourcePool, vm), tag).ToList();
+      }
    }
 }

@@ -7,7 +7,7 @@ using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 {
-   internal class StorageServiceImpl : VimServiceBase, StorageService
+   internal partial class StorageServiceImpl : VimServiceBase, StorageService
    {
       public StorageServiceImpl(VIAutomation client) : base(client)
       {

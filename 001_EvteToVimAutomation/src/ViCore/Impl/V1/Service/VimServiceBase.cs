@@ -48,6 +48,24 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          }
       }
 
+      internal static void Call(Action call)
+      {
+         Call(() =>
+         {
+            call();
+            return true;
+         });
+      }
+
+      /// <summary>
+      /// The error of an object of a host's configuration that its host no longer holds under that name.
+      /// </summary>
+      protected static ManagedObjectNotFound NotFound(string typeName, string name)
+      {
+         return (ManagedObjectNotFound)ExceptionHelper.CreateClientSideException("Core_VimService_HostObjectNotFound", ErrorCategory.ObjectNotFound,
+            name, null, typeof(ManagedObjectNotFound), ResourceHelper.ResourceService, null, typeName, name);
+      }
+
       protected Vim.ManagedEntity GetView(MoRef moRef)
       {
          return Call(() => (Vim.ManagedEntity)Client.VimClient.GetView(moRef, null));
@@ -56,6 +74,15 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       protected Vim.ManagedEntity GetView(VIObjectInterop obj)
       {
          return GetView(ViewConverter.ToMoRef(obj.Id));
+      }
+
+      /// <summary>
+      /// One of the host's managers (network, storage or datastore system), as it is now.
+      /// </summary>
+      protected T HostManager<T>(VIObjectInterop host, Func<Vim.HostConfigManager, MoRef> manager) where T : Vim.ViewBase
+      {
+         var moRef = manager(((Vim.HostSystem)GetView(host)).ConfigManager);
+         return (T)Call(() => Client.VimClient.GetView(moRef, null));
       }
 
       protected IEnumerable<Vim.ManagedEntity> FindViews(Type viewType, MoRef beginEntity)

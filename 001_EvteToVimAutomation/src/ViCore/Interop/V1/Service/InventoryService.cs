@@ -46,5 +46,12 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
       IEnumerable<VMHostInterop> GetVMHostStream(string[] name, IEnumerable<VIObjectInterop> location, bool recursive,
          IEnumerable<StorageResourceInterop> datastore, VMHostState[] state, IEnumerable<ResourcePoolInterop> resourcePool,
          IEnumerable<VirtualMachineInterop> vm, IEnumerable<TagInterop> tag);
+
+      /// <summary>
+      /// Hosts by id (all of them when null) as a list, narrowed as above.
+      /// </summary>
+      List<VMHostInterop> GetVMHost(IEnumerable<string> id, string[] name, IEnumerable<VIObjectInterop> location, bool recursive,
+         IEnumerable<StorageResourceInterop> datastore, VMHostState[] state, IEnumerable<ResourcePoolInterop> resourcePool,
+         IEnumerable<VirtualMachineInterop> vm, IEnumerable<TagInterop> tag);
    }
 }

@@ -13,5 +13,13 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.Utils.VersionAgnostic
       {
          return MoHelper.ConvertToVersion<T>(objects);
       }
+
+      /// <summary>
+      /// MoHelper.ConvertToVersion as an extension of one object.
+      /// </summary>
+      public static T ConvertToVersion<T>(this object obj)
+      {
+         return MoHelper.ConvertToVersion<T>(obj);
+      }
    }
 }

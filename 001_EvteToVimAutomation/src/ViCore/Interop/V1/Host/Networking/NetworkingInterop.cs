@@ -2,11 +2,15 @@ using EvteTo.VimAutomation.ViCore.Types.V1.Host.Networking;
 
 namespace EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking
 {
-   public interface DistributedSwitchInterop : DistributedSwitch, VIObjectInterop
+   public interface VirtualSwitchBaseInterop : VirtualSwitchBase, VIObjectInterop
    {
    }
 
-   public interface VirtualSwitchInterop : VirtualSwitch, VIObjectInterop
+   public interface DistributedSwitchInterop : DistributedSwitch, VirtualSwitchBaseInterop
+   {
+   }
+
+   public interface VirtualSwitchInterop : VirtualSwitch, VirtualSwitchBaseInterop
    {
    }
 
@@ -19,6 +23,14 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking
    }
 
    public interface DistributedPortGroupInterop : DistributedPortGroup, VirtualPortGroupBaseInterop
+   {
+   }
+
+   public interface VirtualSwitchSecurityPolicyInterop : VirtualSwitchSecurityPolicy, VIObjectCoreInterop
+   {
+   }
+
+   public interface VirtualPortGroupSecurityPolicyInterop : VirtualPortgroupSecurityPolicy, VIObjectCoreInterop
    {
    }
 }

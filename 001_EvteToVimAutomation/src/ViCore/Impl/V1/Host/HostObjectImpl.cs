@@ -1,0 +1,20 @@
+using EvteTo.VimAutomation.ViCore.Interop.V1;
+
+namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host
+{
+   /// <summary>
+   /// An object of a host's configuration (a switch, a port group, a NIC, a LUN or a LUN's path), named by its key
+   /// there: not an entity of the inventory, so its Id is "Type-key" and its Uid is under the Uid of the object it
+   /// belongs to ("/VIServer=.../VMHost=HostSystem-host-1/VirtualSwitch=VirtualSwitch-vSwitch0/").
+   /// </summary>
+   public abstract class HostObjectImpl<TView> : VIObjectImpl
+   {
+      protected HostObjectImpl(VIObjectInterop owner, TView view, string typeName, string key)
+         : base(owner.Client, owner.Uid, typeName, typeName + "-" + key, key)
+      {
+         View = view;
+      }
+
+      internal TView View { get; }
+   }
+}
