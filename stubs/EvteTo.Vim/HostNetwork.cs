@@ -316,7 +316,7 @@ namespace EvteTo.Vim
          }
          else
          {
-            nic.DistributedPortgroup = Descendants(DatacenterOf(host).MoRef).FirstOrDefault(moRef => objects[moRef] is DistributedVirtualPortgroup dvpg && dvpg.Name == portGroup);
+            nic.DistributedPortgroup = Descendants(DatacenterOf(host)).FirstOrDefault(moRef => objects[moRef] is DistributedVirtualPortgroup dvpg && dvpg.Name == portGroup);
          }
          return nic;
       }
@@ -335,27 +335,20 @@ namespace EvteTo.Vim
 
       private static string[] Names(XElement e, string name) => (Text(e, name) ?? "").Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
 
-      private Datacenter DatacenterOf(ManagedEntity entity)
-      {
-         while (!(entity is Datacenter))
-         {
-            entity = (ManagedEntity)Lookup(entity.Parent);
-         }
-         return (Datacenter)entity;
-      }
+      private Datacenter DatacenterView(ManagedEntity entity) => (Datacenter)Lookup(DatacenterOf(entity));
 
       // A standard port group is also a network of its host's datacenter, by its name: the first host that has a port
       // group of that name adds the network, the last one that leaves it removes it.
       internal void JoinNetwork(HostSystem host, string name)
       {
-         var dc = DatacenterOf(host);
+         var dc = DatacenterView(host);
          var network = NetworkOf(dc, name) ?? AddEntity(new Network(null, Ref("Network", "network-" + NewId())) { Name = name }, (Folder)Lookup(dc.NetworkFolder));
          network.Host = network.Host.Append(host.MoRef).ToArray();
       }
 
       internal void LeaveNetwork(HostSystem host, string name)
       {
-         var dc = DatacenterOf(host);
+         var dc = DatacenterView(host);
          var network = NetworkOf(dc, name);
          network.Host = network.Host.Where(moRef => !moRef.Equals(host.MoRef)).ToArray();
          if (network.Host.Length == 0)

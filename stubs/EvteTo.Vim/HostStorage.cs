@@ -216,7 +216,7 @@ namespace EvteTo.Vim
       // A new datastore of the host's datacenter, mounted on the host; datastore names are unique in a datacenter.
       internal ManagedObjectReference AddDatastore(HostSystem host, string name, string type, long capacityMB, long freeMB)
       {
-         var dc = DatacenterOf(host);
+         var dc = DatacenterView(host);
          if (Descendants(dc.MoRef).Any(moRef => objects[moRef] is Datastore existing && existing.Name == name))
          {
             throw new VimFaultException("DuplicateName", $"The name '{name}' already exists.");
@@ -238,7 +238,7 @@ namespace EvteTo.Vim
       // yet, now mounted on it; null when the datacenter has no datastore of this name.
       internal ManagedObjectReference Mount(HostSystem host, string name, Export export)
       {
-         var existing = Descendants(DatacenterOf(host).MoRef).Select(moRef => objects[moRef]).OfType<Datastore>().FirstOrDefault(d => d.Name == name);
+         var existing = Descendants(DatacenterOf(host)).Select(moRef => objects[moRef]).OfType<Datastore>().FirstOrDefault(d => d.Name == name);
          if (existing == null)
          {
             return null;

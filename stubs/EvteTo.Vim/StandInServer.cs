@@ -64,7 +64,7 @@ namespace EvteTo.Vim
          Password = Text(server, "password");
          Thumbprint = Text(server, "thumbprint");
          var a = server.Element("about");
-         about = new AboutInfo { Name = Text(a, "name"), FullName = Text(a, "fullName"), Vendor = Text(a, "vendor"), Version = Text(a, "version"), Build = Text(a, "build") };
+         about = new AboutInfo { Name = Text(a, "name"), FullName = Text(a, "fullName"), Vendor = Text(a, "vendor"), Version = Text(a, "version"), Build = Text(a, "build"), ApiType = Text(a, "apiType") ?? "HostAgent" };
          ReadInventory(server);
          Add(new LicenseManager(null, licenseManager)
          {
@@ -79,6 +79,7 @@ namespace EvteTo.Vim
          });
          AddRecoveryServers(server);
          ReadNfsExports(server);
+         AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));
@@ -196,7 +197,7 @@ namespace EvteTo.Vim
          };
       }
 
-      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager };
+      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager, SessionManager = sessionManager };
 
       internal UserSession Login(string userName, string password)
       {
@@ -228,6 +229,10 @@ namespace EvteTo.Vim
          {
             var view = (ViewBase)DynamicData.Copy(Lookup(moRef));
             view.Client = client;
+            if (view is SessionManager manager)
+            {
+               manager.CurrentSession = (UserSession)DynamicData.Copy(sessions.Find(client.SessionSecret));
+            }
             return view;
          }
       }

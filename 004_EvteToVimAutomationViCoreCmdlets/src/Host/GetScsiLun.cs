@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Management.Automation;
 using EvteTo.VimAutomation.Sdk.Interop.V1;
-using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue;
@@ -40,11 +39,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       [Parameter]
       [ObnArgumentTransformation(typeof(VIServer), Critical = true)]
       public VIServer[] Server { get; set; }
-
-      public override List<VIConnection> ConnectionListFromParameter
-      {
-         get { return GetConnectionListFromParameter(Server); }
-      }
 
       protected override void GetMoListFromCmdletParameter(out IList<Sdk.Interop.V1.VIObjectCoreInterop> moList, out string parameterName,
          out bool isServerParameterObnOnly)

@@ -65,11 +65,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       [ObnArgumentTransformation(typeof(VIServer), Critical = true)]
       public VIServer[] Server { get; set; }
 
-      public override List<VIConnection> ConnectionListFromParameter
-      {
-         get { return GetConnectionListFromParameter(Server); }
-      }
-
       /// <summary>
       /// The hosts, switches and port groups, so that each server's worker gets its own.
       /// </summary>

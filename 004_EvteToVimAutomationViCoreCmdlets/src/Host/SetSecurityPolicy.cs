@@ -18,7 +18,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
    using EvteTo.VimAutomation.Sdk.Util10;
    using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
    using EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet;
-   using EvteTo.VimAutomation.ViCore.Util10Ps.Utils.VersionAgnostic;
    using Strings = EvteTo.VimAutomation.ViCore.Cmdlets.Resources.Strings;
 
    /// <summary>

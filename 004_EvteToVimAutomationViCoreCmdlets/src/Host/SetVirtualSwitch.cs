@@ -20,7 +20,6 @@ using EvteTo.VimAutomation.ViCore.Util10;
 using EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
 using BaseCmdlet = EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet.BaseCmdlet;
-using EvteTo.VimAutomation.ViCore.Util10Ps.Utils.VersionAgnostic;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
 {

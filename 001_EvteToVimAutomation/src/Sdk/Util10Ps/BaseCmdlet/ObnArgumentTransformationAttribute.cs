@@ -33,6 +33,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
             (client, name) => client.VirtualNetworkService.GetHostNetworkObjects(name),
+            EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
          };
 
       private readonly Type[] _types;

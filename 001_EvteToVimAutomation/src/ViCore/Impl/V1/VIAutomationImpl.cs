@@ -22,6 +22,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
          VirtualNetworkService = new VirtualNetworkServiceImpl(this);
+         MoService = new MoServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -44,6 +45,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
       public VirtualNetworkService VirtualNetworkService { get; }
 
+      public MoService MoService { get; }
+
       public VimClient VimClient { get; internal set; }
    }
 
@@ -54,6 +57,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public ConnectivityServiceImpl(VIAutomationImpl client)
       {
          _client = client;
+      }
+
+      public string ServerAddress
+      {
+         get { return _client.ServerName; }
       }
 
       public bool Connect(string user, string password, IServerCertificateValidationManager certificateValidator)
@@ -80,7 +88,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          UserSession session;
          try
          {
-            session = vim.Login(user, password);
+            // Without a password the user may be the key of a session to take over.
+            session = (password == null ? vim.UseSession(user) : null) ?? vim.Login(user, password);
          }
          catch (VimFaultException e)
          {
@@ -90,9 +99,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
          _client.VimClient = vim;
          _client.User = session.UserName;
-         _client.ConnectionId = DistinguishedName.AppendRdn(null, "VIServer",
-            session.UserName + "@" + _client.ServerName + ":" + _client.Port);
+         _client.ConnectionId = ConnectionIdOf(_client.ServerName, _client.Port, session.UserName);
          return true;
+      }
+
+      internal static string ConnectionIdOf(string server, int port, string user)
+      {
+         return DistinguishedName.AppendRdn(null, "VIServer", user + "@" + server + ":" + port);
       }
 
       /// <summary>

@@ -4,23 +4,20 @@ using EvteTo.VimAutomation.ViCore.Interop.V1;
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
    /// <summary>
-   /// An object as the module hands it out, as it was when read, with the client of its connection. Its Uid is its Id
-   /// under the Uid of what it belongs to (its connection, or the object that holds it), keyed by the public type's
-   /// name ("/VIServer=.../VMHost=Id/").
+   /// An object the module hands out, with the client of its connection: Id is its id on its server,
+   /// Uid that Id under the connection (or under the Uid of the object it belongs to), keyed by the
+   /// public type's name ("/VIServer=.../VMHost=Id/").
    /// </summary>
-   public abstract class VIObjectImpl : VIObjectInterop
+   public abstract class VIObjectCoreImpl : VIObjectCoreInterop
    {
       private readonly VIAutomation _client;
 
-      protected VIObjectImpl(VIAutomation client, string parentUid, string typeName, string id, string name)
+      protected VIObjectCoreImpl(VIAutomation client, string id, string typeName, string ownerUid = null)
       {
          _client = client;
          Id = id;
-         Name = name;
-         Uid = DistinguishedName.AppendRdn(parentUid, typeName, id);
+         Uid = DistinguishedName.AppendRdn(ownerUid ?? client.ConnectionId, typeName, id);
       }
-
-      public string Name { get; }
 
       public string Id { get; }
 
@@ -41,25 +38,29 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       {
          return Uid.GetHashCode();
       }
-
-      public override string ToString()
-      {
-         return Name;
-      }
    }
 
    /// <summary>
-   /// An inventory object: the server's view, whose Id is the view's managed object reference ("Type-value"), under
-   /// its connection.
+   /// An inventory object as the module hands it out: the server's view as it was when read. Its Id is
+   /// the view's managed object reference ("Type-value").
    /// </summary>
-   public abstract class VIObjectImpl<TView> : VIObjectImpl where TView : Vim.ManagedEntity
+   public abstract class VIObjectImpl<TView> : VIObjectCoreImpl, VIObjectInterop where TView : Vim.ManagedEntity
    {
-      protected VIObjectImpl(VIAutomation client, TView view, string typeName)
-         : base(client, client.ConnectionId, typeName, view.MoRef.ToString(), view.Name)
+      protected VIObjectImpl(VIAutomation client, TView view, string typeName) : base(client, view.MoRef.ToString(), typeName)
       {
          View = view;
       }
 
       internal TView View { get; }
+
+      public string Name
+      {
+         get { return View.Name; }
+      }
+
+      public override string ToString()
+      {
+         return Name;
+      }
    }
 }

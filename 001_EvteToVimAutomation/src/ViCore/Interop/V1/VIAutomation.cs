@@ -27,11 +27,18 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       VirtualNetworkService VirtualNetworkService { get; }
 
+      MoService MoService { get; }
+
       VimClient VimClient { get; }
    }
 
    public interface ConnectivityService
    {
+      /// <summary>
+      /// The address of the server, as it was given to connect.
+      /// </summary>
+      string ServerAddress { get; }
+
       /// <summary>
       /// Reaches the server, checks the certificate it presents and logs in; false when the
       /// certificate was refused, which the validator has already reported.
@@ -51,6 +58,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
          IServerCertificateValidationManager certificateValidator);
 
       VIAutomation GetClientByConnectionId(string connectionId);
+
+      /// <summary>
+      /// The connection id of the user's connection to the server at host and port, open or not.
+      /// </summary>
+      string GetClientConnectionId(string host, int port, string user);
 
       VIServerInterop[] GetConnectedServers();
 

@@ -85,6 +85,22 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return (T)Call(() => Client.VimClient.GetView(moRef, null));
       }
 
+      /// <summary>
+      /// The view of the reference with the named properties (all when null), or null when the server
+      /// holds no such object.
+      /// </summary>
+      protected Vim.ViewBase TryGetView(MoRef moRef, string[] properties = null)
+      {
+         try
+         {
+            return moRef == null ? null : Call(() => Client.VimClient.GetView(moRef, properties));
+         }
+         catch (ManagedObjectNotFound)
+         {
+            return null;
+         }
+      }
+
       protected IEnumerable<Vim.ManagedEntity> FindViews(Type viewType, MoRef beginEntity)
       {
          return Call(() => Client.VimClient.FindEntityViews(viewType, beginEntity, null, null)).Cast<Vim.ManagedEntity>();
@@ -188,23 +204,24 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       private T ById<T>(Type viewType, string id) where T : class
       {
-         var moRef = ViewConverter.ToMoRef(id);
-         Vim.ManagedEntity view = null;
-         try
-         {
-            view = moRef == null ? null : GetView(moRef);
-         }
-         catch (ManagedObjectNotFound)
-         {
-         }
+         var view = TryGetView(ViewConverter.ToMoRef(id));
          if (viewType.IsInstanceOfType(view) && ViewConverter.ToObject(Client, view) is T found)
          {
             return found;
          }
+         ReportNotFound(id);
+         return null;
+      }
+
+      /// <summary>
+      /// Reports the id as ManagedObjectNotFound through the error service, so a callback scope may
+      /// collect it.
+      /// </summary>
+      protected static void ReportNotFound(string id)
+      {
          CoreServiceFactory.CoreService.ErrorService.ProcessError(ExceptionHelper.CreateClientSideException(
             "Core_VimService_ById_ManagedObjectNotFound", ErrorCategory.ObjectNotFound, id, null, typeof(ManagedObjectNotFound),
             ResourceHelper.ResourceService, null, id));
-         return null;
       }
 
       /// <summary>

@@ -4,6 +4,7 @@ using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Host.Storage.Scsi;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Types.V1.Host.Storage.Scsi;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
 
 namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
 {
@@ -23,7 +24,7 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
       /// holding a datastore, or holding a datastore of a VM or template; all of them when null.
       /// </summary>
       IEnumerable<DatastoreClusterInterop> GetDatastoreClusterStream(VIObjectInterop[] relatedObject, string[] name);
-   
+
       /// <summary>
       /// The versions of the file system ("NFS" or "VMFS") the host creates datastores of; VMFS versions are major
       /// versions (5.0, 6.0).
@@ -59,5 +60,12 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
       /// path of the LUN's Fixed policy.
       /// </summary>
       ScsiLunPathInterop SetScsiLunPath(ScsiLunPathInterop scsiLunPath, bool? active, bool preferred);
+
+      /// <summary>
+      /// Starts moving the datastore into the folder or datastore cluster, or into the datastore folder of
+      /// the datacenter; its result is the moved datastore. A destination that the datastore's server does
+      /// not hold throws DestinationNotFoundException.
+      /// </summary>
+      TaskInterop MoveDatastore(DatastoreInterop datastore, VIObjectInterop destination);
    }
 }

@@ -1,4 +1,3 @@
-using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
@@ -80,13 +79,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host.Networking
    /// <summary>
    /// The settings in force, read with the switch or port group it belongs to; its Uid is under that object's.
    /// </summary>
-   public abstract class SecurityPolicyImpl : SecurityPolicy, VIObjectCoreInterop
+   public abstract class SecurityPolicyImpl : VIObjectCoreImpl, SecurityPolicy
    {
-      private readonly VIObjectInterop _owner;
-
       protected SecurityPolicyImpl(VIObjectInterop owner, Vim.HostNetworkSecurityPolicy inForce)
+         : base(owner.Client, owner.Id, "SecurityPolicy", owner.Uid)
       {
-         _owner = owner;
          AllowPromiscuous = inForce.AllowPromiscuous == true;
          ForgedTransmits = inForce.ForgedTransmits == true;
          MacChanges = inForce.MacChanges == true;
@@ -97,22 +94,6 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host.Networking
       public bool ForgedTransmits { get; }
 
       public bool MacChanges { get; }
-
-      public string Id
-      {
-         get { return _owner.Id; }
-      }
-
-      public string Uid
-      {
-         get { return DistinguishedName.AppendRdn(_owner.Uid, "SecurityPolicy", _owner.Id); }
-      }
-
-      // Left out of what PowerShell shows.
-      VIAutomation VIObjectCoreInterop.Client
-      {
-         get { return _owner.Client; }
-      }
    }
 
    public class VirtualSwitchSecurityPolicyImpl : SecurityPolicyImpl, VirtualSwitchSecurityPolicyInterop

@@ -4,10 +4,9 @@ using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Types.V1.Host;
-using EvteTo.VimAutomation.ViCore.Util10;
 using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 
-namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
+namespace EvteTo.VimAutomation.ViCore.Util10
 {
    /// <summary>
    /// How an NFS datastore authenticates to its server: NOT_SET leaves it to the system's default.
@@ -19,8 +18,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
    }
 
    /// <summary>
-   /// Checks of parameters that cmdlets share; each throws the module's error (InvalidArgument for a parameter's
-   /// value).
+   /// Checks of the host cmdlets' parameters: what the host supports, its state, and settings that go together.
    /// </summary>
    public static partial class SharedParameterHelper
    {
@@ -84,7 +82,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
          if (!states.Contains(vmHost.State))
          {
             throw new VimException("Core_SharedParameterHelper_VerifyVmHostState_InvalidState", ErrorCategory.InvalidOperation,
-               string.Format(Resources.Strings.Core_SharedParameterHelper_VerifyVmHostState_InvalidState, vmHost.Name, vmHost.State,
+               string.Format(EvteTo.VimAutomation.ViCore.Cmdlets.Resources.Strings.Core_SharedParameterHelper_VerifyVmHostState_InvalidState, vmHost.Name, vmHost.State,
                   string.Join(", ", states)), targetObject: vmHost);
          }
       }
