@@ -78,6 +78,7 @@ namespace EvteTo.Vim
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
          AddRecoveryServers(server);
+         ReadNfsExports(server);
          AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {

@@ -1,3 +1,5 @@
+using System.Linq;
+
 namespace EvteTo.VimAutomation.Sdk.Types.V1
 {
    /// <summary>
@@ -11,6 +13,20 @@ namespace EvteTo.VimAutomation.Sdk.Types.V1
          return (parentDn ?? "/") + type + "=" + value + "/";
       }
 
+      public static bool IsDistinguishedName(string text)
+      {
+         return text != null && text.StartsWith("/") && text.EndsWith("/") && text.Contains("=");
+      }
+
+      /// <summary>
+      /// The value of the name's part of that type (of its last part when the type is null); null when it has none.
+      /// </summary>
+      public static string GetRdnValue(string dn, string type = null)
+      {
+         var parts = dn.Trim('/').Split('/').Select(part => part.Split(new[] { '=' }, 2)).Where(part => part.Length == 2);
+         return (type == null ? parts.LastOrDefault() : parts.FirstOrDefault(part => part[0] == type))?[1];
+      }
+
       public static string GetConnectionDn(string dn)
       {
          if (string.IsNullOrEmpty(dn))
@@ -19,11 +35,6 @@ namespace EvteTo.VimAutomation.Sdk.Types.V1
          }
          int end = dn.IndexOf('/', 1);
          return end < 0 ? dn : dn.Substring(0, end + 1);
-      }
-
-      public static bool IsDistinguishedName(string text)
-      {
-         return text != null && text.Length > 2 && text[0] == '/' && text[text.Length - 1] == '/' && text.Contains('=');
       }
 
       /// <summary>
@@ -41,15 +52,6 @@ namespace EvteTo.VimAutomation.Sdk.Types.V1
       {
          string rdn = LastRdn(dn);
          return rdn.Substring(0, rdn.IndexOf('='));
-      }
-
-      /// <summary>
-      /// The value of the name's last part.
-      /// </summary>
-      public static string GetRdnValue(string dn)
-      {
-         string rdn = LastRdn(dn);
-         return rdn.Substring(rdn.IndexOf('=') + 1);
       }
 
       private static string LastRdn(string dn)

@@ -32,6 +32,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          new List<Func<VIAutomation, string, IEnumerable<object>>>
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
+            (client, name) => client.VirtualNetworkService.GetHostNetworkObjects(name),
             EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
          };
 
@@ -43,6 +44,12 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       }
 
       public bool Critical { get; set; }
+
+      /// <summary>
+      /// The parameter whose object the names are looked up in: a name that matches nothing on the servers is left
+      /// as it is, for the command to look up there.
+      /// </summary>
+      public string ContextPrincipalName { get; set; }
 
       public override object Transform(EngineIntrinsics engineIntrinsics, object inputData)
       {
@@ -68,6 +75,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          var pattern = WildcardPattern.Get(name, WildcardOptions.IgnoreCase);
          var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(FoundObjects(name)).ToList();
+         if (found.Count == 0 && ContextPrincipalName != null)
+         {
+            return new object[] { name };
+         }
          if (found.Count == 0 && Critical && !WildcardPattern.ContainsWildcardCharacters(name))
          {
             throw new ArgumentTransformationMetadataException(string.Format(

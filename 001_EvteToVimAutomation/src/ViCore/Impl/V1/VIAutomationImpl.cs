@@ -21,6 +21,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          ConnectivityService = new ConnectivityServiceImpl(this);
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
+         VirtualNetworkService = new VirtualNetworkServiceImpl(this);
          MoService = new MoServiceImpl(this);
          VirtualDeviceService = new VirtualDeviceServiceImpl(this);
       }
@@ -42,6 +43,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public InventoryService InventoryService { get; }
 
       public StorageService StorageService { get; }
+
+      public VirtualNetworkService VirtualNetworkService { get; }
 
       public MoService MoService { get; }
       public VirtualDeviceService VirtualDeviceService { get; }
