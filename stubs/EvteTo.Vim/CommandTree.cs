@@ -62,14 +62,14 @@ namespace EvteTo.Vim
    public partial class StandInServer
    {
       // What each method of the tree does on a host, by its full name.
-      private static readonly Dictionary<string, Func<HostSystem, IDictionary<string, object>, object>> Commands =
-         new Dictionary<string, Func<HostSystem, IDictionary<string, object>, object>>
+      private static readonly Dictionary<string, Func<StandInServer, HostSystem, IDictionary<string, object>, object>> Commands =
+         new Dictionary<string, Func<StandInServer, HostSystem, IDictionary<string, object>, object>>
          {
-            ["system.hostname.get"] = (host, args) => Fields(
+            ["system.hostname.get"] = (server, host, args) => Fields(
                ("HostName", HostPart(host.Name)),
                ("DomainName", DomainPart(host.Name)),
                ("FullyQualifiedDomainName", host.Name)),
-            ["system.hostname.set"] = (host, args) =>
+            ["system.hostname.set"] = (server, host, args) =>
             {
                string name = args.TryGetValue("fqdn", out var fqdn)
                   ? (string)fqdn
@@ -79,13 +79,15 @@ namespace EvteTo.Vim
                host.Summary.Config.Name = name;
                return true;
             },
-            ["system.maintenanceMode.get"] = (host, args) => host.Runtime.InMaintenanceMode ? "Enabled" : "Disabled",
-            ["system.maintenanceMode.set"] = (host, args) =>
+            ["system.maintenanceMode.get"] = (server, host, args) => host.Runtime.InMaintenanceMode ? "Enabled" : "Disabled",
+            ["system.maintenanceMode.set"] = (server, host, args) =>
             {
                host.Runtime.InMaintenanceMode = (bool)args["enable"];
                return true;
             },
-            ["system.version.get"] = (host, args) => Fields(
+            ["network.nic.list"] = (server, host, args) => ((HostNetworkSystem)server.Lookup(host.ConfigManager.NetworkSystem)).NetworkInfo.Pnic
+               .Select(nic => Fields(("Name", nic.Device), ("MACAddress", nic.Mac))).ToArray(),
+            ["system.version.get"] = (server, host, args) => Fields(
                ("Product", host.Summary.Config.Product.Name),
                ("Version", host.Summary.Config.Product.Version),
                ("Build", host.Summary.Config.Product.Build)),
@@ -135,7 +137,7 @@ namespace EvteTo.Vim
             var args = method.Param.Where(p => given.ContainsKey(p.Name)).ToDictionary(p => p.Name, p => Convert.ChangeType(given[p.Name],
                p.Type == "boolean" ? typeof(bool) : p.Type == "long" ? typeof(long) : typeof(string), System.Globalization.CultureInfo.InvariantCulture));
             var host = (HostSystem)Lookup(manager.Host);
-            return DynamicData.Copy(command(host, args));
+            return DynamicData.Copy(command(this, host, args));
          }
       }
 

@@ -1,6 +1,6 @@
 // Stands in for the platform's datastore browser: the search of a datastore's folders by datastore path ("[datastore]
-// folder/sub", "[datastore]" for its top) among the files of the datastore (datastoreFiles, VirtualDevices.cs), whose
-// folders are the parts of the files' paths.
+// folder/sub", "[datastore]" for its top) among the files of the datastore (datastoreFiles, VirtualDevices.cs; none for
+// a datastore made later), whose folders are the parts of the files' paths.
 using System.Collections.Generic;
 using System.Linq;
 using System.Text.RegularExpressions;
@@ -15,7 +15,8 @@ namespace EvteTo.Vim
 
    public partial class Datastore
    {
-      public ManagedObjectReference Browser { get; set; }
+      // Every datastore, also one made later, has its browser, of the same id.
+      public ManagedObjectReference Browser => new ManagedObjectReference("HostDatastoreBrowser", MoRef.Value);
    }
 
    public partial class HostDatastoreBrowser : ViewBase
@@ -23,8 +24,6 @@ namespace EvteTo.Vim
       public HostDatastoreBrowser(VimClient client, ManagedObjectReference moRef) : base(client, moRef)
       {
       }
-
-      internal ManagedObjectReference Datastore { get; set; }
 
       // One result per folder searched (the folder of the path, and with subFolders every folder under it): the files
       // and folders it holds.
@@ -53,22 +52,12 @@ namespace EvteTo.Vim
 
    public partial class StandInServer
    {
-      private void AddDatastoreBrowsers()
-      {
-         foreach (var datastore in objects.Values.OfType<Datastore>().ToList())
-         {
-            var browser = new HostDatastoreBrowser(null, Ref("HostDatastoreBrowser", "browser-" + datastore.MoRef.Value)) { Datastore = datastore.MoRef };
-            datastore.Browser = browser.MoRef;
-            Add(browser);
-         }
-      }
-
       internal HostDatastoreBrowserSearchResults[] SearchDatastore(ManagedObjectReference browserRef, string datastorePath, bool subFolders)
       {
          lock (this)
          {
-            var datastore = (Datastore)Lookup(((HostDatastoreBrowser)Lookup(browserRef)).Datastore);
-            var files = datastoreFiles[datastore.MoRef];
+            var datastore = (Datastore)Lookup(Ref("Datastore", browserRef.Value));
+            var files = datastoreFiles.TryGetValue(datastore.MoRef, out var held) ? held : new Dictionary<string, long>();
             var folders = new HashSet<string>(files.Keys.SelectMany(Parents)) { "" };
             var path = Regex.Match(datastorePath ?? "", @"^\[(.*)\]\s*(.*)$");
             string folder = path.Groups[2].Value.Trim('/');

@@ -78,9 +78,9 @@ namespace EvteTo.Vim
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
          AddRecoveryServers(server);
+         ReadNfsExports(server);
          AddContentLibraries(server);
          AddCommandManagers(server);
-         AddDatastoreBrowsers();
          AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {

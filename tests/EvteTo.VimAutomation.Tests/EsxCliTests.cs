@@ -37,12 +37,13 @@ namespace EvteTo.VimAutomation.Tests
 
       [Theory]
       [InlineData("$e.system.maintenanceMode.set.Invoke(@{ enable = 'true' }); (Get-VMHost solo.lab).State", "True|Maintenance")]
+      [InlineData("$e.network.nic.list.Invoke().Name", "vmnic0|vmnic1|vmnic2")]
       [InlineData("$e.system.maintenanceMode.set.Invoke()", "needs the argument 'enable'")]
       [InlineData("$e.system.hostname.set.Invoke(@{ name = 'x' })", "has no argument 'name'")]
       [InlineData("$e.system.hostname.set.Help()", "system.hostname.set: Changes the names.|Arguments:|   host (string, optional): Host name.")]
       [InlineData("$e.system.Help()", "system: System.|Namespaces:|   hostname: Names.|   maintenanceMode: Maintenance.")]
       [InlineData("$e.system.hostname.set.CreateArgs()['fqdn']", "Unset, [string], optional")]
-      public void ArgumentsAreCheckedAndHelpComesFromTheTree(string command, string expected)
+      public void AnswersComeFromTheHostArgumentsAreCheckedAndHelpComesFromTheTree(string command, string expected)
       {
          var session = NewSession();
          Run(session, Connect);

@@ -26,6 +26,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      VirtualNetworkService VirtualNetworkService { get; }
+
       MoService MoService { get; }
       VirtualDeviceService VirtualDeviceService { get; }
 

@@ -117,6 +117,14 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       }
 
       /// <summary>
+      /// The action of a confirmation that sets these properties.
+      /// </summary>
+      protected string GetConfirmMessage(params string[] propertyNames)
+      {
+         return string.Format(Strings.Core_BaseCmdlet_GetConfirmMessage, string.Join(", ", propertyNames));
+      }
+
+      /// <summary>
       /// The connections of the command's Server parameter (a property of that name holding servers),
       /// or null when it was not given.
       /// </summary>

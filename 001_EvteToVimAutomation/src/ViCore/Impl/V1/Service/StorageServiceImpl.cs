@@ -13,7 +13,7 @@ using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 {
-   internal class StorageServiceImpl : VimServiceBase, StorageService
+   internal partial class StorageServiceImpl : VimServiceBase, StorageService
    {
       public StorageServiceImpl(VIAutomation client) : base(client)
       {
@@ -49,7 +49,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public IEnumerable<VIObjectCoreInterop> GetDatastoreItems(DatastoreInterop datastore, string datastorePath, bool recursive)
       {
-         var browser = (Vim.HostDatastoreBrowser)TryGetView(((Vim.Datastore)GetView(datastore)).Browser);
+         var browser = new Vim.HostDatastoreBrowser(Client.VimClient, ((Vim.Datastore)GetView(datastore)).Browser);
          return Call(() => browser.SearchDatastore(datastorePath, recursive)).SelectMany(folder => folder.File.Select(file => file is Vim.FolderFileInfo
             ? new DatastoreFolderImpl(Client, datastore, folder.FolderPath, file.Path)
             : (VIObjectCoreInterop)new DatastoreFileImpl(Client, folder.FolderPath, file.Path)));
