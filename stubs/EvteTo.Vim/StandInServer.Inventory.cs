@@ -86,7 +86,7 @@ namespace EvteTo.Vim
       private void ReadComputeResource(ComputeResource resource, Folder parent, IEnumerable<XElement> hosts, XElement pools)
       {
          AddEntity(resource, parent);
-         resource.Host = hosts.Select(h => AddEntity(NewHost(h), resource).MoRef).ToArray();
+         resource.Host = hosts.Select(h => AddEntity(ReadHostSettings(NewHost(h), h), resource).MoRef).ToArray();
          var root = AddEntity(new ResourcePool(null, Ref("ResourcePool", "resgroup-" + NewId())) { Name = "Resources" }, resource);
          resource.ResourcePool = root.MoRef;
          ReadPools(pools, root);
