@@ -27,7 +27,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10
       /// <summary>
       /// The items of the list as the narrower type; null stays null.
       /// </summary>
-      public static List<TTo> DowncastList<TFrom, TTo>(List<TFrom> list)
+      public static List<TTo> DowncastList<TFrom, TTo>(this List<TFrom> list)
       {
          return list?.Cast<TTo>().ToList();
       }

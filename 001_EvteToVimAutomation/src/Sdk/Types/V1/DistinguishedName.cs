@@ -1,3 +1,5 @@
+using System.Linq;
+
 namespace EvteTo.VimAutomation.Sdk.Types.V1
 {
    /// <summary>
@@ -19,6 +21,20 @@ namespace EvteTo.VimAutomation.Sdk.Types.V1
          }
          int end = dn.IndexOf('/', 1);
          return end < 0 ? dn : dn.Substring(0, end + 1);
+      }
+
+      /// <summary>
+      /// The value of the name's part of the type, or of its last part when type is null (null when
+      /// it has none); a plain id (no distinguished name) is its own value.
+      /// </summary>
+      public static string GetRdnValue(string dn, string type = null)
+      {
+         if (string.IsNullOrEmpty(dn) || dn[0] != '/')
+         {
+            return dn;
+         }
+         var parts = dn.Trim('/').Split('/').Select(part => part.Split(new[] { '=' }, 2)).Where(part => part.Length == 2);
+         return (type == null ? parts.LastOrDefault() : parts.LastOrDefault(part => part[0] == type))?[1];
       }
    }
 }

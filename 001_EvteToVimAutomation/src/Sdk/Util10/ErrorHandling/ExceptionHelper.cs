@@ -15,6 +15,15 @@ namespace EvteTo.VimAutomation.Sdk.Util10.ErrorHandling
       }
 
       /// <summary>
+      /// The exception as an error of the module that ends the whole command.
+      /// </summary>
+      public static VimException MakeDistributedTerminatingError(Exception exception)
+      {
+         return new VimException(exception.GetType().Name, ErrorCategory.NotSpecified, exception.Message, VimExceptionSeverity.Terminating,
+            innerException: exception);
+      }
+
+      /// <summary>
       /// An error the module raises itself: its text is the resource of the error id formatted with
       /// args, its type exceptionType (VimException, or a subclass with VimException's constructor).
       /// </summary>

@@ -24,11 +24,16 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       protected string _opName;
       protected readonly MessageHelper _messageHelper;
       protected readonly OutputHelper _outputHelper;
+      protected readonly ParameterBackupHelper _parameterBackupHelper;
+      protected readonly UidDispatchHelper _uidDispatchHelper = new UidDispatchHelper();
+      private readonly List<KeyValuePair<string, bool>> _obsoleteWarnings = new List<KeyValuePair<string, bool>>();
+      private readonly HashSet<string> _obsoleteWarningsWritten = new HashSet<string>();
 
       protected BaseCmdlet()
       {
          _messageHelper = new MessageHelper(this);
          _outputHelper = new OutputHelper(this);
+         _parameterBackupHelper = new ParameterBackupHelper(this);
       }
 
       protected MessageHelper MessageHelper
@@ -120,6 +125,48 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          WriteObject(obj, true);
       }
 
+      /// <summary>
+      /// Writes the object and keeps it for ReportErrorIfNotFound.
+      /// </summary>
+      public new void WriteObject(object sendToPipeline)
+      {
+         _outputHelper.Add(sendToPipeline);
+         base.WriteObject(sendToPipeline);
+      }
+
+      public new void WriteObject(object sendToPipeline, bool enumerateCollection)
+      {
+         var items = enumerateCollection ? LanguagePrimitives.GetEnumerable(sendToPipeline) : null;
+         if (items == null)
+         {
+            WriteObject(sendToPipeline);
+            return;
+         }
+         foreach (var item in items)
+         {
+            WriteObject(item);
+         }
+      }
+
+      /// <summary>
+      /// A warning about an obsolete command or parameter, written at the next step of the command
+      /// when DisplayObsoleteWarnings is set; once only, when once is set (a parameter registers its
+      /// warning each time it is bound).
+      /// </summary>
+      protected void RegisterObsoleteWarning(string message, bool once)
+      {
+         _obsoleteWarnings.Add(new KeyValuePair<string, bool>(message, once));
+      }
+
+      private void WriteObsoleteWarnings()
+      {
+         foreach (var warning in _obsoleteWarnings.Where(w => DisplayObsoleteWarnings && (!w.Value || _obsoleteWarningsWritten.Add(w.Key))))
+         {
+            WriteWarning(warning.Key);
+         }
+         _obsoleteWarnings.Clear();
+      }
+
       protected virtual void BeginProcessingErrorHandled()
       {
          TryValidateParameterList_OnBeginProcessing();
@@ -159,7 +206,9 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
+            WriteObsoleteWarnings();
             BeginProcessingErrorHandled();
+            _parameterBackupHelper.Backup();
          }
       }
 
@@ -167,7 +216,15 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
-            ProcessRecordErrorHandled();
+            try
+            {
+               WriteObsoleteWarnings();
+               ProcessRecordErrorHandled();
+            }
+            finally
+            {
+               _parameterBackupHelper.Restore();
+            }
          }
       }
 
@@ -230,7 +287,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             try
             {
                BeforeDoWork(group.Value.Connection, group.Value.MoList);
-               var started = DoWork(group.Value.Connection, group.Value.MoList);
+               var started = WithIdsOf(group.Key, () => DoWork(group.Value.Connection, group.Value.MoList));
                if (started != null)
                {
                   tasks.AddRange(started);
@@ -249,7 +306,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          List<KeyValuePair<string, (VIConnection Connection, List<VIObjectCoreInterop> MoList)>> groups)
       {
          var sink = new ThreadSafeList();
-         var workers = groups.Select(g => executor.CreateWorker(sink, g.Key, g.Value.MoList)).ToList();
+         var workers = groups.Select(g => WithIdsOf(g.Key, () => executor.CreateWorker(sink, g.Key, g.Value.MoList))).Where(w => w != null).ToList();
          var running = workers.Select(w => System.Threading.Tasks.Task.Run(() => w.DoWork())).ToArray();
 
          // Output is written while the workers run, since only this thread may write.
@@ -279,6 +336,34 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             }
          }
          return tasks;
+      }
+
+      /// <summary>
+      /// The work with the command's Id parameter narrowed to the connection's ids (see
+      /// UidDispatchHelper); none when the command was given ids and none of them is the connection's.
+      /// </summary>
+      private T WithIdsOf<T>(string connectionId, Func<T> work) where T : class
+      {
+         var property = GetType().GetProperties().FirstOrDefault(p => p.Name == "Id" && p.PropertyType == typeof(string[]) && p.CanWrite);
+         var ids = property?.GetValue(this) as string[];
+         if (ids == null)
+         {
+            return work();
+         }
+         var ofConnection = _uidDispatchHelper.IdsOf(ids, connectionId);
+         if (ofConnection.Length == 0)
+         {
+            return null;
+         }
+         property.SetValue(this, ofConnection);
+         try
+         {
+            return work();
+         }
+         finally
+         {
+            property.SetValue(this, ids);
+         }
       }
 
       private void WriteSink(ParallelConnectionExecutor executor, ThreadSafeList sink)

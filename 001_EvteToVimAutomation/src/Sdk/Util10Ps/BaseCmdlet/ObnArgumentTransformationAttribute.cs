@@ -14,7 +14,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    /// Object by name: a parameter of these types also takes names, with wildcards, and gets the
    /// objects of those names. A connection type's names are matched against the open connections;
    /// other names go to the Finders on each connected server (the inventory's types: every kind of
-   /// ViewConverter), and the base keeps the objects on the command's servers (OnConnections).
+   /// ViewConverter; alarm definitions), and the base keeps the objects on the command's servers
+   /// (OnConnections).
    /// A plain name (no wildcard) that matches nothing stops the command when Critical is set and is
    /// dropped otherwise; a pattern that matches nothing gives nothing.
    /// </summary>
@@ -32,6 +33,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          new List<Func<VIAutomation, string, IEnumerable<object>>>
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
+            (client, name) => client.AlarmService.GetAlarmDefinition(name),
          };
 
       private readonly Type[] _types;
@@ -59,7 +61,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
                result.Add(value);
             }
          }
-         return result.ToArray();
+         // One value (a name of one object) also fits a parameter that takes a single object.
+         return result.Count == 1 && LanguagePrimitives.GetEnumerable(inputData) == null ? result[0] : result.ToArray();
       }
 
       private IEnumerable<object> FindByName(string name)

@@ -21,6 +21,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          ConnectivityService = new ConnectivityServiceImpl(this);
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
+         SystemManagementService = new SystemManagementServiceImpl(this);
+         VmService = new VmServiceImpl(this);
+         AlarmService = new AlarmServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -40,6 +43,12 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public InventoryService InventoryService { get; }
 
       public StorageService StorageService { get; }
+
+      public SystemManagementService SystemManagementService { get; }
+
+      public VmService VmService { get; }
+
+      public AlarmService AlarmService { get; }
 
       public VimClient VimClient { get; internal set; }
    }

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Srm;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
@@ -15,6 +16,17 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public ClientManager ClientManager { get; } = new ClientManagerImpl();
 
       public SrmComponent SrmComponent { get; } = new SrmComponentImpl();
+
+      public object GetClientService(VIAutomation client, Type serviceType)
+      {
+         return typeof(VIAutomation).GetProperties().Where(p => p.PropertyType == serviceType).Select(p => p.GetValue(client)).FirstOrDefault();
+      }
+
+      public ModuleConfiguration[] GetViToolkitConfiguration(ConfigurationScope scope)
+      {
+         return new[] { ConfigurationScope.Session, ConfigurationScope.User, ConfigurationScope.AllUsers }
+            .Where(flag => SettingsScope.IsFlagSpecified(scope, flag)).Select(SettingsManager.Get).ToArray();
+      }
 
       public IServerCertificateValidationManager GetServerCertificateValidationManager(
          Func<BadCertificateAction, IServerCertificateValidationManager, bool> invalidCertificateActionCallback,

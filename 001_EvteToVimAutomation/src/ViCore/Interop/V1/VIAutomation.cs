@@ -25,6 +25,12 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      SystemManagementService SystemManagementService { get; }
+
+      VmService VmService { get; }
+
+      AlarmService AlarmService { get; }
+
       VimClient VimClient { get; }
    }
 
@@ -70,6 +76,16 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       ClientManager ClientManager { get; }
 
       SrmComponent SrmComponent { get; }
+
+      /// <summary>
+      /// The client's service of the type (a service interface of VIAutomation).
+      /// </summary>
+      object GetClientService(VIAutomation client, Type serviceType);
+
+      /// <summary>
+      /// The settings of each scope of the flags.
+      /// </summary>
+      ModuleConfiguration[] GetViToolkitConfiguration(ConfigurationScope scope);
 
       IServerCertificateValidationManager GetServerCertificateValidationManager(
          Func<BadCertificateAction, IServerCertificateValidationManager, bool> invalidCertificateActionCallback,

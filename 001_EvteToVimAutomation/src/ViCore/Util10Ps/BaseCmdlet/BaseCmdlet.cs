@@ -39,7 +39,8 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       /// <summary>
       /// Settles the ViParameter parameters first: a placeholder of Framework.DefaultValue becomes the
       /// value of the context (for a parameter of the current parameter set) or nothing (all
-      /// objects); a Mandatory one of the current set that is then empty ends the command.
+      /// objects); a Mandatory one of the current set that is then empty ends the command, a Critical
+      /// one that was given and is empty ends the pipeline object's work.
       /// </summary>
       protected override void ProcessRecordErrorHandled()
       {
@@ -57,6 +58,11 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
             {
                value = inSet ? ContextValue(property) : null;
                property.SetValue(this, value);
+            }
+            if (viParameter.Critical && value is IEnumerable given && given.IsEmpty() && MyInvocation.BoundParameters.ContainsKey(property.Name))
+            {
+               // Names that matched nothing leave nothing to work on.
+               return;
             }
             if (inSet && viParameter.Mandatory && (value == null || (value is IEnumerable items && items.IsEmpty())))
             {

@@ -54,6 +54,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return hosts.Where(host => state.IsEmpty() || state.Contains(host.State));
       }
 
+      public List<VMHostInterop> GetVMHost(IList<string> id, string[] name, IEnumerable<VIObjectInterop> location, bool recursive,
+         IEnumerable<StorageResourceInterop> datastore, VMHostState[] state, IEnumerable<ResourcePoolInterop> resourcePool,
+         IEnumerable<VirtualMachineInterop> vm, IEnumerable<TagInterop> tag)
+      {
+         return TaggingService.FilterStreamByTag(GetVMHostStream(id?.ToArray(), name, location, recursive, datastore, state, resourcePool, vm), tag).ToList();
+      }
+
       public IEnumerable<VMHostInterop> GetVMHostStream(string[] name, IEnumerable<VIObjectInterop> location, bool recursive,
          IEnumerable<StorageResourceInterop> datastore, VMHostState[] state, IEnumerable<ResourcePoolInterop> resourcePool,
          IEnumerable<VirtualMachineInterop> vm, IEnumerable<TagInterop> tag)

@@ -29,8 +29,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       protected VIAutomation Client { get; }
 
       /// <summary>
-      /// The call, with a fault of the server as the module's error (ManagedObjectNotFound for an
-      /// object the server does not hold).
+      /// The call, with a fault of the server as the module's error: of the class that bears the
+      /// fault's name in Types.V1.ErrorHandling (ManagedObjectNotFound for an object the server does
+      /// not hold, DuplicateName, ...), else a VimException.
       /// </summary>
       internal static T Call<T>(Func<T> call)
       {
@@ -38,14 +39,30 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          {
             return call();
          }
-         catch (Vim.VimFaultException fault) when (fault.FaultName == "ManagedObjectNotFound")
-         {
-            throw new ManagedObjectNotFound("Core_VimService_" + fault.FaultName, ErrorCategory.ObjectNotFound, fault.Message, innerException: fault);
-         }
          catch (Vim.VimFaultException fault)
          {
-            throw new VimException("Core_VimService_" + fault.FaultName, ErrorCategory.InvalidOperation, fault.Message, innerException: fault);
+            var type = typeof(ManagedObjectNotFound).Assembly.GetType(typeof(ManagedObjectNotFound).Namespace + "." + fault.FaultName);
+            throw (VimException)Activator.CreateInstance(type != null && typeof(VimException).IsAssignableFrom(type) ? type : typeof(VimException),
+               "Core_VimService_" + fault.FaultName, type == typeof(ManagedObjectNotFound) ? ErrorCategory.ObjectNotFound : ErrorCategory.InvalidOperation,
+               fault.Message, VimExceptionSeverity.Error, null, fault, null, null);
          }
+      }
+
+      internal static void Call(Action call)
+      {
+         Call(() =>
+         {
+            call();
+            return 0;
+         });
+      }
+
+      /// <summary>
+      /// The view of any object of the server, such as a host's manager.
+      /// </summary>
+      protected T GetView<T>(MoRef moRef) where T : Vim.ViewBase
+      {
+         return Call(() => (T)Client.VimClient.GetView(moRef, null));
       }
 
       protected Vim.ManagedEntity GetView(MoRef moRef)

@@ -40,6 +40,13 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
          IEnumerable<StorageResourceInterop> datastore, VMHostState[] state, IEnumerable<ResourcePoolInterop> resourcePool, IEnumerable<VirtualMachineInterop> vm);
 
       /// <summary>
+      /// Hosts by id (when ids are given) or else by the other filters of GetVMHostStream, as a list.
+      /// </summary>
+      List<VMHostInterop> GetVMHost(IList<string> id, string[] name, IEnumerable<VIObjectInterop> location, bool recursive,
+         IEnumerable<StorageResourceInterop> datastore, VMHostState[] state, IEnumerable<ResourcePoolInterop> resourcePool,
+         IEnumerable<VirtualMachineInterop> vm, IEnumerable<TagInterop> tag);
+
+      /// <summary>
       /// Hosts in one of the states that mount the datastores and run the VMs (of the pools). A
       /// distributed switch among the locations stands for its member hosts.
       /// </summary>

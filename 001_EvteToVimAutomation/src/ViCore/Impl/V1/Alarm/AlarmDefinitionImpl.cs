@@ -1,0 +1,24 @@
+using EvteTo.VimAutomation.ViCore.Interop.V1;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Alarm;
+
+namespace EvteTo.VimAutomation.ViCore.Impl.V1.Alarm
+{
+   public class AlarmDefinitionImpl : ChildObjectImpl, AlarmDefinitionInterop
+   {
+      internal AlarmDefinitionImpl(VIAutomation client, Vim.Alarm alarm) : base(client, null, "AlarmDefinition", alarm.MoRef.ToString())
+      {
+         Name = alarm.Info.Name;
+         Description = alarm.Info.Description;
+         Enabled = alarm.Info.Enabled;
+         ActionRepeatMinutes = alarm.Info.ActionFrequency / 60;
+      }
+
+      public string Name { get; }
+
+      public string Description { get; }
+
+      public bool Enabled { get; }
+
+      public int ActionRepeatMinutes { get; }
+   }
+}

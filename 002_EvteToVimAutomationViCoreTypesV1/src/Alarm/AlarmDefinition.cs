@@ -1,0 +1,17 @@
+using EvteTo.VimAutomation.Sdk.Types.V1;
+
+namespace EvteTo.VimAutomation.ViCore.Types.V1.Alarm
+{
+   /// <summary>
+   /// An alarm of a management server; ActionRepeatMinutes is how often its actions repeat (0: they
+   /// do not).
+   /// </summary>
+   public interface AlarmDefinition : VIObject
+   {
+      string Description { get; }
+
+      bool Enabled { get; }
+
+      int ActionRepeatMinutes { get; }
+   }
+}

@@ -1,0 +1,14 @@
+using EvteTo.VimAutomation.Sdk.Types.V1;
+
+namespace EvteTo.VimAutomation.ViCore.Types.V1.Host.Profile
+{
+   /// <summary>
+   /// A host profile of a management server; ReferenceHostId is the Id of its reference host, if any.
+   /// </summary>
+   public interface VMHostProfile : VIObject
+   {
+      string Description { get; }
+
+      string ReferenceHostId { get; }
+   }
+}
