@@ -33,6 +33,14 @@ namespace EvteTo.VimAutomation.Sdk.Util10
       }
 
       /// <summary>
+      /// The list, or an empty one for null.
+      /// </summary>
+      public static List<T> NullToDefault<T>(this List<T> list)
+      {
+         return list ?? new List<T>();
+      }
+
+      /// <summary>
       /// Puts each item into the first list whose item type it is of; an item of none is left out.
       /// </summary>
       public static void DispatchItemsByType(IEnumerable items, params IList[] lists)

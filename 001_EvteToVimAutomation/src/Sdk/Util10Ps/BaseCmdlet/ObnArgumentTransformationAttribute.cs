@@ -34,6 +34,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
             (client, name) => client.AlarmService.GetAlarmDefinition(name),
+            EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
          };
 
       private readonly Type[] _types;
@@ -61,8 +62,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
                result.Add(value);
             }
          }
-         // One value (a name of one object) also fits a parameter that takes a single object.
-         return result.Count == 1 && LanguagePrimitives.GetEnumerable(inputData) == null ? result[0] : result.ToArray();
+         // One object also binds to a parameter that takes one.
+         return result.Count == 1 ? result[0] : result.ToArray();
       }
 
       private IEnumerable<object> FindByName(string name)
