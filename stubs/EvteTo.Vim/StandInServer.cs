@@ -79,6 +79,7 @@ namespace EvteTo.Vim
          });
          AddRecoveryServers(server);
          AddAlarmsAndProfiles(server);
+         AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));
@@ -197,7 +198,7 @@ namespace EvteTo.Vim
       }
 
       internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager,
-         AlarmManager = alarmManager, HostProfileManager = hostProfileManager };
+         SessionManager = sessionManager, AlarmManager = alarmManager, HostProfileManager = hostProfileManager };
 
       internal UserSession Login(string userName, string password)
       {
@@ -229,6 +230,10 @@ namespace EvteTo.Vim
          {
             var view = (ViewBase)DynamicData.Copy(Lookup(moRef));
             view.Client = client;
+            if (view is SessionManager manager)
+            {
+               manager.CurrentSession = (UserSession)DynamicData.Copy(sessions.Find(client.SessionSecret));
+            }
             return view;
          }
       }

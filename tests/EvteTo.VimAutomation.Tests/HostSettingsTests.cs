@@ -140,9 +140,10 @@ namespace EvteTo.VimAutomation.Tests
       public void ImportVMHostProfileReadsTheFileOfTheCurrentLocation()
       {
          var result = Run(Connected(), "Set-Location $env:XDG_CONFIG_HOME; '<hostProfile/>' | Set-Content web.vpf; " +
-            "Import-VMHostProfile web.vpf -Name Web -ReferenceHost solo.lab -Description 'Web hosts' | ForEach-Object { $_.Name, $_.Description, $_.ReferenceHostId }");
+            "Import-VMHostProfile web.vpf -Name Web -ReferenceHost solo.lab -Description 'Web hosts' | ForEach-Object { $_.Name, $_.Description, $_.ReferenceHostId }; " +
+            "(Get-View -VIObject Web).ProfileConfigString");
 
-         Assert.Equal(new[] { "Web", "Web hosts", "HostSystem-host-1" }, Lines(result));
+         Assert.Equal(new[] { "Web", "Web hosts", "HostSystem-host-1", "<hostProfile/>" }, Lines(result).Select(line => line.Trim()));
       }
 
       [Theory]

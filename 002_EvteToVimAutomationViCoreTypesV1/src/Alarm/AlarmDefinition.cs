@@ -3,8 +3,8 @@ using EvteTo.VimAutomation.Sdk.Types.V1;
 namespace EvteTo.VimAutomation.ViCore.Types.V1.Alarm
 {
    /// <summary>
-   /// An alarm of a management server; ActionRepeatMinutes is how often its actions repeat (0: they
-   /// do not).
+   /// An alarm definition: when an alarm goes off and what it does then; ActionRepeatMinutes is how
+   /// often its actions repeat (0: they do not).
    /// </summary>
    public interface AlarmDefinition : VIObject
    {

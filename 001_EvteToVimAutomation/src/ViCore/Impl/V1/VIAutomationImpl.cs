@@ -24,6 +24,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          SystemManagementService = new SystemManagementServiceImpl(this);
          VmService = new VmServiceImpl(this);
          AlarmService = new AlarmServiceImpl(this);
+         MoService = new MoServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -49,6 +50,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public VmService VmService { get; }
 
       public AlarmService AlarmService { get; }
+
+      public MoService MoService { get; }
 
       public VimClient VimClient { get; internal set; }
    }
@@ -91,7 +94,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          UserSession session;
          try
          {
-            session = vim.Login(user, password);
+            // Without a password the user may be the key of a session to take over.
+            session = (password == null ? vim.UseSession(user) : null) ?? vim.Login(user, password);
          }
          catch (VimFaultException e)
          {
@@ -101,9 +105,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
          _client.VimClient = vim;
          _client.User = session.UserName;
-         _client.ConnectionId = DistinguishedName.AppendRdn(null, "VIServer",
-            session.UserName + "@" + _client.ServerName + ":" + _client.Port);
+         _client.ConnectionId = ConnectionIdOf(_client.ServerName, _client.Port, session.UserName);
          return true;
+      }
+
+      internal static string ConnectionIdOf(string server, int port, string user)
+      {
+         return DistinguishedName.AppendRdn(null, "VIServer", user + "@" + server + ":" + port);
       }
 
       /// <summary>

@@ -31,6 +31,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       AlarmService AlarmService { get; }
 
+      MoService MoService { get; }
+
       VimClient VimClient { get; }
    }
 
@@ -60,6 +62,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
          IServerCertificateValidationManager certificateValidator);
 
       VIAutomation GetClientByConnectionId(string connectionId);
+
+      /// <summary>
+      /// The connection id of the user's connection to the server at host and port, open or not.
+      /// </summary>
+      string GetClientConnectionId(string host, int port, string user);
 
       VIServerInterop[] GetConnectedServers();
 

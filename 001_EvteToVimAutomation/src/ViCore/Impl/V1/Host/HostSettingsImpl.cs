@@ -88,7 +88,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host
       public int CpuCoreCountTotal { get; }
    }
 
-   public class VMHostProfileImpl : ChildObjectImpl, VMHostProfile
+   public class VMHostProfileImpl : ChildObjectImpl, VMHostProfile, VIObjectInterop
    {
       internal VMHostProfileImpl(VIAutomation client, Vim.HostProfile profile) : base(client, null, "VMHostProfile", profile.MoRef.ToString())
       {

@@ -117,6 +117,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          }
       }
 
+      public List<VMHostProfile> GetVMHostProfile(string name)
+      {
+         var profiles = GetView<Vim.HostProfileManager>(Client.VimClient.ServiceContent.HostProfileManager).Profile
+            .Select(profile => new VMHostProfileImpl(Client, GetView<Vim.HostProfile>(profile)));
+         return Named(profiles, new[] { name }).Cast<VMHostProfile>().ToList();
+      }
+
       public VMHostProfile ImportVMHostProfile(string filePath, string name, string description, VMHostInterop referenceHost)
       {
          var spec = new Vim.HostProfileSerializedHostProfileSpec

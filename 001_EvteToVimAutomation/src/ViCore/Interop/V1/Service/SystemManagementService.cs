@@ -45,6 +45,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
          bool skipRevocationCheck);
 
       /// <summary>
+      /// The host profiles whose names match the name (wildcards).
+      /// </summary>
+      List<VMHostProfile> GetVMHostProfile(string name);
+
+      /// <summary>
       /// Creates a host profile from the profile document of the file.
       /// </summary>
       VMHostProfile ImportVMHostProfile(string filePath, string name, string description, VMHostInterop referenceHost);
