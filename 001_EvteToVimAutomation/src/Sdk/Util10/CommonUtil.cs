@@ -24,6 +24,19 @@ namespace EvteTo.VimAutomation.Sdk.Util10
          return collection == null || !collection.GetEnumerator().MoveNext();
       }
 
+      public static bool HasValue(this IEnumerable collection)
+      {
+         return !collection.IsEmpty();
+      }
+
+      /// <summary>
+      /// Puts the value at the end of the array, which null stands for empty.
+      /// </summary>
+      public static void AppendValue<T>(ref T[] array, T value)
+      {
+         array = (array ?? new T[0]).Append(value).ToArray();
+      }
+
       /// <summary>
       /// The value, or a new empty one for null.
       /// </summary>

@@ -23,18 +23,50 @@ namespace EvteTo.VimAutomation.Sdk.Types.V1
          return end < 0 ? dn : dn.Substring(0, end + 1);
       }
 
-      /// <summary>
-      /// The value of the name's part of the type, or of its last part when type is null (null when
-      /// it has none); a plain id (no distinguished name) is its own value.
-      /// </summary>
-      public static string GetRdnValue(string dn, string type = null)
+      public static bool IsDistinguishedName(string text)
       {
-         if (string.IsNullOrEmpty(dn) || dn[0] != '/')
-         {
-            return dn;
-         }
-         var parts = dn.Trim('/').Split('/').Select(part => part.Split(new[] { '=' }, 2)).Where(part => part.Length == 2);
-         return (type == null ? parts.LastOrDefault() : parts.LastOrDefault(part => part[0] == type))?[1];
+         return text != null && text.Length > 2 && text[0] == '/' && text[text.Length - 1] == '/' && text.Contains('=');
+      }
+
+      /// <summary>
+      /// The name less its last part: the object's parent ("/VIServer=.../VirtualMachine=VirtualMachine-1/").
+      /// </summary>
+      public static string GetParentDn(string dn)
+      {
+         return dn.Substring(0, dn.LastIndexOf('/', dn.Length - 2) + 1);
+      }
+
+      /// <summary>
+      /// The type of the name's last part.
+      /// </summary>
+      public static string GetRdnKey(string dn)
+      {
+         string rdn = LastRdn(dn);
+         return rdn.Substring(0, rdn.IndexOf('='));
+      }
+
+      /// <summary>
+      /// The value of the name's last part.
+      /// </summary>
+      public static string GetRdnValue(string dn)
+      {
+         string rdn = LastRdn(dn);
+         return rdn.Substring(rdn.IndexOf('=') + 1);
+      }
+
+      /// <summary>
+      /// The value of the name's part of the type (null when it has none); a plain id, no
+      /// distinguished name, is its own value.
+      /// </summary>
+      public static string GetRdnValue(string dn, string type)
+      {
+         return !IsDistinguishedName(dn) ? dn
+            : dn.Trim('/').Split('/').Select(part => part.Split(new[] { '=' }, 2)).LastOrDefault(part => part[0] == type)?.ElementAtOrDefault(1);
+      }
+
+      private static string LastRdn(string dn)
+      {
+         return dn.Substring(GetParentDn(dn).Length).TrimEnd('/');
       }
    }
 }

@@ -26,8 +26,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       protected readonly OutputHelper _outputHelper;
       protected readonly ParameterBackupHelper _parameterBackupHelper;
       protected readonly UidDispatchHelper _uidDispatchHelper = new UidDispatchHelper();
-      private readonly List<KeyValuePair<string, bool>> _obsoleteWarnings = new List<KeyValuePair<string, bool>>();
-      private readonly HashSet<string> _obsoleteWarningsWritten = new HashSet<string>();
+      private readonly List<string> _obsoleteWarnings = new List<string>();
+      private readonly HashSet<string> _obsoleteWarningsShown = new HashSet<string>();
 
       protected BaseCmdlet()
       {
@@ -120,6 +120,32 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
       }
 
+      /// <summary>
+      /// Queues a warning about an obsolete command or parameter; the queue is written before the
+      /// work of each record (a message registered with once only the first time), unless
+      /// DisplayObsoleteWarnings is off.
+      /// </summary>
+      protected void RegisterObsoleteWarning(string message, bool once)
+      {
+         if (!once || !_obsoleteWarningsShown.Contains(message))
+         {
+            _obsoleteWarnings.Add(message);
+         }
+      }
+
+      private void WriteObsoleteWarnings()
+      {
+         foreach (var message in _obsoleteWarnings.Distinct())
+         {
+            _obsoleteWarningsShown.Add(message);
+            if (DisplayObsoleteWarnings)
+            {
+               WriteWarning(message);
+            }
+         }
+         _obsoleteWarnings.Clear();
+      }
+
       protected virtual void DoWrite(object obj, string connectionId)
       {
          WriteObject(obj, true);
@@ -146,25 +172,6 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             WriteObject(item);
          }
-      }
-
-      /// <summary>
-      /// A warning about an obsolete command or parameter, written at the next step of the command
-      /// when DisplayObsoleteWarnings is set; once only, when once is set (a parameter registers its
-      /// warning each time it is bound).
-      /// </summary>
-      protected void RegisterObsoleteWarning(string message, bool once)
-      {
-         _obsoleteWarnings.Add(new KeyValuePair<string, bool>(message, once));
-      }
-
-      private void WriteObsoleteWarnings()
-      {
-         foreach (var warning in _obsoleteWarnings.Where(w => DisplayObsoleteWarnings && (!w.Value || _obsoleteWarningsWritten.Add(w.Key))))
-         {
-            WriteWarning(warning.Key);
-         }
-         _obsoleteWarnings.Clear();
       }
 
       protected virtual void BeginProcessingErrorHandled()
@@ -206,8 +213,9 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
-            WriteObsoleteWarnings();
             BeginProcessingErrorHandled();
+            WriteObsoleteWarnings();
+            _uidDispatchHelper.Simplify(this);
             _parameterBackupHelper.Backup();
          }
       }
@@ -219,6 +227,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             try
             {
                WriteObsoleteWarnings();
+               _uidDispatchHelper.Simplify(this);
                ProcessRecordErrorHandled();
             }
             finally
@@ -287,7 +296,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             try
             {
                BeforeDoWork(group.Value.Connection, group.Value.MoList);
-               var started = WithIdsOf(group.Key, () => DoWork(group.Value.Connection, group.Value.MoList));
+               var started = DoWork(group.Value.Connection, group.Value.MoList);
                if (started != null)
                {
                   tasks.AddRange(started);
@@ -306,7 +315,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          List<KeyValuePair<string, (VIConnection Connection, List<VIObjectCoreInterop> MoList)>> groups)
       {
          var sink = new ThreadSafeList();
-         var workers = groups.Select(g => WithIdsOf(g.Key, () => executor.CreateWorker(sink, g.Key, g.Value.MoList))).Where(w => w != null).ToList();
+         var workers = groups.Select(g => executor.CreateWorker(sink, g.Key, g.Value.MoList)).ToList();
          var running = workers.Select(w => System.Threading.Tasks.Task.Run(() => w.DoWork())).ToArray();
 
          // Output is written while the workers run, since only this thread may write.
@@ -336,34 +345,6 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             }
          }
          return tasks;
-      }
-
-      /// <summary>
-      /// The work with the command's Id parameter narrowed to the connection's ids (see
-      /// UidDispatchHelper); none when the command was given ids and none of them is the connection's.
-      /// </summary>
-      private T WithIdsOf<T>(string connectionId, Func<T> work) where T : class
-      {
-         var property = GetType().GetProperties().FirstOrDefault(p => p.Name == "Id" && p.PropertyType == typeof(string[]) && p.CanWrite);
-         var ids = property?.GetValue(this) as string[];
-         if (ids == null)
-         {
-            return work();
-         }
-         var ofConnection = _uidDispatchHelper.IdsOf(ids, connectionId);
-         if (ofConnection.Length == 0)
-         {
-            return null;
-         }
-         property.SetValue(this, ofConnection);
-         try
-         {
-            return work();
-         }
-         finally
-         {
-            property.SetValue(this, ids);
-         }
       }
 
       private void WriteSink(ParallelConnectionExecutor executor, ThreadSafeList sink)

@@ -7,16 +7,16 @@ using System.Reflection;
 namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 {
    /// <summary>
-   /// The values of a command's parameters as the command line gave them: after each pipeline object
-   /// the parameters that the work changed (such as a placeholder the base settled) get them back, so
-   /// that the next object starts from the command line. A parameter whose setter does more than keep
-   /// the value (marks it given, warns) stays on the skip list.
+   /// Keeps the values the command line gave the parameters and puts back, after each pipeline
+   /// record, those the work changed, so that the next record starts from them (PowerShell itself
+   /// resets the parameters it binds from the pipeline). Parameters on the skip list are left alone:
+   /// their setters record that they were given, which putting a value back would fake.
    /// </summary>
    public class ParameterBackupHelper
    {
       private readonly Cmdlet _cmdlet;
       private readonly HashSet<string> _skipList = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
-      private List<KeyValuePair<PropertyInfo, object>> _backup = new List<KeyValuePair<PropertyInfo, object>>();
+      private Dictionary<PropertyInfo, object> _values = new Dictionary<PropertyInfo, object>();
 
       public ParameterBackupHelper(Cmdlet cmdlet)
       {
@@ -30,17 +30,17 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       internal void Backup()
       {
-         _backup = _cmdlet.GetType().GetProperties()
-            .Where(p => p.IsDefined(typeof(ParameterAttribute)) && p.CanRead && p.CanWrite && !_skipList.Contains(p.Name))
-            .Select(p => new KeyValuePair<PropertyInfo, object>(p, p.GetValue(_cmdlet)))
-            .ToList();
+         _values = _cmdlet.GetType().GetProperties()
+            .Where(p => p.CanWrite && !_skipList.Contains(p.Name) && p.GetCustomAttributes<ParameterAttribute>().Any()
+               && !p.GetCustomAttributes<ParameterAttribute>().Any(a => a.ValueFromPipeline || a.ValueFromPipelineByPropertyName))
+            .ToDictionary(p => p, p => p.GetValue(_cmdlet));
       }
 
       internal void Restore()
       {
-         foreach (var backup in _backup.Where(b => !Equals(b.Key.GetValue(_cmdlet), b.Value)))
+         foreach (var saved in _values.Where(saved => !Equals(saved.Key.GetValue(_cmdlet), saved.Value)))
          {
-            backup.Key.SetValue(_cmdlet, backup.Value);
+            saved.Key.SetValue(_cmdlet, saved.Value);
          }
       }
    }

@@ -1,27 +1,26 @@
 using System.Linq;
+using System.Management.Automation;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 
 namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 {
    /// <summary>
-   /// The values of a command's Id parameter for the work on one connection: a Uid goes only to the
-   /// connection it starts with, as the plain id it ends with when SimplifyIds is set; a plain id goes
-   /// to every connection.
+   /// How the command's Id parameter reaches its work: with SimplifyIds (the default) the Uids among
+   /// its values become the Ids they end with, which the services look up; a command that reads the
+   /// Uids themselves turns it off.
    /// </summary>
    public class UidDispatchHelper
    {
       public bool SimplifyIds { get; set; } = true;
 
-      internal string[] IdsOf(string[] ids, string connectionId)
+      internal void Simplify(Cmdlet cmdlet)
       {
-         return ids.Where(id => !IsUid(id) || DistinguishedName.GetConnectionDn(id) == connectionId)
-            .Select(id => SimplifyIds && IsUid(id) ? DistinguishedName.GetRdnValue(id) : id)
-            .ToArray();
-      }
-
-      private static bool IsUid(string id)
-      {
-         return id != null && id.StartsWith("/");
+         var id = cmdlet.GetType().GetProperty("Id");
+         if (SimplifyIds && id?.PropertyType == typeof(string[]) && id.CanWrite && id.IsDefined(typeof(ParameterAttribute), true)
+             && id.GetValue(cmdlet) is string[] values && values.Any(DistinguishedName.IsDistinguishedName))
+         {
+            id.SetValue(cmdlet, values.Select(v => DistinguishedName.IsDistinguishedName(v) ? DistinguishedName.GetRdnValue(v) : v).ToArray());
+         }
       }
    }
 }

@@ -14,5 +14,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       public bool Mandatory { get; set; }
 
       public bool Critical { get; set; }
+
+      /// <summary>
+      /// The parameter set the attribute holds for; null for the sets of the parameter.
+      /// </summary>
+      public string ParameterSetName { get; set; }
    }
 }

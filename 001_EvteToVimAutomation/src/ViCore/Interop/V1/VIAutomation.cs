@@ -32,6 +32,7 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       AlarmService AlarmService { get; }
 
       MoService MoService { get; }
+      VirtualDeviceService VirtualDeviceService { get; }
 
       VimClient VimClient { get; }
    }
@@ -48,6 +49,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       /// certificate was refused, which the validator has already reported.
       /// </summary>
       bool Connect(string user, string password, IServerCertificateValidationManager certificateValidator);
+
+      /// <summary>
+      /// Ends the command with the not-connected error when the client has no session.
+      /// </summary>
+      void TryVerifyIsConnected();
    }
 
    /// <summary>

@@ -39,12 +39,19 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          {
             return call();
          }
+         catch (Vim.VimFaultException fault) when (fault.FaultName == "ManagedObjectNotFound")
+         {
+            throw new ManagedObjectNotFound("Core_VimService_" + fault.FaultName, ErrorCategory.ObjectNotFound, fault.Message, innerException: fault);
+         }
+         catch (Vim.VimFaultException fault) when (fault.FaultName == "NotAuthenticated")
+         {
+            throw new NotAuthenticated("Core_VimService_" + fault.FaultName, ErrorCategory.AuthenticationError, fault.Message, innerException: fault);
+         }
          catch (Vim.VimFaultException fault)
          {
             var type = typeof(ManagedObjectNotFound).Assembly.GetType(typeof(ManagedObjectNotFound).Namespace + "." + fault.FaultName);
             throw (VimException)Activator.CreateInstance(type != null && typeof(VimException).IsAssignableFrom(type) ? type : typeof(VimException),
-               "Core_VimService_" + fault.FaultName, type == typeof(ManagedObjectNotFound) ? ErrorCategory.ObjectNotFound : ErrorCategory.InvalidOperation,
-               fault.Message, VimExceptionSeverity.Error, null, fault, null, null);
+               "Core_VimService_" + fault.FaultName, ErrorCategory.InvalidOperation, fault.Message, VimExceptionSeverity.Error, null, fault, null, null);
          }
       }
 
