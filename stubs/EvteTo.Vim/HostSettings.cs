@@ -1,7 +1,8 @@
 // Stands in for the platform's web-services client library and the management server behind it: a host's
 // configuration managers (its services, date and time with the NTP servers, advanced options with the syslog
-// endpoints, the automatic start and stop of its VMs) and its hardware (system record, PCI devices, the certificate it
-// presents to direct connections), read from the elements inside a <host> of the inventory.
+// endpoints, the automatic start and stop of its VMs; a change needs the host connected, see HostManager) and its
+// hardware (system record, PCI devices, the certificate it presents to direct connections), read from the elements
+// inside a <host> of the inventory.
 using System;
 using System.Linq;
 using System.Xml.Linq;
@@ -10,15 +11,6 @@ namespace EvteTo.Vim
 {
    public partial class HostSystem
    {
-      private HostConfigManager configManager;
-
-      // The host's managers; unset while the host is not connected, as the server cannot reach them then.
-      public HostConfigManager ConfigManager
-      {
-         get => Runtime?.ConnectionState == HostSystemConnectionState.connected ? configManager : null;
-         set => configManager = value;
-      }
-
       public HostHardwareInfo Hardware { get; set; }
 
       public HostCertificateInfo Certificate { get; set; }
@@ -32,7 +24,7 @@ namespace EvteTo.Vim
       public ManagedObjectReference AutoStartManager { get; set; }
    }
 
-   public partial class HostServiceSystem : ViewBase
+   public partial class HostServiceSystem : HostManager
    {
       public HostServiceSystem(VimClient client, ManagedObjectReference moRef) : base(client, moRef)
       {
@@ -40,10 +32,10 @@ namespace EvteTo.Vim
 
       public HostServiceInfo ServiceInfo { get; set; }
 
-      public void StartService(string id) => Invoke<HostServiceSystem>(system => system.Service(id).Running = true);
+      public void StartService(string id) => Change<HostServiceSystem>(system => system.Service(id).Running = true);
 
       // A service the host requires keeps running.
-      public void StopService(string id) => Invoke<HostServiceSystem>(system =>
+      public void StopService(string id) => Change<HostServiceSystem>(system =>
       {
          var service = system.Service(id);
          if (service.Required)
@@ -70,7 +62,7 @@ namespace EvteTo.Vim
       public bool Running { get; set; }
    }
 
-   public partial class HostDateTimeSystem : ViewBase
+   public partial class HostDateTimeSystem : HostManager
    {
       public HostDateTimeSystem(VimClient client, ManagedObjectReference moRef) : base(client, moRef)
       {
@@ -90,7 +82,7 @@ namespace EvteTo.Vim
    }
 
    // The host's advanced options, such as Syslog.global.logHost.
-   public partial class OptionManager : ViewBase
+   public partial class OptionManager : HostManager
    {
       public OptionManager(VimClient client, ManagedObjectReference moRef) : base(client, moRef)
       {
@@ -99,7 +91,7 @@ namespace EvteTo.Vim
       public OptionValue[] Setting { get; set; }
 
       // Each option must be one the host has.
-      public void UpdateOptions(OptionValue[] changedValue) => Invoke<OptionManager>(manager =>
+      public void UpdateOptions(OptionValue[] changedValue) => Change<OptionManager>(manager =>
       {
          foreach (var change in changedValue)
          {
@@ -115,7 +107,7 @@ namespace EvteTo.Vim
       public object Value { get; set; }
    }
 
-   public partial class HostAutoStartManager : ViewBase
+   public partial class HostAutoStartManager : HostManager
    {
       public HostAutoStartManager(VimClient client, ManagedObjectReference moRef) : base(client, moRef)
       {
@@ -125,32 +117,27 @@ namespace EvteTo.Vim
 
       // The power info of each VM of the spec replaces the VM's own; a VM given a start order takes that place in the
       // sequence and the orders of the others follow it, numbered from 1.
-      public void ReconfigureAutostart(HostAutoStartManagerConfig spec)
+      public void ReconfigureAutostart(HostAutoStartManagerConfig spec) => Change<HostAutoStartManager>(manager =>
       {
-         var server = Client.LoggedIn();
-         Invoke<HostAutoStartManager>(manager =>
+         foreach (var info in spec.PowerInfo ?? new AutoStartPowerInfo[0])
          {
-            var host = server.HostOfAutoStartManager(manager.MoRef);
-            foreach (var info in spec.PowerInfo ?? new AutoStartPowerInfo[0])
+            if (!manager.host.MoRef.Equals(manager.server.HostOfVm(info.Key)))
             {
-               if (!host.Equals(server.HostOfVm(info.Key)))
-               {
-                  throw new VimFaultException("InvalidArgument", $"The virtual machine '{info.Key}' does not run on this host.");
-               }
-               var others = manager.Config.PowerInfo.Where(p => !p.Key.Equals(info.Key)).ToList();
-               var ordered = others.Where(p => p.StartOrder > 0).OrderBy(p => p.StartOrder).ToList();
-               if (info.StartOrder > 0)
-               {
-                  ordered.Insert(Math.Min(info.StartOrder - 1, ordered.Count), info);
-               }
-               for (int i = 0; i < ordered.Count; i++)
-               {
-                  ordered[i].StartOrder = i + 1;
-               }
-               manager.Config.PowerInfo = others.Append(info).ToArray();
+               throw new VimFaultException("InvalidArgument", $"The virtual machine '{info.Key}' does not run on this host.");
             }
-         });
-      }
+            var others = manager.Config.PowerInfo.Where(p => !p.Key.Equals(info.Key)).ToList();
+            var ordered = others.Where(p => p.StartOrder > 0).OrderBy(p => p.StartOrder).ToList();
+            if (info.StartOrder > 0)
+            {
+               ordered.Insert(Math.Min(info.StartOrder - 1, ordered.Count), info);
+            }
+            for (int i = 0; i < ordered.Count; i++)
+            {
+               ordered[i].StartOrder = i + 1;
+            }
+            manager.Config.PowerInfo = others.Append(info).ToArray();
+         }
+      });
    }
 
    public partial class HostAutoStartManagerConfig : DynamicData
@@ -221,48 +208,46 @@ namespace EvteTo.Vim
       {
          string id = host.MoRef.Value;
          var start = h.Element("autoStart");
-         host.ConfigManager = new HostConfigManager
+         var managers = host.ConfigManager;
+         managers.ServiceSystem = AddManager(host, new HostServiceSystem(null, Ref("HostServiceSystem", "serviceSystem-" + id))
          {
-            ServiceSystem = AddManager(new HostServiceSystem(null, Ref("HostServiceSystem", "serviceSystem-" + id))
+            ServiceInfo = new HostServiceInfo
             {
-               ServiceInfo = new HostServiceInfo
+               Service = h.Elements("service").Select(s => new HostService
                {
-                  Service = h.Elements("service").Select(s => new HostService
-                  {
-                     Key = Text(s, "key"), Label = Text(s, "label"), Required = Text(s, "required") == "true", Running = Text(s, "running") == "true",
-                  }).ToArray(),
-               },
-            }),
-            DateTimeSystem = AddManager(new HostDateTimeSystem(null, Ref("HostDateTimeSystem", "dateTimeSystem-" + id))
+                  Key = Text(s, "key"), Label = Text(s, "label"), Required = Text(s, "required") == "true", Running = Text(s, "running") == "true",
+               }).ToArray(),
+            },
+         });
+         managers.DateTimeSystem = AddManager(host, new HostDateTimeSystem(null, Ref("HostDateTimeSystem", "dateTimeSystem-" + id))
+         {
+            DateTimeInfo = new HostDateTimeInfo { NtpConfig = new HostNtpConfig { Server = h.Elements("ntpServer").Select(s => Text(s, "name")).ToArray() } },
+         });
+         managers.AdvancedOption = AddManager(host, new OptionManager(null, Ref("OptionManager", "options-" + id))
+         {
+            Setting = new[] { new OptionValue { Key = "Syslog.global.logHost", Value = Text(h.Element("syslog"), "logHost") ?? "" } },
+         });
+         managers.AutoStartManager = AddManager(host, new HostAutoStartManager(null, Ref("HostAutoStartManager", "autoStart-" + id))
+         {
+            Config = new HostAutoStartManagerConfig
             {
-               DateTimeInfo = new HostDateTimeInfo { NtpConfig = new HostNtpConfig { Server = h.Elements("ntpServer").Select(s => Text(s, "name")).ToArray() } },
-            }),
-            AdvancedOption = AddManager(new OptionManager(null, Ref("OptionManager", "options-" + id))
-            {
-               Setting = new[] { new OptionValue { Key = "Syslog.global.logHost", Value = Text(h.Element("syslog"), "logHost") ?? "" } },
-            }),
-            AutoStartManager = AddManager(new HostAutoStartManager(null, Ref("HostAutoStartManager", "autoStart-" + id))
-            {
-               Config = new HostAutoStartManagerConfig
+               Defaults = new AutoStartDefaults
                {
-                  Defaults = new AutoStartDefaults
-                  {
-                     StartDelay = (int)Number(start, "startDelay"), StopDelay = (int)Number(start, "stopDelay"),
-                     StopAction = Text(start, "stopAction") ?? "powerOff", WaitForHeartbeat = Text(start, "waitForHeartbeat") == "true",
-                  },
-                  PowerInfo = (start?.Elements("startPolicy") ?? Enumerable.Empty<XElement>()).Select(p => new AutoStartPowerInfo
-                  {
-                     Key = Ref("VirtualMachine", Text(p, "vm")),
-                     StartOrder = (int)(Text(p, "startOrder") == null ? -1 : Number(p, "startOrder")),
-                     StartDelay = (int)(Text(p, "startDelay") == null ? -1 : Number(p, "startDelay")),
-                     StopDelay = (int)(Text(p, "stopDelay") == null ? -1 : Number(p, "stopDelay")),
-                     StartAction = Text(p, "startAction") ?? "none",
-                     StopAction = Text(p, "stopAction") ?? "systemDefault",
-                     WaitForHeartbeat = Text(p, "waitForHeartbeat") ?? "systemDefault",
-                  }).ToArray(),
+                  StartDelay = (int)Number(start, "startDelay"), StopDelay = (int)Number(start, "stopDelay"),
+                  StopAction = Text(start, "stopAction") ?? "powerOff", WaitForHeartbeat = Text(start, "waitForHeartbeat") == "true",
                },
-            }),
-         };
+               PowerInfo = (start?.Elements("startPolicy") ?? Enumerable.Empty<XElement>()).Select(p => new AutoStartPowerInfo
+               {
+                  Key = Ref("VirtualMachine", Text(p, "vm")),
+                  StartOrder = (int)(Text(p, "startOrder") == null ? -1 : Number(p, "startOrder")),
+                  StartDelay = (int)(Text(p, "startDelay") == null ? -1 : Number(p, "startDelay")),
+                  StopDelay = (int)(Text(p, "stopDelay") == null ? -1 : Number(p, "stopDelay")),
+                  StartAction = Text(p, "startAction") ?? "none",
+                  StopAction = Text(p, "stopAction") ?? "systemDefault",
+                  WaitForHeartbeat = Text(p, "waitForHeartbeat") ?? "systemDefault",
+               }).ToArray(),
+            },
+         });
          host.Hardware = new HostHardwareInfo
          {
             SystemInfo = new HostSystemInfo { SerialNumber = Text(h.Element("system"), "serialNumber") },
@@ -282,13 +267,12 @@ namespace EvteTo.Vim
 
       internal ManagedObjectReference HostOfVm(ManagedObjectReference vm) => ((VirtualMachine)Lookup(vm)).Runtime.Host;
 
-      internal ManagedObjectReference HostOfAutoStartManager(ManagedObjectReference manager) =>
-         objects.Values.OfType<HostSystem>().First(h => manager.Equals(h.ConfigManager?.AutoStartManager)).MoRef;
-
-      private ManagedObjectReference AddManager(ViewBase view)
+      private ManagedObjectReference AddManager(HostSystem host, HostManager manager)
       {
-         objects[view.MoRef] = view;
-         return view.MoRef;
+         manager.host = host;
+         manager.server = this;
+         Add(manager);
+         return manager.MoRef;
       }
    }
 }

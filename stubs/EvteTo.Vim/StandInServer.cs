@@ -79,6 +79,7 @@ namespace EvteTo.Vim
          });
          AddRecoveryServers(server);
          AddAlarmsAndProfiles(server);
+         ReadNfsExports(server);
          AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {

@@ -14,8 +14,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    /// Object by name: a parameter of these types also takes names, with wildcards, and gets the
    /// objects of those names. A connection type's names are matched against the open connections;
    /// other names go to the Finders on each connected server (the inventory's types: every kind of
-   /// ViewConverter; alarm definitions and host profiles), and the base keeps the objects on the command's servers
-   /// (OnConnections).
+   /// ViewConverter; alarm definitions and host profiles), and the base keeps the objects on the
+   /// command's servers (OnConnections).
    /// A plain name (no wildcard) that matches nothing stops the command when Critical is set and is
    /// dropped otherwise; a pattern that matches nothing gives nothing.
    /// </summary>
@@ -34,6 +34,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
             (client, name) => client.AlarmService.GetAlarmDefinition(name).Concat<object>(client.SystemManagementService.GetVMHostProfile(name)),
+            (client, name) => client.VirtualNetworkService.GetHostNetworkObjects(name),
             EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
          };
 
@@ -45,6 +46,12 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       }
 
       public bool Critical { get; set; }
+
+      /// <summary>
+      /// The parameter whose object the names are looked up in: a name that matches nothing on the servers is left
+      /// as it is, for the command to look up there.
+      /// </summary>
+      public string ContextPrincipalName { get; set; }
 
       public override object Transform(EngineIntrinsics engineIntrinsics, object inputData)
       {
@@ -70,6 +77,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          var pattern = WildcardPattern.Get(name, WildcardOptions.IgnoreCase);
          var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(FoundObjects(name)).ToList();
+         if (found.Count == 0 && ContextPrincipalName != null)
+         {
+            return new object[] { name };
+         }
          if (found.Count == 0 && Critical && !WildcardPattern.ContainsWildcardCharacters(name))
          {
             throw new ArgumentTransformationMetadataException(string.Format(

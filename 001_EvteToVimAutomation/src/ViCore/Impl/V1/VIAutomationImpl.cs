@@ -24,6 +24,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          SystemManagementService = new SystemManagementServiceImpl(this);
          VmService = new VmServiceImpl(this);
          AlarmService = new AlarmServiceImpl(this);
+         VirtualNetworkService = new VirtualNetworkServiceImpl(this);
          MoService = new MoServiceImpl(this);
          VirtualDeviceService = new VirtualDeviceServiceImpl(this);
       }
@@ -51,6 +52,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public VmService VmService { get; }
 
       public AlarmService AlarmService { get; }
+
+      public VirtualNetworkService VirtualNetworkService { get; }
 
       public MoService MoService { get; }
       public VirtualDeviceService VirtualDeviceService { get; }

@@ -144,12 +144,16 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       }
 
       /// <summary>
-      /// The host's view when the server reaches the host (its managers are set only then).
+      /// The host's view when the server reaches the host: it is connected (maintenance mode too).
       /// </summary>
+      internal static Vim.HostSystem Reached(Vim.HostSystem view)
+      {
+         return view.Runtime.ConnectionState == Vim.HostSystemConnectionState.connected ? view : throw HostNotConnected(view.Name);
+      }
+
       private Vim.HostSystem Reached(VMHostInterop host)
       {
-         var view = (Vim.HostSystem)GetView(host);
-         return view.ConfigManager == null ? throw HostNotConnected(host.Name) : view;
+         return Reached((Vim.HostSystem)GetView(host));
       }
 
       private T Manager<T>(VMHostInterop host, Func<Vim.HostConfigManager, Vim.ManagedObjectReference> manager) where T : Vim.ViewBase

@@ -70,8 +70,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       {
          var moRef = ViewConverter.ToMoRef(vm.Id);
          var host = (Vim.HostSystem)GetView(((Vim.VirtualMachine)GetView(moRef)).Runtime.Host);
-         var manager = GetView<Vim.HostAutoStartManager>(host.ConfigManager?.AutoStartManager
-            ?? throw SystemManagementServiceImpl.HostNotConnected(host.Name));
+         var manager = GetView<Vim.HostAutoStartManager>(SystemManagementServiceImpl.Reached(host).ConfigManager.AutoStartManager);
          var info = manager.Config.PowerInfo.FirstOrDefault(p => p.Key.Equals(moRef)) ?? new Vim.AutoStartPowerInfo
          {
             Key = moRef, StartOrder = -1, StartDelay = -1, StopDelay = -1, StartAction = "none", StopAction = SystemDefault, WaitForHeartbeat = SystemDefault,
