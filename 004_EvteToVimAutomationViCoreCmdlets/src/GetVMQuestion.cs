@@ -10,7 +10,7 @@ using EvteTo.VimAutomation.ViCore.Types.V1.VM;
 using EvteTo.VimAutomation.ViCore.Types.V1;
 using EvteTo.VimAutomation.ViCore.Util10Ps.Provider;
 using EvteTo.VimAutomation.ViCore.Util10Ps;
-using ViCore.Util10Ps;
+using EvteTo.VimAutomation.ViCore.Util10Ps.Utils.VersionAgnostic;
 using EvteTo.VimAutomation.Sdk.Util10;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
 
@@ -112,6 +112,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             _server = value;
          }
       }
+
+      public override List<EvteTo.VimAutomation.Sdk.Types.V1.VIConnection> ConnectionListFromParameter => GetConnectionListFromParameter(Server);
 
       #endregion
 

@@ -186,7 +186,7 @@ namespace EvteTo.Vim
                Hardware = new VirtualHardware { NumCPU = (int)Number(v, "cpus"), NumCoresPerSocket = (int)Number(v, "coresPerSocket"), MemoryMB = (int)Number(v, "memoryMB") },
             },
             Guest = new GuestInfo { GuestFullName = Text(v, "guestOS"), ToolsVersionStatus2 = Text(v, "tools"), ToolsRunningStatus = Text(v, "toolsRunning") },
-            Runtime = new VirtualMachineRuntimeInfo { PowerState = Parse(Text(v, "power"), VirtualMachinePowerState.poweredOff), ToolsInstallerMounted = false },
+            Runtime = new VirtualMachineRuntimeInfo { PowerState = Parse(Text(v, "power"), VirtualMachinePowerState.poweredOff), ToolsInstallerMounted = false, Question = Question(v.Element("question")) },
             Snapshot = current == null ? null : new VirtualMachineSnapshotInfo
             {
                CurrentSnapshot = new ManagedObjectReference("VirtualMachineSnapshot", Text(current, "id")),

@@ -39,4 +39,10 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue
 
       public VMHostState State => default;
    }
+
+   public sealed class DefaultVmValue : DefaultMoValue, VirtualMachine
+   {
+      public static readonly DefaultVmValue Instance = new DefaultVmValue();
+      public static readonly DefaultVmValue[] ArrayInstance = { Instance };
+   }
 }

@@ -21,6 +21,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          ConnectivityService = new ConnectivityServiceImpl(this);
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
+         VmService = new VmServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -40,6 +41,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public InventoryService InventoryService { get; }
 
       public StorageService StorageService { get; }
+
+      public VmService VmService { get; }
 
       public VimClient VimClient { get; internal set; }
    }

@@ -25,6 +25,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      VmService VmService { get; }
+
       VimClient VimClient { get; }
    }
 

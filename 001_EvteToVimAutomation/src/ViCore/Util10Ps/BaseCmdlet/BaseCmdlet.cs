@@ -39,14 +39,15 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       /// <summary>
       /// Settles the ViParameter parameters first: a placeholder of Framework.DefaultValue becomes the
       /// value of the context (for a parameter of the current parameter set) or nothing (all
-      /// objects); a Mandatory one of the current set that is then empty ends the command.
+      /// objects); a Mandatory one of the current set that is then empty ends the command. A
+      /// ProviderContext parameter's placeholder is settled the same way.
       /// </summary>
       protected override void ProcessRecordErrorHandled()
       {
          foreach (var property in GetType().GetProperties())
          {
             var viParameter = property.GetCustomAttribute<ViParameterAttribute>();
-            if (viParameter == null)
+            if (viParameter == null && !property.IsDefined(typeof(ProviderContextAttribute)))
             {
                continue;
             }
@@ -58,7 +59,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
                value = inSet ? ContextValue(property) : null;
                property.SetValue(this, value);
             }
-            if (inSet && viParameter.Mandatory && (value == null || (value is IEnumerable items && items.IsEmpty())))
+            if (inSet && viParameter?.Mandatory == true && (value == null || (value is IEnumerable items && items.IsEmpty())))
             {
                throw new VimException("Core_BaseCmdlet_ViParameterMandatory", ErrorCategory.InvalidArgument,
                   string.Format(Strings.Core_BaseCmdlet_ViParameterMandatory, property.Name), VimExceptionSeverity.Terminating);

@@ -11,5 +11,10 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.Provider
    public class ProviderContextAttribute : Attribute
    {
       public bool SearchUp { get; set; }
+
+      /// <summary>
+      /// The type the context object must be of to stand for the parameter.
+      /// </summary>
+      public Type AcceptableType { get; set; }
    }
 }
