@@ -78,6 +78,7 @@ namespace EvteTo.Vim
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
          AddRecoveryServers(server);
+         AddCustomizationSpecs(server);
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));
@@ -195,7 +196,7 @@ namespace EvteTo.Vim
          };
       }
 
-      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager };
+      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager, CustomizationSpecManager = customizationSpecManager };
 
       internal UserSession Login(string userName, string password)
       {

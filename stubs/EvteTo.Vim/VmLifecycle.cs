@@ -1,5 +1,8 @@
 // Stands in for the platform's web-services client library and management server: what New-VM, Wait-Task and
-// Get-VMQuestion reach on the server (the questions virtual machines wait on, ...).
+// Get-VMQuestion reach on the server. VMs are created in a folder, cloned (also from a template, with a guest
+// customization spec, or as a linked clone of a snapshot) and registered from their file; a cluster keeps the
+// high-availability and scheduling settings of its VMs; VMs wait on questions.
+using System;
 using System.Linq;
 using System.Xml.Linq;
 
@@ -24,8 +27,197 @@ namespace EvteTo.Vim
       public int? DefaultIndex { get; set; }
    }
 
+   public partial class VirtualMachineConfigInfo
+   {
+      public string GuestId { get; set; }
+      public string AlternateGuestName { get; set; }
+      public string Annotation { get; set; }
+      public VirtualMachineFileInfo Files { get; set; }
+      public string SwapPlacement { get; set; }
+      public string Version { get; set; }
+   }
+
+   public partial class GuestInfo
+   {
+      // The guest's host name, as its customization set it.
+      public string HostName { get; set; }
+   }
+
+   public partial class VirtualMachineFileInfo : DynamicData
+   {
+      // "[datastore] folder/name.vmx"; for a new VM "[datastore]" alone lets the server name the folder.
+      public string VmPathName { get; set; }
+   }
+
+   // A null setting is the server's default.
+   public partial class VirtualMachineConfigSpec : DynamicData
+   {
+      public string Name { get; set; }
+      public string GuestId { get; set; }
+      public string AlternateGuestName { get; set; }
+      public int? NumCPUs { get; set; }
+      public long? MemoryMB { get; set; }
+      public string Annotation { get; set; }
+      public VirtualMachineFileInfo Files { get; set; }
+      public string SwapPlacement { get; set; }
+      public string Version { get; set; }
+   }
+
+   public partial class VirtualMachineCloneSpec : DynamicData
+   {
+      public VirtualMachineRelocateSpec Location { get; set; }
+      public bool Template { get; set; }
+      public CustomizationSpec Customization { get; set; }
+      // The snapshot whose state is cloned; a linked clone's disks are children of its disks.
+      public ManagedObjectReference Snapshot { get; set; }
+      public VirtualMachineConfigSpec Config { get; set; }
+   }
+
+   public partial class VirtualMachineRelocateSpec : DynamicData
+   {
+      public ManagedObjectReference Pool { get; set; }
+      public ManagedObjectReference Host { get; set; }
+      public ManagedObjectReference Datastore { get; set; }
+      // "createNewChildDiskBacking" for a linked clone.
+      public string DiskMoveType { get; set; }
+   }
+
+   public partial class CustomizationSpecManager : ViewBase
+   {
+      public CustomizationSpecManager(VimClient client, ManagedObjectReference moRef) : base(client, moRef)
+      {
+      }
+
+      public CustomizationSpecItem[] Items { get; set; } = new CustomizationSpecItem[0];
+
+      public CustomizationSpecInfo[] Info => Items.Select(item => item.Info).ToArray();
+
+      public CustomizationSpecItem GetCustomizationSpec(string name)
+      {
+         CustomizationSpecItem found = null;
+         Invoke<CustomizationSpecManager>(manager => found = manager.Items.FirstOrDefault(item => item.Info.Name == name)
+            ?? throw new VimFaultException("NotFound", $"The customization specification '{name}' was not found."));
+         return (CustomizationSpecItem)DynamicData.Copy(found);
+      }
+   }
+
+   public partial class CustomizationSpecItem : DynamicData
+   {
+      public CustomizationSpecInfo Info { get; set; }
+      public CustomizationSpec Spec { get; set; }
+   }
+
+   public partial class CustomizationSpecInfo : DynamicData
+   {
+      public string Name { get; set; }
+      public string Description { get; set; }
+      // "Windows" or "Linux".
+      public string Type { get; set; }
+   }
+
+   // The guest's host name (null: the VM's name) and domain.
+   public partial class CustomizationSpec : DynamicData
+   {
+      public string HostName { get; set; }
+      public string Domain { get; set; }
+   }
+
+   public partial class ServiceContent
+   {
+      public ManagedObjectReference CustomizationSpecManager { get; set; }
+   }
+
+   public partial class ClusterComputeResource
+   {
+      public ClusterConfigInfoEx ConfigurationEx { get; set; } = new ClusterConfigInfoEx();
+
+      // Adds ("add") or replaces ("edit") the settings of VMs of the cluster.
+      public ManagedObjectReference ReconfigureComputeResource_Task(ClusterConfigSpecEx spec, bool modify) =>
+         RunTask<ClusterComputeResource>(nameof(ReconfigureComputeResource_Task), cluster =>
+         {
+            var config = cluster.ConfigurationEx;
+            config.DasVmConfig = Client.Server.Update(cluster, config.DasVmConfig, spec.DasVmConfigSpec, s => s.Operation, s => s.Info, info => info.Key);
+            config.DrsVmConfig = Client.Server.Update(cluster, config.DrsVmConfig, spec.DrsVmConfigSpec, s => s.Operation, s => s.Info, info => info.Key);
+            return null;
+         });
+   }
+
+   public partial class ClusterConfigInfoEx : DynamicData
+   {
+      public ClusterDasVmConfigInfo[] DasVmConfig { get; set; } = new ClusterDasVmConfigInfo[0];
+      public ClusterDrsVmConfigInfo[] DrsVmConfig { get; set; } = new ClusterDrsVmConfigInfo[0];
+   }
+
+   public partial class ClusterConfigSpecEx : DynamicData
+   {
+      public ClusterDasVmConfigSpec[] DasVmConfigSpec { get; set; }
+      public ClusterDrsVmConfigSpec[] DrsVmConfigSpec { get; set; }
+   }
+
+   public partial class ClusterDasVmConfigSpec : DynamicData
+   {
+      public string Operation { get; set; }
+      public ClusterDasVmConfigInfo Info { get; set; }
+   }
+
+   public partial class ClusterDrsVmConfigSpec : DynamicData
+   {
+      public string Operation { get; set; }
+      public ClusterDrsVmConfigInfo Info { get; set; }
+   }
+
+   public partial class ClusterDasVmConfigInfo : DynamicData
+   {
+      public ManagedObjectReference Key { get; set; }
+      public ClusterDasVmSettings DasSettings { get; set; }
+   }
+
+   // "lowest" ... "highest", "disabled" or "clusterRestartPriority"; "powerOff", "none", "shutdown" or
+   // "clusterIsolationResponse".
+   public partial class ClusterDasVmSettings : DynamicData
+   {
+      public string RestartPriority { get; set; }
+      public string IsolationResponse { get; set; }
+   }
+
+   // Behavior: "manual", "partiallyAutomated" or "fullyAutomated".
+   public partial class ClusterDrsVmConfigInfo : DynamicData
+   {
+      public ManagedObjectReference Key { get; set; }
+      public bool? Enabled { get; set; }
+      public string Behavior { get; set; }
+   }
+
+   public partial class Folder
+   {
+      public ManagedObjectReference CreateVM_Task(VirtualMachineConfigSpec config, ManagedObjectReference pool, ManagedObjectReference host) =>
+         RunTask<Folder>(nameof(CreateVM_Task), folder => Client.Server.CreateVm(folder, config, pool, host).MoRef);
+   }
+
+   public partial class VirtualMachine
+   {
+      public ManagedObjectReference CloneVM_Task(ManagedObjectReference folder, string name, VirtualMachineCloneSpec spec) =>
+         RunTask<VirtualMachine>(nameof(CloneVM_Task), vm => Client.Server.CloneVm(vm, folder, name, spec).MoRef);
+   }
+
    public partial class StandInServer
    {
+      private readonly ManagedObjectReference customizationSpecManager = new ManagedObjectReference("CustomizationSpecManager", "CustomizationSpecManager");
+
+      // <customizationSpec name="..." type="Windows|Linux" description="..." hostName="..." domain="..."/> in a <server>;
+      // without hostName the guest takes the VM's name.
+      private void AddCustomizationSpecs(XElement server)
+      {
+         Add(new CustomizationSpecManager(null, customizationSpecManager)
+         {
+            Items = server.Elements("customizationSpec").Select(s => new CustomizationSpecItem
+            {
+               Info = new CustomizationSpecInfo { Name = Text(s, "name"), Type = Text(s, "type"), Description = Text(s, "description") },
+               Spec = new CustomizationSpec { HostName = Text(s, "hostName"), Domain = Text(s, "domain") },
+            }).ToArray(),
+         });
+      }
+
       // <question id="..." text="..." choices="label|label|..." default="index"/> inside a <vm>.
       private static VirtualMachineQuestionInfo Question(XElement q) =>
          q == null ? null : new VirtualMachineQuestionInfo
@@ -38,5 +230,152 @@ namespace EvteTo.Vim
                DefaultIndex = (int)Number(q, "default"),
             },
          };
+
+      // A new powered-off VM in the folder and pool, on the host (else the first usable host of the pool's compute
+      // resource), with its files on the datastore of config.Files.
+      internal VirtualMachine CreateVm(Folder folder, VirtualMachineConfigSpec config, ManagedObjectReference pool, ManagedObjectReference host)
+      {
+         var place = Place(folder, config.Name, pool, host, Datastore(config.Files?.VmPathName));
+         string guest = config.GuestId ?? "otherGuest";
+         var vm = new VirtualMachine(null, Ref("VirtualMachine", "vm-" + NewId()))
+         {
+            Name = config.Name,
+            OverallStatus = ManagedEntityStatus.green,
+            ConfigStatus = ManagedEntityStatus.green,
+            GuestHeartbeatStatus = ManagedEntityStatus.gray,
+            Config = new VirtualMachineConfigInfo
+            {
+               Name = config.Name,
+               GuestId = guest,
+               AlternateGuestName = config.AlternateGuestName,
+               GuestFullName = config.AlternateGuestName ?? guest,
+               Uuid = Guid.NewGuid().ToString(),
+               Annotation = config.Annotation,
+               SwapPlacement = config.SwapPlacement ?? "inherit",
+               Version = config.Version ?? "vmx-19",
+               Hardware = new VirtualHardware { NumCPU = config.NumCPUs ?? 1, NumCoresPerSocket = 1, MemoryMB = (int)(config.MemoryMB ?? 256) },
+            },
+            Guest = new GuestInfo { GuestFullName = config.AlternateGuestName ?? guest, ToolsVersionStatus2 = "guestToolsNotInstalled", ToolsRunningStatus = "guestToolsNotRunning" },
+            Runtime = new VirtualMachineRuntimeInfo { PowerState = VirtualMachinePowerState.poweredOff, ToolsInstallerMounted = false },
+         };
+         return AddVm(vm, place);
+      }
+
+      // A powered-off copy of the VM (or template) under the new name: in the folder, on the relocate spec's pool, host
+      // and datastore (else the source's), its guest customized by the spec's customization.
+      internal VirtualMachine CloneVm(VirtualMachine source, ManagedObjectReference folder, string name, VirtualMachineCloneSpec spec)
+      {
+         var location = spec.Location ?? new VirtualMachineRelocateSpec();
+         if (location.DiskMoveType == "createNewChildDiskBacking" && (spec.Snapshot == null || !HasSnapshot(source.Snapshot?.RootSnapshotList, spec.Snapshot)))
+         {
+            throw new VimFaultException("InvalidArgument", $"A linked clone needs a snapshot of '{source.Name}' to start from.");
+         }
+         var sourcePool = objects.Values.OfType<ResourcePool>().First(p => p.Vm.Contains(source.MoRef)).MoRef;
+         var place = Place((Folder)Lookup(folder), name, location.Pool ?? sourcePool, location.Host ?? (location.Pool == null ? source.Runtime.Host : null),
+            location.Datastore == null ? (Datastore)Lookup(source.Datastore.First()) : (Datastore)Lookup(location.Datastore));
+         var vm = (VirtualMachine)DynamicData.Copy(source);
+         vm.MoRef = Ref("VirtualMachine", "vm-" + NewId());
+         vm.Name = vm.Config.Name = name;
+         vm.Config.Uuid = Guid.NewGuid().ToString();
+         vm.Config.Template = spec.Template;
+         vm.Config.Annotation = spec.Config?.Annotation ?? vm.Config.Annotation;
+         vm.RecentTask = new ManagedObjectReference[0];
+         vm.Snapshot = null;
+         vm.Runtime = new VirtualMachineRuntimeInfo { PowerState = VirtualMachinePowerState.poweredOff, ToolsInstallerMounted = false };
+         vm.Guest.ToolsRunningStatus = "guestToolsNotRunning";
+         vm.GuestHeartbeatStatus = ManagedEntityStatus.gray;
+         if (spec.Customization != null)
+         {
+            string hostName = spec.Customization.HostName ?? name;
+            vm.Guest.HostName = spec.Customization.Domain == null ? hostName : hostName + "." + spec.Customization.Domain;
+         }
+         return AddVm(vm, place);
+      }
+
+      // The datastore of "[name] ..." among all datastores.
+      private Datastore Datastore(string path)
+      {
+         string name = path?.StartsWith("[") == true && path.Contains("]") ? path.Substring(1, path.IndexOf(']') - 1) : null;
+         return objects.Values.OfType<Datastore>().FirstOrDefault(d => d.Name == name)
+            ?? throw new VimFaultException("InvalidDatastorePath", $"Invalid datastore path '{path}'.");
+      }
+
+      private sealed class Placement
+      {
+         internal Folder Folder;
+         internal ResourcePool Pool;
+         internal HostSystem Host;
+         internal Datastore Datastore;
+      }
+
+      // Where a new VM of the name goes: the name is free in the folder, the host belongs to the pool's compute
+      // resource (the first connected host outside maintenance mode when none is given), and mounts the datastore.
+      private Placement Place(Folder folder, string name, ManagedObjectReference pool, ManagedObjectReference host, Datastore datastore)
+      {
+         if (folder.ChildEntity.Any(child => ((ManagedEntity)objects[child]).Name == name))
+         {
+            throw new VimFaultException("DuplicateName", $"The name '{name}' already exists.");
+         }
+         var resourcePool = Lookup(pool) as ResourcePool ?? throw new VimFaultException("InvalidArgument", $"'{pool}' is not a resource pool.");
+         var resource = (ComputeResource)Ancestor(resourcePool, e => e is ComputeResource);
+         var hostSystem = host == null
+            ? resource.Host.Select(h => (HostSystem)objects[h]).FirstOrDefault(Usable) ?? throw new VimFaultException("NoHost", $"No host of '{resource.Name}' can run the virtual machine.")
+            : (HostSystem)Lookup(host);
+         if (!resource.Host.Contains(hostSystem.MoRef))
+         {
+            throw new VimFaultException("InvalidArgument", $"The host '{hostSystem.Name}' is not part of '{resource.Name}'.");
+         }
+         if (!Usable(hostSystem))
+         {
+            throw new VimFaultException("InvalidState", $"The host '{hostSystem.Name}' cannot run virtual machines in its current state.");
+         }
+         if (!datastore.Host.Any(mount => mount.Key.Equals(hostSystem.MoRef)))
+         {
+            throw new VimFaultException("InvalidDatastore", $"The datastore '{datastore.Name}' is not accessible from the host '{hostSystem.Name}'.");
+         }
+         return new Placement { Folder = folder, Pool = resourcePool, Host = hostSystem, Datastore = datastore };
+      }
+
+      private static bool Usable(HostSystem host) => host.Runtime.ConnectionState == HostSystemConnectionState.connected && !host.Runtime.InMaintenanceMode;
+
+      private VirtualMachine AddVm(VirtualMachine vm, Placement place)
+      {
+         vm.Runtime.Host = place.Host.MoRef;
+         vm.Config.Files = new VirtualMachineFileInfo { VmPathName = $"[{place.Datastore.Name}] {vm.Name}/{vm.Name}.vmx" };
+         vm.Datastore = new[] { place.Datastore.MoRef };
+         AddEntity(vm, place.Folder);
+         place.Pool.Vm = place.Pool.Vm.Append(vm.MoRef).ToArray();
+         return vm;
+      }
+
+      private ManagedEntity Ancestor(ManagedEntity entity, Func<ManagedEntity, bool> match)
+      {
+         while (entity != null && !match(entity))
+         {
+            entity = entity.Parent == null ? null : (ManagedEntity)objects[entity.Parent];
+         }
+         return entity;
+      }
+
+      private static bool HasSnapshot(VirtualMachineSnapshotTree[] trees, ManagedObjectReference snapshot) =>
+         trees?.Any(tree => tree.Snapshot.Equals(snapshot) || HasSnapshot(tree.ChildSnapshotList, snapshot)) == true;
+
+      // Settings of the cluster's VMs, keyed by VM: "add" a VM's entry, "edit" (replace) it.
+      internal TInfo[] Update<TSpec, TInfo>(ClusterComputeResource cluster, TInfo[] infos, TSpec[] specs, Func<TSpec, string> operation,
+         Func<TSpec, TInfo> info, Func<TInfo, ManagedObjectReference> key)
+      {
+         var vms = Descendants(cluster.MoRef).ToList();
+         foreach (var spec in specs ?? new TSpec[0])
+         {
+            var vm = key(info(spec));
+            bool exists = infos.Any(i => key(i).Equals(vm));
+            if (!vms.Contains(vm) || exists != (operation(spec) == "edit"))
+            {
+               throw new VimFaultException("InvalidArgument", $"Cannot {operation(spec)} the settings of '{vm}' in the cluster '{cluster.Name}'.");
+            }
+            infos = infos.Where(i => !key(i).Equals(vm)).Append(info(spec)).ToArray();
+         }
+         return infos;
+      }
    }
 }

@@ -14,5 +14,19 @@ namespace EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling
          : base(errorId, errorCategory, message, severity, targetObject, innerException, recommendedAction, connectionId)
       {
       }
+
+      /// <summary>
+      /// The value and the values it may take are told by the message; parameterName names the
+      /// parameter whose argument it is.
+      /// </summary>
+      public InvalidArgument(string errorId, ErrorCategory errorCategory, string message, VimExceptionSeverity severity,
+         object targetObject, Exception innerException, string recommendedAction, string connectionId,
+         object value, object validValues, string parameterName)
+         : this(errorId, errorCategory, message, severity, targetObject, innerException, recommendedAction, connectionId)
+      {
+         ParameterName = parameterName;
+      }
+
+      public string ParameterName { get; }
    }
 }

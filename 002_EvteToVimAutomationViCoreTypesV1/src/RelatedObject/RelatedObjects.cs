@@ -24,7 +24,7 @@ namespace EvteTo.VimAutomation.ViCore.Types.V1.RelatedObject
 
    public interface ClusterRelatedObject : ClusterRelatedObjectBase
    {
-      IEnumerable<Cluster> ToCuster();
+      IEnumerable<Inventory.Cluster> ToCuster();
    }
 
    public interface VMHostRelatedObjectBase

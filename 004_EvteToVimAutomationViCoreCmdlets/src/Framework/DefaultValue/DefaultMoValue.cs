@@ -40,6 +40,12 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue
       public VMHostState State => default;
    }
 
+   public sealed class DefaultVAppValue : DefaultMoValue, VApp
+   {
+      public static readonly DefaultVAppValue Instance = new DefaultVAppValue();
+      public static readonly DefaultVAppValue[] ArrayInstance = { Instance };
+   }
+
    public sealed class DefaultVmValue : DefaultMoValue, VirtualMachine
    {
       public static readonly DefaultVmValue Instance = new DefaultVmValue();

@@ -45,6 +45,24 @@ namespace EvteTo.VimAutomation.Sdk.Util10.ErrorHandling
    }
 
    /// <summary>
+   /// Hands every error to its handler, which deals with it (true) or leaves it to the error service.
+   /// </summary>
+   public class CustomErrorCallback : ErrorCallback
+   {
+      private readonly ErrorHandler _handler;
+
+      public CustomErrorCallback(ErrorHandler handler)
+      {
+         _handler = handler;
+      }
+
+      public override bool Handle(VimException error)
+      {
+         return _handler(error);
+      }
+   }
+
+   /// <summary>
    /// Hands the errors given to the error service on this thread to the callback until disposed; the
    /// innermost scope decides.
    /// </summary>

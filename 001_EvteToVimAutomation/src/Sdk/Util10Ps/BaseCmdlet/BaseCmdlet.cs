@@ -24,11 +24,15 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       protected string _opName;
       protected readonly MessageHelper _messageHelper;
       protected readonly OutputHelper _outputHelper;
+      protected readonly ParameterBackupHelper _parameterBackupHelper;
+      private readonly List<(string Message, bool Once)> _obsoleteWarnings = new List<(string, bool)>();
+      private readonly HashSet<string> _obsoleteWarningsShown = new HashSet<string>();
 
       protected BaseCmdlet()
       {
          _messageHelper = new MessageHelper(this);
          _outputHelper = new OutputHelper(this);
+         _parameterBackupHelper = new ParameterBackupHelper(this);
       }
 
       protected MessageHelper MessageHelper
@@ -120,6 +124,24 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          WriteObject(obj, true);
       }
 
+      /// <summary>
+      /// A warning that an obsolete parameter or command was used, written before the work when
+      /// DisplayObsoleteWarnings is true; once: only the first time in the command.
+      /// </summary>
+      protected void RegisterObsoleteWarning(string message, bool once)
+      {
+         _obsoleteWarnings.Add((message, once));
+      }
+
+      private void WriteObsoleteWarnings()
+      {
+         foreach (var warning in _obsoleteWarnings.Where(w => DisplayObsoleteWarnings && (_obsoleteWarningsShown.Add(w.Message) || !w.Once)))
+         {
+            WriteWarning(warning.Message);
+         }
+         _obsoleteWarnings.Clear();
+      }
+
       protected virtual void BeginProcessingErrorHandled()
       {
          TryValidateParameterList_OnBeginProcessing();
@@ -159,6 +181,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
+            WriteObsoleteWarnings();
+            _parameterBackupHelper.Backup();
             BeginProcessingErrorHandled();
          }
       }
@@ -167,7 +191,15 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
-            ProcessRecordErrorHandled();
+            WriteObsoleteWarnings();
+            try
+            {
+               ProcessRecordErrorHandled();
+            }
+            finally
+            {
+               _parameterBackupHelper.Restore();
+            }
          }
       }
 

@@ -32,6 +32,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          new List<Func<VIAutomation, string, IEnumerable<object>>>
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
+            (client, name) => client.VmService.GetOSCustomizationSpec(new[] { name }),
+            (client, name) => client.VmService.GetSnapshot(new[] { name }),
          };
 
       private readonly Type[] _types;
@@ -42,6 +44,11 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       }
 
       public bool Critical { get; set; }
+
+      /// <summary>
+      /// The parameter of the objects that the objects of this one belong to (a VM's snapshots).
+      /// </summary>
+      public string ContextPrincipalName { get; set; }
 
       public override object Transform(EngineIntrinsics engineIntrinsics, object inputData)
       {

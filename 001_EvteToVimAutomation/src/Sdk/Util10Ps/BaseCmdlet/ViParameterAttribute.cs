@@ -11,5 +11,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    public class ViParameterAttribute : Attribute
    {
       public bool Mandatory { get; set; }
+
+      /// <summary>
+      /// The parameter set in which Mandatory holds; null for every set of the parameter.
+      /// </summary>
+      public string ParameterSetName { get; set; }
    }
 }

@@ -22,6 +22,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
          VmService = new VmServiceImpl(this);
+         ComputeResourceService = new ComputeResourceServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -43,6 +44,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public StorageService StorageService { get; }
 
       public VmService VmService { get; }
+
+      public ComputeResourceService ComputeResourceService { get; }
 
       public VimClient VimClient { get; internal set; }
    }

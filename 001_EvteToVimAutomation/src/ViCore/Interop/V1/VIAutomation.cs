@@ -27,6 +27,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       VmService VmService { get; }
 
+      ComputeResourceService ComputeResourceService { get; }
+
       VimClient VimClient { get; }
    }
 

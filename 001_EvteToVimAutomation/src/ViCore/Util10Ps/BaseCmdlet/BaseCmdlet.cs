@@ -59,7 +59,8 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
                value = inSet ? ContextValue(property) : null;
                property.SetValue(this, value);
             }
-            if (inSet && viParameter?.Mandatory == true && (value == null || (value is IEnumerable items && items.IsEmpty())))
+            if (inSet && viParameter?.Mandatory == true && (viParameter.ParameterSetName ?? ParameterSetName) == ParameterSetName
+                && (value == null || (value is IEnumerable items && items.IsEmpty())))
             {
                throw new VimException("Core_BaseCmdlet_ViParameterMandatory", ErrorCategory.InvalidArgument,
                   string.Format(Strings.Core_BaseCmdlet_ViParameterMandatory, property.Name), VimExceptionSeverity.Terminating);

@@ -30,7 +30,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       /// <summary>
       /// The call, with a fault of the server as the module's error (ManagedObjectNotFound for an
-      /// object the server does not hold).
+      /// object the server does not hold, DuplicateName for a name that is taken).
       /// </summary>
       internal static T Call<T>(Func<T> call)
       {
@@ -41,6 +41,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          catch (Vim.VimFaultException fault) when (fault.FaultName == "ManagedObjectNotFound")
          {
             throw new ManagedObjectNotFound("Core_VimService_" + fault.FaultName, ErrorCategory.ObjectNotFound, fault.Message, innerException: fault);
+         }
+         catch (Vim.VimFaultException fault) when (fault.FaultName == "DuplicateName")
+         {
+            throw new DuplicateName("Core_VimService_" + fault.FaultName, ErrorCategory.InvalidArgument, fault.Message, innerException: fault);
          }
          catch (Vim.VimFaultException fault)
          {

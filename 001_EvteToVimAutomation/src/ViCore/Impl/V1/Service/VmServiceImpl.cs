@@ -1,14 +1,47 @@
+using System;
 using System.Collections.Generic;
+using System.Linq;
+using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
+using EvteTo.VimAutomation.ViCore.Impl.V1.OSCustomization;
+using EvteTo.VimAutomation.ViCore.Impl.V1.Task;
 using EvteTo.VimAutomation.ViCore.Impl.V1.VM;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
+using EvteTo.VimAutomation.ViCore.Interop.V1.ContentLibrary;
+using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
+using EvteTo.VimAutomation.ViCore.Interop.V1.OSCustomization;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Service.Parameters;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
 using EvteTo.VimAutomation.ViCore.Interop.V1.VM;
+using EvteTo.VimAutomation.ViCore.Types.V1;
+using EvteTo.VimAutomation.ViCore.Types.V1.Cluster;
+using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
+using EvteTo.VimAutomation.ViCore.Types.V1.VirtualDevice;
+using EvteTo.VimAutomation.ViCore.Types.V1.VM;
+using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
+using MoRef = EvteTo.Vim.ManagedObjectReference;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 {
    internal class VmServiceImpl : VimServiceBase, VmService
    {
+      private static readonly Dictionary<VMSwapfilePolicy, string> SwapPlacements = new Dictionary<VMSwapfilePolicy, string>
+      {
+         [VMSwapfilePolicy.WithVM] = "vmDirectory",
+         [VMSwapfilePolicy.InHostDatastore] = "hostLocal",
+         [VMSwapfilePolicy.Inherit] = "inherit",
+      };
+
+      private static readonly Dictionary<HAIsolationResponse, string> IsolationResponses = new Dictionary<HAIsolationResponse, string>
+      {
+         [HAIsolationResponse.AsSpecifiedByCluster] = "clusterIsolationResponse",
+         [HAIsolationResponse.PowerOff] = "powerOff",
+         [HAIsolationResponse.DoNothing] = "none",
+         [HAIsolationResponse.Shutdown] = "shutdown",
+      };
+
       public VmServiceImpl(VIAutomation client) : base(client)
       {
       }
@@ -23,6 +56,230 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
                yield return new VMQuestionImpl(machine, question);
             }
          }
+      }
+
+      public IEnumerable<OSCustomizationSpecInterop> GetOSCustomizationSpec(string[] name)
+      {
+         var manager = (Vim.CustomizationSpecManager)Call(() => Client.VimClient.GetView(Client.VimClient.ServiceContent.CustomizationSpecManager, null));
+         return Named(manager.Info.Select(info => (OSCustomizationSpecInterop)new OSCustomizationSpecImpl(Client, info)), name);
+      }
+
+      public IEnumerable<SnapshotInterop> GetSnapshot(string[] name)
+      {
+         var trees = FindViews(typeof(Vim.VirtualMachine), null).SelectMany(vm => Snapshots(((Vim.VirtualMachine)vm).Snapshot?.RootSnapshotList));
+         return Named(trees.Select(tree => (SnapshotInterop)new SnapshotImpl(Client, tree)), name);
+      }
+
+      public TaskInterop NewVM(NewVmParameters request)
+      {
+         var target = Place(request.ResourceContainer, request.Host, request.Location);
+         var then = ClusterSettings(target, request.HaRestartPriority, request.HaIsolationResponse, request.DrsAutomationLevel);
+         var config = new Vim.VirtualMachineConfigSpec
+         {
+            Name = request.Name,
+            GuestId = request.GuestId,
+            AlternateGuestName = request.AlternateGuestName,
+            NumCPUs = request.CpuCount,
+            MemoryMB = request.MemorySize,
+            Annotation = request.Description,
+            Files = new Vim.VirtualMachineFileInfo { VmPathName = $"[{Datastore(request.Datastore, target.Host).Name}]" },
+            SwapPlacement = request.VMSwapfilePolicy == null ? null : SwapPlacements[request.VMSwapfilePolicy.Value],
+            Version = request.VMVersion == null ? null : $"vmx-{(int)request.VMVersion:00}",
+         };
+         var folder = (Vim.Folder)GetView(target.Folder);
+         return Run(() => folder.CreateVM_Task(config, target.Pool, target.Host), request.IsRequestedAsync, then);
+      }
+
+      public TaskInterop NewVM(TemplateInterop template, VMHostInterop host, string name, VIContainerInterop container, FolderInterop folder,
+         StorageResourceInterop datastore, VirtualDiskStorageFormat? diskStorageFormat, OSCustomizationSpecInterop customization, bool allowNested,
+         bool runAsync, string description, HARestartPriority? haRestartPriority, HAIsolationResponse? haIsolationResponse,
+         DrsAutomationLevel? drsAutomationLevel, AdvancedOption[] advancedOption)
+      {
+         var target = Place(container, host, folder);
+         return Clone((Vim.VirtualMachine)GetView(template), name, description, target, datastore, customization, null, runAsync,
+            ClusterSettings(target, haRestartPriority, haIsolationResponse, drsAutomationLevel));
+      }
+
+      public TaskInterop CloneVm(string name, string description, VMHostInterop host, VIContainerInterop container, FolderInterop folder,
+         StorageResourceInterop datastore, VirtualDiskStorageFormat? diskStorageFormat, OSCustomizationSpecInterop customization, bool runAsync,
+         VirtualMachineInterop vm, AdvancedOption[] advancedOption, bool linkedClone, Snapshot referenceSnapshot)
+      {
+         return Clone((Vim.VirtualMachine)GetView(vm), name, description, Place(container, host, folder), datastore, customization,
+            linkedClone ? ViewConverter.ToMoRef(referenceSnapshot.Id) : null, runAsync, null);
+      }
+
+      public TaskInterop RegisterVM(string vmFilePath, string name, string description, FolderInterop folder, VIContainerInterop container,
+         VMHostInterop host, HARestartPriority? haRestartPriority, HAIsolationResponse? haIsolationResponse,
+         DrsAutomationLevel? drsAutomationLevel, bool runAsync)
+      {
+         throw new NotSupportedException();
+      }
+
+      /// <summary>
+      /// The content library's items are not served by this module yet.
+      /// </summary>
+      public TaskInterop DeployContentLibraryTemplate(ContentLibraryItemInterop item, VMHostInterop host, string name, VIContainerInterop container,
+         FolderInterop folder, StorageResourceInterop datastore, VirtualDiskStorageFormat? diskStorageFormat, bool runAsync,
+         HARestartPriority? haRestartPriority, HAIsolationResponse? haIsolationResponse, DrsAutomationLevel? drsAutomationLevel, Type resultType)
+      {
+         throw new NotSupportedException();
+      }
+
+      /// <summary>
+      /// A customization must be for the family of the source's guest (Windows or Linux); a linked clone's disks are
+      /// children of those of its snapshot.
+      /// </summary>
+      private TaskInterop Clone(Vim.VirtualMachine source, string name, string description, Target target, StorageResourceInterop datastore,
+         OSCustomizationSpecInterop customization, MoRef linkedSnapshot, bool runAsync, Action<MoRef> then)
+      {
+         if (customization != null && IsWindows(source) != (customization.OSType == "Windows"))
+         {
+            throw ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_TryValidateCustomization", ErrorCategory.InvalidArgument,
+               customization, null, typeof(InvalidArgument), ResourceHelper.ResourceService, null, customization.Name, customization.OSType, source.Name);
+         }
+         var spec = new Vim.VirtualMachineCloneSpec
+         {
+            Location = new Vim.VirtualMachineRelocateSpec
+            {
+               Pool = target.Pool,
+               Host = target.Host,
+               Datastore = datastore == null ? null : Datastore(datastore, target.Host).MoRef,
+               DiskMoveType = linkedSnapshot == null ? null : "createNewChildDiskBacking",
+            },
+            Customization = customization == null ? null : CustomizationSpec(customization.Name),
+            Snapshot = linkedSnapshot,
+            Config = new Vim.VirtualMachineConfigSpec { Annotation = description },
+         };
+         return Run(() => source.CloneVM_Task(target.Folder, name, spec), runAsync, then);
+      }
+
+      /// <summary>
+      /// Starts the task; unless it runs asynchronously, or settings follow it, waits for it, with its failure as the
+      /// module's error, and gives the new VM the settings.
+      /// </summary>
+      private TaskInterop Run(Func<MoRef> start, bool runAsync, Action<MoRef> then)
+      {
+         var task = Call(start);
+         if (!runAsync || then != null)
+         {
+            var vm = (MoRef)Call(() => Client.VimClient.WaitForTask(task));
+            then?.Invoke(vm);
+         }
+         return new TaskImpl(Client, task);
+      }
+
+      private sealed class Target
+      {
+         internal MoRef Folder;
+         internal MoRef Pool;
+         internal MoRef Host;
+         internal Vim.ComputeResource Resource;
+      }
+
+      /// <summary>
+      /// The pool of the container (a host's or cluster's root pool), the host (given, else the first connected one of
+      /// the pool's compute resource), and the folder (given, else the datacenter's VM folder).
+      /// </summary>
+      private Target Place(VIContainerInterop container, VMHostInterop host, FolderInterop folder)
+      {
+         var view = GetView(container);
+         var pool = view is Vim.HostSystem ? ((Vim.ComputeResource)GetView(view.Parent)).ResourcePool
+            : view is Vim.ComputeResource resource ? resource.ResourcePool : view.MoRef;
+         var ancestors = Ancestors(pool).Select(GetView).ToList();
+         var target = new Target { Pool = pool, Resource = ancestors.OfType<Vim.ComputeResource>().First() };
+         target.Host = view is Vim.HostSystem ? view.MoRef : host == null ? null : ViewConverter.ToMoRef(host.Id);
+         if (target.Host != null && !target.Resource.Host.Contains(target.Host))
+         {
+            throw ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_HostNotInCluster", ErrorCategory.InvalidArgument, host, null,
+               typeof(NotInClusterException), ResourceHelper.ResourceService, null, host.Name, target.Resource.Name);
+         }
+         target.Host ??= target.Resource.Host.FirstOrDefault(h => GetView(h) is Vim.HostSystem candidate
+               && candidate.Runtime.ConnectionState == Vim.HostSystemConnectionState.connected && !candidate.Runtime.InMaintenanceMode)
+            ?? throw ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_NoUsableHost", ErrorCategory.InvalidOperation, container, null,
+               typeof(VimException), ResourceHelper.ResourceService, null, target.Resource.Name);
+         target.Folder = folder == null ? ancestors.OfType<Vim.Datacenter>().First().VmFolder : ViewConverter.ToMoRef(folder.Id);
+         return target;
+      }
+
+      /// <summary>
+      /// The datastore, or of a datastore cluster (or of all when none is given) the one the host mounts with the most free space.
+      /// </summary>
+      private Vim.Datastore Datastore(StorageResourceInterop storage, MoRef host)
+      {
+         var view = storage == null ? null : GetView(storage);
+         if (view is Vim.Datastore datastore)
+         {
+            return datastore;
+         }
+         return FindViews(typeof(Vim.Datastore), view?.MoRef).Cast<Vim.Datastore>()
+            .Where(candidate => candidate.Host.Any(mount => mount.Key.Equals(host)))
+            .OrderByDescending(candidate => candidate.Summary.FreeSpace).FirstOrDefault()
+            ?? throw ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_NoDatastore", ErrorCategory.ObjectNotFound, storage, null,
+               typeof(VimException), ResourceHelper.ResourceService, null, GetView(host).Name);
+      }
+
+      /// <summary>
+      /// What gives a new VM its high-availability and scheduling settings in its cluster; null when none is given. The
+      /// settings need a cluster.
+      /// </summary>
+      private Action<MoRef> ClusterSettings(Target target, HARestartPriority? restartPriority, HAIsolationResponse? isolationResponse,
+         DrsAutomationLevel? drsAutomationLevel)
+      {
+         if (restartPriority == null && isolationResponse == null && drsAutomationLevel == null)
+         {
+            return null;
+         }
+         if (!(target.Resource is Vim.ClusterComputeResource cluster))
+         {
+            throw ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_ClusterSettingsNeedCluster", ErrorCategory.InvalidArgument, null, null,
+               typeof(NotInClusterException), ResourceHelper.ResourceService, null, target.Resource.Name);
+         }
+         return vm =>
+         {
+            var spec = new Vim.ClusterConfigSpecEx();
+            if (restartPriority != null || isolationResponse != null)
+            {
+               var settings = new Vim.ClusterDasVmSettings
+               {
+                  RestartPriority = restartPriority == null ? null : LowerFirst(restartPriority.ToString()),
+                  IsolationResponse = isolationResponse == null ? null : IsolationResponses[isolationResponse.Value],
+               };
+               spec.DasVmConfigSpec = new[] { new Vim.ClusterDasVmConfigSpec { Operation = "add", Info = new Vim.ClusterDasVmConfigInfo { Key = vm, DasSettings = settings } } };
+            }
+            if (drsAutomationLevel != null)
+            {
+               bool own = drsAutomationLevel != DrsAutomationLevel.AsSpecifiedByCluster && drsAutomationLevel != DrsAutomationLevel.Disabled;
+               var info = new Vim.ClusterDrsVmConfigInfo
+               {
+                  Key = vm,
+                  Enabled = drsAutomationLevel == DrsAutomationLevel.AsSpecifiedByCluster ? (bool?)null : drsAutomationLevel != DrsAutomationLevel.Disabled,
+                  Behavior = own ? LowerFirst(drsAutomationLevel.ToString()) : null,
+               };
+               spec.DrsVmConfigSpec = new[] { new Vim.ClusterDrsVmConfigSpec { Operation = "add", Info = info } };
+            }
+            Call(() => Client.VimClient.WaitForTask(cluster.ReconfigureComputeResource_Task(spec, true)));
+         };
+      }
+
+      private Vim.CustomizationSpec CustomizationSpec(string name)
+      {
+         var manager = (Vim.CustomizationSpecManager)Call(() => Client.VimClient.GetView(Client.VimClient.ServiceContent.CustomizationSpecManager, null));
+         return Call(() => manager.GetCustomizationSpec(name)).Spec;
+      }
+
+      private static bool IsWindows(Vim.VirtualMachine vm)
+      {
+         return $"{vm.Config.GuestId} {vm.Config.GuestFullName}".IndexOf("windows", StringComparison.OrdinalIgnoreCase) >= 0;
+      }
+
+      private static string LowerFirst(string text)
+      {
+         return char.ToLowerInvariant(text[0]) + text.Substring(1);
+      }
+
+      private static IEnumerable<Vim.VirtualMachineSnapshotTree> Snapshots(Vim.VirtualMachineSnapshotTree[] trees)
+      {
+         return (trees ?? new Vim.VirtualMachineSnapshotTree[0]).SelectMany(tree => new[] { tree }.Concat(Snapshots(tree.ChildSnapshotList)));
       }
    }
 }

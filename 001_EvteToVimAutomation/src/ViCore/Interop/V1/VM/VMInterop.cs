@@ -7,4 +7,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.VM
    public interface VMQuestionInterop : VMQuestion
    {
    }
+
+   public interface SnapshotInterop : Snapshot, VIObjectInterop
+   {
+   }
 }
