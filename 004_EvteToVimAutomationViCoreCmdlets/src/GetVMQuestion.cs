@@ -113,8 +113,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
          }
       }
 
-      public override List<EvteTo.VimAutomation.Sdk.Types.V1.VIConnection> ConnectionListFromParameter => GetConnectionListFromParameter(Server);
-
       #endregion
 
       #region cmdlet life cycle methods

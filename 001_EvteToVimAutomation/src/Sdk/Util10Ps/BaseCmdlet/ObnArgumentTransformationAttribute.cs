@@ -34,6 +34,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
             (client, name) => client.VmService.GetOSCustomizationSpec(new[] { name }),
             (client, name) => client.VmService.GetSnapshot(new[] { name }),
+            EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
          };
 
       private readonly Type[] _types;
@@ -66,7 +67,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
                result.Add(value);
             }
          }
-         return result.ToArray();
+         // One object also binds to a parameter that takes one.
+         return result.Count == 1 ? result[0] : result.ToArray();
       }
 
       private IEnumerable<object> FindByName(string name)

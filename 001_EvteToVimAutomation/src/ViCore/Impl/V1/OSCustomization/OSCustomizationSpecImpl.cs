@@ -1,4 +1,3 @@
-using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.OSCustomization;
 
@@ -8,13 +7,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.OSCustomization
    /// A customization specification the server keeps, known by its name; its Id is
    /// "CustomizationSpec-name".
    /// </summary>
-   public class OSCustomizationSpecImpl : OSCustomizationSpecInterop
+   public class OSCustomizationSpecImpl : VIObjectCoreImpl, OSCustomizationSpecInterop
    {
-      private readonly VIAutomation _client;
-
-      public OSCustomizationSpecImpl(VIAutomation client, Vim.CustomizationSpecInfo info)
+      public OSCustomizationSpecImpl(VIAutomation client, Vim.CustomizationSpecInfo info) : base(client, "CustomizationSpec-" + info.Name, "OSCustomizationSpec")
       {
-         _client = client;
          Name = info.Name;
          OSType = info.Type;
       }
@@ -22,22 +18,6 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.OSCustomization
       public string Name { get; }
 
       public string OSType { get; }
-
-      public string Id
-      {
-         get { return "CustomizationSpec-" + Name; }
-      }
-
-      public string Uid
-      {
-         get { return DistinguishedName.AppendRdn(_client.ConnectionId, "OSCustomizationSpec", Id); }
-      }
-
-      // Left out of what PowerShell shows.
-      VIAutomation VIObjectCoreInterop.Client
-      {
-         get { return _client; }
-      }
 
       public override string ToString()
       {
