@@ -78,7 +78,7 @@ namespace EvteTo.Vim
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
          AddRecoveryServers(server);
-         AddCustomizationSpecs(server);
+         AddProvisioningManagers(server);
          foreach (var t in server.Elements("task"))
          {
             var entity = (ManagedEntity)objects.Values.First(o => o.MoRef.Value == Text(t, "entity"));
@@ -196,7 +196,8 @@ namespace EvteTo.Vim
          };
       }
 
-      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager, CustomizationSpecManager = customizationSpecManager };
+      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager,
+         CustomizationSpecManager = customizationSpecManager, StorageResourceManager = storageResourceManager };
 
       internal UserSession Login(string userName, string password)
       {

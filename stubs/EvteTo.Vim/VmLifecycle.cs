@@ -188,6 +188,66 @@ namespace EvteTo.Vim
       public string Behavior { get; set; }
    }
 
+   public partial class ServiceContent
+   {
+      public ManagedObjectReference StorageResourceManager { get; set; }
+   }
+
+   public partial class StoragePod
+   {
+      public PodStorageDrsEntry PodStorageDrsEntry { get; set; } = new PodStorageDrsEntry();
+   }
+
+   public partial class PodStorageDrsEntry : DynamicData
+   {
+      public StorageDrsConfigInfo StorageDrsConfig { get; set; } = new StorageDrsConfigInfo();
+   }
+
+   // The rules of a datastore cluster: VMs whose files stay on separate datastores, disks of a VM that do.
+   public partial class StorageDrsConfigInfo : DynamicData
+   {
+      public ClusterAntiAffinityRuleSpec[] Rule { get; set; } = new ClusterAntiAffinityRuleSpec[0];
+      public StorageDrsVmConfigInfo[] VmConfig { get; set; } = new StorageDrsVmConfigInfo[0];
+   }
+
+   public partial class ClusterAntiAffinityRuleSpec : DynamicData
+   {
+      public string Name { get; set; }
+      public bool? Enabled { get; set; }
+      public ManagedObjectReference[] Vm { get; set; }
+   }
+
+   public partial class StorageDrsVmConfigInfo : DynamicData
+   {
+      public ManagedObjectReference Vm { get; set; }
+      public VirtualDiskAntiAffinityRuleSpec IntraVmAntiAffinity { get; set; }
+   }
+
+   public partial class VirtualDiskAntiAffinityRuleSpec : DynamicData
+   {
+      public string Name { get; set; }
+      public bool? Enabled { get; set; }
+      public int[] DiskId { get; set; }
+   }
+
+   // Rules to add, and settings of VMs to add or replace.
+   public partial class StorageDrsConfigSpec : DynamicData
+   {
+      public ClusterAntiAffinityRuleSpec[] Rule { get; set; }
+      public StorageDrsVmConfigInfo[] VmConfig { get; set; }
+   }
+
+   public partial class StorageResourceManager : ViewBase
+   {
+      public StorageResourceManager(VimClient client, ManagedObjectReference moRef) : base(client, moRef)
+      {
+      }
+
+      // The VMs of the rules and settings must have files on the datastore cluster.
+      public ManagedObjectReference ConfigureStorageDrsForPod_Task(ManagedObjectReference pod, StorageDrsConfigSpec spec, bool modify) =>
+         Client.LoggedIn().RunTask(pod, nameof(ConfigureStorageDrsForPod_Task), target => Client.Server.ConfigurePod((StoragePod)target, spec));
+   }
+
    public partial class Folder
    {
       public ManagedObjectReference CreateVM_Task(VirtualMachineConfigSpec config, ManagedObjectReference pool, ManagedObjectReference host) =>
@@ -204,10 +264,12 @@ namespace EvteTo.Vim
    {
       private readonly ManagedObjectReference customizationSpecManager = new ManagedObjectReference("CustomizationSpecManager", "CustomizationSpecManager");
 
-      // <customizationSpec name="..." type="Windows|Linux" description="..." hostName="..." domain="..."/> in a <server>;
-      // without hostName the guest takes the VM's name.
-      private void AddCustomizationSpecs(XElement server)
+      // The managers that new VMs need: the storage resource manager, and the customization specifications of the
+      // <customizationSpec name="..." type="Windows|Linux" description="..." hostName="..." domain="..."/> elements of
+      // a <server> (without hostName the guest takes the VM's name).
+      private void AddProvisioningManagers(XElement server)
       {
+         Add(new StorageResourceManager(null, storageResourceManager));
          Add(new CustomizationSpecManager(null, customizationSpecManager)
          {
             Items = server.Elements("customizationSpec").Select(s => new CustomizationSpecItem
@@ -216,6 +278,23 @@ namespace EvteTo.Vim
                Spec = new CustomizationSpec { HostName = Text(s, "hostName"), Domain = Text(s, "domain") },
             }).ToArray(),
          });
+      }
+
+      private readonly ManagedObjectReference storageResourceManager = new ManagedObjectReference("StorageResourceManager", "StorageResourceManager");
+
+      internal object ConfigurePod(StoragePod pod, StorageDrsConfigSpec spec)
+      {
+         var datastores = Descendants(pod.MoRef).ToList();
+         var vms = (spec.Rule ?? new ClusterAntiAffinityRuleSpec[0]).SelectMany(rule => rule.Vm).Concat((spec.VmConfig ?? new StorageDrsVmConfigInfo[0]).Select(c => c.Vm));
+         foreach (var vm in vms.Select(Lookup).Cast<VirtualMachine>().Where(vm => !vm.Datastore.Any(datastores.Contains)))
+         {
+            throw new VimFaultException("InvalidArgument", $"The virtual machine '{vm.Name}' has no files on the datastore cluster '{pod.Name}'.");
+         }
+         var config = pod.PodStorageDrsEntry.StorageDrsConfig;
+         config.Rule = config.Rule.Concat(spec.Rule ?? new ClusterAntiAffinityRuleSpec[0]).ToArray();
+         var vmConfig = spec.VmConfig ?? new StorageDrsVmConfigInfo[0];
+         config.VmConfig = config.VmConfig.Where(c => !vmConfig.Any(n => n.Vm.Equals(c.Vm))).Concat(vmConfig).ToArray();
+         return null;
       }
 
       // <question id="..." text="..." choices="label|label|..." default="index"/> inside a <vm>.

@@ -74,7 +74,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       public TaskInterop NewVM(NewVmParameters request)
       {
          var target = Place(request.ResourceContainer, request.Host, request.Location);
-         var then = ClusterSettings(target, request.HaRestartPriority, request.HaIsolationResponse, request.DrsAutomationLevel);
+         var then = ClusterSettings(target, request.HaRestartPriority, request.HaIsolationResponse, request.DrsAutomationLevel)
+            + StorageRules(request.Datastore, request.Options, request.Name);
          var config = new Vim.VirtualMachineConfigSpec
          {
             Name = request.Name,
@@ -83,7 +84,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             NumCPUs = request.CpuCount,
             MemoryMB = request.MemorySize,
             Annotation = request.Description,
-            Files = new Vim.VirtualMachineFileInfo { VmPathName = $"[{Datastore(request.Datastore, target.Host).Name}]" },
+            Files = new Vim.VirtualMachineFileInfo { VmPathName = $"[{Datastore(request.Datastore, target.Host, request.Options).Name}]" },
             SwapPlacement = request.VMSwapfilePolicy == null ? null : SwapPlacements[request.VMSwapfilePolicy.Value],
             Version = request.VMVersion == null ? null : $"vmx-{(int)request.VMVersion:00}",
          };
@@ -97,7 +98,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          DrsAutomationLevel? drsAutomationLevel, AdvancedOption[] advancedOption)
       {
          var target = Place(container, host, folder);
-         return Clone((Vim.VirtualMachine)GetView(template), name, description, target, datastore, customization, null, runAsync,
+         return Clone((Vim.VirtualMachine)GetView(template), name, description, target, datastore, customization, null, runAsync, advancedOption,
             ClusterSettings(target, haRestartPriority, haIsolationResponse, drsAutomationLevel));
       }
 
@@ -106,7 +107,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          VirtualMachineInterop vm, AdvancedOption[] advancedOption, bool linkedClone, Snapshot referenceSnapshot)
       {
          return Clone((Vim.VirtualMachine)GetView(vm), name, description, Place(container, host, folder), datastore, customization,
-            linkedClone ? ViewConverter.ToMoRef(referenceSnapshot.Id) : null, runAsync, null);
+            linkedClone ? ViewConverter.ToMoRef(referenceSnapshot.Id) : null, runAsync, advancedOption, null);
       }
 
       public TaskInterop RegisterVM(string vmFilePath, string name, string description, FolderInterop folder, VIContainerInterop container,
@@ -131,7 +132,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// children of those of its snapshot.
       /// </summary>
       private TaskInterop Clone(Vim.VirtualMachine source, string name, string description, Target target, StorageResourceInterop datastore,
-         OSCustomizationSpecInterop customization, MoRef linkedSnapshot, bool runAsync, Action<MoRef> then)
+         OSCustomizationSpecInterop customization, MoRef linkedSnapshot, bool runAsync, AdvancedOption[] options, Action<MoRef> then)
       {
          if (customization != null && IsWindows(source) != (customization.OSType == "Windows"))
          {
@@ -144,14 +145,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             {
                Pool = target.Pool,
                Host = target.Host,
-               Datastore = datastore == null ? null : Datastore(datastore, target.Host).MoRef,
+               Datastore = datastore == null ? null : Datastore(datastore, target.Host, options).MoRef,
                DiskMoveType = linkedSnapshot == null ? null : "createNewChildDiskBacking",
             },
             Customization = customization == null ? null : CustomizationSpec(customization.Name),
             Snapshot = linkedSnapshot,
             Config = new Vim.VirtualMachineConfigSpec { Annotation = description },
          };
-         return Run(() => source.CloneVM_Task(target.Folder, name, spec), runAsync, then);
+         return Run(() => source.CloneVM_Task(target.Folder, name, spec), runAsync, then + StorageRules(datastore, options, name));
       }
 
       /// <summary>
@@ -203,9 +204,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       }
 
       /// <summary>
-      /// The datastore, or of a datastore cluster (or of all when none is given) the one the host mounts with the most free space.
+      /// The datastore, or of a datastore cluster (or of all when none is given) the one the host mounts with the most free space
+      /// that holds no files of the VMs the new one is kept apart from (SdrsVMAntiAffinityRule).
       /// </summary>
-      private Vim.Datastore Datastore(StorageResourceInterop storage, MoRef host)
+      private Vim.Datastore Datastore(StorageResourceInterop storage, MoRef host, AdvancedOption[] options)
       {
          var view = storage == null ? null : GetView(storage);
          if (view is Vim.Datastore datastore)
@@ -213,7 +215,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             return datastore;
          }
          return FindViews(typeof(Vim.Datastore), view?.MoRef).Cast<Vim.Datastore>()
-            .Where(candidate => candidate.Host.Any(mount => mount.Key.Equals(host)))
+            .Where(candidate => candidate.Host.Any(mount => mount.Key.Equals(host)) && !Apart(options).Contains(candidate.MoRef))
             .OrderByDescending(candidate => candidate.Summary.FreeSpace).FirstOrDefault()
             ?? throw ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_NoDatastore", ErrorCategory.ObjectNotFound, storage, null,
                typeof(VimException), ResourceHelper.ResourceService, null, GetView(host).Name);
@@ -259,6 +261,38 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
                spec.DrsVmConfigSpec = new[] { new Vim.ClusterDrsVmConfigSpec { Operation = "add", Info = info } };
             }
             Call(() => Client.VimClient.WaitForTask(cluster.ReconfigureComputeResource_Task(spec, true)));
+         };
+      }
+
+      private IEnumerable<MoRef> Apart(AdvancedOption[] options)
+      {
+         return (options ?? new AdvancedOption[0]).OfType<SdrsVMAntiAffinityRule>().SelectMany(rule => rule.VM)
+            .SelectMany(vm => ((Vim.VirtualMachine)GetView((VIObjectInterop)vm)).Datastore);
+      }
+
+      /// <summary>
+      /// What adds the rules of the options to the datastore cluster once the VM is made; null without rules.
+      /// </summary>
+      private Action<MoRef> StorageRules(StorageResourceInterop storage, AdvancedOption[] options, string name)
+      {
+         var rules = (options ?? new AdvancedOption[0]).OfType<SdrsVMAntiAffinityRule>().ToList();
+         if (rules.Count == 0)
+         {
+            return null;
+         }
+         return vm =>
+         {
+            var spec = new Vim.StorageDrsConfigSpec
+            {
+               Rule = rules.Select((rule, i) => new Vim.ClusterAntiAffinityRuleSpec
+               {
+                  Name = $"{name} anti-affinity {i + 1}",
+                  Enabled = true,
+                  Vm = rule.VM.Select(other => ViewConverter.ToMoRef(other.Id)).Append(vm).ToArray(),
+               }).ToArray(),
+            };
+            var manager = (Vim.StorageResourceManager)Call(() => Client.VimClient.GetView(Client.VimClient.ServiceContent.StorageResourceManager, null));
+            Call(() => Client.VimClient.WaitForTask(manager.ConfigureStorageDrsForPod_Task(ViewConverter.ToMoRef(storage.Id), spec, true)));
          };
       }
 
