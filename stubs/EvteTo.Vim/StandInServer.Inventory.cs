@@ -17,7 +17,7 @@ namespace EvteTo.Vim
       // and VMs stand directly in it, as a host's own inventory does, holds them in the datacenter "ha-datacenter".
       private void ReadInventory(XElement server)
       {
-         var root = AddEntity(new Folder(null, Ref("Folder", "group-d1")) { Name = "Datacenters" }, null);
+         var root = AddEntity(new Folder(null, Ref("Folder", "group-d1")) { Name = "Datacenters", ChildType = FolderChildTypes[""] }, null);
          if (server.Elements("datacenter").Any() || server.Elements("folder").Any())
          {
             ReadChildren(server, kind => root, null);
@@ -33,7 +33,7 @@ namespace EvteTo.Vim
       {
          var dc = AddEntity(new Datacenter(null, Ref("Datacenter", id ?? Text(e, "id"))) { Name = id ?? Text(e, "name") }, parent);
          var folders = new[] { "vm", "host", "datastore", "network" }.ToDictionary(kind => kind,
-            kind => AddEntity(new Folder(null, Ref("Folder", "group-" + kind[0] + NewId())) { Name = kind }, dc));
+            kind => AddEntity(new Folder(null, Ref("Folder", "group-" + kind[0] + NewId())) { Name = kind, ChildType = FolderChildTypes[kind] }, dc));
          dc.VmFolder = folders["vm"].MoRef;
          dc.HostFolder = folders["host"].MoRef;
          dc.DatastoreFolder = folders["datastore"].MoRef;
@@ -69,14 +69,19 @@ namespace EvteTo.Vim
                   break;
                case "datastore":
                   var ds = AddEntity(NewDatastore(child), parentFor("datastore"));
+                  ReadFiles(ds, child);
                   links.Add(() => ds.Host = HostIds(child, dc).Select(host => new DatastoreHostMount { Key = host }).ToArray());
                   break;
                case "datastoreCluster":
-                  var pod = AddEntity(new StoragePod(null, Ref("StoragePod", Text(child, "id"))) { Name = Text(child, "name") }, parentFor("datastore"));
+                  var pod = AddEntity(new StoragePod(null, Ref("StoragePod", Text(child, "id"))) { Name = Text(child, "name"), ChildType = FolderChildTypes["pod"] },
+                     parentFor("datastore"));
                   ReadChildren(child, kind => pod, dc);
                   break;
                case "distributedSwitch":
                   ReadSwitch(child, parentFor("network"), dc);
+                  break;
+               case "network":
+                  ReadNetwork(child, parentFor("network"), dc);
                   break;
             }
          }
@@ -116,6 +121,7 @@ namespace EvteTo.Vim
                : ((ComputeResource)Lookup(((ManagedEntity)Lookup(host)).Parent)).ResourcePool);
             pool.Vm = pool.Vm.Append(vm.MoRef).ToArray();
          });
+         links.Add(() => ReadDevices(vm, v, dc));
       }
 
       private void ReadSwitch(XElement s, Folder folder, Datacenter dc)
@@ -124,6 +130,7 @@ namespace EvteTo.Vim
          var portGroups = s.Elements("portGroup").Select(p =>
             AddEntity(new DistributedVirtualPortgroup(null, Ref("DistributedVirtualPortgroup", Text(p, "id"))) { Name = Text(p, "name") }, folder)).ToArray();
          dvs.Portgroup = portGroups.Select(p => p.MoRef).ToArray();
+         ReadPorts(dvs, s, portGroups);
          links.Add(() =>
          {
             var members = HostIds(s, dc).ToArray();
@@ -140,7 +147,7 @@ namespace EvteTo.Vim
          Text(e, "hosts")?.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries).Select(id => Ref("HostSystem", id))
          ?? Descendants(dc.MoRef).Where(moRef => objects[moRef] is HostSystem);
 
-      // The entity goes into its parent's children when the parent is a folder.
+      // The entity goes into its parent's children when the parent is a folder; a new folder holds its parent's kinds.
       private T AddEntity<T>(T entity, ManagedEntity parent) where T : ManagedEntity
       {
          if (parent != null)
@@ -150,6 +157,10 @@ namespace EvteTo.Vim
          if (parent is Folder folder)
          {
             folder.ChildEntity = folder.ChildEntity.Append(entity.MoRef).ToArray();
+            if (entity is Folder child && child.ChildType == null)
+            {
+               child.ChildType = folder.ChildType;
+            }
          }
          Add(entity);
          return entity;

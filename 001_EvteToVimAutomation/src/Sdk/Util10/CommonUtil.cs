@@ -24,20 +24,33 @@ namespace EvteTo.VimAutomation.Sdk.Util10
          return collection == null || !collection.GetEnumerator().MoveNext();
       }
 
+      public static bool HasValue(this IEnumerable collection)
+      {
+         return !collection.IsEmpty();
+      }
+
+      /// <summary>
+      /// Puts the value at the end of the array, which null stands for empty.
+      /// </summary>
+      public static void AppendValue<T>(ref T[] array, T value)
+      {
+         array = (array ?? new T[0]).Append(value).ToArray();
+      }
+
+      /// <summary>
+      /// The value, or a new empty one for null.
+      /// </summary>
+      public static T NullToDefault<T>(this T value) where T : class, new()
+      {
+         return value ?? new T();
+      }
+
       /// <summary>
       /// The items of the list as the narrower type; null stays null.
       /// </summary>
       public static List<TTo> DowncastList<TFrom, TTo>(this List<TFrom> list)
       {
          return list?.Cast<TTo>().ToList();
-      }
-
-      /// <summary>
-      /// The list, or an empty one for null.
-      /// </summary>
-      public static List<T> NullToDefault<T>(this List<T> list)
-      {
-         return list ?? new List<T>();
       }
 
       /// <summary>

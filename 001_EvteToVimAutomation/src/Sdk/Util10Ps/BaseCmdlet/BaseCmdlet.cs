@@ -25,7 +25,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       protected readonly MessageHelper _messageHelper;
       protected readonly OutputHelper _outputHelper;
       protected readonly ParameterBackupHelper _parameterBackupHelper;
-      private readonly List<(string Message, bool Once)> _obsoleteWarnings = new List<(string, bool)>();
+      protected readonly UidDispatchHelper _uidDispatchHelper = new UidDispatchHelper();
+      private readonly List<string> _obsoleteWarnings = new List<string>();
       private readonly HashSet<string> _obsoleteWarningsShown = new HashSet<string>();
 
       protected BaseCmdlet()
@@ -119,27 +120,35 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
       }
 
-      protected virtual void DoWrite(object obj, string connectionId)
-      {
-         WriteObject(obj, true);
-      }
-
       /// <summary>
-      /// A warning that an obsolete parameter or command was used, written before the work when
-      /// DisplayObsoleteWarnings is true; once: only the first time in the command.
+      /// Queues a warning about an obsolete command or parameter; the queue is written before the
+      /// work of each record (a message registered with once only the first time), unless
+      /// DisplayObsoleteWarnings is off.
       /// </summary>
       protected void RegisterObsoleteWarning(string message, bool once)
       {
-         _obsoleteWarnings.Add((message, once));
+         if (!once || !_obsoleteWarningsShown.Contains(message))
+         {
+            _obsoleteWarnings.Add(message);
+         }
       }
 
       private void WriteObsoleteWarnings()
       {
-         foreach (var warning in _obsoleteWarnings.Where(w => DisplayObsoleteWarnings && (_obsoleteWarningsShown.Add(w.Message) || !w.Once)))
+         foreach (var message in _obsoleteWarnings.Distinct())
          {
-            WriteWarning(warning.Message);
+            _obsoleteWarningsShown.Add(message);
+            if (DisplayObsoleteWarnings)
+            {
+               WriteWarning(message);
+            }
          }
          _obsoleteWarnings.Clear();
+      }
+
+      protected virtual void DoWrite(object obj, string connectionId)
+      {
+         WriteObject(obj, true);
       }
 
       protected virtual void BeginProcessingErrorHandled()
@@ -181,9 +190,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
-            WriteObsoleteWarnings();
-            _parameterBackupHelper.Backup();
             BeginProcessingErrorHandled();
+            WriteObsoleteWarnings();
+            _uidDispatchHelper.Simplify(this);
+            _parameterBackupHelper.Backup();
          }
       }
 
@@ -191,9 +201,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
-            WriteObsoleteWarnings();
             try
             {
+               WriteObsoleteWarnings();
+               _uidDispatchHelper.Simplify(this);
                ProcessRecordErrorHandled();
             }
             finally

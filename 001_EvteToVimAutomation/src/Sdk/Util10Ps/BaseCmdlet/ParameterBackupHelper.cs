@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Management.Automation;
@@ -6,16 +7,17 @@ using System.Reflection;
 namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 {
    /// <summary>
-   /// Keeps the values of the command's parameters as they were bound before the first pipeline
-   /// input, and puts back those that the work on one input changed, so that the next input starts
-   /// from them. Properties whose setters do more than keep the value (such as noting that the
-   /// parameter was given) are skipped.
+   /// Keeps the values the command line gave the parameters and puts back, after each pipeline
+   /// record, those the work changed, so that the next record starts from them (PowerShell itself
+   /// resets the parameters it binds from the pipeline, but not what the work moved into a pipeline
+   /// parameter, such as New-VM's host into ResourcePool). Parameters on the skip list are left alone:
+   /// their setters record that they were given, which putting a value back would fake.
    /// </summary>
    public class ParameterBackupHelper
    {
       private readonly Cmdlet _cmdlet;
-      private readonly HashSet<string> _skipped = new HashSet<string>();
-      private Dictionary<PropertyInfo, object> _values;
+      private readonly HashSet<string> _skipList = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+      private Dictionary<PropertyInfo, object> _values = new Dictionary<PropertyInfo, object>();
 
       public ParameterBackupHelper(Cmdlet cmdlet)
       {
@@ -24,24 +26,21 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       public void SetPropertySkipList(params string[] propertyNames)
       {
-         _skipped.UnionWith(propertyNames);
+         _skipList.UnionWith(propertyNames);
       }
 
       internal void Backup()
       {
          _values = _cmdlet.GetType().GetProperties()
-            .Where(p => p.IsDefined(typeof(ParameterAttribute)) && p.CanRead && p.CanWrite && !_skipped.Contains(p.Name))
+            .Where(p => p.CanWrite && !_skipList.Contains(p.Name) && p.GetCustomAttributes<ParameterAttribute>().Any())
             .ToDictionary(p => p, p => p.GetValue(_cmdlet));
       }
 
       internal void Restore()
       {
-         foreach (var value in _values ?? new Dictionary<PropertyInfo, object>())
+         foreach (var saved in _values.Where(saved => !Equals(saved.Key.GetValue(_cmdlet), saved.Value)))
          {
-            if (!ReferenceEquals(value.Key.GetValue(_cmdlet), value.Value))
-            {
-               value.Key.SetValue(_cmdlet, value.Value);
-            }
+            saved.Key.SetValue(_cmdlet, saved.Value);
          }
       }
    }

@@ -13,7 +13,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       public bool Mandatory { get; set; }
 
       /// <summary>
-      /// The parameter set in which Mandatory holds; null for every set of the parameter.
+      /// The parameter set the attribute holds for; null for the sets of the parameter.
       /// </summary>
       public string ParameterSetName { get; set; }
    }

@@ -23,6 +23,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          StorageService = new StorageServiceImpl(this);
          VmService = new VmServiceImpl(this);
          ComputeResourceService = new ComputeResourceServiceImpl(this);
+         MoService = new MoServiceImpl(this);
+         VirtualDeviceService = new VirtualDeviceServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -46,6 +48,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public VmService VmService { get; }
 
       public ComputeResourceService ComputeResourceService { get; }
+
+      public MoService MoService { get; }
+      public VirtualDeviceService VirtualDeviceService { get; }
 
       public VimClient VimClient { get; internal set; }
    }
@@ -88,7 +93,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          UserSession session;
          try
          {
-            session = vim.Login(user, password);
+            // Without a password the user may be the key of a session to take over.
+            session = (password == null ? vim.UseSession(user) : null) ?? vim.Login(user, password);
          }
          catch (VimFaultException e)
          {
@@ -98,9 +104,22 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
          _client.VimClient = vim;
          _client.User = session.UserName;
-         _client.ConnectionId = DistinguishedName.AppendRdn(null, "VIServer",
-            session.UserName + "@" + _client.ServerName + ":" + _client.Port);
+         _client.ConnectionId = ConnectionIdOf(_client.ServerName, _client.Port, session.UserName);
          return true;
+      }
+
+      internal static string ConnectionIdOf(string server, int port, string user)
+      {
+         return DistinguishedName.AppendRdn(null, "VIServer", user + "@" + server + ":" + port);
+      }
+
+      public void TryVerifyIsConnected()
+      {
+         if (!_client.Server.IsConnected)
+         {
+            throw new VimException("Core_ConnectivityService_TryVerifyIsConnected_NotConnected", ErrorCategory.ConnectionError,
+               string.Format(Strings.Core_ConnectivityService_TryVerifyIsConnected_NotConnected, _client.ServerName), VimExceptionSeverity.Terminating);
+         }
       }
 
       /// <summary>

@@ -29,6 +29,9 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       ComputeResourceService ComputeResourceService { get; }
 
+      MoService MoService { get; }
+      VirtualDeviceService VirtualDeviceService { get; }
+
       VimClient VimClient { get; }
    }
 
@@ -44,6 +47,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       /// certificate was refused, which the validator has already reported.
       /// </summary>
       bool Connect(string user, string password, IServerCertificateValidationManager certificateValidator);
+
+      /// <summary>
+      /// Ends the command with the not-connected error when the client has no session.
+      /// </summary>
+      void TryVerifyIsConnected();
    }
 
    /// <summary>
@@ -58,6 +66,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
          IServerCertificateValidationManager certificateValidator);
 
       VIAutomation GetClientByConnectionId(string connectionId);
+
+      /// <summary>
+      /// The connection id of the user's connection to the server at host and port, open or not.
+      /// </summary>
+      string GetClientConnectionId(string host, int port, string user);
 
       VIServerInterop[] GetConnectedServers();
 

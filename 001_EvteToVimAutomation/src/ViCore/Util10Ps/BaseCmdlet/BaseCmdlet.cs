@@ -51,7 +51,8 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
             {
                continue;
             }
-            bool inSet = property.GetCustomAttributes<ParameterAttribute>().Any(p =>
+            bool inSet = (viParameter?.ParameterSetName ?? ParameterSetName) == ParameterSetName
+               && property.GetCustomAttributes<ParameterAttribute>().Any(p =>
                p.ParameterSetName == ParameterSetName || p.ParameterSetName == ParameterAttribute.AllParameterSets);
             object value = property.GetValue(this);
             if (value is DefaultMoValue || value is DefaultMoValue[])
@@ -59,8 +60,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
                value = inSet ? ContextValue(property) : null;
                property.SetValue(this, value);
             }
-            if (inSet && viParameter?.Mandatory == true && (viParameter.ParameterSetName ?? ParameterSetName) == ParameterSetName
-                && (value == null || (value is IEnumerable items && items.IsEmpty())))
+            if (inSet && viParameter?.Mandatory == true && (value == null || (value is IEnumerable items && items.IsEmpty())))
             {
                throw new VimException("Core_BaseCmdlet_ViParameterMandatory", ErrorCategory.InvalidArgument,
                   string.Format(Strings.Core_BaseCmdlet_ViParameterMandatory, property.Name), VimExceptionSeverity.Terminating);

@@ -30,7 +30,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       /// <summary>
       /// The call, with a fault of the server as the module's error (ManagedObjectNotFound for an
-      /// object the server does not hold, DuplicateName for a name that is taken).
+      /// object the server does not hold, DuplicateName for a name that is taken, NotAuthenticated for an
+      /// ended session).
       /// </summary>
       internal static T Call<T>(Func<T> call)
       {
@@ -46,6 +47,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          {
             throw new DuplicateName("Core_VimService_" + fault.FaultName, ErrorCategory.InvalidArgument, fault.Message, innerException: fault);
          }
+         catch (Vim.VimFaultException fault) when (fault.FaultName == "NotAuthenticated")
+         {
+            throw new NotAuthenticated("Core_VimService_" + fault.FaultName, ErrorCategory.AuthenticationError, fault.Message, innerException: fault);
+         }
          catch (Vim.VimFaultException fault)
          {
             throw new VimException("Core_VimService_" + fault.FaultName, ErrorCategory.InvalidOperation, fault.Message, innerException: fault);
@@ -60,6 +65,22 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       protected Vim.ManagedEntity GetView(VIObjectInterop obj)
       {
          return GetView(ViewConverter.ToMoRef(obj.Id));
+      }
+
+      /// <summary>
+      /// The view of the reference with the named properties (all when null), or null when the server
+      /// holds no such object.
+      /// </summary>
+      protected Vim.ViewBase TryGetView(MoRef moRef, string[] properties = null)
+      {
+         try
+         {
+            return moRef == null ? null : Call(() => Client.VimClient.GetView(moRef, properties));
+         }
+         catch (ManagedObjectNotFound)
+         {
+            return null;
+         }
       }
 
       protected IEnumerable<Vim.ManagedEntity> FindViews(Type viewType, MoRef beginEntity)
@@ -165,15 +186,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       private T ById<T>(Type viewType, string id) where T : class
       {
-         var moRef = ViewConverter.ToMoRef(id);
-         Vim.ManagedEntity view = null;
-         try
-         {
-            view = moRef == null ? null : GetView(moRef);
-         }
-         catch (ManagedObjectNotFound)
-         {
-         }
+         var view = TryGetView(ViewConverter.ToMoRef(id));
          if (viewType.IsInstanceOfType(view) && ViewConverter.ToObject(Client, view) is T found)
          {
             return found;

@@ -4,7 +4,8 @@ using EvteTo.VimAutomation.ViCore.Interop.V1.VM;
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.VM
 {
    /// <summary>
-   /// A snapshot in a VM's snapshot tree; its Id is the snapshot's managed object reference.
+   /// A snapshot of a VM, from the VM's tree of snapshots: its Id is the snapshot's managed object
+   /// reference ("VirtualMachineSnapshot-..."), its Uid that Id under the connection.
    /// </summary>
    public class SnapshotImpl : VIObjectCoreImpl, SnapshotInterop
    {
