@@ -67,6 +67,9 @@ namespace EvteTo.Vim
                case "vm":
                   ReadVm(child, parentFor("vm"), dc);
                   break;
+               case "vmFile":
+                  ReadVmFile(child, dc);
+                  break;
                case "datastore":
                   var ds = AddEntity(NewDatastore(child), parentFor("datastore"));
                   ReadFiles(ds, child);

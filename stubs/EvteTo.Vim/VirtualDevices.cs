@@ -207,6 +207,7 @@ namespace EvteTo.Vim
       {
          var devices = vm.Config.Hardware.Device.ToList();
          var destroyed = new List<VirtualDeviceFileBackingInfo>();
+         var created = new List<PlannedFile>();
          foreach (var change in spec.DeviceChange ?? new VirtualDeviceConfigSpec[0])
          {
             var device = (VirtualDevice)DynamicData.Copy(change.Device);
@@ -214,6 +215,7 @@ namespace EvteTo.Vim
             if (change.Operation == VirtualDeviceConfigSpecOperation.add)
             {
                AddDevice(vm, devices, device);
+               PlanDiskFile(vm, device, change.FileOperation, created);
                continue;
             }
             if (index < 0)
@@ -236,6 +238,8 @@ namespace EvteTo.Vim
             }
          }
          vm.Config.Hardware.Device = devices.ToArray();
+         ApplySettings(vm, spec);
+         CreateFiles(created);
          foreach (var file in destroyed)
          {
             var (datastore, path) = FileOf(file);
@@ -347,8 +351,7 @@ namespace EvteTo.Vim
       private void ReadDevices(VirtualMachine vm, XElement v, Datacenter dc)
       {
          var devices = new List<VirtualDevice>();
-         var builtIn = new VirtualDevice[] { new VirtualPCIController(), new VirtualIDEController(), new VirtualIDEController(), new VirtualSIOController() };
-         foreach (var device in builtIn.Concat(v.Elements().Select(e => NewDevice(e, devices, dc)).Where(d => d != null)))
+         foreach (var device in BuiltInDevices().Concat(v.Elements().Select(e => NewDevice(e, devices, dc)).Where(d => d != null)))
          {
             AddDevice(vm, devices, device);
          }
@@ -395,6 +398,9 @@ namespace EvteTo.Vim
                return null;
          }
       }
+
+      private static VirtualDevice[] BuiltInDevices() =>
+         new VirtualDevice[] { new VirtualPCIController(), new VirtualIDEController(), new VirtualIDEController(), new VirtualSIOController() };
 
       private T FileBacking<T>(T backing, string fileName) where T : VirtualDeviceFileBackingInfo
       {

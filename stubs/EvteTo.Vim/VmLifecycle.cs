@@ -3,6 +3,7 @@
 // customization spec, or as a linked clone of a snapshot) and registered from their file; a cluster keeps the
 // high-availability and scheduling settings of its VMs; VMs wait on questions.
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using System.Xml.Linq;
 
@@ -80,6 +81,24 @@ namespace EvteTo.Vim
       public ManagedObjectReference Datastore { get; set; }
       // "createNewChildDiskBacking" for a linked clone.
       public string DiskMoveType { get; set; }
+      public VirtualMachineRelocateSpecDiskLocator[] Disk { get; set; }
+   }
+
+   // Where a disk of the source goes (DiskId is its key), and in which format.
+   public partial class VirtualMachineRelocateSpecDiskLocator : DynamicData
+   {
+      public int DiskId { get; set; }
+      public ManagedObjectReference Datastore { get; set; }
+      public VirtualDeviceBackingInfo DiskBackingInfo { get; set; }
+   }
+
+   // A thin disk takes space as it is written, an eagerly scrubbed one is zeroed when made; a linked clone's disk is a child
+   // of its parent's.
+   public partial class VirtualDiskFlatVer2BackingInfo
+   {
+      public bool? ThinProvisioned { get; set; }
+      public bool? EagerlyScrub { get; set; }
+      public VirtualDiskFlatVer2BackingInfo Parent { get; set; }
    }
 
    public partial class CustomizationSpecManager : ViewBase
@@ -254,6 +273,12 @@ namespace EvteTo.Vim
          RunTask<Folder>(nameof(CreateVM_Task), folder => Client.Server.CreateVm(folder, config, pool, host).MoRef);
    }
 
+   public partial class Folder
+   {
+      public ManagedObjectReference RegisterVM_Task(string path, string name, bool asTemplate, ManagedObjectReference pool, ManagedObjectReference host) =>
+         RunTask<Folder>(nameof(RegisterVM_Task), folder => Client.Server.RegisterVm(folder, path, name, asTemplate, pool, host).MoRef);
+   }
+
    public partial class VirtualMachine
    {
       public ManagedObjectReference CloneVM_Task(ManagedObjectReference folder, string name, VirtualMachineCloneSpec spec) =>
@@ -310,12 +335,14 @@ namespace EvteTo.Vim
             },
          };
 
-      // A new powered-off VM in the folder and pool, on the host (else the first usable host of the pool's compute
-      // resource), with its files on the datastore of config.Files.
+      // The contents of the VM files that no VM has registered, by "[datastore] folder/name.vmx".
+      private readonly Dictionary<string, VirtualMachine> vmFiles = new Dictionary<string, VirtualMachine>();
+
+      // A new powered-off VM in the folder and pool, on the host, with its files in a folder of its name on the datastore of
+      // config.Files; its settings and devices are those of the config, after the controllers every VM has.
       internal VirtualMachine CreateVm(Folder folder, VirtualMachineConfigSpec config, ManagedObjectReference pool, ManagedObjectReference host)
       {
          var place = Place(folder, config.Name, pool, host, Datastore(config.Files?.VmPathName));
-         string guest = config.GuestId ?? "otherGuest";
          var vm = new VirtualMachine(null, Ref("VirtualMachine", "vm-" + NewId()))
          {
             Name = config.Name,
@@ -325,58 +352,209 @@ namespace EvteTo.Vim
             Config = new VirtualMachineConfigInfo
             {
                Name = config.Name,
-               GuestId = guest,
-               AlternateGuestName = config.AlternateGuestName,
-               GuestFullName = config.AlternateGuestName ?? guest,
                Uuid = Guid.NewGuid().ToString(),
-               Annotation = config.Annotation,
-               SwapPlacement = config.SwapPlacement ?? "inherit",
-               Version = config.Version ?? "vmx-19",
-               Hardware = new VirtualHardware { NumCPU = config.NumCPUs ?? 1, NumCoresPerSocket = 1, MemoryMB = (int)(config.MemoryMB ?? 256) },
+               SwapPlacement = "inherit",
+               Version = "vmx-19",
+               Files = new VirtualMachineFileInfo { VmPathName = VmxPath(place.Datastore, config.Name) },
+               Hardware = new VirtualHardware { NumCPU = 1, NumCoresPerSocket = 1, MemoryMB = 256 },
             },
-            Guest = new GuestInfo { GuestFullName = config.AlternateGuestName ?? guest, ToolsVersionStatus2 = "guestToolsNotInstalled", ToolsRunningStatus = "guestToolsNotRunning" },
+            Guest = new GuestInfo { ToolsVersionStatus2 = "guestToolsNotInstalled", ToolsRunningStatus = "guestToolsNotRunning" },
             Runtime = new VirtualMachineRuntimeInfo { PowerState = VirtualMachinePowerState.poweredOff, ToolsInstallerMounted = false },
          };
+         ApplySettings(vm, new VirtualMachineConfigSpec { GuestId = "otherGuest" });
+         var devices = new List<VirtualDevice>();
+         foreach (var device in BuiltInDevices())
+         {
+            AddDevice(vm, devices, device);
+         }
+         vm.Config.Hardware.Device = devices.ToArray();
+         Reconfigure(vm, config);
          return AddVm(vm, place);
       }
 
-      // A powered-off copy of the VM (or template) under the new name: in the folder, on the relocate spec's pool, host
-      // and datastore (else the source's), its guest customized by the spec's customization.
+      // A powered-off copy of the VM (or template) under the new name, of the state of the spec's snapshot if given: in the
+      // folder, on the relocate spec's pool, host and datastore (else the source's), its guest customized by the spec's
+      // customization. Each disk gets a file of its own in the new VM's folder (on the datastore and in the format of its
+      // locator): a copy of the source's, or for a linked clone an empty child of the snapshot's disk.
       internal VirtualMachine CloneVm(VirtualMachine source, ManagedObjectReference folder, string name, VirtualMachineCloneSpec spec)
       {
          var location = spec.Location ?? new VirtualMachineRelocateSpec();
-         if (location.DiskMoveType == "createNewChildDiskBacking" && (spec.Snapshot == null || !HasSnapshot(source.Snapshot?.RootSnapshotList, spec.Snapshot)))
+         bool linked = location.DiskMoveType == "createNewChildDiskBacking";
+         var snapshot = spec.Snapshot == null ? null : objects.TryGetValue(spec.Snapshot, out var found) ? found as VirtualMachineSnapshot : null;
+         if ((spec.Snapshot != null || linked) && snapshot?.Vm.Equals(source.MoRef) != true)
          {
             throw new VimFaultException("InvalidArgument", $"A linked clone needs a snapshot of '{source.Name}' to start from.");
          }
          var sourcePool = objects.Values.OfType<ResourcePool>().First(p => p.Vm.Contains(source.MoRef)).MoRef;
          var place = Place((Folder)Lookup(folder), name, location.Pool ?? sourcePool, location.Host ?? (location.Pool == null ? source.Runtime.Host : null),
-            location.Datastore == null ? (Datastore)Lookup(source.Datastore.First()) : (Datastore)Lookup(location.Datastore));
+            (Datastore)Lookup(location.Datastore ?? source.Datastore.First()));
          var vm = (VirtualMachine)DynamicData.Copy(source);
          vm.MoRef = Ref("VirtualMachine", "vm-" + NewId());
+         vm.Config = (VirtualMachineConfigInfo)DynamicData.Copy(snapshot?.Config ?? source.Config);
          vm.Name = vm.Config.Name = name;
          vm.Config.Uuid = Guid.NewGuid().ToString();
          vm.Config.Template = spec.Template;
-         vm.Config.Annotation = spec.Config?.Annotation ?? vm.Config.Annotation;
+         vm.Config.Files = new VirtualMachineFileInfo { VmPathName = VmxPath(place.Datastore, name) };
          vm.RecentTask = new ManagedObjectReference[0];
          vm.Snapshot = null;
          vm.Runtime = new VirtualMachineRuntimeInfo { PowerState = VirtualMachinePowerState.poweredOff, ToolsInstallerMounted = false };
          vm.Guest.ToolsRunningStatus = "guestToolsNotRunning";
          vm.GuestHeartbeatStatus = ManagedEntityStatus.gray;
+         ApplySettings(vm, spec.Config ?? new VirtualMachineConfigSpec());
          if (spec.Customization != null)
          {
             string hostName = spec.Customization.HostName ?? name;
             vm.Guest.HostName = spec.Customization.Domain == null ? hostName : hostName + "." + spec.Customization.Domain;
          }
+         var planned = new List<PlannedFile>();
+         foreach (var disk in vm.Config.Hardware.Device.OfType<VirtualDisk>())
+         {
+            var backing = (VirtualDiskFlatVer2BackingInfo)disk.Backing;
+            var file = FileOf(backing);
+            var locator = location.Disk?.FirstOrDefault(l => l.DiskId == disk.Key);
+            var format = locator?.DiskBackingInfo as VirtualDiskFlatVer2BackingInfo;
+            disk.Backing = NewFile(new VirtualDiskFlatVer2BackingInfo
+            {
+               DiskMode = backing.DiskMode,
+               ThinProvisioned = format?.ThinProvisioned ?? backing.ThinProvisioned,
+               EagerlyScrub = format?.EagerlyScrub ?? backing.EagerlyScrub,
+               Parent = linked ? backing : null,
+            }, locator?.Datastore == null ? place.Datastore : (Datastore)Lookup(locator.Datastore), name, linked ? 0 : Files(file.Datastore)[file.Path], planned);
+         }
+         CreateFiles(planned);
          return AddVm(vm, place);
       }
 
-      // The datastore of "[name] ..." among all datastores.
+      // The VM that a file on a datastore describes, which no VM has registered, under the name (else its own).
+      internal VirtualMachine RegisterVm(Folder folder, string path, string name, bool asTemplate, ManagedObjectReference pool, ManagedObjectReference host)
+      {
+         var file = FileOf(new VirtualDeviceFileBackingInfo { FileName = path });
+         string vmx = $"[{file.Datastore.Name}] {file.Path}";
+         if (objects.Values.OfType<VirtualMachine>().Any(other => other.Config.Files?.VmPathName == vmx))
+         {
+            throw new VimFaultException("AlreadyExists", $"The virtual machine of '{vmx}' is already registered.");
+         }
+         if (!vmFiles.TryGetValue(vmx, out var described))
+         {
+            throw new VimFaultException("InvalidArgument", $"'{vmx}' is not the file of a virtual machine.");
+         }
+         var vm = (VirtualMachine)DynamicData.Copy(described);
+         vm.MoRef = Ref("VirtualMachine", "vm-" + NewId());
+         vm.Name = vm.Config.Name = name ?? described.Name;
+         vm.Config.Template = asTemplate;
+         return AddVm(vm, Place(folder, vm.Name, pool, host, file.Datastore));
+      }
+
+      // <vmFile path="[datastore] folder/name.vmx" .../> in a datacenter: the file of a VM that no VM has registered, the VM's
+      // attributes and devices as those of a <vm>.
+      private void ReadVmFile(XElement v, Datacenter dc)
+      {
+         var vm = NewVm(v);
+         vm.Config.Files = new VirtualMachineFileInfo { VmPathName = Text(v, "path") };
+         links.Add(() =>
+         {
+            ReadDevices(vm, v, dc);
+            var datastore = Datastore(Text(v, "path"));
+            Files(datastore)[Text(v, "path").Substring(datastore.Name.Length + 2).TrimStart()] = 0;
+            vmFiles[Text(v, "path")] = vm;
+         });
+      }
+
+      // The settings a config gives (null: unchanged); the guest's full name follows its id.
+      private static void ApplySettings(VirtualMachine vm, VirtualMachineConfigSpec spec)
+      {
+         var config = vm.Config;
+         config.GuestId = spec.GuestId ?? config.GuestId;
+         config.AlternateGuestName = spec.AlternateGuestName ?? config.AlternateGuestName;
+         if (spec.GuestId != null || spec.AlternateGuestName != null)
+         {
+            config.GuestFullName = vm.Guest.GuestFullName = config.AlternateGuestName ?? config.GuestId;
+         }
+         config.Hardware.NumCPU = spec.NumCPUs ?? config.Hardware.NumCPU;
+         config.Hardware.MemoryMB = (int?)spec.MemoryMB ?? config.Hardware.MemoryMB;
+         config.Annotation = spec.Annotation ?? config.Annotation;
+         config.SwapPlacement = spec.SwapPlacement ?? config.SwapPlacement;
+         config.Version = spec.Version ?? config.Version;
+      }
+
+      // "[name] ..." of a datastore among all.
       private Datastore Datastore(string path)
       {
          string name = path?.StartsWith("[") == true && path.Contains("]") ? path.Substring(1, path.IndexOf(']') - 1) : null;
          return objects.Values.OfType<Datastore>().FirstOrDefault(d => d.Name == name)
             ?? throw new VimFaultException("InvalidDatastorePath", $"Invalid datastore path '{path}'.");
+      }
+
+      private Dictionary<string, long> Files(Datastore datastore)
+      {
+         if (!datastoreFiles.TryGetValue(datastore.MoRef, out var files))
+         {
+            datastoreFiles[datastore.MoRef] = files = new Dictionary<string, long>(StringComparer.OrdinalIgnoreCase);
+         }
+         return files;
+      }
+
+      // The file of a new VM of the name on the datastore, which must not be there already.
+      private string VmxPath(Datastore datastore, string name)
+      {
+         if (Files(datastore).ContainsKey($"{name}/{name}.vmx"))
+         {
+            throw new VimFaultException("FileAlreadyExists", $"The file [{datastore.Name}] {name}/{name}.vmx already exists.");
+         }
+         return $"[{datastore.Name}] {name}/{name}.vmx";
+      }
+
+      private sealed class PlannedFile
+      {
+         internal Datastore Datastore;
+         internal string Path;
+         internal long Size;
+      }
+
+      // An added disk: with FileOperation create a new file of its capacity on the datastore its backing names ("[datastore]"),
+      // else its existing file, whose size is its capacity.
+      private void PlanDiskFile(VirtualMachine vm, VirtualDevice device, VirtualDeviceConfigSpecFileOperation? operation, List<PlannedFile> planned)
+      {
+         if (!(device is VirtualDisk disk) || !(disk.Backing is VirtualDiskFlatVer2BackingInfo backing))
+         {
+            return;
+         }
+         if (operation == VirtualDeviceConfigSpecFileOperation.create)
+         {
+            NewFile(backing, Datastore(backing.FileName), vm.Name, disk.CapacityInKB * 1024, planned);
+            return;
+         }
+         var file = FileOf(backing);
+         backing.Datastore = file.Datastore.MoRef;
+         disk.CapacityInKB = Files(file.Datastore)[file.Path] / 1024;
+      }
+
+      // The backing with a new disk file in the VM's folder on the datastore; a thin one takes no space yet.
+      private VirtualDiskFlatVer2BackingInfo NewFile(VirtualDiskFlatVer2BackingInfo backing, Datastore datastore, string vmName, long size,
+         List<PlannedFile> planned)
+      {
+         size = backing.ThinProvisioned == true ? 0 : size;
+         var onDatastore = planned.Where(f => f.Datastore == datastore).ToList();
+         if (onDatastore.Sum(f => f.Size) + size > datastore.Summary.FreeSpace)
+         {
+            throw new VimFaultException("NoDiskSpace", $"The datastore '{datastore.Name}' has not enough free space.");
+         }
+         string path = Enumerable.Range(0, int.MaxValue).Select(n => $"{vmName}/{vmName}{(n == 0 ? "" : "_" + n)}.vmdk")
+            .First(p => !Files(datastore).ContainsKey(p) && !onDatastore.Any(f => f.Path == p));
+         planned.Add(new PlannedFile { Datastore = datastore, Path = path, Size = size });
+         backing.FileName = $"[{datastore.Name}] {path}";
+         backing.Datastore = datastore.MoRef;
+         return backing;
+      }
+
+      private void CreateFiles(IEnumerable<PlannedFile> planned)
+      {
+         foreach (var file in planned)
+         {
+            Files(file.Datastore)[file.Path] = file.Size;
+            file.Datastore.Summary.FreeSpace -= file.Size;
+            file.Datastore.Info.FreeSpace = file.Datastore.Summary.FreeSpace;
+         }
       }
 
       private sealed class Placement
@@ -387,8 +565,8 @@ namespace EvteTo.Vim
          internal Datastore Datastore;
       }
 
-      // Where a new VM of the name goes: the name is free in the folder, the host belongs to the pool's compute
-      // resource (the first connected host outside maintenance mode when none is given), and mounts the datastore.
+      // Where a new VM of the name goes: the name is free in the folder, the host belongs to the pool's compute resource
+      // (the first connected host outside maintenance mode when none is given), and mounts the datastore.
       private Placement Place(Folder folder, string name, ManagedObjectReference pool, ManagedObjectReference host, Datastore datastore)
       {
          if (folder.ChildEntity.Any(child => ((ManagedEntity)objects[child]).Name == name))
@@ -417,11 +595,13 @@ namespace EvteTo.Vim
 
       private static bool Usable(HostSystem host) => host.Runtime.ConnectionState == HostSystemConnectionState.connected && !host.Runtime.InMaintenanceMode;
 
+      // The VM's file on its datastore, and the VM in the inventory; it uses the datastores of its file and disks.
       private VirtualMachine AddVm(VirtualMachine vm, Placement place)
       {
          vm.Runtime.Host = place.Host.MoRef;
-         vm.Config.Files = new VirtualMachineFileInfo { VmPathName = $"[{place.Datastore.Name}] {vm.Name}/{vm.Name}.vmx" };
-         vm.Datastore = new[] { place.Datastore.MoRef };
+         Files(place.Datastore)[vm.Config.Files.VmPathName.Substring(place.Datastore.Name.Length + 2).TrimStart()] = 0;
+         vm.Datastore = new[] { place.Datastore.MoRef }.Concat(vm.Config.Hardware.Device.Select(d => (d.Backing as VirtualDiskFlatVer2BackingInfo)?.Datastore))
+            .Where(d => d != null).Distinct().ToArray();
          AddEntity(vm, place.Folder);
          place.Pool.Vm = place.Pool.Vm.Append(vm.MoRef).ToArray();
          return vm;
@@ -435,9 +615,6 @@ namespace EvteTo.Vim
          }
          return entity;
       }
-
-      private static bool HasSnapshot(VirtualMachineSnapshotTree[] trees, ManagedObjectReference snapshot) =>
-         trees?.Any(tree => tree.Snapshot.Equals(snapshot) || HasSnapshot(tree.ChildSnapshotList, snapshot)) == true;
 
       // Settings of the cluster's VMs, keyed by VM: "add" a VM's entry, "edit" (replace) it.
       internal TInfo[] Update<TSpec, TInfo>(ClusterComputeResource cluster, TInfo[] infos, TSpec[] specs, Func<TSpec, string> operation,

@@ -218,6 +218,18 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       private TaskInterop AddNetworkAdapter(Vim.VirtualMachine vm, Vim.VirtualDeviceBackingInfo backing, string macAddress,
          bool startConnected, bool wakeOnLan, VirtualNetworkAdapterType type)
       {
+         var card = NewCard(backing, macAddress, startConnected, wakeOnLan, type);
+         var before = vm.Config.Hardware.Device.Select(device => device.Key).ToList();
+         return Reconfigure(vm.MoRef, new[] { new Vim.VirtualDeviceConfigSpec { Operation = Operation.add, Device = card } },
+            () => GetVirtualDevice<NetworkAdapterImpl>(new[] { vm.MoRef.ToString() }, null, null).First(nic => !before.Contains(nic.Device.Key)));
+      }
+
+      /// <summary>
+      /// A new adapter of the type on the backing, with the address (else a generated one).
+      /// </summary>
+      internal static Vim.VirtualEthernetCard NewCard(Vim.VirtualDeviceBackingInfo backing, string macAddress, bool startConnected, bool wakeOnLan,
+         VirtualNetworkAdapterType type)
+      {
          var card = (Vim.VirtualEthernetCard)Activator.CreateInstance(NetworkAdapterImpl.CardTypes[type]);
          card.Key = -1;
          card.Backing = backing;
@@ -225,9 +237,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          card.MacAddress = macAddress;
          card.WakeOnLanEnabled = wakeOnLan;
          card.Connectable = new Vim.VirtualDeviceConnectInfo { StartConnected = startConnected, Connected = startConnected, AllowGuestControl = true };
-         var before = vm.Config.Hardware.Device.Select(device => device.Key).ToList();
-         return Reconfigure(vm.MoRef, new[] { new Vim.VirtualDeviceConfigSpec { Operation = Operation.add, Device = card } },
-            () => GetVirtualDevice<NetworkAdapterImpl>(new[] { vm.MoRef.ToString() }, null, null).First(nic => !before.Contains(nic.Device.Key)));
+         return card;
       }
 
       /// <summary>
@@ -259,15 +269,28 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       private Vim.VirtualDeviceBackingInfo PortGroupBacking(Vim.VirtualMachine vm, VirtualPortGroupBaseInterop portGroup)
       {
-         return portGroup is DistributedPortGroupInterop ? Backing((Vim.Network)GetView(portGroup)) : NetworkBacking(vm, portGroup.Name);
+         return PortGroupBacking(vm.MoRef, vm.Name, portGroup);
+      }
+
+      /// <summary>
+      /// The backing of the port group in the datacenter of the entity, for the VM of the name.
+      /// </summary>
+      internal Vim.VirtualDeviceBackingInfo PortGroupBacking(MoRef entity, string vmName, VirtualPortGroupBaseInterop portGroup)
+      {
+         return portGroup is DistributedPortGroupInterop ? Backing((Vim.Network)GetView(portGroup)) : NetworkBacking(entity, vmName, portGroup.Name);
       }
 
       private Vim.VirtualDeviceBackingInfo NetworkBacking(Vim.VirtualMachine vm, string networkName)
       {
-         var datacenter = Ancestors(vm.MoRef).First(parent => parent.Type == "Datacenter");
+         return NetworkBacking(vm.MoRef, vm.Name, networkName);
+      }
+
+      internal Vim.VirtualDeviceBackingInfo NetworkBacking(MoRef entity, string vmName, string networkName)
+      {
+         var datacenter = Ancestors(entity).First(parent => parent.Type == "Datacenter");
          var network = FindViews(typeof(Vim.Network), datacenter).FirstOrDefault(n => n.Name == networkName)
             ?? throw new InvalidArgument("Core_VirtualDeviceService_NetworkNotFound", ErrorCategory.InvalidArgument,
-               string.Format(Strings.Core_VirtualDeviceService_NetworkNotFound, networkName, vm.Name), targetObject: networkName);
+               string.Format(Strings.Core_VirtualDeviceService_NetworkNotFound, networkName, vmName), targetObject: networkName);
          return Backing((Vim.Network)network);
       }
 
