@@ -79,6 +79,7 @@ namespace EvteTo.Vim
          });
          AddRecoveryServers(server);
          AddProvisioningManagers(server);
+         ReadNfsExports(server);
          AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {

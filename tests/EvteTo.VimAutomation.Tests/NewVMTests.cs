@@ -40,6 +40,7 @@ namespace EvteTo.VimAutomation.Tests
       [Theory]
       [InlineData("-VMHost solo.lab -DiskPath '[local1] spare/spare.vmdk'", "Get-HardDisk -VM x | % { $_.Filename + ' ' + $_.CapacityGB }", "[local1] spare/spare.vmdk 4")]
       [InlineData("-ResourcePool Cluster01 -Portgroup DPortGroup01", "Get-NetworkAdapter -VM x | % NetworkName", "DPortGroup01")]
+      [InlineData("-VMHost solo.lab -Portgroup 'VM Network'", "Get-NetworkAdapter -VM x | % NetworkName", "VM Network")]
       public void NewVMAttachesExistingDisksAndPortGroups(string parameters, string query, string expected)
       {
          var result = Run(Connected(), "New-VM -Name x " + parameters + " | Out-Null; " + query);

@@ -16,13 +16,12 @@ namespace EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling
       }
 
       /// <summary>
-      /// The value and the values it may take are told by the message; parameterName names the
-      /// parameter whose argument it is.
+      /// The error of one parameter; the value it was given is the error's target when no other is.
       /// </summary>
       public InvalidArgument(string errorId, ErrorCategory errorCategory, string message, VimExceptionSeverity severity,
-         object targetObject, Exception innerException, string recommendedAction, string connectionId,
-         object value, object validValues, string parameterName)
-         : this(errorId, errorCategory, message, severity, targetObject, innerException, recommendedAction, connectionId)
+         object targetObject, Exception innerException, string recommendedAction, string connectionId, object argumentValue,
+         object validValues, string parameterName)
+         : this(errorId, errorCategory, message, severity, targetObject ?? argumentValue, innerException, recommendedAction, connectionId)
       {
          ParameterName = parameterName;
       }

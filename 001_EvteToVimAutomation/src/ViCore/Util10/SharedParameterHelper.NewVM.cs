@@ -1,8 +1,3 @@
-using System.Linq;
-using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
-using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
-using EvteTo.VimAutomation.ViCore.Types.V1.Host;
-
 namespace EvteTo.VimAutomation.ViCore.Util10
 {
    /// <summary>
@@ -18,18 +13,6 @@ namespace EvteTo.VimAutomation.ViCore.Util10
          if (firstSpecified && secondSpecified)
          {
             throw ExceptionHelper.NewInvalidArgument("Core_SharedParameterHelper_TryValidateUnits_BothSpecified", secondName, firstName, secondName);
-         }
-      }
-
-      /// <summary>
-      /// The host must be in one of the states.
-      /// </summary>
-      public static void VerifyVmHostState(VMHostInterop host, params VMHostState[] states)
-      {
-         if (!states.Contains(host.State))
-         {
-            throw ExceptionHelper.NewInvalidArgument("Core_SharedParameterHelper_VerifyVmHostState_InvalidState", "VMHost",
-               host.Name, host.State, string.Join(", ", states));
          }
       }
    }

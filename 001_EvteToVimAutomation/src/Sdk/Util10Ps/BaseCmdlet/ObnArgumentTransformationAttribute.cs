@@ -34,6 +34,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
             (client, name) => client.VmService.GetOSCustomizationSpec(new[] { name }),
             (client, name) => client.VmService.GetSnapshot(new[] { name }),
+            (client, name) => client.VirtualNetworkService.GetHostNetworkObjects(name),
             EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
          };
 
@@ -47,7 +48,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       public bool Critical { get; set; }
 
       /// <summary>
-      /// The parameter of the objects that the objects of this one belong to (a VM's snapshots).
+      /// The parameter whose object the names are looked up in: a name that matches nothing on the servers is left
+      /// as it is, for the command to look up there.
       /// </summary>
       public string ContextPrincipalName { get; set; }
 
@@ -75,6 +77,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          var pattern = WildcardPattern.Get(name, WildcardOptions.IgnoreCase);
          var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(FoundObjects(name)).ToList();
+         if (found.Count == 0 && ContextPrincipalName != null)
+         {
+            return new object[] { name };
+         }
          if (found.Count == 0 && Critical && !WildcardPattern.ContainsWildcardCharacters(name))
          {
             throw new ArgumentTransformationMetadataException(string.Format(

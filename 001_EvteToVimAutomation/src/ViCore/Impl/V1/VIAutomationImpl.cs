@@ -23,6 +23,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          StorageService = new StorageServiceImpl(this);
          VmService = new VmServiceImpl(this);
          ComputeResourceService = new ComputeResourceServiceImpl(this);
+         VirtualNetworkService = new VirtualNetworkServiceImpl(this);
          MoService = new MoServiceImpl(this);
          VirtualDeviceService = new VirtualDeviceServiceImpl(this);
       }
@@ -48,6 +49,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public VmService VmService { get; }
 
       public ComputeResourceService ComputeResourceService { get; }
+
+      public VirtualNetworkService VirtualNetworkService { get; }
 
       public MoService MoService { get; }
       public VirtualDeviceService VirtualDeviceService { get; }

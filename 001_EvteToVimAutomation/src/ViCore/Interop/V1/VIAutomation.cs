@@ -29,6 +29,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       ComputeResourceService ComputeResourceService { get; }
 
+      VirtualNetworkService VirtualNetworkService { get; }
+
       MoService MoService { get; }
       VirtualDeviceService VirtualDeviceService { get; }
 
