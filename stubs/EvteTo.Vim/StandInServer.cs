@@ -78,6 +78,7 @@ namespace EvteTo.Vim
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
          AddRecoveryServers(server);
+         AddProvisioningManagers(server);
          ReadNfsExports(server);
          AddServiceObjects();
          foreach (var t in server.Elements("task"))
@@ -188,7 +189,7 @@ namespace EvteTo.Vim
                Hardware = new VirtualHardware { NumCPU = (int)Number(v, "cpus"), NumCoresPerSocket = (int)Number(v, "coresPerSocket"), MemoryMB = (int)Number(v, "memoryMB") },
             },
             Guest = new GuestInfo { GuestFullName = Text(v, "guestOS"), ToolsVersionStatus2 = Text(v, "tools"), ToolsRunningStatus = Text(v, "toolsRunning") },
-            Runtime = new VirtualMachineRuntimeInfo { PowerState = Parse(Text(v, "power"), VirtualMachinePowerState.poweredOff), ToolsInstallerMounted = false },
+            Runtime = new VirtualMachineRuntimeInfo { PowerState = Parse(Text(v, "power"), VirtualMachinePowerState.poweredOff), ToolsInstallerMounted = false, Question = Question(v.Element("question")) },
             Snapshot = current == null ? null : new VirtualMachineSnapshotInfo
             {
                CurrentSnapshot = new ManagedObjectReference("VirtualMachineSnapshot", Text(current, "id")),
@@ -197,7 +198,8 @@ namespace EvteTo.Vim
          };
       }
 
-      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager, SessionManager = sessionManager };
+      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager,
+         SessionManager = sessionManager, CustomizationSpecManager = customizationSpecManager, StorageResourceManager = storageResourceManager };
 
       internal UserSession Login(string userName, string password)
       {

@@ -32,6 +32,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          new List<Func<VIAutomation, string, IEnumerable<object>>>
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
+            (client, name) => client.VmService.GetOSCustomizationSpec(new[] { name }),
+            (client, name) => client.VmService.GetSnapshot(new[] { name }),
             (client, name) => client.VirtualNetworkService.GetHostNetworkObjects(name),
             EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
          };

@@ -9,7 +9,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    /// <summary>
    /// Keeps the values the command line gave the parameters and puts back, after each pipeline
    /// record, those the work changed, so that the next record starts from them (PowerShell itself
-   /// resets the parameters it binds from the pipeline). Parameters on the skip list are left alone:
+   /// resets the parameters it binds from the pipeline, but not what the work moved into a pipeline
+   /// parameter, such as New-VM's host into ResourcePool). Parameters on the skip list are left alone:
    /// their setters record that they were given, which putting a value back would fake.
    /// </summary>
    public class ParameterBackupHelper
@@ -31,8 +32,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       internal void Backup()
       {
          _values = _cmdlet.GetType().GetProperties()
-            .Where(p => p.CanWrite && !_skipList.Contains(p.Name) && p.GetCustomAttributes<ParameterAttribute>().Any()
-               && !p.GetCustomAttributes<ParameterAttribute>().Any(a => a.ValueFromPipeline || a.ValueFromPipelineByPropertyName))
+            .Where(p => p.CanWrite && !_skipList.Contains(p.Name) && p.GetCustomAttributes<ParameterAttribute>().Any())
             .ToDictionary(p => p, p => p.GetValue(_cmdlet));
       }
 

@@ -21,6 +21,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          ConnectivityService = new ConnectivityServiceImpl(this);
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
+         VmService = new VmServiceImpl(this);
+         ComputeResourceService = new ComputeResourceServiceImpl(this);
          VirtualNetworkService = new VirtualNetworkServiceImpl(this);
          MoService = new MoServiceImpl(this);
          VirtualDeviceService = new VirtualDeviceServiceImpl(this);
@@ -43,6 +45,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public InventoryService InventoryService { get; }
 
       public StorageService StorageService { get; }
+
+      public VmService VmService { get; }
+
+      public ComputeResourceService ComputeResourceService { get; }
 
       public VirtualNetworkService VirtualNetworkService { get; }
 

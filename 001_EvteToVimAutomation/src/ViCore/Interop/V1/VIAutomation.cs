@@ -25,6 +25,10 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      VmService VmService { get; }
+
+      ComputeResourceService ComputeResourceService { get; }
+
       VirtualNetworkService VirtualNetworkService { get; }
 
       MoService MoService { get; }
