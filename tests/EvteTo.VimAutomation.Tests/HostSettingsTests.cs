@@ -69,7 +69,7 @@ namespace EvteTo.VimAutomation.Tests
          var result = Run(session, "Get-VMHostNtpServer -VMHost solo.lab, paris01, other.lab");
 
          Assert.Equal(new[] { "ntp.other", "ntp1.lab", "ntp2.lab" }, Lines(result).OrderBy(n => n));
-         Assert.Equal(new[] { "Core_SystemManagementService_HostNotConnected" }, result.ErrorIds);
+         Assert.Equal(new[] { "Core_SharedParameterHelper_VerifyVmHostState_InvalidState" }, result.ErrorIds);
       }
 
       [Fact]
@@ -122,7 +122,7 @@ namespace EvteTo.VimAutomation.Tests
       [InlineData("Get-VMHostHardware -VMHost node01.lab -SkipCACheck -SkipCNCheck", "node01.lab  ", null)]
       [InlineData("Get-VMHostHardware -VMHost node02.lab -SkipCACheck", null, "revocation check")]
       [InlineData("Get-VMHostHardware -VMHost node02.lab -SkipAllSslCertificateChecks", "node02.lab  ", null)]
-      [InlineData("Get-VMHostHardware -VMHost paris01 -SkipAllSslCertificateChecks", null, "not connected")]
+      [InlineData("Get-VMHostHardware -VMHost paris01 -SkipAllSslCertificateChecks", null, "paris01 is Disconnected")]
       [InlineData("& $SetConfig -InvalidCertificateAction Ignore -Scope Session -Confirm:$false | Out-Null; Get-VMHostHardware -VMHost solo.lab", "solo.lab SN-SOLO 1.2.3", null)]
       [InlineData("New-Item -ItemType Directory $env:XDG_CONFIG_HOME/EvteTo/VimAutomation | Out-Null; " +
          "Set-Content $env:XDG_CONFIG_HOME/EvteTo/VimAutomation/trusted-certificates.txt 'solo.lab 01:02:03:04:05:06:07:08:09:0A:0B:0C:0D:0E:0F:10:11:12:13:14'; " +

@@ -3,9 +3,10 @@ using EvteTo.VimAutomation.Sdk.Types.V1;
 namespace EvteTo.VimAutomation.ViCore.Types.V1.OSCustomization
 {
    /// <summary>
-   /// The settings a new VM's guest system is customized with.
+   /// A specification the server keeps for customizing a new VM's guest; OSType is Windows or Linux.
    /// </summary>
    public interface OSCustomizationSpec : VIObject
    {
+      string OSType { get; }
    }
 }

@@ -34,6 +34,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
             (client, name) => client.AlarmService.GetAlarmDefinition(name).Concat<object>(client.SystemManagementService.GetVMHostProfile(name)),
+            (client, name) => client.VmService.GetOSCustomizationSpec(new[] { name }),
+            (client, name) => client.VmService.GetSnapshot(new[] { name }),
             (client, name) => client.VirtualNetworkService.GetHostNetworkObjects(name),
             EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
          };

@@ -24,6 +24,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          SystemManagementService = new SystemManagementServiceImpl(this);
          VmService = new VmServiceImpl(this);
          AlarmService = new AlarmServiceImpl(this);
+         ComputeResourceService = new ComputeResourceServiceImpl(this);
          VirtualNetworkService = new VirtualNetworkServiceImpl(this);
          MoService = new MoServiceImpl(this);
          VirtualDeviceService = new VirtualDeviceServiceImpl(this);
@@ -52,6 +53,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public VmService VmService { get; }
 
       public AlarmService AlarmService { get; }
+
+      public ComputeResourceService ComputeResourceService { get; }
 
       public VirtualNetworkService VirtualNetworkService { get; }
 

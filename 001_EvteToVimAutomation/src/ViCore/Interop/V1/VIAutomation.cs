@@ -31,6 +31,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       AlarmService AlarmService { get; }
 
+      ComputeResourceService ComputeResourceService { get; }
+
       VirtualNetworkService VirtualNetworkService { get; }
 
       MoService MoService { get; }

@@ -40,18 +40,19 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       /// Settles the ViParameter parameters first: a placeholder of Framework.DefaultValue becomes the
       /// value of the context (for a parameter of the current parameter set) or nothing (all
       /// objects); a Mandatory one of the current set that is then empty ends the command, a Critical
-      /// one that was given and is empty ends the pipeline object's work.
+      /// one that was given and is empty ends the pipeline object's work. A ProviderContext
+      /// parameter's placeholder is settled the same way.
       /// </summary>
       protected override void ProcessRecordErrorHandled()
       {
          foreach (var property in GetType().GetProperties())
          {
             var viParameter = property.GetCustomAttribute<ViParameterAttribute>();
-            if (viParameter == null)
+            if (viParameter == null && !property.IsDefined(typeof(ProviderContextAttribute)))
             {
                continue;
             }
-            bool inSet = (viParameter.ParameterSetName ?? ParameterSetName) == ParameterSetName
+            bool inSet = (viParameter?.ParameterSetName ?? ParameterSetName) == ParameterSetName
                && property.GetCustomAttributes<ParameterAttribute>().Any(p =>
                p.ParameterSetName == ParameterSetName || p.ParameterSetName == ParameterAttribute.AllParameterSets);
             object value = property.GetValue(this);
@@ -60,12 +61,12 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
                value = inSet ? ContextValue(property) : null;
                property.SetValue(this, value);
             }
-            if (viParameter.Critical && value is IEnumerable given && given.IsEmpty() && MyInvocation.BoundParameters.ContainsKey(property.Name))
+            if (viParameter?.Critical == true && value is IEnumerable given && given.IsEmpty() && MyInvocation.BoundParameters.ContainsKey(property.Name))
             {
                // Names that matched nothing leave nothing to work on.
                return;
             }
-            if (inSet && viParameter.Mandatory && (value == null || (value is IEnumerable items && items.IsEmpty())))
+            if (inSet && viParameter?.Mandatory == true && (value == null || (value is IEnumerable items && items.IsEmpty())))
             {
                throw new VimException("Core_BaseCmdlet_ViParameterMandatory", ErrorCategory.InvalidArgument,
                   string.Format(Strings.Core_BaseCmdlet_ViParameterMandatory, property.Name), VimExceptionSeverity.Terminating);

@@ -3,9 +3,9 @@ using EvteTo.VimAutomation.ViCore.Interop.V1.Alarm;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Alarm
 {
-   public class AlarmDefinitionImpl : ChildObjectImpl, AlarmDefinitionInterop
+   public class AlarmDefinitionImpl : VIObjectCoreImpl, AlarmDefinitionInterop
    {
-      internal AlarmDefinitionImpl(VIAutomation client, Vim.Alarm alarm) : base(client, null, "AlarmDefinition", alarm.MoRef.ToString())
+      internal AlarmDefinitionImpl(VIAutomation client, Vim.Alarm alarm) : base(client, alarm.MoRef.ToString(), "AlarmDefinition")
       {
          Name = alarm.Info.Name;
          Description = alarm.Info.Description;

@@ -10,10 +10,10 @@ using MoRef = EvteTo.Vim.ManagedObjectReference;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host
 {
-   public class HostServiceImpl : ChildObjectImpl, HostServiceInterop
+   public class HostServiceImpl : VIObjectCoreImpl, HostServiceInterop
    {
       internal HostServiceImpl(VIAutomation client, string hostUid, MoRef serviceSystem, Vim.HostService service)
-         : base(client, hostUid, "HostService", service.Key)
+         : base(client, service.Key, "HostService", hostUid)
       {
          HostUid = hostUid;
          ServiceSystem = serviceSystem;
@@ -36,10 +36,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host
       public bool Required { get; }
    }
 
-   public class VMHostPciDeviceImpl : ChildObjectImpl, VMHostPciDevice, VIObjectInterop
+   public class VMHostPciDeviceImpl : VIObjectCoreImpl, VMHostPciDevice, VIObjectInterop
    {
       internal VMHostPciDeviceImpl(VIAutomation client, VMHostInterop host, Vim.HostPciDevice device)
-         : base(client, host.Uid, "VMHostPciDevice", device.Id)
+         : base(client, device.Id, "VMHostPciDevice", host.Uid)
       {
          Name = device.DeviceName;
          DeviceClass = (PciDeviceClass)((device.ClassId >> 8) & 0xff);
@@ -56,10 +56,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host
    /// <summary>
    /// Its Id and Name are the host's.
    /// </summary>
-   public class VMHostHardwareImpl : ChildObjectImpl, VMHostHardware
+   public class VMHostHardwareImpl : VIObjectCoreImpl, VMHostHardware
    {
       internal VMHostHardwareImpl(VIAutomation client, VMHostInterop host, Vim.HostSystem view)
-         : base(client, host.Uid, "VMHostHardware", host.Id)
+         : base(client, host.Id, "VMHostHardware", host.Uid)
       {
          Name = host.Name;
          Manufacturer = view.Summary.Hardware.Vendor;
@@ -88,9 +88,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host
       public int CpuCoreCountTotal { get; }
    }
 
-   public class VMHostProfileImpl : ChildObjectImpl, VMHostProfile, VIObjectInterop
+   public class VMHostProfileImpl : VIObjectCoreImpl, VMHostProfile, VIObjectInterop
    {
-      internal VMHostProfileImpl(VIAutomation client, Vim.HostProfile profile) : base(client, null, "VMHostProfile", profile.MoRef.ToString())
+      internal VMHostProfileImpl(VIAutomation client, Vim.HostProfile profile) : base(client, profile.MoRef.ToString(), "VMHostProfile")
       {
          Name = profile.Name;
          Description = profile.Description;
@@ -107,12 +107,12 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host
    /// <summary>
    /// The VM's own settings of the host's automatic start (Info) over the host's defaults.
    /// </summary>
-   public class VMStartPolicyImpl : ChildObjectImpl, VMStartPolicyInterop
+   public class VMStartPolicyImpl : VIObjectCoreImpl, VMStartPolicyInterop
    {
       private const string SystemDefault = "systemDefault";
 
       internal VMStartPolicyImpl(VIAutomation client, VirtualMachineInterop vm, MoRef manager, Vim.AutoStartDefaults defaults, Vim.AutoStartPowerInfo info)
-         : base(client, vm.Uid, "VMStartPolicy", vm.Id)
+         : base(client, vm.Id, "VMStartPolicy", vm.Uid)
       {
          VM = vm;
          Manager = manager;

@@ -14,6 +14,7 @@ using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 using EvteTo.VimAutomation.ViCore.Types.V1;
 using EvteTo.VimAutomation.ViCore.Types.V1.Host;
 using EvteTo.VimAutomation.ViCore.Types.V1.Host.Profile;
+using EvteTo.VimAutomation.ViCore.Util10;
 using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
@@ -137,23 +138,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return new VMHostProfileImpl(Client, GetView<Vim.HostProfile>(Call(() => manager.CreateProfile(spec))));
       }
 
-      internal static VimException HostNotConnected(string hostName)
-      {
-         return new VimException("Core_SystemManagementService_HostNotConnected", ErrorCategory.InvalidOperation,
-            string.Format(Strings.Core_SystemManagementService_HostNotConnected, hostName), targetObject: hostName);
-      }
-
       /// <summary>
       /// The host's view when the server reaches the host: it is connected (maintenance mode too).
       /// </summary>
-      internal static Vim.HostSystem Reached(Vim.HostSystem view)
-      {
-         return view.Runtime.ConnectionState == Vim.HostSystemConnectionState.connected ? view : throw HostNotConnected(view.Name);
-      }
-
       private Vim.HostSystem Reached(VMHostInterop host)
       {
-         return Reached((Vim.HostSystem)GetView(host));
+         SharedParameterHelper.VerifyVmHostState(host, VMHostState.Connected, VMHostState.Maintenance);
+         return (Vim.HostSystem)GetView(host);
       }
 
       private T Manager<T>(VMHostInterop host, Func<Vim.HostConfigManager, Vim.ManagedObjectReference> manager) where T : Vim.ViewBase

@@ -29,9 +29,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       protected VIAutomation Client { get; }
 
       /// <summary>
-      /// The call, with a fault of the server as the module's error: of the class that bears the
-      /// fault's name in Types.V1.ErrorHandling (ManagedObjectNotFound for an object the server does
-      /// not hold, DuplicateName, ...), else a VimException.
+      /// The call, with a fault of the server as the module's error (ManagedObjectNotFound for an
+      /// object the server does not hold, DuplicateName for a name that is taken, NotAuthenticated for an
+      /// ended session, else the class of Types.V1.ErrorHandling that bears the fault's name, such as
+      /// InvalidName, or a VimException).
       /// </summary>
       internal static T Call<T>(Func<T> call)
       {
@@ -42,6 +43,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          catch (Vim.VimFaultException fault) when (fault.FaultName == "ManagedObjectNotFound")
          {
             throw new ManagedObjectNotFound("Core_VimService_" + fault.FaultName, ErrorCategory.ObjectNotFound, fault.Message, innerException: fault);
+         }
+         catch (Vim.VimFaultException fault) when (fault.FaultName == "DuplicateName")
+         {
+            throw new DuplicateName("Core_VimService_" + fault.FaultName, ErrorCategory.InvalidArgument, fault.Message, innerException: fault);
          }
          catch (Vim.VimFaultException fault) when (fault.FaultName == "NotAuthenticated")
          {
