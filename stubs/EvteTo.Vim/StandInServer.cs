@@ -78,6 +78,7 @@ namespace EvteTo.Vim
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
          AddRecoveryServers(server);
+         AddAlarmsAndProfiles(server);
          AddProvisioningManagers(server);
          ReadNfsExports(server);
          AddServiceObjects();
@@ -199,7 +200,8 @@ namespace EvteTo.Vim
       }
 
       internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager,
-         SessionManager = sessionManager, CustomizationSpecManager = customizationSpecManager, StorageResourceManager = storageResourceManager };
+         SessionManager = sessionManager, CustomizationSpecManager = customizationSpecManager, StorageResourceManager = storageResourceManager,
+         AlarmManager = alarmManager, HostProfileManager = hostProfileManager };
 
       internal UserSession Login(string userName, string password)
       {

@@ -56,5 +56,13 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps
       {
          TryValidateCredential(null, ref user, ref password, vmName ?? client.Server.Name, user == null || password == null, ui);
       }
+
+      /// <summary>
+      /// The file system path of a path that may be relative to the session's current location.
+      /// </summary>
+      public static string GetAbsoluteFilePath(PathIntrinsics sessionPath, string filePath)
+      {
+         return sessionPath.GetUnresolvedProviderPathFromPSPath(filePath);
+      }
    }
 }

@@ -19,10 +19,15 @@ namespace EvteTo.VimAutomation.Sdk.Types.V1
       }
 
       /// <summary>
-      /// The value of the name's part of that type (of its last part when the type is null); null when it has none.
+      /// The value of the name's part of that type (of its last part when the type is null); null when it has none. A
+      /// plain id, no distinguished name, is its own value.
       /// </summary>
       public static string GetRdnValue(string dn, string type = null)
       {
+         if (!IsDistinguishedName(dn))
+         {
+            return dn;
+         }
          var parts = dn.Trim('/').Split('/').Select(part => part.Split(new[] { '=' }, 2)).Where(part => part.Length == 2);
          return (type == null ? parts.LastOrDefault() : parts.FirstOrDefault(part => part[0] == type))?[1];
       }

@@ -21,7 +21,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          ConnectivityService = new ConnectivityServiceImpl(this);
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
+         SystemManagementService = new SystemManagementServiceImpl(this);
          VmService = new VmServiceImpl(this);
+         AlarmService = new AlarmServiceImpl(this);
          ComputeResourceService = new ComputeResourceServiceImpl(this);
          VirtualNetworkService = new VirtualNetworkServiceImpl(this);
          MoService = new MoServiceImpl(this);
@@ -46,7 +48,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
       public StorageService StorageService { get; }
 
+      public SystemManagementService SystemManagementService { get; }
+
       public VmService VmService { get; }
+
+      public AlarmService AlarmService { get; }
 
       public ComputeResourceService ComputeResourceService { get; }
 

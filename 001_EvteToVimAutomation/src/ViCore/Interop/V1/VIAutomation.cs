@@ -25,7 +25,11 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      SystemManagementService SystemManagementService { get; }
+
       VmService VmService { get; }
+
+      AlarmService AlarmService { get; }
 
       ComputeResourceService ComputeResourceService { get; }
 
@@ -94,6 +98,16 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       ClientManager ClientManager { get; }
 
       SrmComponent SrmComponent { get; }
+
+      /// <summary>
+      /// The client's service of the type (a service interface of VIAutomation).
+      /// </summary>
+      object GetClientService(VIAutomation client, Type serviceType);
+
+      /// <summary>
+      /// The settings of each scope of the flags.
+      /// </summary>
+      ModuleConfiguration[] GetViToolkitConfiguration(ConfigurationScope scope);
 
       IServerCertificateValidationManager GetServerCertificateValidationManager(
          Func<BadCertificateAction, IServerCertificateValidationManager, bool> invalidCertificateActionCallback,

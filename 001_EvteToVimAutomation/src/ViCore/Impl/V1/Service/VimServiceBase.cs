@@ -31,7 +31,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// <summary>
       /// The call, with a fault of the server as the module's error (ManagedObjectNotFound for an
       /// object the server does not hold, DuplicateName for a name that is taken, NotAuthenticated for an
-      /// ended session).
+      /// ended session, else the class of Types.V1.ErrorHandling that bears the fault's name, such as
+      /// InvalidName, or a VimException).
       /// </summary>
       internal static T Call<T>(Func<T> call)
       {
@@ -53,7 +54,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          }
          catch (Vim.VimFaultException fault)
          {
-            throw new VimException("Core_VimService_" + fault.FaultName, ErrorCategory.InvalidOperation, fault.Message, innerException: fault);
+            var type = typeof(ManagedObjectNotFound).Assembly.GetType(typeof(ManagedObjectNotFound).Namespace + "." + fault.FaultName);
+            throw (VimException)Activator.CreateInstance(type != null && typeof(VimException).IsAssignableFrom(type) ? type : typeof(VimException),
+               "Core_VimService_" + fault.FaultName, ErrorCategory.InvalidOperation, fault.Message, VimExceptionSeverity.Error, null, fault, null, null);
          }
       }
 
@@ -64,6 +67,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             call();
             return true;
          });
+      }
+
+      /// <summary>
+      /// The view of any object of the server, such as a host's manager.
+      /// </summary>
+      protected T GetView<T>(MoRef moRef) where T : Vim.ViewBase
+      {
+         return Call(() => (T)Client.VimClient.GetView(moRef, null));
       }
 
       /// <summary>

@@ -27,7 +27,7 @@ using MoRef = EvteTo.Vim.ManagedObjectReference;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 {
-   internal class VmServiceImpl : VimServiceBase, VmService
+   internal partial class VmServiceImpl : VimServiceBase, VmService
    {
       private static readonly Dictionary<VMSwapfilePolicy, string> SwapPlacements = new Dictionary<VMSwapfilePolicy, string>
       {

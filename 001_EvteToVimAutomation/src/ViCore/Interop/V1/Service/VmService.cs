@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using EvteTo.VimAutomation.ViCore.Interop.V1.ContentLibrary;
 using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
+using EvteTo.VimAutomation.ViCore.Interop.V1.Host.VMStartPolicy;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Interop.V1.OSCustomization;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service.Parameters;
@@ -9,6 +10,7 @@ using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
 using EvteTo.VimAutomation.ViCore.Interop.V1.VM;
 using EvteTo.VimAutomation.ViCore.Types.V1;
 using EvteTo.VimAutomation.ViCore.Types.V1.Cluster;
+using EvteTo.VimAutomation.ViCore.Types.V1.Host.VMStartPolicy;
 using EvteTo.VimAutomation.ViCore.Types.V1.VirtualDevice;
 using EvteTo.VimAutomation.ViCore.Types.V1.VM;
 
@@ -65,5 +67,18 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
       TaskInterop DeployContentLibraryTemplate(ContentLibraryItemInterop item, VMHostInterop host, string name, VIContainerInterop container,
          FolderInterop folder, StorageResourceInterop datastore, VirtualDiskStorageFormat? diskStorageFormat, bool runAsync,
          HARestartPriority? haRestartPriority, HAIsolationResponse? haIsolationResponse, DrsAutomationLevel? drsAutomationLevel, Type resultType);
+
+      /// <summary>
+      /// The start policies of the VMs and of the VMs on the hosts; of all VMs when neither is given.
+      /// </summary>
+      List<VMStartPolicyInterop> GetVmStartPolicy(IEnumerable<VirtualMachineInterop> vm, IEnumerable<VMHostInterop> vmHost);
+
+      /// <summary>
+      /// Changes the settings given (null: unchanged); an inherit flag makes the VM take the host's
+      /// setting. Returns the policy as it is then.
+      /// </summary>
+      VMStartPolicyInterop SetVmStartPolicy(VMStartPolicyInterop startPolicy, VmStartAction? startAction, int? startOrder, bool unspecifiedStartOrder,
+         int? startDelay, VmStopAction? stopAction, int? stopDelay, bool? waitForHeartBeat, bool inheritStopActionFromHost,
+         bool inheritStopDelayFromHost, bool inheritWaitForHeartbeatFromHost, bool inheritStartDelayFromHost);
    }
 }
