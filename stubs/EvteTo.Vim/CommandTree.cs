@@ -87,6 +87,8 @@ namespace EvteTo.Vim
             },
             ["network.nic.list"] = (server, host, args) => ((HostNetworkSystem)server.Lookup(host.ConfigManager.NetworkSystem)).NetworkInfo.Pnic
                .Select(nic => Fields(("Name", nic.Device), ("MACAddress", nic.Mac))).ToArray(),
+            ["system.service.list"] = (server, host, args) => ((HostServiceSystem)server.Lookup(host.ConfigManager.ServiceSystem)).ServiceInfo.Service
+               .Select(service => Fields(("Key", service.Key), ("Label", service.Label), ("Running", service.Running), ("Required", service.Required))).ToArray(),
             ["system.version.get"] = (server, host, args) => Fields(
                ("Product", host.Summary.Config.Product.Name),
                ("Version", host.Summary.Config.Product.Version),

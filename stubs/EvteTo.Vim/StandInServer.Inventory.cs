@@ -67,6 +67,9 @@ namespace EvteTo.Vim
                case "vm":
                   ReadVm(child, parentFor("vm"), dc);
                   break;
+               case "vmFile":
+                  ReadVmFile(child, dc);
+                  break;
                case "datastore":
                   var ds = AddEntity(NewDatastore(child), parentFor("datastore"));
                   ReadFiles(ds, child);
@@ -91,7 +94,7 @@ namespace EvteTo.Vim
       private void ReadComputeResource(ComputeResource resource, Folder parent, IEnumerable<XElement> hosts, XElement pools)
       {
          AddEntity(resource, parent);
-         resource.Host = hosts.Select(h => ReadHostConfig(h, AddEntity(NewHost(h), resource)).MoRef).ToArray();
+         resource.Host = hosts.Select(h => ReadHostSettings(ReadHostConfig(h, AddEntity(NewHost(h), resource)), h).MoRef).ToArray();
          var root = AddEntity(new ResourcePool(null, Ref("ResourcePool", "resgroup-" + NewId())) { Name = "Resources" }, resource);
          resource.ResourcePool = root.MoRef;
          ReadPools(pools, root);

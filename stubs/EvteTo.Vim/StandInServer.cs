@@ -78,6 +78,8 @@ namespace EvteTo.Vim
             Evaluation = new LicenseManagerEvaluationInfo { Properties = Properties(server.Element("evaluation")) },
          });
          AddRecoveryServers(server);
+         AddAlarmsAndProfiles(server);
+         AddProvisioningManagers(server);
          ReadNfsExports(server);
          AddContentLibraries(server);
          AddCommandManagers(server);
@@ -190,7 +192,7 @@ namespace EvteTo.Vim
                Hardware = new VirtualHardware { NumCPU = (int)Number(v, "cpus"), NumCoresPerSocket = (int)Number(v, "coresPerSocket"), MemoryMB = (int)Number(v, "memoryMB") },
             },
             Guest = new GuestInfo { GuestFullName = Text(v, "guestOS"), ToolsVersionStatus2 = Text(v, "tools"), ToolsRunningStatus = Text(v, "toolsRunning") },
-            Runtime = new VirtualMachineRuntimeInfo { PowerState = Parse(Text(v, "power"), VirtualMachinePowerState.poweredOff), ToolsInstallerMounted = false },
+            Runtime = new VirtualMachineRuntimeInfo { PowerState = Parse(Text(v, "power"), VirtualMachinePowerState.poweredOff), ToolsInstallerMounted = false, Question = Question(v.Element("question")) },
             Snapshot = current == null ? null : new VirtualMachineSnapshotInfo
             {
                CurrentSnapshot = new ManagedObjectReference("VirtualMachineSnapshot", Text(current, "id")),
@@ -199,7 +201,9 @@ namespace EvteTo.Vim
          };
       }
 
-      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager, SessionManager = sessionManager };
+      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager,
+         SessionManager = sessionManager, CustomizationSpecManager = customizationSpecManager, StorageResourceManager = storageResourceManager,
+         AlarmManager = alarmManager, HostProfileManager = hostProfileManager };
 
       internal UserSession Login(string userName, string password)
       {

@@ -6,7 +6,7 @@ namespace EvteTo.VimAutomation.Tests
    /// <summary>
    /// The datastore provider on the 127.0.0.1 server of test-inventory.xml: the drive "store" over the
    /// default server's datacenters, the drive "ds" over the datastore local1 (notes.txt, vm1/vm1.vmdk,
-   /// vm1/logs/run.log and the files of solo-vm's devices), and the object of the current location as
+   /// vm1/logs/run.log beside the files of the VMs), and the object of the current location as
    /// the value of parameters left out.
    /// </summary>
    public class DatastoreDriveTests : TestSession
@@ -26,9 +26,9 @@ namespace EvteTo.VimAutomation.Tests
       [Fact]
       public void ADriveOverADatastoreWalksItsFoldersAndFiles()
       {
-         var result = RunInDrives("dir ds:\\ | % Name; (Get-Item ds:\\vm1\\vm1.vmdk).Id; Test-Path ds:\\vm1\\logs\\run.log");
+         var result = RunInDrives("dir ds:\\vm1 | % Name; (Get-Item ds:\\notes.txt).Id; Test-Path ds:\\vm1\\logs\\run.log");
 
-         Assert.Equal(new[] { "iso", "solo-vm", "vm1", "notes.txt", "[local1] vm1/vm1.vmdk", "True" }, Lines(result));
+         Assert.Equal(new[] { "logs", "vm1.vmdk", "[local1] notes.txt", "True" }, Lines(result));
       }
 
       [Theory]

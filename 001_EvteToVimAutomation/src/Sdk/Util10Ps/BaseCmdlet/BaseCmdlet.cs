@@ -151,6 +151,29 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          WriteObject(obj, true);
       }
 
+      /// <summary>
+      /// Writes the object and keeps it for ReportErrorIfNotFound.
+      /// </summary>
+      public new void WriteObject(object sendToPipeline)
+      {
+         _outputHelper.Add(sendToPipeline);
+         base.WriteObject(sendToPipeline);
+      }
+
+      public new void WriteObject(object sendToPipeline, bool enumerateCollection)
+      {
+         var items = enumerateCollection ? LanguagePrimitives.GetEnumerable(sendToPipeline) : null;
+         if (items == null)
+         {
+            WriteObject(sendToPipeline);
+            return;
+         }
+         foreach (var item in items)
+         {
+            WriteObject(item);
+         }
+      }
+
       protected virtual void BeginProcessingErrorHandled()
       {
          TryValidateParameterList_OnBeginProcessing();

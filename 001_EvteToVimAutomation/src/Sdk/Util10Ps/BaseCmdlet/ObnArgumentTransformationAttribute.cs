@@ -14,7 +14,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    /// Object by name: a parameter of these types also takes names, with wildcards, and gets the
    /// objects of those names. A connection type's names are matched against the open connections;
    /// other names go to the Finders on each connected server (the inventory's types: every kind of
-   /// ViewConverter), and the base keeps the objects on the command's servers (OnConnections).
+   /// ViewConverter; alarm definitions and host profiles), and the base keeps the objects on the
+   /// command's servers (OnConnections).
    /// A plain name (no wildcard) that matches nothing stops the command when Critical is set and is
    /// dropped otherwise; a pattern that matches nothing gives nothing.
    /// </summary>
@@ -32,6 +33,9 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          new List<Func<VIAutomation, string, IEnumerable<object>>>
          {
             (client, name) => client.InventoryService.GetInventory(null, new[] { name }, null, true),
+            (client, name) => client.AlarmService.GetAlarmDefinition(name).Concat<object>(client.SystemManagementService.GetVMHostProfile(name)),
+            (client, name) => client.VmService.GetOSCustomizationSpec(new[] { name }),
+            (client, name) => client.VmService.GetSnapshot(new[] { name }),
             (client, name) => client.VirtualNetworkService.GetHostNetworkObjects(name),
             EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
             (client, name) => client.ContentLibraryService.GetContentLibraryItemStream(new[] { name }, null),

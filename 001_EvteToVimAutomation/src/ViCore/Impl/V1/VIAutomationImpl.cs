@@ -22,6 +22,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          ConnectivityService = new ConnectivityServiceImpl(this);
          InventoryService = new InventoryServiceImpl(this);
          StorageService = new StorageServiceImpl(this);
+         SystemManagementService = new SystemManagementServiceImpl(this);
+         VmService = new VmServiceImpl(this);
+         AlarmService = new AlarmServiceImpl(this);
+         ComputeResourceService = new ComputeResourceServiceImpl(this);
          VirtualNetworkService = new VirtualNetworkServiceImpl(this);
          MoService = new MoServiceImpl(this);
          VirtualDeviceService = new VirtualDeviceServiceImpl(this);
@@ -46,6 +50,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public InventoryService InventoryService { get; }
 
       public StorageService StorageService { get; }
+
+      public SystemManagementService SystemManagementService { get; }
+
+      public VmService VmService { get; }
+
+      public AlarmService AlarmService { get; }
+
+      public ComputeResourceService ComputeResourceService { get; }
 
       public VirtualNetworkService VirtualNetworkService { get; }
 

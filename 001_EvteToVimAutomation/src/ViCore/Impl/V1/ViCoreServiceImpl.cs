@@ -19,7 +19,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
       public object GetClientService(VIAutomation client, Type serviceType)
       {
-         return typeof(VIAutomation).GetProperties().Single(property => property.PropertyType == serviceType).GetValue(client);
+         return typeof(VIAutomation).GetProperties().Where(p => p.PropertyType == serviceType).Select(p => p.GetValue(client)).FirstOrDefault();
+      }
+
+      public ModuleConfiguration[] GetViToolkitConfiguration(ConfigurationScope scope)
+      {
+         return new[] { ConfigurationScope.Session, ConfigurationScope.User, ConfigurationScope.AllUsers }
+            .Where(flag => SettingsScope.IsFlagSpecified(scope, flag)).Select(SettingsManager.Get).ToArray();
       }
 
       public IServerCertificateValidationManager GetServerCertificateValidationManager(

@@ -26,6 +26,14 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
 
       StorageService StorageService { get; }
 
+      SystemManagementService SystemManagementService { get; }
+
+      VmService VmService { get; }
+
+      AlarmService AlarmService { get; }
+
+      ComputeResourceService ComputeResourceService { get; }
+
       VirtualNetworkService VirtualNetworkService { get; }
 
       MoService MoService { get; }
@@ -97,9 +105,14 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1
       SrmComponent SrmComponent { get; }
 
       /// <summary>
-      /// The client's service of the given type (one of the service properties of VIAutomation).
+      /// The client's service of the type (a service interface of VIAutomation).
       /// </summary>
       object GetClientService(VIAutomation client, Type serviceType);
+
+      /// <summary>
+      /// The settings of each scope of the flags.
+      /// </summary>
+      ModuleConfiguration[] GetViToolkitConfiguration(ConfigurationScope scope);
 
       IServerCertificateValidationManager GetServerCertificateValidationManager(
          Func<BadCertificateAction, IServerCertificateValidationManager, bool> invalidCertificateActionCallback,
