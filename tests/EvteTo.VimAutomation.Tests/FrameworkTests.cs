@@ -7,15 +7,15 @@ using Xunit;
 namespace EvteTo.VimAutomation.Tests
 {
    /// <summary>
-   /// The rules of the base pipeline, through the module's parallel commands and a sequential
-   /// command shaped like the module's (TestCmdlets.cs).
+   /// The rules of the base pipeline, through the module's sequential Get-VMHostPciDevice and
+   /// parallel Get-Datacenter (the hosts of both test servers hold PCI devices and a datacenter Lab).
    /// </summary>
    public class FrameworkTests : TestSession
    {
-      // The server of each object written: the name itself, or the server in the object's Uid.
+      // The servers of the objects written, read from their Uids.
       private string[] Names(Result result) => result.Output
-         .Select(o => o.BaseObject as string ?? Regex.Match(((VIObjectCore)o.BaseObject).Uid, "@(.*):").Groups[1].Value)
-         .OrderBy(n => n).ToArray();
+         .Select(o => Regex.Match(((VIObjectCore)o.BaseObject).Uid, "@(.*?):").Groups[1].Value)
+         .Distinct().OrderBy(n => n).ToArray();
 
       [Theory]
       [InlineData("127.*", new[] { "127.0.0.1" })]
@@ -26,7 +26,7 @@ namespace EvteTo.VimAutomation.Tests
          var session = NewSession();
          Run(session, Connect + ";" + ConnectLocalhost);
 
-         Assert.Equal(expected, Names(Run(session, "Get-TestServerName -Server " + names)));
+         Assert.Equal(expected, Names(Run(session, "Get-VMHostPciDevice -Server " + names)));
       }
 
       [Fact]
@@ -35,31 +35,30 @@ namespace EvteTo.VimAutomation.Tests
          var session = NewSession();
          Run(session, Connect);
 
-         var result = Run(session, "Get-TestServerName -Server nosuchserver");
+         var result = Run(session, "Get-VMHostPciDevice -Server nosuchserver");
 
          Assert.Empty(result.Output);
          Assert.Contains("nosuchserver", result.Streams.Error.Single().ToString());
       }
 
-      [Fact]
-      public void AnErrorOnOneServerIsNonTerminating()
+      [Theory]
+      [InlineData("Get-VMHostPciDevice")]
+      [InlineData("Get-Datacenter Lab")]
+      public void AnErrorOnOneServerIsNonTerminating(string command)
       {
          var session = NewSession();
          var servers = Run(session, Connect + ";" + ConnectLocalhost).Output;
 
-         var result = Run(session, "Get-TestServerName -FailOn 127.0.0.1");
-         Assert.Equal(new[] { "localhost" }, Names(result));
-         Assert.Equal(new[] { "Test_Failure" }, result.ErrorIds);
-
-         // The server ends the session of 127.0.0.1, so the parallel work fails there alone.
+         // The server ends the session of 127.0.0.1, so the work fails there alone.
          ((VIObjectCoreInterop)servers[0].BaseObject).Client.VimClient.Logout();
-         result = Run(session, "Get-Datacenter");
+         var result = Run(session, command);
+
          Assert.Equal(new[] { "localhost" }, Names(result));
          Assert.Equal(new[] { "Core_VimService_NotAuthenticated" }, result.ErrorIds);
       }
 
       [Theory]
-      [InlineData("Get-TestServerName")]
+      [InlineData("Get-VMHostPciDevice")]
       [InlineData("Get-Datacenter Lab")]
       public void WithoutServerTheDefaultServersAreUsed(string command)
       {
@@ -80,7 +79,7 @@ namespace EvteTo.VimAutomation.Tests
 
          var result = Run(session, "Get-VMHost -Id (Get-VMHost solo.lab).Uid | % Name");
 
-         Assert.Equal(new[] { "solo.lab" }, Names(result));
+         Assert.Equal(new[] { "solo.lab" }, result.Output.Select(o => (string)o.BaseObject));
          Assert.Empty(result.ErrorIds);
       }
    }

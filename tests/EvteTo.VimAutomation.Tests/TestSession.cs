@@ -44,14 +44,13 @@ namespace EvteTo.VimAutomation.Tests
       }
 
       /// <summary>
-      /// A new session with the module, the test cmdlets and $SetConfig, the name of the
+      /// A new session with the module and $SetConfig, the name of the
       /// configuration cmdlet.
       /// </summary>
       protected Runspace NewSession()
       {
          var state = InitialSessionState.CreateDefault2();
          state.ImportPSModule(typeof(ConnectVIServer).Assembly.Location);
-         state.Commands.Add(new SessionStateCmdletEntry("Get-TestServerName", typeof(GetTestServerName), null));
          var config = typeof(SetVIToolkitConfiguration).GetCustomAttribute<CmdletAttribute>();
          state.Variables.Add(new SessionStateVariableEntry("SetConfig", config.VerbName + "-" + config.NounName, null));
          var runspace = RunspaceFactory.CreateRunspace(Host, state);
