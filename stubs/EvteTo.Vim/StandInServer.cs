@@ -81,6 +81,8 @@ namespace EvteTo.Vim
          AddAlarmsAndProfiles(server);
          AddProvisioningManagers(server);
          ReadNfsExports(server);
+         AddContentLibraries(server);
+         AddCommandManagers(server);
          AddServiceObjects();
          foreach (var t in server.Elements("task"))
          {

@@ -38,6 +38,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             (client, name) => client.VmService.GetSnapshot(new[] { name }),
             (client, name) => client.VirtualNetworkService.GetHostNetworkObjects(name),
             EvteTo.VimAutomation.ViCore.Impl.V1.Service.TaggingServiceImpl.FindByName,
+            (client, name) => client.ContentLibraryService.GetContentLibraryItemStream(new[] { name }, null),
          };
 
       private readonly Type[] _types;

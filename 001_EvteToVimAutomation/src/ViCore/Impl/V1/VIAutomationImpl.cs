@@ -6,6 +6,7 @@ using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Certificate;
+using EvteTo.VimAutomation.ViCore.Interop.V1.EsxCli.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
@@ -28,6 +29,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          VirtualNetworkService = new VirtualNetworkServiceImpl(this);
          MoService = new MoServiceImpl(this);
          VirtualDeviceService = new VirtualDeviceServiceImpl(this);
+         ContentLibraryService = new ContentLibraryServiceImpl(this);
+         EsxCliService = new EsxCliServiceImpl(this);
       }
 
       internal string Protocol { get; }
@@ -60,6 +63,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
       public MoService MoService { get; }
       public VirtualDeviceService VirtualDeviceService { get; }
+
+      public ContentLibraryService ContentLibraryService { get; }
+
+      public EsxCliService EsxCliService { get; }
 
       public VimClient VimClient { get; internal set; }
    }

@@ -4,6 +4,7 @@ using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Task;
+using EvteTo.VimAutomation.ViCore.Impl.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
@@ -44,6 +45,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          }
          var folder = target is Vim.Datacenter datacenter ? (Vim.Folder)GetView(datacenter.DatastoreFolder) : (Vim.Folder)target;
          return new TaskImpl(Client, Call(() => folder.MoveIntoFolder_Task(new[] { ViewConverter.ToMoRef(datastore.Id) })));
+      }
+
+      public IEnumerable<VIObjectCoreInterop> GetDatastoreItems(DatastoreInterop datastore, string datastorePath, bool recursive)
+      {
+         var browser = new Vim.HostDatastoreBrowser(Client.VimClient, ((Vim.Datastore)GetView(datastore)).Browser);
+         return Call(() => browser.SearchDatastore(datastorePath, recursive)).SelectMany(folder => folder.File.Select(file => file is Vim.FolderFileInfo
+            ? new DatastoreFolderImpl(Client, datastore, folder.FolderPath, file.Path)
+            : (VIObjectCoreInterop)new DatastoreFileImpl(Client, folder.FolderPath, file.Path)));
       }
 
       /// <summary>

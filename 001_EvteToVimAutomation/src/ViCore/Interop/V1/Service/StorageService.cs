@@ -67,5 +67,12 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
       /// not hold throws DestinationNotFoundException.
       /// </summary>
       TaskInterop MoveDatastore(DatastoreInterop datastore, VIObjectInterop destination);
+
+      /// <summary>
+      /// The files and folders (DatastoreItem objects) in the datastore's folder of the datastore path
+      /// ("[datastore] folder", "[datastore]" for its top), and with recursive those of every folder
+      /// under it.
+      /// </summary>
+      IEnumerable<VIObjectCoreInterop> GetDatastoreItems(DatastoreInterop datastore, string datastorePath, bool recursive);
    }
 }
