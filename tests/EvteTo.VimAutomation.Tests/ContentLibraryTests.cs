@@ -22,6 +22,19 @@ namespace EvteTo.VimAutomation.Tests
          Assert.Equal(new[] { "debian-tpl ovf Images", "debian.iso iso Images" }, Lines(result));
       }
 
+      [Fact]
+      public void NewVMDeploysTheTemplateOfAnItemAndRefusesAnItemWithout()
+      {
+         var session = NewSession();
+         Run(session, Connect);
+
+         var result = Run(session, "New-VM -Name deb01 -ContentLibraryItem debian-tpl -VMHost node01.lab | % Name; Get-HardDisk -VM deb01 | % Filename; " +
+            "New-VM -Name deb02 -ContentLibraryItem debian.iso -VMHost node01.lab");
+
+         Assert.Equal(new[] { "deb01", "[shared1] deb01/deb01.vmdk" }, result.Output.Select(o => o.ToString()));
+         Assert.Equal(new[] { "Core_VmService_DeployContentLibraryTemplate_NoTemplate" }, result.ErrorIds);
+      }
+
       [Theory]
       [InlineData("Get-ContentLibraryItem -Id ContentLibraryItem-item-2, ContentLibraryItem-item-9", new[] { "debian-vm" }, "ContentLibraryItem-item-9")]
       [InlineData("Get-ContentLibraryItem -Id VirtualMachine-vm-3, ContentLibraryItem-item-4", new[] { "debian-tpl" }, "VirtualMachine-vm-3")]

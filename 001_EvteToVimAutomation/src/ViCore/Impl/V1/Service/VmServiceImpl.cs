@@ -166,13 +166,21 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       }
 
       /// <summary>
-      /// The content library's items are not served by this module yet.
+      /// An ovf or VM template item deploys as a clone of the VM template it carries; other items carry none.
       /// </summary>
       public TaskInterop DeployContentLibraryTemplate(ContentLibraryItemInterop item, VMHostInterop host, string name, VIContainerInterop container,
          FolderInterop folder, StorageResourceInterop datastore, VirtualDiskStorageFormat? diskStorageFormat, bool runAsync,
          HARestartPriority? haRestartPriority, HAIsolationResponse? haIsolationResponse, DrsAutomationLevel? drsAutomationLevel, Type resultType)
       {
-         throw new NotSupportedException();
+         var template = GetView<Vim.ContentLibraryItem>(ViewConverter.ToMoRef(item.Id)).Template;
+         if (template == null)
+         {
+            throw Util10.ExceptionHelper.NewInvalidArgument("Core_VmService_DeployContentLibraryTemplate_NoTemplate", "ContentLibraryItem", item.Name);
+         }
+         var source = (Vim.VirtualMachine)GetView(template);
+         var target = Place(container, host, folder, datastore == null ? source.Datastore.First() : null);
+         return Clone(source, name, null, target, datastore, diskStorageFormat, null, null, runAsync, null,
+            ClusterSettings(target, haRestartPriority, haIsolationResponse, drsAutomationLevel));
       }
 
       /// <summary>
