@@ -13,9 +13,9 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    /// <summary>
    /// Object by name: a parameter of these types also takes names, with wildcards, and gets the
    /// objects of those names. A connection type's names are matched against the open connections;
-   /// other names go to the Finders on each connected server (the inventory's types: every kind of
-   /// ViewConverter; alarm definitions and host profiles), and the base keeps the objects on the
-   /// command's servers (OnConnections).
+   /// other names go to the Finders on each default server of the session (the inventory's types:
+   /// every kind of ViewConverter; alarm definitions and host profiles), and the base keeps the
+   /// objects on the command's servers (OnConnections).
    /// A plain name (no wildcard) that matches nothing stops the command when Critical is set and is
    /// dropped otherwise; a pattern that matches nothing gives nothing.
    /// </summary>
@@ -65,7 +65,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             object value = item is PSObject psObject ? psObject.BaseObject : item;
             if (value is string name)
             {
-               result.AddRange(FindByName(name));
+               result.AddRange(FindByName(name, engineIntrinsics.SessionState));
             }
             else
             {
@@ -76,10 +76,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          return result.Count == 1 ? result[0] : result.ToArray();
       }
 
-      private IEnumerable<object> FindByName(string name)
+      private IEnumerable<object> FindByName(string name, SessionState sessionState)
       {
          var pattern = WildcardPattern.Get(name, WildcardOptions.IgnoreCase);
-         var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(FoundObjects(name)).ToList();
+         var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(FoundObjects(name, sessionState)).ToList();
          if (found.Count == 0 && ContextPrincipalName != null)
          {
             return new object[] { name };
@@ -103,13 +103,14 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             .Where(server => _types.Any(t => t.IsInstanceOfType(server)));
       }
 
-      private IEnumerable<object> FoundObjects(string name)
+      private IEnumerable<object> FoundObjects(string name, SessionState sessionState)
       {
          if (_types.All(t => typeof(VIConnection).IsAssignableFrom(t)))
          {
             return Enumerable.Empty<object>();
          }
-         var found = ViCoreServiceFactory.ViCoreService.ClientManager.GetConnectedServers()
+         var found = ViCore.Util10Ps.BaseCmdlet.SessionStateManager.GetDefaultVISeversFromPSVariable(sessionState)
+            .Where(server => server.IsConnected)
             .SelectMany(server => Finders.SelectMany(find => find(server.Client, name)))
             .Where(obj => _types.Any(t => t.IsInstanceOfType(obj)))
             .ToList();
