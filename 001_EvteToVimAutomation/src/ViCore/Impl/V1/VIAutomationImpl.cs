@@ -191,7 +191,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          get { return _client.ConnectionId; }
       }
 
-      // Left out of what PowerShell shows.
+      // Reached through the inside view only.
       VIAutomation VIObjectCoreInterop.Client
       {
          get { return _client; }

@@ -23,7 +23,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
 
       public string Uid { get; }
 
-      // Left out of what PowerShell shows.
+      // Reached through the inside view only.
       VIAutomation VIObjectCoreInterop.Client
       {
          get { return _client; }

@@ -70,7 +70,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Task
          }
       }
 
-      // Left out of what PowerShell shows.
+      // Reached through the inside view only.
       VIAutomation VIObjectCoreInterop.Client
       {
          get { return _client; }
