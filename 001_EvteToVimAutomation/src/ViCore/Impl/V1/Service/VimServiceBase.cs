@@ -88,7 +88,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       protected Vim.ManagedEntity GetView(MoRef moRef)
       {
-         return Call(() => (Vim.ManagedEntity)Client.VimClient.GetView(moRef, null));
+         return GetView<Vim.ManagedEntity>(moRef);
       }
 
       protected Vim.ManagedEntity GetView(VIObjectInterop obj)
@@ -101,8 +101,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       protected T HostManager<T>(VIObjectInterop host, Func<Vim.HostConfigManager, MoRef> manager) where T : Vim.ViewBase
       {
-         var moRef = manager(((Vim.HostSystem)GetView(host)).ConfigManager);
-         return (T)Call(() => Client.VimClient.GetView(moRef, null));
+         return GetView<T>(manager(((Vim.HostSystem)GetView(host)).ConfigManager));
       }
 
       /// <summary>

@@ -139,7 +139,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       private IEnumerable<VirtualDeviceInterop> DevicesOf(string parentId)
       {
          var moRef = ViewConverter.ToMoRef(DistinguishedName.IsDistinguishedName(parentId) ? DistinguishedName.GetRdnValue(parentId) : parentId);
-         var view = Call(() => Client.VimClient.GetView(moRef, null));
+         var view = GetView<Vim.ViewBase>(moRef);
          VIObjectInterop parent;
          Vim.VirtualMachineConfigInfo config;
          if (view is Vim.VirtualMachineSnapshot snapshot)

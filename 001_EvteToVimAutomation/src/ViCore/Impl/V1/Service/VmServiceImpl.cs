@@ -62,7 +62,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public IEnumerable<OSCustomizationSpecInterop> GetOSCustomizationSpec(string[] name)
       {
-         var manager = (Vim.CustomizationSpecManager)Call(() => Client.VimClient.GetView(Client.VimClient.ServiceContent.CustomizationSpecManager, null));
+         var manager = GetView<Vim.CustomizationSpecManager>(Client.VimClient.ServiceContent.CustomizationSpecManager);
          return Named(manager.Info.Select(info => (OSCustomizationSpecInterop)new OSCustomizationSpecImpl(Client, info)), name);
       }
 
@@ -393,14 +393,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
                   },
                },
             };
-            var manager = (Vim.StorageResourceManager)Call(() => Client.VimClient.GetView(Client.VimClient.ServiceContent.StorageResourceManager, null));
+            var manager = GetView<Vim.StorageResourceManager>(Client.VimClient.ServiceContent.StorageResourceManager);
             Call(() => Client.VimClient.WaitForTask(manager.ConfigureStorageDrsForPod_Task(ViewConverter.ToMoRef(storage.Id), spec, true)));
          };
       }
 
       private Vim.CustomizationSpec CustomizationSpec(string name)
       {
-         var manager = (Vim.CustomizationSpecManager)Call(() => Client.VimClient.GetView(Client.VimClient.ServiceContent.CustomizationSpecManager, null));
+         var manager = GetView<Vim.CustomizationSpecManager>(Client.VimClient.ServiceContent.CustomizationSpecManager);
          return Call(() => manager.GetCustomizationSpec(name)).Spec;
       }
 
