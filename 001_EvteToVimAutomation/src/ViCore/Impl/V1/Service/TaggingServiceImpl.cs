@@ -107,7 +107,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public void RemoveTagCategory(TagCategoryInterop category)
       {
-         Run(() => Client.VimClient.DeleteCategory(category.Id));
+         Call(() => Client.VimClient.DeleteCategory(category.Id));
       }
 
       public IEnumerable<TagInterop> GetTag(string[] name, TagCategoryInterop[] category)
@@ -134,7 +134,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public void RemoveTag(TagInterop tag)
       {
-         Run(() => Client.VimClient.DeleteTag(tag.Id));
+         Call(() => Client.VimClient.DeleteTag(tag.Id));
       }
 
       /// <summary>
@@ -160,13 +160,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public TagAssignmentInterop NewTagAssignment(VIObjectCoreInterop entity, TagInterop tag)
       {
-         Run(() => Client.VimClient.AttachTag(tag.Id, ViewConverter.ToMoRef(entity.Id)));
+         Call(() => Client.VimClient.AttachTag(tag.Id, ViewConverter.ToMoRef(entity.Id)));
          return new TagAssignmentImpl(Client, tag, entity);
       }
 
       public void RemoveTagAssignment(TagAssignmentInterop tagAssignment)
       {
-         Run(() => Client.VimClient.DetachTag(tagAssignment.Tag.Id, ViewConverter.ToMoRef(tagAssignment.Entity.Id)));
+         Call(() => Client.VimClient.DetachTag(tagAssignment.Tag.Id, ViewConverter.ToMoRef(tagAssignment.Entity.Id)));
       }
 
       private List<TagCategoryInterop> Categories()
@@ -212,15 +212,6 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             found.AddRange(match);
          }
          return found;
-      }
-
-      private static void Run(Action call)
-      {
-         Call(() =>
-         {
-            call();
-            return true;
-         });
       }
 
       private static string ToServer(Cardinality cardinality)
