@@ -200,6 +200,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          }
       }
 
+      /// <summary>
+      /// The snapshots of the trees, each before those taken from it.
+      /// </summary>
+      protected static IEnumerable<Vim.VirtualMachineSnapshotTree> Snapshots(IEnumerable<Vim.VirtualMachineSnapshotTree> trees)
+      {
+         return (trees ?? Enumerable.Empty<Vim.VirtualMachineSnapshotTree>()).SelectMany(tree => Snapshots(tree.ChildSnapshotList).Prepend(tree));
+      }
+
       private IEnumerable<T> Under<T>(Type viewType, IEnumerable<VIObjectInterop> locations, bool recursive) where T : class
       {
          var begins = locations.IsEmpty() ? new MoRef[] { null } : locations.Select(location => ViewConverter.ToMoRef(location.Id));

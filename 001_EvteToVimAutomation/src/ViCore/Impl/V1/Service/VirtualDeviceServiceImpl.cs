@@ -145,7 +145,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          if (view is Vim.VirtualMachineSnapshot snapshot)
          {
             var trees = ((Vim.VirtualMachine)GetView(snapshot.Vm)).Snapshot.RootSnapshotList;
-            parent = new SnapshotImpl(Client, Flatten(trees).First(tree => tree.Snapshot.Equals(moRef)));
+            parent = new SnapshotImpl(Client, Snapshots(trees).First(tree => tree.Snapshot.Equals(moRef)));
             config = snapshot.Config;
          }
          else
@@ -154,11 +154,6 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             config = ((Vim.VirtualMachine)view).Config;
          }
          return config.Hardware.Device.Select(device => ToDevice(parent, device)).Where(device => device != null).ToList();
-      }
-
-      private static IEnumerable<Vim.VirtualMachineSnapshotTree> Flatten(IEnumerable<Vim.VirtualMachineSnapshotTree> trees)
-      {
-         return (trees ?? Enumerable.Empty<Vim.VirtualMachineSnapshotTree>()).SelectMany(tree => Flatten(tree.ChildSnapshotList).Prepend(tree));
       }
 
       private VirtualDeviceInterop ToDevice(VIObjectInterop parent, Vim.VirtualDevice device)

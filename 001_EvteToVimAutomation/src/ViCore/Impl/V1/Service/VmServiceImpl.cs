@@ -413,10 +413,5 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       {
          return char.ToLowerInvariant(text[0]) + text.Substring(1);
       }
-
-      private static IEnumerable<Vim.VirtualMachineSnapshotTree> Snapshots(Vim.VirtualMachineSnapshotTree[] trees)
-      {
-         return (trees ?? new Vim.VirtualMachineSnapshotTree[0]).SelectMany(tree => new[] { tree }.Concat(Snapshots(tree.ChildSnapshotList)));
-      }
    }
 }
