@@ -109,7 +109,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host
    /// </summary>
    public class VMStartPolicyImpl : VIObjectCoreImpl, VMStartPolicyInterop
    {
-      private const string SystemDefault = "systemDefault";
+      internal const string SystemDefault = "systemDefault";
 
       internal VMStartPolicyImpl(VIAutomation client, VirtualMachineInterop vm, MoRef manager, Vim.AutoStartDefaults defaults, Vim.AutoStartPowerInfo info)
          : base(client, vm.Id, "VMStartPolicy", vm.Uid)

@@ -20,8 +20,6 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
    /// </summary>
    internal partial class VmServiceImpl
    {
-      private const string SystemDefault = "systemDefault";
-
       public List<VMStartPolicyInterop> GetVmStartPolicy(IEnumerable<VirtualMachineInterop> vm, IEnumerable<VMHostInterop> vmHost)
       {
          var vms = vm?.ToList() ?? new List<VirtualMachineInterop>();
@@ -55,9 +53,9 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          info.StartAction = startAction?.ToString() ?? info.StartAction;
          info.StartOrder = unspecifiedStartOrder ? -1 : startOrder ?? info.StartOrder;
          info.StartDelay = inheritStartDelayFromHost ? -1 : startDelay ?? info.StartDelay;
-         info.StopAction = inheritStopActionFromHost ? SystemDefault : stopAction?.ToString() ?? info.StopAction;
+         info.StopAction = inheritStopActionFromHost ? VMStartPolicyImpl.SystemDefault : stopAction?.ToString() ?? info.StopAction;
          info.StopDelay = inheritStopDelayFromHost ? -1 : stopDelay ?? info.StopDelay;
-         info.WaitForHeartbeat = inheritWaitForHeartbeatFromHost ? SystemDefault
+         info.WaitForHeartbeat = inheritWaitForHeartbeatFromHost ? VMStartPolicyImpl.SystemDefault
             : waitForHeartBeat == null ? info.WaitForHeartbeat : waitForHeartBeat.Value ? "yes" : "no";
          var manager = GetView<Vim.HostAutoStartManager>(current.Manager);
          Call(() => manager.ReconfigureAutostart(new Vim.HostAutoStartManagerConfig { PowerInfo = new[] { info } }));
@@ -72,7 +70,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          var manager = GetView<Vim.HostAutoStartManager>(host.ConfigManager.AutoStartManager);
          var info = manager.Config.PowerInfo.FirstOrDefault(p => p.Key.Equals(moRef)) ?? new Vim.AutoStartPowerInfo
          {
-            Key = moRef, StartOrder = -1, StartDelay = -1, StopDelay = -1, StartAction = "none", StopAction = SystemDefault, WaitForHeartbeat = SystemDefault,
+            Key = moRef, StartOrder = -1, StartDelay = -1, StopDelay = -1, StartAction = "none", StopAction = VMStartPolicyImpl.SystemDefault, WaitForHeartbeat = VMStartPolicyImpl.SystemDefault,
          };
          return new VMStartPolicyImpl(Client, vm, manager.MoRef, manager.Config.Defaults, info);
       }
