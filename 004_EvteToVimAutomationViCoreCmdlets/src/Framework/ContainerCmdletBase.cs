@@ -4,13 +4,10 @@ using System.Linq;
 using System.Management.Automation;
 using EvteTo.VimAutomation.Sdk.Interop.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1;
-using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue;
 using EvteTo.VimAutomation.ViCore.Types.V1;
-using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Types.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet;
-using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework
 {
@@ -70,9 +67,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework
          var valid = _containers.Where(container => ValidLocationTypes.Any(type => type.IsInstanceOfType(container))).ToArray();
          foreach (var invalid in _containers.Except(valid))
          {
-            CoreServiceFactory.CoreService.ErrorService.ProcessError(ExceptionHelper.CreateClientSideException(
-               "Core_ContainerCmdletBase_TryValidateParameterListEx_InvalidLocation", ErrorCategory.InvalidArgument, invalid, null,
-               typeof(InvalidArgument), ResourceHelper.ResourceService, null, invalid.Name, string.Join(", ", ValidLocationTypes.Select(type => type.Name))));
+            CoreServiceFactory.CoreService.ErrorService.ProcessError(ViCore.Util10.ExceptionHelper.NewInvalidArgument(
+               "Core_ContainerCmdletBase_TryValidateParameterListEx_InvalidLocation", invalid, invalid.Name,
+               string.Join(", ", ValidLocationTypes.Select(type => type.Name))));
          }
          bool searchable = valid.Length > 0 || _containers.Length == 0;
          _containers = valid;

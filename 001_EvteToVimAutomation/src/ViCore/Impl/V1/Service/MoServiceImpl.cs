@@ -1,13 +1,9 @@
 using System.Collections.Generic;
 using System.Collections.Specialized;
 using System.Linq;
-using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
-using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
 using EvteTo.VimAutomation.ViCore.Common;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
-using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
-using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 {
@@ -27,8 +23,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          var begin = beginEntity == null ? null : ToMoRef(beginEntity);
          if (begin != null && !(TryGetView(begin) is Vim.ManagedEntity))
          {
-            throw ExceptionHelper.CreateClientSideException("Client20_MoServiceImpl_GetNetInteropEntityView_InvalidBeginEntity",
-               ErrorCategory.InvalidArgument, beginEntity, null, typeof(InvalidArgument), ResourceHelper.ResourceService, null, beginEntity);
+            throw Util10.ExceptionHelper.NewInvalidArgument("Client20_MoServiceImpl_GetNetInteropEntityView_InvalidBeginEntity", beginEntity, beginEntity);
          }
          return Call(() => Client.VimClient.FindEntityViews(ViewTypes.Find(viewType), begin, filter, properties));
       }

@@ -2,17 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using EvteTo.VimAutomation.Sdk.Types.V1;
-using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10;
-using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
-using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Tagging;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Tagging;
 using EvteTo.VimAutomation.ViCore.Types.V1;
-using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
-using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 using SharedParameterHelper = EvteTo.VimAutomation.ViCore.Util10.SharedParameterHelper;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
@@ -218,7 +213,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       {
          if (cardinality == Cardinality.Undefined)
          {
-            throw InvalidArgument("ViCore_SetTagCategory_TryValidateParameterList_OnBeginProcessing_InvalidCardinality", cardinality);
+            throw Util10.ExceptionHelper.NewInvalidArgument("ViCore_SetTagCategory_TryValidateParameterList_OnBeginProcessing_InvalidCardinality", cardinality);
          }
          return cardinality == Cardinality.Single ? "SINGLE" : "MULTIPLE";
       }
@@ -237,17 +232,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             }
             if (!EntityTypes.TryGetValue(name, out var type))
             {
-               throw InvalidArgument("ViCore_TaggingService_InvalidEntityType", name, name, string.Join(", ", EntityTypes.Keys.Append(AllEntityTypes)));
+               throw Util10.ExceptionHelper.NewInvalidArgument("ViCore_TaggingService_InvalidEntityType", name, name, string.Join(", ", EntityTypes.Keys.Append(AllEntityTypes)));
             }
             types.Add(type);
          }
          return types.Distinct().ToArray();
-      }
-
-      private static VimException InvalidArgument(string errorId, object target, params object[] args)
-      {
-         return ExceptionHelper.CreateClientSideException(errorId, ErrorCategory.InvalidArgument, target, null, typeof(InvalidArgument),
-            ResourceHelper.ResourceService, null, args);
       }
    }
 }

@@ -194,8 +194,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       {
          if (customization != null && IsWindows(source) != (customization.OSType == "Windows"))
          {
-            throw ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_TryValidateCustomization", ErrorCategory.InvalidArgument,
-               customization, null, typeof(InvalidArgument), ResourceHelper.ResourceService, null, customization.Name, customization.OSType, source.Name);
+            throw Util10.ExceptionHelper.NewInvalidArgument("ViCore_VmServiceImpl_TryValidateCustomization", customization, customization.Name,
+               customization.OSType, source.Name);
          }
          var disks = source.Config.Hardware.Device.OfType<Vim.VirtualDisk>().ToList();
          var place = datastore == null ? default : DiskDatastores(datastore, target.Host, options, disks.Count, disks.Select(disk => disk.DeviceInfo.Label).ToArray());
