@@ -1,11 +1,11 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.ViCore.Impl.V1;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
+using EvteTo.VimAutomation.ViCore.Util10;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
 {
@@ -48,9 +48,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
       /// </summary>
       public static VIObjectCoreInterop GetDatastoreViewMo(string parentUid, string itemRelativePath, string parentPath, out string remainingPath)
       {
-         var client = ViCoreServiceFactory.ViCoreService.ClientManager.GetClientByConnectionId(DistinguishedName.GetConnectionDn(parentUid));
-         string id = parentUid.TrimEnd('/').Substring(parentUid.TrimEnd('/').LastIndexOf('=') + 1);
-         VIObjectInterop item = client.InventoryService.GetInventory(new[] { id }, null, null, true).FirstOrDefault();
+         var parent = new DispatchableUidWrapper(parentUid);
+         VIObjectInterop item = parent.Client.InventoryService.GetInventory(new[] { parent.Id }, null, null, true).FirstOrDefault();
          string[] parts = Parts(itemRelativePath);
          int used = 0;
          for (; item is FolderInterop folder && used < parts.Length; used++)
