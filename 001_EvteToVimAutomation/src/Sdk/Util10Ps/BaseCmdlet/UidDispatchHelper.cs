@@ -19,7 +19,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          if (SimplifyIds && id?.PropertyType == typeof(string[]) && id.CanWrite && id.IsDefined(typeof(ParameterAttribute), true)
              && id.GetValue(cmdlet) is string[] values && values.Any(DistinguishedName.IsDistinguishedName))
          {
-            id.SetValue(cmdlet, values.Select(v => DistinguishedName.IsDistinguishedName(v) ? DistinguishedName.GetRdnValue(v) : v).ToArray());
+            id.SetValue(cmdlet, values.Select(v => DistinguishedName.GetRdnValue(v)).ToArray());
          }
       }
    }

@@ -138,7 +138,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       private IEnumerable<VirtualDeviceInterop> DevicesOf(string parentId)
       {
-         var moRef = ViewConverter.ToMoRef(DistinguishedName.IsDistinguishedName(parentId) ? DistinguishedName.GetRdnValue(parentId) : parentId);
+         var moRef = ViewConverter.ToMoRef(DistinguishedName.GetRdnValue(parentId));
          var view = GetView<Vim.ViewBase>(moRef);
          VIObjectInterop parent;
          Vim.VirtualMachineConfigInfo config;
