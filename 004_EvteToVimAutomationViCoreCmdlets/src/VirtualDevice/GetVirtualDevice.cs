@@ -18,7 +18,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
       {
          foreach (var device in client.VirtualDeviceService.GetVirtualDevice<T>(moList.Select(parent => parent.Uid), _id, Name))
          {
-            _outputHelper.Add(device);
             WriteObject(device);
          }
          return null;
