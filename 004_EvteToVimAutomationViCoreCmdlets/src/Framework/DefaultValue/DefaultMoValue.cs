@@ -50,7 +50,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue
    public sealed class DefaultVAppValue : DefaultMoValue, VApp
    {
       public static readonly DefaultVAppValue Instance = new DefaultVAppValue();
-      public static readonly DefaultVAppValue[] ArrayInstance = { Instance };
    }
 
    public sealed class DefaultVmValue : DefaultMoValue, VirtualMachine

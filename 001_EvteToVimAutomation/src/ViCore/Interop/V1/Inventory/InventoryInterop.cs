@@ -28,10 +28,6 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Inventory
    {
    }
 
-   public interface VAppInterop : VApp, VIContainerInterop
-   {
-   }
-
    public interface VirtualMachineInterop : VirtualMachine, VIObjectInterop
    {
    }
