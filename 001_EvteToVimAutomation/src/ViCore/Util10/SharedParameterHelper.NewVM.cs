@@ -1,8 +1,5 @@
 namespace EvteTo.VimAutomation.ViCore.Util10
 {
-   /// <summary>
-   /// Checks of parameters that several commands share; each throws an invalid-argument error.
-   /// </summary>
    public static partial class SharedParameterHelper
    {
       /// <summary>

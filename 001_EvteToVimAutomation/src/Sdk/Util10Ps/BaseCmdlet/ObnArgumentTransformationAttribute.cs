@@ -13,9 +13,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    /// <summary>
    /// Object by name: a parameter of these types also takes names, with wildcards, and gets the
    /// objects of those names. A connection type's names are matched against the open connections;
-   /// other names go to the Finders on each default server of the session (the inventory's types:
-   /// every kind of ViewConverter; alarm definitions and host profiles), and the base keeps the
-   /// objects on the command's servers (OnConnections).
+   /// other names go to the Finders on each default server of the session (every kind of ViewConverter;
+   /// alarm definitions, host profiles, customization specifications, snapshots, the hosts' switches, port
+   /// groups and NICs, tags and tag categories, content library items), and the base keeps the objects on
+   /// the command's servers (OnConnections).
    /// A plain name (no wildcard) that matches nothing stops the command when Critical is set and is
    /// dropped otherwise; a pattern that matches nothing gives nothing.
    /// </summary>
