@@ -4,6 +4,7 @@ using EvteTo.VimAutomation.ViCore.Impl.V1.ContentLibrary;
 using EvteTo.VimAutomation.ViCore.Impl.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Host.Networking;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Inventory;
+using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
@@ -41,6 +42,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
       public static VIObjectInterop ToObject(VIAutomation client, Vim.ViewBase view)
       {
          return Objects.TryGetValue(view.GetType(), out var create) ? create(client, view) : null;
+      }
+
+      /// <summary>
+      /// The module's object of the reference, as the client's server holds it now; null as above.
+      /// </summary>
+      public static VIObjectInterop ToObject(VIAutomation client, Vim.ManagedObjectReference moRef)
+      {
+         return ToObject(client, VimServiceBase.Call(() => client.VimClient.GetView(moRef, null)));
       }
 
       /// <summary>

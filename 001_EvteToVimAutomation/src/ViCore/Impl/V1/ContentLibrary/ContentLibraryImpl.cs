@@ -1,4 +1,3 @@
-using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.ContentLibrary;
 
@@ -45,7 +44,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.ContentLibrary
          get
          {
             var client = ((VIObjectCoreInterop)this).Client;
-            return (ContentLibraryInterop)ViewConverter.ToObject(client, VimServiceBase.Call(() => client.VimClient.GetView(_library, null)));
+            return (ContentLibraryInterop)ViewConverter.ToObject(client, _library);
          }
       }
 

@@ -83,7 +83,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Task
 
       private object ObjectOf(Vim.ManagedObjectReference moRef)
       {
-         return ViewConverter.ToObject(_client, VimServiceBase.Call(() => _client.VimClient.GetView(moRef, null))) ?? (object)moRef;
+         return ViewConverter.ToObject(_client, moRef) ?? (object)moRef;
       }
 
       public void Wait()

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using EvteTo.VimAutomation.ViCore.Impl.V1;
-using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Util10;
@@ -37,8 +36,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
 
       public static VIObjectInterop GetServerRootFolder(VIServerInterop server)
       {
-         var vim = server.Client.VimClient;
-         return ViewConverter.ToObject(server.Client, VimServiceBase.Call(() => vim.GetView(vim.ServiceContent.RootFolder, null)));
+         return ViewConverter.ToObject(server.Client, server.Client.VimClient.ServiceContent.RootFolder);
       }
 
       /// <summary>
