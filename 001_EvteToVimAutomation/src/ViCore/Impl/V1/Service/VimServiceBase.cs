@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Management.Automation;
 using EvteTo.VimAutomation.Sdk.Interop.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10;
@@ -11,6 +10,7 @@ using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
 using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
+using Matcher = EvteTo.VimAutomation.Sdk.Util10Ps.CommonUtil;
 using MoRef = EvteTo.Vim.ManagedObjectReference;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
@@ -143,8 +143,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       protected static IEnumerable<T> Named<T>(IEnumerable<T> objects, string[] names) where T : VIObjectInterop
       {
-         var patterns = names?.Select(name => WildcardPattern.Get(name, WildcardOptions.IgnoreCase)).ToList();
-         return objects.Where(obj => patterns == null || patterns.Any(pattern => pattern.IsMatch(obj.Name)));
+         var patterns = names == null ? null : Matcher.CreateMatcher(names);
+         return objects.Where(obj => patterns == null || Matcher.MatchAny(patterns, obj.Name));
       }
 
       protected IEnumerable<T> ToObjects<T>(IEnumerable<MoRef> moRefs) where T : class
