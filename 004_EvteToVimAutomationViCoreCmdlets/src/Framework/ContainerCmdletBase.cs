@@ -49,11 +49,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework
 
       protected abstract IEnumerable<Type> ValidLocationTypes { get; }
 
-      public override List<VIConnection> ConnectionListFromParameter
-      {
-         get { return GetConnectionListFromParameter(Server); }
-      }
-
       /// <summary>
       /// Leaves out the locations of other types, each with an error; false (nothing to search) when
       /// none is left of those given.
