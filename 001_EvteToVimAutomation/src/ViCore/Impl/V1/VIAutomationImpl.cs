@@ -124,9 +124,12 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
          return true;
       }
 
-      internal static string ConnectionIdOf(string server, int port, string user)
+      /// <summary>
+      /// The distinguished name of a user's connection to a server (of the kind: VIServer or SrmServer).
+      /// </summary>
+      internal static string ConnectionIdOf(string server, int port, string user, string kind = "VIServer")
       {
-         return DistinguishedName.AppendRdn(null, "VIServer", user + "@" + server + ":" + port);
+         return DistinguishedName.AppendRdn(null, kind, user + "@" + server + ":" + port);
       }
 
       public void TryVerifyIsConnected()

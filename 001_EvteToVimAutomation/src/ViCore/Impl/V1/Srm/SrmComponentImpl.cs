@@ -4,7 +4,6 @@ using System.Linq;
 using System.Net;
 using System.Security;
 using EvteTo.Vim;
-using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
@@ -138,8 +137,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Srm
          }
 
          _client.RecoveryClient = recovery;
-         _client.ConnectionId = DistinguishedName.AppendRdn(null, "SrmServer",
-            login.UserName + "@" + _client.Address + ":" + _client.Port);
+         _client.ConnectionId = ConnectivityServiceImpl.ConnectionIdOf(_client.Address, _client.Port, login.UserName, "SrmServer");
       }
 
       public void TryVerifyIsConnected()
