@@ -30,8 +30,8 @@ namespace EvteTo.VimAutomation.ViCore.Interop.V1.Service
       NamedIPEndPoint[] SetVmHostSysLogServerEx(VMHostInterop vmHost, NamedIPEndPoint[] sysLogServers);
 
       /// <summary>
-      /// The PCI devices of the hosts (all hosts when null) with one of the names (wildcards) and of
-      /// one of the classes; null or empty filters pass every device.
+      /// The PCI devices of the hosts (all hosts when null) with one of the names (wildcards; any name
+      /// when null) and of one of the classes (any class when null or empty).
       /// </summary>
       List<VMHostPciDevice> GetVMHostPciDevice(List<VMHostInterop> vmHost, string[] name, PciDeviceClass[] deviceClass);
 
