@@ -76,7 +76,6 @@ namespace EvteTo.Vim
                   : Join(args.TryGetValue("host", out var part) ? (string)part : HostPart(host.Name),
                      args.TryGetValue("domain", out var domain) ? (string)domain : DomainPart(host.Name));
                host.Name = name;
-               host.Summary.Config.Name = name;
                return true;
             },
             ["system.maintenanceMode.get"] = (server, host, args) => host.Runtime.InMaintenanceMode ? "Enabled" : "Disabled",

@@ -51,7 +51,6 @@ namespace EvteTo.Vim
    {
       public string Name { get; set; }
       public string FullName { get; set; }
-      public string Vendor { get; set; }
       public string Version { get; set; }
       public string Build { get; set; }
       // VirtualCenter for a management server, HostAgent for a host's own endpoint.
@@ -68,7 +67,6 @@ namespace EvteTo.Vim
    {
       public string Key { get; set; }
       public string UserName { get; set; }
-      public DateTime LoginTime { get; set; }
    }
 
    public partial class KeyAnyValue : DynamicData
@@ -79,7 +77,6 @@ namespace EvteTo.Vim
 
    public partial class ElementDescription : DynamicData
    {
-      public string Key { get; set; }
       public string Label { get; set; }
       public string Summary { get; set; }
    }
@@ -111,7 +108,6 @@ namespace EvteTo.Vim
 
    public partial class HostConfigSummary : DynamicData
    {
-      public string Name { get; set; }
       public AboutInfo Product { get; set; }
    }
 
@@ -122,10 +118,8 @@ namespace EvteTo.Vim
       public string Uuid { get; set; }
       public long MemorySize { get; set; }
       public string CpuModel { get; set; }
-      public int CpuMhz { get; set; }
       public short NumCpuPkgs { get; set; }
       public short NumCpuCores { get; set; }
-      public short NumCpuThreads { get; set; }
    }
 
    public partial class HostRuntimeInfo : DynamicData
@@ -169,27 +163,19 @@ namespace EvteTo.Vim
 
    public partial class DatastoreSummary : DynamicData
    {
-      public ManagedObjectReference Datastore { get; set; }
-      public string Name { get; set; }
-      public string Url { get; set; }
       public long Capacity { get; set; }
       public long FreeSpace { get; set; }
       public long? Uncommitted { get; set; }
-      public bool Accessible { get; set; }
       public string Type { get; set; }
    }
 
    public partial class DatastoreInfo : DynamicData
    {
-      public string Name { get; set; }
-      public string Url { get; set; }
-      public long FreeSpace { get; set; }
       public DateTime? Timestamp { get; set; }
    }
 
    public partial class VirtualMachineConfigInfo : DynamicData
    {
-      public string Name { get; set; }
       public string GuestFullName { get; set; }
       public string Uuid { get; set; }
       public VirtualHardware Hardware { get; set; }
@@ -206,13 +192,11 @@ namespace EvteTo.Vim
    {
       public string ToolsRunningStatus { get; set; }
       public string ToolsVersionStatus2 { get; set; }
-      public string GuestFullName { get; set; }
    }
 
    public partial class VirtualMachineRuntimeInfo : DynamicData
    {
       public VirtualMachinePowerState PowerState { get; set; }
-      public DateTime? BootTime { get; set; }
       public bool? ToolsInstallerMounted { get; set; }
    }
 
@@ -226,10 +210,7 @@ namespace EvteTo.Vim
    {
       public ManagedObjectReference Snapshot { get; set; }
       public string Name { get; set; }
-      public string Description { get; set; }
       public DateTime CreateTime { get; set; }
-      public VirtualMachinePowerState State { get; set; }
-      public bool Quiesced { get; set; }
       public VirtualMachineSnapshotTree[] ChildSnapshotList { get; set; }
    }
 
@@ -237,13 +218,8 @@ namespace EvteTo.Vim
    {
       public string Key { get; set; }
       public ManagedObjectReference Task { get; set; }
-      public string Name { get; set; }
-      public ManagedObjectReference Entity { get; set; }
-      public string EntityName { get; set; }
       public TaskInfoState State { get; set; }
       public LocalizedMethodFault Error { get; set; }
       public object Result { get; set; }
-      public DateTime QueueTime { get; set; }
-      public DateTime? CompleteTime { get; set; }
    }
 }

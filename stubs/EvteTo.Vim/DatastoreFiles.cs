@@ -39,11 +39,10 @@ namespace EvteTo.Vim
       public FileInfo[] File { get; set; }
    }
 
-   // A file of a folder: its name there and its size in bytes.
+   // A file of a folder: its name there.
    public partial class FileInfo : DynamicData
    {
       public string Path { get; set; }
-      public long FileSize { get; set; }
    }
 
    public partial class FolderFileInfo : FileInfo
@@ -71,7 +70,7 @@ namespace EvteTo.Vim
                {
                   FolderPath = f == "" ? $"[{datastore.Name}]" : $"[{datastore.Name}] {f}",
                   File = folders.Where(sub => sub != "" && Parent(sub) == f).OrderBy(sub => sub).Select(sub => (FileInfo)new FolderFileInfo { Path = FileName(sub) })
-                     .Concat(files.Where(file => Parent(file.Key) == f).OrderBy(file => file.Key).Select(file => new FileInfo { Path = FileName(file.Key), FileSize = file.Value }))
+                     .Concat(files.Where(file => Parent(file.Key) == f).OrderBy(file => file.Key).Select(file => new FileInfo { Path = FileName(file.Key) }))
                      .ToArray(),
                }).ToArray();
          }

@@ -221,14 +221,12 @@ namespace EvteTo.Vim
          {
             throw new VimFaultException("DuplicateName", $"The name '{name}' already exists.");
          }
-         var moRef = Ref("Datastore", "datastore-" + NewId());
-         string url = $"/vmfs/volumes/{Guid.NewGuid():N}";
-         var datastore = AddEntity(new Datastore(null, moRef)
+         var datastore = AddEntity(new Datastore(null, Ref("Datastore", "datastore-" + NewId()))
          {
             Name = name,
             OverallStatus = ManagedEntityStatus.green,
-            Summary = new DatastoreSummary { Datastore = moRef, Name = name, Url = url, Type = type, Accessible = true, Capacity = capacityMB << 20, FreeSpace = freeMB << 20, Uncommitted = 0 },
-            Info = new DatastoreInfo { Name = name, Url = url, FreeSpace = freeMB << 20, Timestamp = DateTime.UtcNow },
+            Summary = new DatastoreSummary { Type = type, Capacity = capacityMB << 20, FreeSpace = freeMB << 20, Uncommitted = 0 },
+            Info = new DatastoreInfo { Timestamp = DateTime.UtcNow },
             Host = new[] { new DatastoreHostMount { Key = host.MoRef } },
          }, (Folder)Lookup(dc.DatastoreFolder));
          return datastore.MoRef;

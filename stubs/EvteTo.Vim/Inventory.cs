@@ -104,7 +104,6 @@ namespace EvteTo.Vim
 
    public partial class DVSSummary : DynamicData
    {
-      public string Name { get; set; }
       public ManagedObjectReference[] HostMember { get; set; }
    }
 

@@ -18,8 +18,6 @@ namespace EvteTo.Vim
       public ServiceInstance(VimClient client, ManagedObjectReference moRef) : base(client, moRef)
       {
       }
-
-      public ServiceContent Content { get; set; }
    }
 
    public partial class SessionManager : ViewBase
@@ -94,7 +92,7 @@ namespace EvteTo.Vim
       private void AddServiceObjects()
       {
          Add(new SessionManager(null, sessionManager));
-         Add(new ServiceInstance(null, new ManagedObjectReference("ServiceInstance", "ServiceInstance")) { Content = ServiceContent() });
+         Add(new ServiceInstance(null, new ManagedObjectReference("ServiceInstance", "ServiceInstance")));
       }
 
       // An entity goes into a folder that holds its kind, in its own datacenter; all move, or none.

@@ -10,7 +10,7 @@ namespace EvteTo.Vim
 
       internal UserSession Start(string userName)
       {
-         var session = new UserSession { Key = Guid.NewGuid().ToString(), UserName = userName, LoginTime = DateTime.UtcNow };
+         var session = new UserSession { Key = Guid.NewGuid().ToString(), UserName = userName };
          lock (open)
          {
             open[session.Key] = session;

@@ -137,7 +137,7 @@ namespace EvteTo.Vim
          links.Add(() =>
          {
             var members = HostIds(s, dc).ToArray();
-            dvs.Summary = new DVSSummary { Name = dvs.Name, HostMember = members };
+            dvs.Summary = new DVSSummary { HostMember = members };
             foreach (var portGroup in portGroups)
             {
                portGroup.Host = members;

@@ -64,7 +64,7 @@ namespace EvteTo.Vim
          Password = Text(server, "password");
          Thumbprint = Text(server, "thumbprint");
          var a = server.Element("about");
-         about = new AboutInfo { Name = Text(a, "name"), FullName = Text(a, "fullName"), Vendor = Text(a, "vendor"), Version = Text(a, "version"), Build = Text(a, "build"), ApiType = Text(a, "apiType") ?? "HostAgent" };
+         about = new AboutInfo { Name = Text(a, "name"), FullName = Text(a, "fullName"), Version = Text(a, "version"), Build = Text(a, "build"), ApiType = Text(a, "apiType") ?? "HostAgent" };
          ReadInventory(server);
          Add(new LicenseManager(null, licenseManager)
          {
@@ -90,11 +90,8 @@ namespace EvteTo.Vim
             AddTask(entity, new TaskInfo
             {
                Key = Text(t, "id"),
-               Name = Text(t, "name"),
                State = Parse(Text(t, "state"), TaskInfoState.success),
                Error = Text(t, "error") == null ? null : new LocalizedMethodFault { FaultName = "SystemError", LocalizedMessage = Text(t, "error") },
-               QueueTime = Date(Text(t, "queued")).Value,
-               CompleteTime = Date(Text(t, "completed")),
             });
          }
       }
@@ -107,7 +104,7 @@ namespace EvteTo.Vim
             OverallStatus = Parse(Text(h, "status"), ManagedEntityStatus.green),
             Summary = new HostListSummary
             {
-               Config = new HostConfigSummary { Name = Text(h, "name"), Product = about },
+               Config = new HostConfigSummary { Product = about },
                Hardware = new HostHardwareSummary
                {
                   Vendor = Text(h, "vendor"),
@@ -115,10 +112,8 @@ namespace EvteTo.Vim
                   Uuid = Text(h, "uuid"),
                   MemorySize = (long)Number(h, "memoryMB") * 1024 * 1024,
                   CpuModel = Text(h, "cpuModel"),
-                  CpuMhz = (int)Number(h, "cpuMhz"),
                   NumCpuPkgs = (short)Number(h, "cpuPackages"),
                   NumCpuCores = (short)Number(h, "cpuCores"),
-                  NumCpuThreads = (short)Number(h, "cpuThreads"),
                },
             },
             Runtime = new HostRuntimeInfo
@@ -152,23 +147,18 @@ namespace EvteTo.Vim
 
       private static Datastore NewDatastore(XElement d)
       {
-         var moRef = new ManagedObjectReference("Datastore", Text(d, "id"));
-         return new Datastore(null, moRef)
+         return new Datastore(null, new ManagedObjectReference("Datastore", Text(d, "id")))
          {
             Name = Text(d, "name"),
             OverallStatus = Parse(Text(d, "status"), ManagedEntityStatus.green),
             Summary = new DatastoreSummary
             {
-               Datastore = moRef,
-               Name = Text(d, "name"),
-               Url = Text(d, "url"),
                Type = Text(d, "type"),
-               Accessible = true,
                Capacity = Bytes(d, "capacityGB"),
                FreeSpace = Bytes(d, "freeGB"),
                Uncommitted = Bytes(d, "uncommittedGB"),
             },
-            Info = new DatastoreInfo { Name = Text(d, "name"), Url = Text(d, "url"), FreeSpace = Bytes(d, "freeGB"), Timestamp = Date(Text(d, "updated")) },
+            Info = new DatastoreInfo { Timestamp = Date(Text(d, "updated")) },
          };
       }
 
@@ -185,13 +175,12 @@ namespace EvteTo.Vim
                .Select(id => new ManagedObjectReference("Datastore", id)).ToArray(),
             Config = new VirtualMachineConfigInfo
             {
-               Name = Text(v, "name"),
                GuestFullName = Text(v, "guestOS"),
                Uuid = Text(v, "uuid"),
                Template = Text(v, "template") == "true",
                Hardware = new VirtualHardware { NumCPU = (int)Number(v, "cpus"), NumCoresPerSocket = (int)Number(v, "coresPerSocket"), MemoryMB = (int)Number(v, "memoryMB") },
             },
-            Guest = new GuestInfo { GuestFullName = Text(v, "guestOS"), ToolsVersionStatus2 = Text(v, "tools"), ToolsRunningStatus = Text(v, "toolsRunning") },
+            Guest = new GuestInfo { ToolsVersionStatus2 = Text(v, "tools"), ToolsRunningStatus = Text(v, "toolsRunning") },
             Runtime = new VirtualMachineRuntimeInfo { PowerState = Parse(Text(v, "power"), VirtualMachinePowerState.poweredOff), ToolsInstallerMounted = false, Question = Question(v.Element("question")) },
             Snapshot = current == null ? null : new VirtualMachineSnapshotInfo
             {
@@ -258,7 +247,7 @@ namespace EvteTo.Vim
          lock (this)
          {
             var entity = (ManagedEntity)Lookup(moRef);
-            var info = new TaskInfo { Key = $"haTask-{moRef.Value}-{name}-{NewId()}", Name = name, QueueTime = DateTime.UtcNow };
+            var info = new TaskInfo { Key = $"haTask-{moRef.Value}-{name}-{NewId()}" };
             try
             {
                info.Result = work(entity);
@@ -269,7 +258,6 @@ namespace EvteTo.Vim
                info.State = TaskInfoState.error;
                info.Error = new LocalizedMethodFault { FaultName = fault.FaultName, LocalizedMessage = fault.Message };
             }
-            info.CompleteTime = DateTime.UtcNow;
             return AddTask(entity, info);
          }
       }
@@ -279,8 +267,6 @@ namespace EvteTo.Vim
       private ManagedObjectReference AddTask(ManagedEntity entity, TaskInfo info)
       {
          info.Task = new ManagedObjectReference("Task", info.Key);
-         info.Entity = entity.MoRef;
-         info.EntityName = entity.Name;
          Add(new Task(null, info.Task) { Info = info });
          entity.RecentTask = entity.RecentTask.Concat(new[] { info.Task }).ToArray();
          return info.Task;
@@ -302,9 +288,7 @@ namespace EvteTo.Vim
          {
             Snapshot = new ManagedObjectReference("VirtualMachineSnapshot", Text(s, "id")),
             Name = Text(s, "name"),
-            Description = Text(s, "description"),
             CreateTime = Date(Text(s, "created")).Value,
-            State = Parse(Text(s, "state"), VirtualMachinePowerState.poweredOff),
             ChildSnapshotList = Snapshots(s),
          }).ToArray();
 
@@ -315,7 +299,7 @@ namespace EvteTo.Vim
       private static ElementDescription Health(XElement e)
       {
          string key = Text(e, "health") ?? "unknown";
-         return new ElementDescription { Key = key, Label = char.ToUpper(key[0]) + key.Substring(1), Summary = Text(e, "summary") };
+         return new ElementDescription { Label = char.ToUpper(key[0]) + key.Substring(1), Summary = Text(e, "summary") };
       }
 
       // <property key="..." value="..."/>, typed as a date when type="dateTime".

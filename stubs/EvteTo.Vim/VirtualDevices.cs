@@ -21,7 +21,6 @@ namespace EvteTo.Vim
    public partial class Description : DynamicData
    {
       public string Label { get; set; }
-      public string Summary { get; set; }
    }
 
    // A device of a VM: its key is unique in the VM; a device on a controller names it by ControllerKey, at its UnitNumber.
@@ -244,7 +243,6 @@ namespace EvteTo.Vim
          {
             var (datastore, path) = FileOf(file);
             datastore.Summary.FreeSpace += datastoreFiles[datastore.MoRef][path];
-            datastore.Info.FreeSpace = datastore.Summary.FreeSpace;
             datastoreFiles[datastore.MoRef].Remove(path);
          }
          return null;
@@ -275,7 +273,7 @@ namespace EvteTo.Vim
          int number = device is VirtualController bus
             ? bus.BusNumber
             : same.Select(d => int.TryParse(d.DeviceInfo.Label.Substring(kind.Label.Length), out int n) ? n : 0).DefaultIfEmpty(0).Max() + 1;
-         device.DeviceInfo = new Description { Label = kind.Label + " " + number, Summary = device.DeviceInfo?.Summary };
+         device.DeviceInfo = new Description { Label = kind.Label + " " + number };
          Connect(vm, device);
          devices.Add(device);
       }

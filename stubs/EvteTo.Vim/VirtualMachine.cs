@@ -61,10 +61,7 @@ namespace EvteTo.Vim
             {
                Snapshot = new ManagedObjectReference("VirtualMachineSnapshot", $"{vm.MoRef.Value}-snapshot-{Client.Server.NewId()}"),
                Name = name,
-               Description = description,
                CreateTime = DateTime.UtcNow,
-               State = memory ? vm.Runtime.PowerState : VirtualMachinePowerState.poweredOff,
-               Quiesced = quiesce,
                ChildSnapshotList = new VirtualMachineSnapshotTree[0],
             };
             var parent = vm.Snapshot == null ? null : Find(vm.Snapshot.RootSnapshotList, vm.Snapshot.CurrentSnapshot);
@@ -125,7 +122,6 @@ namespace EvteTo.Vim
          }
          bool toolsUp = state == VirtualMachinePowerState.poweredOn && Guest.ToolsVersionStatus2 != "guestToolsNotInstalled";
          Runtime.PowerState = state;
-         Runtime.BootTime = state == VirtualMachinePowerState.poweredOn ? DateTime.UtcNow : (DateTime?)null;
          Guest.ToolsRunningStatus = toolsUp ? ToolsRunning : "guestToolsNotRunning";
          GuestHeartbeatStatus = toolsUp ? ManagedEntityStatus.green : ManagedEntityStatus.gray;
          return null;

@@ -25,7 +25,6 @@ namespace EvteTo.Vim
    public partial class ChoiceOption : DynamicData
    {
       public ElementDescription[] ChoiceInfo { get; set; }
-      public int? DefaultIndex { get; set; }
    }
 
    public partial class VirtualMachineConfigInfo
@@ -129,7 +128,6 @@ namespace EvteTo.Vim
    public partial class CustomizationSpecInfo : DynamicData
    {
       public string Name { get; set; }
-      public string Description { get; set; }
       // "Windows" or "Linux".
       public string Type { get; set; }
    }
@@ -290,8 +288,8 @@ namespace EvteTo.Vim
       private readonly ManagedObjectReference customizationSpecManager = new ManagedObjectReference("CustomizationSpecManager", "CustomizationSpecManager");
 
       // The managers that new VMs need: the storage resource manager, and the customization specifications of the
-      // <customizationSpec name="..." type="Windows|Linux" description="..." hostName="..." domain="..."/> elements of
-      // a <server> (without hostName the guest takes the VM's name).
+      // <customizationSpec name="..." type="Windows|Linux" hostName="..." domain="..."/> elements of a <server>
+      // (without hostName the guest takes the VM's name).
       private void AddProvisioningManagers(XElement server)
       {
          Add(new StorageResourceManager(null, storageResourceManager));
@@ -299,7 +297,7 @@ namespace EvteTo.Vim
          {
             Items = server.Elements("customizationSpec").Select(s => new CustomizationSpecItem
             {
-               Info = new CustomizationSpecInfo { Name = Text(s, "name"), Type = Text(s, "type"), Description = Text(s, "description") },
+               Info = new CustomizationSpecInfo { Name = Text(s, "name"), Type = Text(s, "type") },
                Spec = new CustomizationSpec { HostName = Text(s, "hostName"), Domain = Text(s, "domain") },
             }).ToArray(),
          });
@@ -322,7 +320,7 @@ namespace EvteTo.Vim
          return null;
       }
 
-      // <question id="..." text="..." choices="label|label|..." default="index"/> inside a <vm>.
+      // <question id="..." text="..." choices="label|label|..."/> inside a <vm>.
       private static VirtualMachineQuestionInfo Question(XElement q) =>
          q == null ? null : new VirtualMachineQuestionInfo
          {
@@ -330,8 +328,7 @@ namespace EvteTo.Vim
             Text = Text(q, "text"),
             Choice = new ChoiceOption
             {
-               ChoiceInfo = Text(q, "choices").Split('|').Select((label, i) => new ElementDescription { Key = i.ToString(), Label = label, Summary = label }).ToArray(),
-               DefaultIndex = (int)Number(q, "default"),
+               ChoiceInfo = Text(q, "choices").Split('|').Select(label => new ElementDescription { Label = label, Summary = label }).ToArray(),
             },
          };
 
@@ -351,7 +348,6 @@ namespace EvteTo.Vim
             GuestHeartbeatStatus = ManagedEntityStatus.gray,
             Config = new VirtualMachineConfigInfo
             {
-               Name = config.Name,
                Uuid = Guid.NewGuid().ToString(),
                SwapPlacement = "inherit",
                Version = "vmx-19",
@@ -391,7 +387,7 @@ namespace EvteTo.Vim
          var vm = (VirtualMachine)DynamicData.Copy(source);
          vm.MoRef = Ref("VirtualMachine", "vm-" + NewId());
          vm.Config = (VirtualMachineConfigInfo)DynamicData.Copy(snapshot?.Config ?? source.Config);
-         vm.Name = vm.Config.Name = name;
+         vm.Name = name;
          vm.Config.Uuid = Guid.NewGuid().ToString();
          vm.Config.Template = spec.Template;
          vm.Config.Files = new VirtualMachineFileInfo { VmPathName = VmxPath(place.Datastore, name) };
@@ -440,7 +436,7 @@ namespace EvteTo.Vim
          }
          var vm = (VirtualMachine)DynamicData.Copy(described);
          vm.MoRef = Ref("VirtualMachine", "vm-" + NewId());
-         vm.Name = vm.Config.Name = name ?? described.Name;
+         vm.Name = name ?? described.Name;
          vm.Config.Template = asTemplate;
          return AddVm(vm, Place(folder, vm.Name, pool, host, file.Datastore));
       }
@@ -468,7 +464,7 @@ namespace EvteTo.Vim
          config.AlternateGuestName = spec.AlternateGuestName ?? config.AlternateGuestName;
          if (spec.GuestId != null || spec.AlternateGuestName != null)
          {
-            config.GuestFullName = vm.Guest.GuestFullName = config.AlternateGuestName ?? config.GuestId;
+            config.GuestFullName = config.AlternateGuestName ?? config.GuestId;
          }
          config.Hardware.NumCPU = spec.NumCPUs ?? config.Hardware.NumCPU;
          config.Hardware.MemoryMB = (int?)spec.MemoryMB ?? config.Hardware.MemoryMB;
@@ -553,7 +549,6 @@ namespace EvteTo.Vim
          {
             Files(file.Datastore)[file.Path] = file.Size;
             file.Datastore.Summary.FreeSpace -= file.Size;
-            file.Datastore.Info.FreeSpace = file.Datastore.Summary.FreeSpace;
          }
       }
 
