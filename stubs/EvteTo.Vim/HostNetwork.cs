@@ -331,10 +331,6 @@ namespace EvteTo.Vim
 
       private static bool? Flag(XElement e, string name) => Text(e, name) is string text ? text == "true" : (bool?)null;
 
-      private static int? Int(XElement e, string name) => Text(e, name) is string text ? int.Parse(text) : (int?)null;
-
-      private static string[] Names(XElement e, string name) => (Text(e, name) ?? "").Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
-
       private Datacenter DatacenterView(ManagedEntity entity) => (Datacenter)Lookup(DatacenterOf(entity));
 
       // A standard port group is also a network of its host's datacenter, by its name: the first host that has a port

@@ -239,9 +239,9 @@ namespace EvteTo.Vim
                PowerInfo = (start?.Elements("startPolicy") ?? Enumerable.Empty<XElement>()).Select(p => new AutoStartPowerInfo
                {
                   Key = Ref("VirtualMachine", Text(p, "vm")),
-                  StartOrder = (int)(Text(p, "startOrder") == null ? -1 : Number(p, "startOrder")),
-                  StartDelay = (int)(Text(p, "startDelay") == null ? -1 : Number(p, "startDelay")),
-                  StopDelay = (int)(Text(p, "stopDelay") == null ? -1 : Number(p, "stopDelay")),
+                  StartOrder = Int(p, "startOrder") ?? -1,
+                  StartDelay = Int(p, "startDelay") ?? -1,
+                  StopDelay = Int(p, "stopDelay") ?? -1,
                   StartAction = Text(p, "startAction") ?? "none",
                   StopAction = Text(p, "stopAction") ?? "systemDefault",
                   WaitForHeartbeat = Text(p, "waitForHeartbeat") ?? "systemDefault",

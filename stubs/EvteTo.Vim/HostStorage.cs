@@ -272,8 +272,8 @@ namespace EvteTo.Vim
          {
             Hosts = Names(e, "host"),
             Path = Text(e, "path"),
-            CapacityMB = (long)(Number(e, "capacityGB") * 1024),
-            FreeMB = (long)(Number(e, "freeGB") * 1024),
+            CapacityMB = Bytes(e, "capacityGB") >> 20,
+            FreeMB = Bytes(e, "freeGB") >> 20,
          }));
       }
 
@@ -290,7 +290,7 @@ namespace EvteTo.Vim
          storage.ScsiLun = h.Elements("lun").Select(l => new HostScsiLun
          {
             CanonicalName = Text(l, "canonicalName"),
-            CapacityMB = (long)(Number(l, "capacityGB") * 1024),
+            CapacityMB = Bytes(l, "capacityGB") >> 20,
             Datastore = Text(l, "datastore") is string datastore ? Ref("Datastore", datastore) : null,
             Policy = new HostMultipathPolicy
             {

@@ -78,11 +78,11 @@ namespace EvteTo.Vim
       internal RecoveryServer(StandInServer paired, XElement e)
       {
          this.paired = paired;
-         Address = (string)e.Attribute("address");
-         Port = (int)e.Attribute("port");
-         Certificate = Convert.FromBase64String((string)e.Attribute("certificate"));
-         remoteUser = (string)e.Attribute("remoteUser");
-         remotePassword = (string)e.Attribute("remotePassword");
+         Address = StandInServer.Text(e, "address");
+         Port = StandInServer.Int(e, "port").Value;
+         Certificate = Convert.FromBase64String(StandInServer.Text(e, "certificate"));
+         remoteUser = StandInServer.Text(e, "remoteUser");
+         remotePassword = StandInServer.Text(e, "remotePassword");
       }
 
       internal Sessions Sessions { get; } = new Sessions();

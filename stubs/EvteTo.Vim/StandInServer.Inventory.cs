@@ -146,9 +146,9 @@ namespace EvteTo.Vim
       }
 
       // The hosts of hosts="..." on the element, else every host of the datacenter.
-      private IEnumerable<ManagedObjectReference> HostIds(XElement e, Datacenter dc) =>
-         Text(e, "hosts")?.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries).Select(id => Ref("HostSystem", id))
-         ?? Descendants(dc.MoRef).Where(moRef => objects[moRef] is HostSystem);
+      private IEnumerable<ManagedObjectReference> HostIds(XElement e, Datacenter dc) => Text(e, "hosts") == null
+         ? Descendants(dc.MoRef).Where(moRef => objects[moRef] is HostSystem)
+         : Names(e, "hosts").Select(id => Ref("HostSystem", id));
 
       // The entity goes into its parent's children when the parent is a folder; a new folder holds its parent's kinds.
       private T AddEntity<T>(T entity, ManagedEntity parent) where T : ManagedEntity

@@ -171,8 +171,7 @@ namespace EvteTo.Vim
             OverallStatus = Parse(Text(v, "status"), ManagedEntityStatus.green),
             ConfigStatus = Parse(Text(v, "configStatus"), ManagedEntityStatus.green),
             GuestHeartbeatStatus = Parse(Text(v, "heartbeat"), ManagedEntityStatus.gray),
-            Datastore = (Text(v, "datastores") ?? "").Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)
-               .Select(id => new ManagedObjectReference("Datastore", id)).ToArray(),
+            Datastore = Names(v, "datastores").Select(id => new ManagedObjectReference("Datastore", id)).ToArray(),
             Config = new VirtualMachineConfigInfo
             {
                GuestFullName = Text(v, "guestOS"),
@@ -310,9 +309,15 @@ namespace EvteTo.Vim
             Value = Text(p, "type") == "dateTime" ? (object)Date(Text(p, "value")).Value : Text(p, "value"),
          }).ToArray();
 
-      private static string Text(XElement e, string name) => (string)e?.Attribute(name);
+      internal static string Text(XElement e, string name) => (string)e?.Attribute(name);
 
       private static double Number(XElement e, string name) => double.Parse(Text(e, name) ?? "0", CultureInfo.InvariantCulture);
+
+      // A whole number, or null when the element does not give it.
+      internal static int? Int(XElement e, string name) => Text(e, name) is string text ? int.Parse(text) : (int?)null;
+
+      // A list separated by spaces ("host-11 host-12"); empty when not given.
+      private static string[] Names(XElement e, string name) => (Text(e, name) ?? "").Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
 
       private static long Bytes(XElement e, string name) => (long)(Number(e, name) * 1024 * 1024 * 1024);
 

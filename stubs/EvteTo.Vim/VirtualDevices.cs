@@ -336,7 +336,7 @@ namespace EvteTo.Vim
          int next = 0;
          foreach (var (portGroup, p) in portGroups.Zip(s.Elements("portGroup"), (group, element) => (group, element)))
          {
-            int count = (int)(Text(p, "ports") == null ? 8 : Number(p, "ports"));
+            int count = Int(p, "ports") ?? 8;
             portGroup.Key = portGroup.MoRef.Value;
             portGroup.Config = new DVPortgroupConfigInfo { DistributedVirtualSwitch = dvs.MoRef };
             portGroup.PortKeys = Enumerable.Range(next, count).Select(port => port.ToString()).ToArray();
