@@ -84,8 +84,7 @@ namespace EvteTo.Vim
       public ManagedObjectReference CreateProfile(HostProfileSerializedHostProfileSpec createSpec)
       {
          var server = Client.LoggedIn();
-         ManagedObjectReference created = null;
-         Invoke<HostProfileManager>(manager =>
+         return Invoke<HostProfileManager, ManagedObjectReference>(manager =>
          {
             StandInServer.CheckNewName(createSpec.Name, server.Profiles().Select(p => p.Name));
             try
@@ -96,17 +95,17 @@ namespace EvteTo.Vim
             {
                throw new VimFaultException("RuntimeFault", "The host profile document cannot be read: " + e.Message);
             }
-            if (createSpec.ReferenceHost != null && !(server.Fetch(createSpec.ReferenceHost, null) is HostSystem))
+            if (createSpec.ReferenceHost != null && !(server.Lookup(createSpec.ReferenceHost) is HostSystem))
             {
                throw new VimFaultException("InvalidArgument", $"The reference '{createSpec.ReferenceHost}' names no host.");
             }
-            created = server.AddProfile(new HostProfile(null, new ManagedObjectReference("HostProfile", "hostprofile-" + server.NewId()))
+            var created = server.Add(new HostProfile(null, new ManagedObjectReference("HostProfile", "hostprofile-" + server.NewId()))
             {
                Name = createSpec.Name, Description = createSpec.Annotation, ReferenceHost = createSpec.ReferenceHost, ProfileConfigString = createSpec.ProfileConfigString,
             });
             manager.Profile = manager.Profile.Append(created).ToArray();
+            return created;
          });
-         return created;
       }
    }
 
@@ -151,7 +150,7 @@ namespace EvteTo.Vim
          }
          Add(new HostProfileManager(null, hostProfileManager)
          {
-            Profile = server.Elements("hostProfile").Select(p => AddProfile(new HostProfile(null, Ref("HostProfile", Text(p, "id")))
+            Profile = server.Elements("hostProfile").Select(p => Add(new HostProfile(null, Ref("HostProfile", Text(p, "id")))
             {
                Name = Text(p, "name"), Description = Text(p, "description"), ProfileConfigString = "<hostProfile/>",
             })).ToArray(),
@@ -162,12 +161,6 @@ namespace EvteTo.Vim
 
       internal IEnumerable<HostProfile> Profiles() => objects.Values.OfType<HostProfile>().ToList();
 
-      internal ManagedObjectReference AddProfile(HostProfile profile)
-      {
-         Add(profile);
-         return profile.MoRef;
-      }
-
       // A name of 1 to 80 characters, not blank, that no other object of its kind has (in any case).
       internal static void CheckNewName(string name, IEnumerable<string> taken)
       {
@@ -177,7 +170,7 @@ namespace EvteTo.Vim
          }
          if (taken.Contains(name, StringComparer.OrdinalIgnoreCase))
          {
-            throw new VimFaultException("DuplicateName", $"The name '{name}' already exists.");
+            throw DuplicateName(name);
          }
       }
    }

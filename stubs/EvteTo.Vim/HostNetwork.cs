@@ -40,10 +40,16 @@ namespace EvteTo.Vim
       {
       }
 
-      protected void Change<T>(Action<T> work) where T : HostManager => Invoke<T>(manager =>
+      protected void Change<T>(Action<T> work) where T : HostManager => Change<T, object>(manager =>
+      {
+         work(manager);
+         return null;
+      });
+
+      protected TResult Change<T, TResult>(Func<T, TResult> work) where T : HostManager => Invoke<T, TResult>(manager =>
       {
          manager.host.AssertConnected();
-         work(manager);
+         return work(manager);
       });
    }
 
@@ -262,19 +268,28 @@ namespace EvteTo.Vim
       // A host's managers, read from the host's elements once every entity exists (see inventory.xml).
       private HostSystem ReadHostConfig(XElement h, HostSystem host)
       {
-         var network = new HostNetworkSystem(null, Ref("HostNetworkSystem", "networkSystem-" + host.MoRef.Value)) { host = host, server = this };
-         var storage = new HostStorageSystem(null, Ref("HostStorageSystem", "storageSystem-" + host.MoRef.Value)) { host = host, server = this };
-         var datastores = new HostDatastoreSystem(null, Ref("HostDatastoreSystem", "datastoreSystem-" + host.MoRef.Value)) { host = host, server = this };
-         host.ConfigManager = new HostConfigManager { NetworkSystem = network.MoRef, StorageSystem = storage.MoRef, DatastoreSystem = datastores.MoRef };
-         Add(network);
-         Add(storage);
-         Add(datastores);
+         var network = new HostNetworkSystem(null, Ref("HostNetworkSystem", "networkSystem-" + host.MoRef.Value));
+         var storage = new HostStorageSystem(null, Ref("HostStorageSystem", "storageSystem-" + host.MoRef.Value));
+         host.ConfigManager = new HostConfigManager
+         {
+            NetworkSystem = AddManager(host, network),
+            StorageSystem = AddManager(host, storage),
+            DatastoreSystem = AddManager(host, new HostDatastoreSystem(null, Ref("HostDatastoreSystem", "datastoreSystem-" + host.MoRef.Value))),
+         };
          links.Add(() =>
          {
             ReadNetwork(h, network);
             ReadStorage(h, host, storage);
          });
          return host;
+      }
+
+      // A manager of the host, which knows its host and server.
+      private ManagedObjectReference AddManager(HostSystem host, HostManager manager)
+      {
+         manager.host = host;
+         manager.server = this;
+         return Add(manager);
       }
 
       // <pnic>, <vswitch> with its <portGroup>s, <vmknic> and <consoleNic> on a port group of the host or of a
@@ -316,7 +331,7 @@ namespace EvteTo.Vim
          }
          else
          {
-            nic.DistributedPortgroup = Descendants(DatacenterOf(host)).FirstOrDefault(moRef => objects[moRef] is DistributedVirtualPortgroup dvpg && dvpg.Name == portGroup);
+            nic.DistributedPortgroup = Named<DistributedVirtualPortgroup>(DatacenterOf(host), portGroup)?.MoRef;
          }
          return nic;
       }
@@ -331,20 +346,18 @@ namespace EvteTo.Vim
 
       private static bool? Flag(XElement e, string name) => Text(e, name) is string text ? text == "true" : (bool?)null;
 
-      private Datacenter DatacenterView(ManagedEntity entity) => (Datacenter)Lookup(DatacenterOf(entity));
-
       // A standard port group is also a network of its host's datacenter, by its name: the first host that has a port
       // group of that name adds the network, the last one that leaves it removes it.
       internal void JoinNetwork(HostSystem host, string name)
       {
-         var dc = DatacenterView(host);
+         var dc = DatacenterOf(host);
          var network = NetworkOf(dc, name) ?? AddEntity(new Network(null, Ref("Network", "network-" + NewId())) { Name = name }, (Folder)Lookup(dc.NetworkFolder));
          network.Host = network.Host.Append(host.MoRef).ToArray();
       }
 
       internal void LeaveNetwork(HostSystem host, string name)
       {
-         var dc = DatacenterView(host);
+         var dc = DatacenterOf(host);
          var network = NetworkOf(dc, name);
          network.Host = network.Host.Where(moRef => !moRef.Equals(host.MoRef)).ToArray();
          if (network.Host.Length == 0)

@@ -266,13 +266,5 @@ namespace EvteTo.Vim
       }
 
       internal ManagedObjectReference HostOfVm(ManagedObjectReference vm) => ((VirtualMachine)Lookup(vm)).Runtime.Host;
-
-      private ManagedObjectReference AddManager(HostSystem host, HostManager manager)
-      {
-         manager.host = host;
-         manager.server = this;
-         Add(manager);
-         return manager.MoRef;
-      }
    }
 }

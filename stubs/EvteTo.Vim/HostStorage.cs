@@ -114,7 +114,7 @@ namespace EvteTo.Vim
 
       // An NFS datastore on an export the server reaches; version 4.1 is needed for Kerberos and for several
       // remote hosts. The datastore of the same name and export that other hosts mount is mounted on this one too.
-      public ManagedObjectReference CreateNasDatastore(HostNasVolumeSpec spec) => Create(system =>
+      public ManagedObjectReference CreateNasDatastore(HostNasVolumeSpec spec) => Change<HostDatastoreSystem, ManagedObjectReference>(system =>
       {
          string version = spec.Version ?? "3";
          system.AssertSupported(system.host.Capability.SupportedNfsVersion.Contains(version), "NFS " + version);
@@ -129,19 +129,19 @@ namespace EvteTo.Vim
             return mounted;
          }
          var datastore = system.server.AddDatastore(system.host, spec.LocalPath, version == "4.1" ? "NFS41" : "NFS", export.CapacityMB, export.FreeMB);
-         ((Datastore)system.server.Object(datastore)).Info.Export = export;
+         ((Datastore)system.server.Lookup(datastore)).Info.Export = export;
          return datastore;
       });
 
       // A VMFS datastore that takes a whole LUN of the host, in the newest VMFS version the host supports unless one
       // is given; every host that reaches the LUN mounts it.
-      public ManagedObjectReference CreateVmfsDatastore(VmfsDatastoreCreateSpec spec) => Create(system =>
+      public ManagedObjectReference CreateVmfsDatastore(VmfsDatastoreCreateSpec spec) => Change<HostDatastoreSystem, ManagedObjectReference>(system =>
       {
          var capability = system.host.Capability;
          int version = spec.MajorVersion ?? capability.SupportedVmfsMajorVersion.DefaultIfEmpty().Max();
          system.AssertSupported(capability.SupportedVmfsMajorVersion.Contains(version), "VMFS " + version);
          system.AssertSupported(capability.SupportedVmfsBlockSizeMB.Contains(spec.BlockSizeMB), $"a VMFS block size of {spec.BlockSizeMB} MB");
-         var lun = ((HostStorageSystem)system.server.Object(system.host.ConfigManager.StorageSystem)).Lun(spec.Lun);
+         var lun = ((HostStorageSystem)system.server.Lookup(system.host.ConfigManager.StorageSystem)).Lun(spec.Lun);
          if (lun.Datastore != null)
          {
             throw new VimFaultException("ResourceInUse", $"The LUN '{spec.Lun}' already holds a datastore.");
@@ -150,13 +150,6 @@ namespace EvteTo.Vim
          system.server.ShareLun(spec.Lun, datastore);
          return datastore;
       });
-
-      private ManagedObjectReference Create(Func<HostDatastoreSystem, ManagedObjectReference> work)
-      {
-         ManagedObjectReference created = null;
-         Change<HostDatastoreSystem>(system => created = work(system));
-         return created;
-      }
 
       private void AssertSupported(bool supported, string what)
       {
@@ -206,8 +199,6 @@ namespace EvteTo.Vim
          internal long FreeMB;
       }
 
-      internal ViewBase Object(ManagedObjectReference moRef) => Lookup(moRef);
-
       // Every remote host must export the path (NFS 4.1 reaches one export through several server addresses).
       internal Export NfsExport(string[] remoteHosts, string remotePath) =>
          nfsExports.FirstOrDefault(e => e.Path == remotePath && remoteHosts.All(h => e.Hosts.Contains(h, StringComparer.OrdinalIgnoreCase)))
@@ -216,10 +207,10 @@ namespace EvteTo.Vim
       // A new datastore of the host's datacenter, mounted on the host; datastore names are unique in a datacenter.
       internal ManagedObjectReference AddDatastore(HostSystem host, string name, string type, long capacityMB, long freeMB)
       {
-         var dc = DatacenterView(host);
-         if (Descendants(dc.MoRef).Any(moRef => objects[moRef] is Datastore existing && existing.Name == name))
+         var dc = DatacenterOf(host);
+         if (Named<Datastore>(dc, name) != null)
          {
-            throw new VimFaultException("DuplicateName", $"The name '{name}' already exists.");
+            throw DuplicateName(name);
          }
          var datastore = AddEntity(new Datastore(null, Ref("Datastore", "datastore-" + NewId()))
          {
@@ -236,14 +227,14 @@ namespace EvteTo.Vim
       // yet, now mounted on it; null when the datacenter has no datastore of this name.
       internal ManagedObjectReference Mount(HostSystem host, string name, Export export)
       {
-         var existing = Descendants(DatacenterOf(host)).Select(moRef => objects[moRef]).OfType<Datastore>().FirstOrDefault(d => d.Name == name);
+         var existing = Named<Datastore>(DatacenterOf(host), name);
          if (existing == null)
          {
             return null;
          }
          if (existing.Info.Export != export || existing.Host.Any(mount => mount.Key.Equals(host.MoRef)))
          {
-            throw new VimFaultException("DuplicateName", $"The name '{name}' already exists.");
+            throw DuplicateName(name);
          }
          existing.Host = existing.Host.Append(new DatastoreHostMount { Key = host.MoRef }).ToArray();
          return existing.MoRef;

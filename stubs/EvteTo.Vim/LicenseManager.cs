@@ -20,10 +20,9 @@ namespace EvteTo.Vim
       // evaluation mode, which ends on the date the host already has. An expired licence or evaluation is refused.
       public LicenseManagerLicenseInfo UpdateLicense(string licenseKey, KeyAnyValue[] labels)
       {
-         LicenseManagerLicenseInfo used = null;
-         Invoke<LicenseManager>(manager =>
+         return (LicenseManagerLicenseInfo)DynamicData.Copy(Invoke<LicenseManager, LicenseManagerLicenseInfo>(manager =>
          {
-            used = manager.Licenses.FirstOrDefault(l => l.LicenseKey == licenseKey)
+            var used = manager.Licenses.FirstOrDefault(l => l.LicenseKey == licenseKey)
                ?? throw new VimFaultException("InvalidLicense", $"The licence key '{licenseKey}' is not valid for this host.");
             bool evaluation = used.EditionKey == "eval";
             var ends = (evaluation ? manager.Evaluation.Properties : used.Properties).FirstOrDefault(p => p.Key == "expirationDate")?.Value as DateTime?;
@@ -34,8 +33,8 @@ namespace EvteTo.Vim
                   : $"The licence '{used.Name}' expired on {ends:yyyy-MM-dd HH:mm:ss} UTC.");
             }
             manager.Licenses = new[] { used }.Concat(manager.Licenses.Where(l => l != used)).ToArray();
-         });
-         return (LicenseManagerLicenseInfo)DynamicData.Copy(used);
+            return used;
+         }));
       }
    }
 }

@@ -103,9 +103,9 @@ namespace EvteTo.Vim
             userName = paired.SessionUser(pairedSessionKey)
                ?? throw new VimFaultException("NotAuthenticated", "The session is not authenticated on the paired server.");
          }
-         else if (userName != paired.UserName || password != paired.Password)
+         else
          {
-            throw new VimFaultException("InvalidLogin", "Cannot complete login due to an incorrect user name or password.");
+            paired.CheckLogin(userName, password);
          }
          if (remoteUserName != null && (remoteUserName != remoteUser || remoteUserPassword != remotePassword))
          {

@@ -128,14 +128,5 @@ namespace EvteTo.Vim
             yield return type.Name;
          }
       }
-
-      private ManagedObjectReference DatacenterOf(ManagedEntity entity)
-      {
-         while (entity != null && !(entity is Datacenter))
-         {
-            entity = entity.Parent == null ? null : (ManagedEntity)Lookup(entity.Parent);
-         }
-         return entity?.MoRef;
-      }
    }
 }

@@ -191,6 +191,23 @@ namespace EvteTo.Vim
          return found;
       }
 
+      // The entity itself or the nearest entity above it that matches; null when none does.
+      private ManagedEntity Ancestor(ManagedEntity entity, Func<ManagedEntity, bool> match)
+      {
+         while (entity != null && !match(entity))
+         {
+            entity = entity.Parent == null ? null : (ManagedEntity)objects[entity.Parent];
+         }
+         return entity;
+      }
+
+      // The datacenter of the entity (a datacenter is its own); null for the root folder and folders of datacenters.
+      private Datacenter DatacenterOf(ManagedEntity entity) => (Datacenter)Ancestor(entity, e => e is Datacenter);
+
+      // The entity of the kind and name under the root entity, or null.
+      private T Named<T>(ManagedEntity root, string name) where T : ManagedEntity =>
+         Descendants(root.MoRef).Select(moRef => objects[moRef]).OfType<T>().FirstOrDefault(entity => entity.Name == name);
+
       private static IEnumerable<ManagedObjectReference> Children(ViewBase view)
       {
          switch (view)

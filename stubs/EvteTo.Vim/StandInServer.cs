@@ -195,11 +195,17 @@ namespace EvteTo.Vim
 
       internal UserSession Login(string userName, string password)
       {
+         CheckLogin(userName, password);
+         return sessions.Start(userName);
+      }
+
+      // The user and password of this server's inventory.
+      internal void CheckLogin(string userName, string password)
+      {
          if (userName != UserName || password != Password)
          {
             throw new VimFaultException("InvalidLogin", "Cannot complete login due to an incorrect user name or password.");
          }
-         return sessions.Start(userName);
       }
 
       internal void Logout(string key) => sessions.End(key);
@@ -231,11 +237,11 @@ namespace EvteTo.Vim
          }
       }
 
-      internal void Invoke(ManagedObjectReference moRef, Action<ViewBase> work)
+      internal TResult Invoke<TResult>(ManagedObjectReference moRef, Func<ViewBase, TResult> work)
       {
          lock (this)
          {
-            work(Lookup(moRef));
+            return work(Lookup(moRef));
          }
       }
 
@@ -271,7 +277,7 @@ namespace EvteTo.Vim
          return info.Task;
       }
 
-      private ViewBase Lookup(ManagedObjectReference moRef)
+      internal ViewBase Lookup(ManagedObjectReference moRef)
       {
          if (moRef == null || !objects.TryGetValue(moRef, out var found))
          {
@@ -280,7 +286,13 @@ namespace EvteTo.Vim
          return found;
       }
 
-      private void Add(ViewBase view) => objects[view.MoRef] = view;
+      internal ManagedObjectReference Add(ViewBase view)
+      {
+         objects[view.MoRef] = view;
+         return view.MoRef;
+      }
+
+      private static VimFaultException DuplicateName(string name) => new VimFaultException("DuplicateName", $"The name '{name}' already exists.");
 
       private static VirtualMachineSnapshotTree[] Snapshots(XElement parent) =>
          parent.Elements("snapshot").Select(s => new VirtualMachineSnapshotTree

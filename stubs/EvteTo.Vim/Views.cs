@@ -18,10 +18,14 @@ namespace EvteTo.Vim
       internal ViewBase ShallowCopy() => (ViewBase)MemberwiseClone();
 
       // A call runs on the server's own object behind this view, not on the view.
-      internal void Invoke<T>(Action<T> work) where T : ViewBase
+      internal void Invoke<T>(Action<T> work) where T : ViewBase => Invoke<T, object>(target =>
       {
-         Client.LoggedIn().Invoke(MoRef, target => work((T)target));
-      }
+         work(target);
+         return null;
+      });
+
+      // The same for a call that answers.
+      internal TResult Invoke<T, TResult>(Func<T, TResult> work) where T : ViewBase => Client.LoggedIn().Invoke(MoRef, target => work((T)target));
    }
 
    public partial class EntityViewBase : ViewBase

@@ -383,7 +383,7 @@ namespace EvteTo.Vim
                return new VirtualFloppy { Backing = Text(e, "image") == null ? null : FileBacking(new VirtualFloppyImageBackingInfo(), Text(e, "image")), Connectable = connectable };
             case "nic":
                var card = (VirtualEthernetCard)Activator.CreateInstance(DeviceType(Text(e, "type") ?? nameof(VirtualVmxnet3)));
-               var network = Descendants(dc.MoRef).Select(moRef => objects[moRef]).OfType<Network>().First(n => n.Name == Text(e, "network"));
+               var network = Named<Network>(dc, Text(e, "network"));
                card.Backing = network is DistributedVirtualPortgroup portGroup
                   ? new VirtualEthernetCardDistributedVirtualPortBackingInfo { Port = new DistributedVirtualSwitchPortConnection { SwitchUuid = ((DistributedVirtualSwitch)objects[portGroup.Config.DistributedVirtualSwitch]).Uuid, PortgroupKey = portGroup.Key } }
                   : (VirtualDeviceBackingInfo)new VirtualEthernetCardNetworkBackingInfo { DeviceName = network.Name, Network = network.MoRef };

@@ -112,10 +112,8 @@ namespace EvteTo.Vim
 
       public CustomizationSpecItem GetCustomizationSpec(string name)
       {
-         CustomizationSpecItem found = null;
-         Invoke<CustomizationSpecManager>(manager => found = manager.Items.FirstOrDefault(item => item.Info.Name == name)
-            ?? throw new VimFaultException("NotFound", $"The customization specification '{name}' was not found."));
-         return (CustomizationSpecItem)DynamicData.Copy(found);
+         return (CustomizationSpecItem)DynamicData.Copy(Invoke<CustomizationSpecManager, CustomizationSpecItem>(manager => manager.Items.FirstOrDefault(item => item.Info.Name == name)
+            ?? throw new VimFaultException("NotFound", $"The customization specification '{name}' was not found.")));
       }
    }
 
@@ -566,7 +564,7 @@ namespace EvteTo.Vim
       {
          if (folder.ChildEntity.Any(child => ((ManagedEntity)objects[child]).Name == name))
          {
-            throw new VimFaultException("DuplicateName", $"The name '{name}' already exists.");
+            throw DuplicateName(name);
          }
          var resourcePool = Lookup(pool) as ResourcePool ?? throw new VimFaultException("InvalidArgument", $"'{pool}' is not a resource pool.");
          var resource = (ComputeResource)Ancestor(resourcePool, e => e is ComputeResource);
@@ -600,15 +598,6 @@ namespace EvteTo.Vim
          AddEntity(vm, place.Folder);
          place.Pool.Vm = place.Pool.Vm.Append(vm.MoRef).ToArray();
          return vm;
-      }
-
-      private ManagedEntity Ancestor(ManagedEntity entity, Func<ManagedEntity, bool> match)
-      {
-         while (entity != null && !match(entity))
-         {
-            entity = entity.Parent == null ? null : (ManagedEntity)objects[entity.Parent];
-         }
-         return entity;
       }
 
       // Settings of the cluster's VMs, keyed by VM: "add" a VM's entry, "edit" (replace) it.
