@@ -1,9 +1,8 @@
 // Stands in for the platform's datastore browser: the search of a datastore's folders by datastore path ("[datastore]
-// folder/sub", "[datastore]" for its top) among the files of the datastore (datastoreFiles, VirtualDevices.cs; none for
-// a datastore made later), whose folders are the parts of the files' paths.
+// folder/sub", "[datastore]" for its top) among the files of the datastore (datastoreFiles, VirtualDevices.cs), whose
+// folders are the parts of the files' paths.
 using System.Collections.Generic;
 using System.Linq;
-using System.Text.RegularExpressions;
 
 namespace EvteTo.Vim
 {
@@ -56,11 +55,11 @@ namespace EvteTo.Vim
          lock (this)
          {
             var datastore = (Datastore)Lookup(Ref("Datastore", browserRef.Value));
-            var files = datastoreFiles.TryGetValue(datastore.MoRef, out var held) ? held : new Dictionary<string, long>();
+            var files = Files(datastore);
             var folders = new HashSet<string>(files.Keys.SelectMany(Parents)) { "" };
-            var path = Regex.Match(datastorePath ?? "", @"^\[(.*)\]\s*(.*)$");
-            string folder = path.Groups[2].Value.Trim('/');
-            if (!path.Success || path.Groups[1].Value != datastore.Name || !folders.Contains(folder))
+            var (name, path) = DatastorePath(datastorePath);
+            string folder = path.Trim('/');
+            if (name != datastore.Name || !folders.Contains(folder))
             {
                throw new VimFaultException("FileNotFound", $"The file or folder {datastorePath} was not found.");
             }

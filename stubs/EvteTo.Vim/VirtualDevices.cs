@@ -242,8 +242,8 @@ namespace EvteTo.Vim
          foreach (var file in destroyed)
          {
             var (datastore, path) = FileOf(file);
-            datastore.Summary.FreeSpace += datastoreFiles[datastore.MoRef][path];
-            datastoreFiles[datastore.MoRef].Remove(path);
+            datastore.Summary.FreeSpace += Files(datastore)[path];
+            Files(datastore).Remove(path);
          }
          return null;
       }
@@ -308,15 +308,32 @@ namespace EvteTo.Vim
 
       private (Datastore Datastore, string Path) FileOf(VirtualDeviceFileBackingInfo file)
       {
-         var name = Regex.Match(file.FileName ?? "", @"^\[(.*?)\] ?(.*)$");
+         var (name, path) = DatastorePath(file.FileName);
          var datastore = file.Datastore != null && objects.TryGetValue(file.Datastore, out var found)
             ? (Datastore)found
-            : objects.Values.OfType<Datastore>().FirstOrDefault(d => d.Name == name.Groups[1].Value);
-         if (datastore == null || !datastoreFiles[datastore.MoRef].ContainsKey(name.Groups[2].Value))
+            : objects.Values.OfType<Datastore>().FirstOrDefault(d => d.Name == name);
+         if (datastore == null || !Files(datastore).ContainsKey(path))
          {
             throw new VimFaultException("FileNotFound", $"File {file.FileName} was not found.");
          }
-         return (datastore, name.Groups[2].Value);
+         return (datastore, path);
+      }
+
+      // "[datastore] folder/file": the datastore's name and the path in it (both empty for another form).
+      private static (string Datastore, string Path) DatastorePath(string path)
+      {
+         var match = Regex.Match(path ?? "", @"^\[(.*?)\]\s*(.*)$");
+         return (match.Groups[1].Value, match.Groups[2].Value);
+      }
+
+      // The files of the datastore; a datastore made later starts with none.
+      private Dictionary<string, long> Files(Datastore datastore)
+      {
+         if (!datastoreFiles.TryGetValue(datastore.MoRef, out var files))
+         {
+            datastoreFiles[datastore.MoRef] = files = new Dictionary<string, long>(StringComparer.OrdinalIgnoreCase);
+         }
+         return files;
       }
 
       // <file path="folder/name" sizeGB="..."/> inside a <datastore>.
@@ -375,7 +392,7 @@ namespace EvteTo.Vim
                {
                   Backing = FileBacking(new VirtualDiskFlatVer2BackingInfo { DiskMode = "persistent" }, Text(e, "file")),
                   ControllerKey = devices.OfType<VirtualSCSIController>().FirstOrDefault(c => c.BusNumber == (int)Number(e, "bus"))?.Key,
-                  CapacityInKB = datastoreFiles[file.Datastore.MoRef][file.Path] / 1024,
+                  CapacityInKB = Files(file.Datastore)[file.Path] / 1024,
                };
             case "cdrom":
                return new VirtualCdrom { Backing = Text(e, "iso") == null ? null : FileBacking(new VirtualCdromIsoBackingInfo(), Text(e, "iso")), Connectable = connectable };

@@ -448,8 +448,7 @@ namespace EvteTo.Vim
          links.Add(() =>
          {
             ReadDevices(vm, v, dc);
-            var datastore = Datastore(Text(v, "path"));
-            Files(datastore)[Text(v, "path").Substring(datastore.Name.Length + 2).TrimStart()] = 0;
+            Files(Datastore(Text(v, "path")))[DatastorePath(Text(v, "path")).Path] = 0;
             vmFiles[Text(v, "path")] = vm;
          });
       }
@@ -474,18 +473,9 @@ namespace EvteTo.Vim
       // "[name] ..." of a datastore among all.
       private Datastore Datastore(string path)
       {
-         string name = path?.StartsWith("[") == true && path.Contains("]") ? path.Substring(1, path.IndexOf(']') - 1) : null;
+         string name = DatastorePath(path).Datastore;
          return objects.Values.OfType<Datastore>().FirstOrDefault(d => d.Name == name)
             ?? throw new VimFaultException("InvalidDatastorePath", $"Invalid datastore path '{path}'.");
-      }
-
-      private Dictionary<string, long> Files(Datastore datastore)
-      {
-         if (!datastoreFiles.TryGetValue(datastore.MoRef, out var files))
-         {
-            datastoreFiles[datastore.MoRef] = files = new Dictionary<string, long>(StringComparer.OrdinalIgnoreCase);
-         }
-         return files;
       }
 
       // The file of a new VM of the name on the datastore, which must not be there already.
@@ -592,7 +582,7 @@ namespace EvteTo.Vim
       private VirtualMachine AddVm(VirtualMachine vm, Placement place)
       {
          vm.Runtime.Host = place.Host.MoRef;
-         Files(place.Datastore)[vm.Config.Files.VmPathName.Substring(place.Datastore.Name.Length + 2).TrimStart()] = 0;
+         Files(place.Datastore)[DatastorePath(vm.Config.Files.VmPathName).Path] = 0;
          vm.Datastore = new[] { place.Datastore.MoRef }.Concat(vm.Config.Hardware.Device.Select(d => (d.Backing as VirtualDiskFlatVer2BackingInfo)?.Datastore))
             .Where(d => d != null).Distinct().ToArray();
          AddEntity(vm, place.Folder);
