@@ -258,11 +258,6 @@ namespace EvteTo.Vim
       public string[] Pnic { get; set; } = new string[0];
    }
 
-   public partial class DistributedVirtualPortgroup
-   {
-      public ManagedObjectReference DistributedVirtualSwitch { get; set; }
-   }
-
    public partial class StandInServer
    {
       // A host's managers, read from the host's elements once every entity exists (see inventory.xml).

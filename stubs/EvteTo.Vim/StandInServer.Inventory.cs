@@ -131,7 +131,7 @@ namespace EvteTo.Vim
       {
          var dvs = AddEntity(new DistributedVirtualSwitch(null, Ref("DistributedVirtualSwitch", Text(s, "id"))) { Name = Text(s, "name") }, folder);
          var portGroups = s.Elements("portGroup").Select(p =>
-            AddEntity(new DistributedVirtualPortgroup(null, Ref("DistributedVirtualPortgroup", Text(p, "id"))) { Name = Text(p, "name"), DistributedVirtualSwitch = dvs.MoRef }, folder)).ToArray();
+            AddEntity(new DistributedVirtualPortgroup(null, Ref("DistributedVirtualPortgroup", Text(p, "id"))) { Name = Text(p, "name") }, folder)).ToArray();
          dvs.Portgroup = portGroups.Select(p => p.MoRef).ToArray();
          ReadPorts(dvs, s, portGroups);
          links.Add(() =>

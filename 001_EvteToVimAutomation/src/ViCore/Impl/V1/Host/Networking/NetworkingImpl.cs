@@ -24,7 +24,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Host.Networking
          get
          {
             var client = ((VIObjectCoreInterop)this).Client;
-            return (VirtualSwitchBase)ViewConverter.ToObject(client, client.VimClient.GetView(View.DistributedVirtualSwitch, null));
+            return (VirtualSwitchBase)ViewConverter.ToObject(client, client.VimClient.GetView(View.Config.DistributedVirtualSwitch, null));
          }
       }
    }
