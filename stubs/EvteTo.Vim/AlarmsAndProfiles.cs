@@ -144,7 +144,7 @@ namespace EvteTo.Vim
                Info = new AlarmInfo
                {
                   Name = Text(a, "name"), Description = Text(a, "description"), Enabled = Text(a, "enabled") != "false",
-                  ActionFrequency = (int)Number(a, "actionRepeatMinutes") * 60, Entity = Ref("Folder", "group-d1"),
+                  ActionFrequency = (int)Number(a, "actionRepeatMinutes") * 60, Entity = rootFolder,
                },
             });
          }

@@ -8,8 +8,7 @@ namespace EvteTo.Vim
 {
    public partial class ServiceContent
    {
-      // Every stand-in server holds its content library manager under this one id.
-      public ManagedObjectReference ContentLibraryManager { get; set; } = StandInServer.ContentLibraryManagerRef;
+      public ManagedObjectReference ContentLibraryManager { get; set; }
    }
 
    public partial class ContentLibraryManager : ViewBase
@@ -51,7 +50,7 @@ namespace EvteTo.Vim
 
    public partial class StandInServer
    {
-      internal static readonly ManagedObjectReference ContentLibraryManagerRef = new ManagedObjectReference("ContentLibraryManager", "ContentLibraryManager");
+      private readonly ManagedObjectReference contentLibraryManager = new ManagedObjectReference("ContentLibraryManager", "ContentLibraryManager");
 
       // <contentLibrary id="..." name="..."> with <item id="..." name="..." type="..." template="vm id"/> elements.
       private void AddContentLibraries(XElement server)
@@ -74,7 +73,7 @@ namespace EvteTo.Vim
             Add(library);
             return library.MoRef;
          });
-         Add(new ContentLibraryManager(null, ContentLibraryManagerRef) { Library = libraries.ToArray() });
+         Add(new ContentLibraryManager(null, contentLibraryManager) { Library = libraries.ToArray() });
       }
    }
 }

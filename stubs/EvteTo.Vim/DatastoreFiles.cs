@@ -8,8 +8,8 @@ namespace EvteTo.Vim
 {
    public partial class ServiceContent
    {
-      // The folder every stand-in server reads its inventory into (ReadInventory).
-      public ManagedObjectReference RootFolder { get; set; } = new ManagedObjectReference("Folder", "group-d1");
+      // The folder that holds the server's datacenters and their folders.
+      public ManagedObjectReference RootFolder { get; set; }
    }
 
    public partial class Datastore

@@ -13,11 +13,13 @@ namespace EvteTo.Vim
       // members), made once every entity exists.
       private readonly List<Action> links = new List<Action>();
 
+      private readonly ManagedObjectReference rootFolder = new ManagedObjectReference("Folder", "group-d1");
+
       // The root folder holds the <datacenter> and <folder> elements of the server. A server whose hosts, datastores
       // and VMs stand directly in it, as a host's own inventory does, holds them in the datacenter "ha-datacenter".
       private void ReadInventory(XElement server)
       {
-         var root = AddEntity(new Folder(null, Ref("Folder", "group-d1")) { Name = "Datacenters", ChildType = FolderChildTypes[""] }, null);
+         var root = AddEntity(new Folder(null, rootFolder) { Name = "Datacenters", ChildType = FolderChildTypes[""] }, null);
          if (server.Elements("datacenter").Any() || server.Elements("folder").Any())
          {
             ReadChildren(server, kind => root, null);

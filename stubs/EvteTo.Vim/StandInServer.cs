@@ -189,9 +189,10 @@ namespace EvteTo.Vim
          };
       }
 
-      internal ServiceContent ServiceContent() => new ServiceContent { About = about, LicenseManager = licenseManager, ExtensionManager = extensionManager,
-         SessionManager = sessionManager, CustomizationSpecManager = customizationSpecManager, StorageResourceManager = storageResourceManager,
-         AlarmManager = alarmManager, HostProfileManager = hostProfileManager };
+      internal ServiceContent ServiceContent() => new ServiceContent { About = about, RootFolder = rootFolder, LicenseManager = licenseManager,
+         ExtensionManager = extensionManager, SessionManager = sessionManager, CustomizationSpecManager = customizationSpecManager,
+         StorageResourceManager = storageResourceManager, AlarmManager = alarmManager, HostProfileManager = hostProfileManager,
+         ContentLibraryManager = contentLibraryManager };
 
       internal UserSession Login(string userName, string password)
       {
