@@ -29,8 +29,8 @@ namespace EvteTo.Vim
       public ManagedObjectReference DatastoreSystem { get; set; }
    }
 
-   // A manager of a host (its network, storage or datastore system). A change runs on the server's own object, which
-   // knows its host and server, and needs the host connected.
+   // A manager of a host (its network, storage or datastore system, its services, date and time, options or the start of
+   // its VMs). A change runs on the server's own object, which knows its host and server, and needs the host connected.
    public abstract partial class HostManager : ViewBase
    {
       internal HostSystem host;

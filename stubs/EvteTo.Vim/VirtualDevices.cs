@@ -110,7 +110,7 @@ namespace EvteTo.Vim
 
    public partial class VirtualFloppy : VirtualDevice { }
 
-   // AddressType "manual" keeps the given MacAddress; otherwise the server generates one.
+   // Without a MacAddress the server generates one, unless AddressType is "manual"; a given MacAddress stays.
    public partial class VirtualEthernetCard : VirtualDevice
    {
       public string AddressType { get; set; }

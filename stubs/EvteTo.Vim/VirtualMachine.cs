@@ -24,7 +24,7 @@ namespace EvteTo.Vim
 
       public ManagedObjectReference[] Datastore { get; set; }
 
-      // The host argument names where to power on; the stand-in has one host.
+      // The VM powers on on the host it is registered on; the host argument (where to power on) is not used.
       public ManagedObjectReference PowerOnVM_Task(ManagedObjectReference host) =>
          RunTask<VirtualMachine>(nameof(PowerOnVM_Task), vm => vm.SetPower(VirtualMachinePowerState.poweredOn, VirtualMachinePowerState.poweredOff, VirtualMachinePowerState.suspended));
 
