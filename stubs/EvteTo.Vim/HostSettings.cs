@@ -88,10 +88,10 @@ namespace EvteTo.Vim
       {
       }
 
-      public OptionValue[] Setting { get; set; }
+      public KeyAnyValue[] Setting { get; set; }
 
       // Each option must be one the host has.
-      public void UpdateOptions(OptionValue[] changedValue) => Change<OptionManager>(manager =>
+      public void UpdateOptions(KeyAnyValue[] changedValue) => Change<OptionManager>(manager =>
       {
          foreach (var change in changedValue)
          {
@@ -99,12 +99,6 @@ namespace EvteTo.Vim
                ?? throw new VimFaultException("InvalidName", $"The host has no option '{change.Key}'.")).Value = change.Value;
          }
       });
-   }
-
-   public partial class OptionValue : DynamicData
-   {
-      public string Key { get; set; }
-      public object Value { get; set; }
    }
 
    public partial class HostAutoStartManager : HostManager
@@ -225,7 +219,7 @@ namespace EvteTo.Vim
          });
          managers.AdvancedOption = AddManager(host, new OptionManager(null, Ref("OptionManager", "options-" + id))
          {
-            Setting = new[] { new OptionValue { Key = "Syslog.global.logHost", Value = Text(h.Element("syslog"), "logHost") ?? "" } },
+            Setting = new[] { new KeyAnyValue { Key = "Syslog.global.logHost", Value = Text(h.Element("syslog"), "logHost") ?? "" } },
          });
          managers.AutoStartManager = AddManager(host, new HostAutoStartManager(null, Ref("HostAutoStartManager", "autoStart-" + id))
          {

@@ -18,16 +18,11 @@ namespace EvteTo.Vim
       public VirtualDevice[] Device { get; set; } = new VirtualDevice[0];
    }
 
-   public partial class Description : DynamicData
-   {
-      public string Label { get; set; }
-   }
-
    // A device of a VM: its key is unique in the VM; a device on a controller names it by ControllerKey, at its UnitNumber.
    public partial class VirtualDevice : DynamicData
    {
       public int Key { get; set; }
-      public Description DeviceInfo { get; set; }
+      public ElementDescription DeviceInfo { get; set; }
       public VirtualDeviceBackingInfo Backing { get; set; }
       public VirtualDeviceConnectInfo Connectable { get; set; }
       public int? ControllerKey { get; set; }
@@ -273,7 +268,7 @@ namespace EvteTo.Vim
          int number = device is VirtualController bus
             ? bus.BusNumber
             : same.Select(d => int.TryParse(d.DeviceInfo.Label.Substring(kind.Label.Length), out int n) ? n : 0).DefaultIfEmpty(0).Max() + 1;
-         device.DeviceInfo = new Description { Label = kind.Label + " " + number };
+         device.DeviceInfo = new ElementDescription { Label = kind.Label + " " + number };
          Connect(vm, device);
          devices.Add(device);
       }

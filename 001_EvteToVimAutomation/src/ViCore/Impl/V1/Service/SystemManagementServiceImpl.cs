@@ -72,7 +72,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       {
          var options = Manager<Vim.OptionManager>(vmHost, managers => managers.AdvancedOption);
          string value = string.Join(",", (sysLogServers ?? new NamedIPEndPoint[0]).Select(endPoint => endPoint.ToString()));
-         Call(() => options.UpdateOptions(new[] { new Vim.OptionValue { Key = SysLogOption, Value = value } }));
+         Call(() => options.UpdateOptions(new[] { new Vim.KeyAnyValue { Key = SysLogOption, Value = value } }));
          string now = (string)GetView<Vim.OptionManager>(options.MoRef).Setting.First(option => option.Key == SysLogOption).Value;
          return now.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Select(NamedIPEndPoint.Parse).ToArray();
       }
