@@ -78,11 +78,11 @@ namespace EvteTo.Vim
       internal RecoveryServer(StandInServer paired, XElement e)
       {
          this.paired = paired;
-         Address = (string)e.Attribute("address");
-         Port = (int)e.Attribute("port");
-         Certificate = Convert.FromBase64String((string)e.Attribute("certificate"));
-         remoteUser = (string)e.Attribute("remoteUser");
-         remotePassword = (string)e.Attribute("remotePassword");
+         Address = StandInServer.Text(e, "address");
+         Port = StandInServer.Int(e, "port").Value;
+         Certificate = Convert.FromBase64String(StandInServer.Text(e, "certificate"));
+         remoteUser = StandInServer.Text(e, "remoteUser");
+         remotePassword = StandInServer.Text(e, "remotePassword");
       }
 
       internal Sessions Sessions { get; } = new Sessions();
@@ -103,9 +103,9 @@ namespace EvteTo.Vim
             userName = paired.SessionUser(pairedSessionKey)
                ?? throw new VimFaultException("NotAuthenticated", "The session is not authenticated on the paired server.");
          }
-         else if (userName != paired.UserName || password != paired.Password)
+         else
          {
-            throw new VimFaultException("InvalidLogin", "Cannot complete login due to an incorrect user name or password.");
+            paired.CheckLogin(userName, password);
          }
          if (remoteUserName != null && (remoteUserName != remoteUser || remoteUserPassword != remotePassword))
          {

@@ -18,17 +18,11 @@ namespace EvteTo.Vim
       public VirtualDevice[] Device { get; set; } = new VirtualDevice[0];
    }
 
-   public partial class Description : DynamicData
-   {
-      public string Label { get; set; }
-      public string Summary { get; set; }
-   }
-
    // A device of a VM: its key is unique in the VM; a device on a controller names it by ControllerKey, at its UnitNumber.
    public partial class VirtualDevice : DynamicData
    {
       public int Key { get; set; }
-      public Description DeviceInfo { get; set; }
+      public ElementDescription DeviceInfo { get; set; }
       public VirtualDeviceBackingInfo Backing { get; set; }
       public VirtualDeviceConnectInfo Connectable { get; set; }
       public int? ControllerKey { get; set; }
@@ -111,7 +105,7 @@ namespace EvteTo.Vim
 
    public partial class VirtualFloppy : VirtualDevice { }
 
-   // AddressType "manual" keeps the given MacAddress; otherwise the server generates one.
+   // Without a MacAddress the server generates one, unless AddressType is "manual"; a given MacAddress stays.
    public partial class VirtualEthernetCard : VirtualDevice
    {
       public string AddressType { get; set; }
@@ -243,9 +237,8 @@ namespace EvteTo.Vim
          foreach (var file in destroyed)
          {
             var (datastore, path) = FileOf(file);
-            datastore.Summary.FreeSpace += datastoreFiles[datastore.MoRef][path];
-            datastore.Info.FreeSpace = datastore.Summary.FreeSpace;
-            datastoreFiles[datastore.MoRef].Remove(path);
+            datastore.Summary.FreeSpace += Files(datastore)[path];
+            Files(datastore).Remove(path);
          }
          return null;
       }
@@ -275,7 +268,7 @@ namespace EvteTo.Vim
          int number = device is VirtualController bus
             ? bus.BusNumber
             : same.Select(d => int.TryParse(d.DeviceInfo.Label.Substring(kind.Label.Length), out int n) ? n : 0).DefaultIfEmpty(0).Max() + 1;
-         device.DeviceInfo = new Description { Label = kind.Label + " " + number, Summary = device.DeviceInfo?.Summary };
+         device.DeviceInfo = new ElementDescription { Label = kind.Label + " " + number };
          Connect(vm, device);
          devices.Add(device);
       }
@@ -310,15 +303,32 @@ namespace EvteTo.Vim
 
       private (Datastore Datastore, string Path) FileOf(VirtualDeviceFileBackingInfo file)
       {
-         var name = Regex.Match(file.FileName ?? "", @"^\[(.*?)\] ?(.*)$");
+         var (name, path) = DatastorePath(file.FileName);
          var datastore = file.Datastore != null && objects.TryGetValue(file.Datastore, out var found)
             ? (Datastore)found
-            : objects.Values.OfType<Datastore>().FirstOrDefault(d => d.Name == name.Groups[1].Value);
-         if (datastore == null || !datastoreFiles[datastore.MoRef].ContainsKey(name.Groups[2].Value))
+            : objects.Values.OfType<Datastore>().FirstOrDefault(d => d.Name == name);
+         if (datastore == null || !Files(datastore).ContainsKey(path))
          {
             throw new VimFaultException("FileNotFound", $"File {file.FileName} was not found.");
          }
-         return (datastore, name.Groups[2].Value);
+         return (datastore, path);
+      }
+
+      // "[datastore] folder/file": the datastore's name and the path in it (both empty for another form).
+      private static (string Datastore, string Path) DatastorePath(string path)
+      {
+         var match = Regex.Match(path ?? "", @"^\[(.*?)\]\s*(.*)$");
+         return (match.Groups[1].Value, match.Groups[2].Value);
+      }
+
+      // The files of the datastore; a datastore made later starts with none.
+      private Dictionary<string, long> Files(Datastore datastore)
+      {
+         if (!datastoreFiles.TryGetValue(datastore.MoRef, out var files))
+         {
+            datastoreFiles[datastore.MoRef] = files = new Dictionary<string, long>(StringComparer.OrdinalIgnoreCase);
+         }
+         return files;
       }
 
       // <file path="folder/name" sizeGB="..."/> inside a <datastore>.
@@ -338,7 +348,7 @@ namespace EvteTo.Vim
          int next = 0;
          foreach (var (portGroup, p) in portGroups.Zip(s.Elements("portGroup"), (group, element) => (group, element)))
          {
-            int count = (int)(Text(p, "ports") == null ? 8 : Number(p, "ports"));
+            int count = Int(p, "ports") ?? 8;
             portGroup.Key = portGroup.MoRef.Value;
             portGroup.Config = new DVPortgroupConfigInfo { DistributedVirtualSwitch = dvs.MoRef };
             portGroup.PortKeys = Enumerable.Range(next, count).Select(port => port.ToString()).ToArray();
@@ -377,7 +387,7 @@ namespace EvteTo.Vim
                {
                   Backing = FileBacking(new VirtualDiskFlatVer2BackingInfo { DiskMode = "persistent" }, Text(e, "file")),
                   ControllerKey = devices.OfType<VirtualSCSIController>().FirstOrDefault(c => c.BusNumber == (int)Number(e, "bus"))?.Key,
-                  CapacityInKB = datastoreFiles[file.Datastore.MoRef][file.Path] / 1024,
+                  CapacityInKB = Files(file.Datastore)[file.Path] / 1024,
                };
             case "cdrom":
                return new VirtualCdrom { Backing = Text(e, "iso") == null ? null : FileBacking(new VirtualCdromIsoBackingInfo(), Text(e, "iso")), Connectable = connectable };
@@ -385,7 +395,7 @@ namespace EvteTo.Vim
                return new VirtualFloppy { Backing = Text(e, "image") == null ? null : FileBacking(new VirtualFloppyImageBackingInfo(), Text(e, "image")), Connectable = connectable };
             case "nic":
                var card = (VirtualEthernetCard)Activator.CreateInstance(DeviceType(Text(e, "type") ?? nameof(VirtualVmxnet3)));
-               var network = Descendants(dc.MoRef).Select(moRef => objects[moRef]).OfType<Network>().First(n => n.Name == Text(e, "network"));
+               var network = Named<Network>(dc, Text(e, "network"));
                card.Backing = network is DistributedVirtualPortgroup portGroup
                   ? new VirtualEthernetCardDistributedVirtualPortBackingInfo { Port = new DistributedVirtualSwitchPortConnection { SwitchUuid = ((DistributedVirtualSwitch)objects[portGroup.Config.DistributedVirtualSwitch]).Uuid, PortgroupKey = portGroup.Key } }
                   : (VirtualDeviceBackingInfo)new VirtualEthernetCardNetworkBackingInfo { DeviceName = network.Name, Network = network.MoRef };

@@ -24,7 +24,7 @@ namespace EvteTo.Vim
 
       public ManagedObjectReference[] Datastore { get; set; }
 
-      // The host argument names where to power on; the stand-in has one host.
+      // The VM powers on on the host it is registered on; the host argument (where to power on) is not used.
       public ManagedObjectReference PowerOnVM_Task(ManagedObjectReference host) =>
          RunTask<VirtualMachine>(nameof(PowerOnVM_Task), vm => vm.SetPower(VirtualMachinePowerState.poweredOn, VirtualMachinePowerState.poweredOff, VirtualMachinePowerState.suspended));
 
@@ -61,10 +61,7 @@ namespace EvteTo.Vim
             {
                Snapshot = new ManagedObjectReference("VirtualMachineSnapshot", $"{vm.MoRef.Value}-snapshot-{Client.Server.NewId()}"),
                Name = name,
-               Description = description,
                CreateTime = DateTime.UtcNow,
-               State = memory ? vm.Runtime.PowerState : VirtualMachinePowerState.poweredOff,
-               Quiesced = quiesce,
                ChildSnapshotList = new VirtualMachineSnapshotTree[0],
             };
             var parent = vm.Snapshot == null ? null : Find(vm.Snapshot.RootSnapshotList, vm.Snapshot.CurrentSnapshot);
@@ -125,7 +122,6 @@ namespace EvteTo.Vim
          }
          bool toolsUp = state == VirtualMachinePowerState.poweredOn && Guest.ToolsVersionStatus2 != "guestToolsNotInstalled";
          Runtime.PowerState = state;
-         Runtime.BootTime = state == VirtualMachinePowerState.poweredOn ? DateTime.UtcNow : (DateTime?)null;
          Guest.ToolsRunningStatus = toolsUp ? ToolsRunning : "guestToolsNotRunning";
          GuestHeartbeatStatus = toolsUp ? ManagedEntityStatus.green : ManagedEntityStatus.gray;
          return null;
