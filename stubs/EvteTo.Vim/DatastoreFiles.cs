@@ -1,16 +1,15 @@
 // Stands in for the platform's datastore browser: the search of a datastore's folders by datastore path ("[datastore]
-// folder/sub", "[datastore]" for its top) among the files of the datastore (datastoreFiles, VirtualDevices.cs; none for
-// a datastore made later), whose folders are the parts of the files' paths.
+// folder/sub", "[datastore]" for its top) among the files of the datastore (datastoreFiles, VirtualDevices.cs), whose
+// folders are the parts of the files' paths.
 using System.Collections.Generic;
 using System.Linq;
-using System.Text.RegularExpressions;
 
 namespace EvteTo.Vim
 {
    public partial class ServiceContent
    {
-      // The folder every stand-in server reads its inventory into (ReadInventory).
-      public ManagedObjectReference RootFolder { get; set; } = new ManagedObjectReference("Folder", "group-d1");
+      // The folder that holds the server's datacenters and their folders.
+      public ManagedObjectReference RootFolder { get; set; }
    }
 
    public partial class Datastore
@@ -39,11 +38,10 @@ namespace EvteTo.Vim
       public FileInfo[] File { get; set; }
    }
 
-   // A file of a folder: its name there and its size in bytes.
+   // A file of a folder: its name there.
    public partial class FileInfo : DynamicData
    {
       public string Path { get; set; }
-      public long FileSize { get; set; }
    }
 
    public partial class FolderFileInfo : FileInfo
@@ -57,11 +55,11 @@ namespace EvteTo.Vim
          lock (this)
          {
             var datastore = (Datastore)Lookup(Ref("Datastore", browserRef.Value));
-            var files = datastoreFiles.TryGetValue(datastore.MoRef, out var held) ? held : new Dictionary<string, long>();
+            var files = Files(datastore);
             var folders = new HashSet<string>(files.Keys.SelectMany(Parents)) { "" };
-            var path = Regex.Match(datastorePath ?? "", @"^\[(.*)\]\s*(.*)$");
-            string folder = path.Groups[2].Value.Trim('/');
-            if (!path.Success || path.Groups[1].Value != datastore.Name || !folders.Contains(folder))
+            var (name, path) = DatastorePath(datastorePath);
+            string folder = path.Trim('/');
+            if (name != datastore.Name || !folders.Contains(folder))
             {
                throw new VimFaultException("FileNotFound", $"The file or folder {datastorePath} was not found.");
             }
@@ -71,7 +69,7 @@ namespace EvteTo.Vim
                {
                   FolderPath = f == "" ? $"[{datastore.Name}]" : $"[{datastore.Name}] {f}",
                   File = folders.Where(sub => sub != "" && Parent(sub) == f).OrderBy(sub => sub).Select(sub => (FileInfo)new FolderFileInfo { Path = FileName(sub) })
-                     .Concat(files.Where(file => Parent(file.Key) == f).OrderBy(file => file.Key).Select(file => new FileInfo { Path = FileName(file.Key), FileSize = file.Value }))
+                     .Concat(files.Where(file => Parent(file.Key) == f).OrderBy(file => file.Key).Select(file => new FileInfo { Path = FileName(file.Key) }))
                      .ToArray(),
                }).ToArray();
          }

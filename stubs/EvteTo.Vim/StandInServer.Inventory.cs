@@ -13,11 +13,13 @@ namespace EvteTo.Vim
       // members), made once every entity exists.
       private readonly List<Action> links = new List<Action>();
 
+      private readonly ManagedObjectReference rootFolder = new ManagedObjectReference("Folder", "group-d1");
+
       // The root folder holds the <datacenter> and <folder> elements of the server. A server whose hosts, datastores
       // and VMs stand directly in it, as a host's own inventory does, holds them in the datacenter "ha-datacenter".
       private void ReadInventory(XElement server)
       {
-         var root = AddEntity(new Folder(null, Ref("Folder", "group-d1")) { Name = "Datacenters", ChildType = FolderChildTypes[""] }, null);
+         var root = AddEntity(new Folder(null, rootFolder) { Name = "Datacenters", ChildType = FolderChildTypes[""] }, null);
          if (server.Elements("datacenter").Any() || server.Elements("folder").Any())
          {
             ReadChildren(server, kind => root, null);
@@ -131,13 +133,13 @@ namespace EvteTo.Vim
       {
          var dvs = AddEntity(new DistributedVirtualSwitch(null, Ref("DistributedVirtualSwitch", Text(s, "id"))) { Name = Text(s, "name") }, folder);
          var portGroups = s.Elements("portGroup").Select(p =>
-            AddEntity(new DistributedVirtualPortgroup(null, Ref("DistributedVirtualPortgroup", Text(p, "id"))) { Name = Text(p, "name"), DistributedVirtualSwitch = dvs.MoRef }, folder)).ToArray();
+            AddEntity(new DistributedVirtualPortgroup(null, Ref("DistributedVirtualPortgroup", Text(p, "id"))) { Name = Text(p, "name") }, folder)).ToArray();
          dvs.Portgroup = portGroups.Select(p => p.MoRef).ToArray();
          ReadPorts(dvs, s, portGroups);
          links.Add(() =>
          {
             var members = HostIds(s, dc).ToArray();
-            dvs.Summary = new DVSSummary { Name = dvs.Name, HostMember = members };
+            dvs.Summary = new DVSSummary { HostMember = members };
             foreach (var portGroup in portGroups)
             {
                portGroup.Host = members;
@@ -146,9 +148,9 @@ namespace EvteTo.Vim
       }
 
       // The hosts of hosts="..." on the element, else every host of the datacenter.
-      private IEnumerable<ManagedObjectReference> HostIds(XElement e, Datacenter dc) =>
-         Text(e, "hosts")?.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries).Select(id => Ref("HostSystem", id))
-         ?? Descendants(dc.MoRef).Where(moRef => objects[moRef] is HostSystem);
+      private IEnumerable<ManagedObjectReference> HostIds(XElement e, Datacenter dc) => Text(e, "hosts") == null
+         ? Descendants(dc.MoRef).Where(moRef => objects[moRef] is HostSystem)
+         : Names(e, "hosts").Select(id => Ref("HostSystem", id));
 
       // The entity goes into its parent's children when the parent is a folder; a new folder holds its parent's kinds.
       private T AddEntity<T>(T entity, ManagedEntity parent) where T : ManagedEntity
@@ -190,6 +192,23 @@ namespace EvteTo.Vim
          }
          return found;
       }
+
+      // The entity itself or the nearest entity above it that matches; null when none does.
+      private ManagedEntity Ancestor(ManagedEntity entity, Func<ManagedEntity, bool> match)
+      {
+         while (entity != null && !match(entity))
+         {
+            entity = entity.Parent == null ? null : (ManagedEntity)objects[entity.Parent];
+         }
+         return entity;
+      }
+
+      // The datacenter of the entity (a datacenter is its own); null for the root folder and folders of datacenters.
+      private Datacenter DatacenterOf(ManagedEntity entity) => (Datacenter)Ancestor(entity, e => e is Datacenter);
+
+      // The entity of the kind and name under the root entity, or null.
+      private T Named<T>(ManagedEntity root, string name) where T : ManagedEntity =>
+         Descendants(root.MoRef).Select(moRef => objects[moRef]).OfType<T>().FirstOrDefault(entity => entity.Name == name);
 
       private static IEnumerable<ManagedObjectReference> Children(ViewBase view)
       {

@@ -25,7 +25,6 @@ namespace EvteTo.Vim
    public partial class ChoiceOption : DynamicData
    {
       public ElementDescription[] ChoiceInfo { get; set; }
-      public int? DefaultIndex { get; set; }
    }
 
    public partial class VirtualMachineConfigInfo
@@ -113,10 +112,8 @@ namespace EvteTo.Vim
 
       public CustomizationSpecItem GetCustomizationSpec(string name)
       {
-         CustomizationSpecItem found = null;
-         Invoke<CustomizationSpecManager>(manager => found = manager.Items.FirstOrDefault(item => item.Info.Name == name)
-            ?? throw new VimFaultException("NotFound", $"The customization specification '{name}' was not found."));
-         return (CustomizationSpecItem)DynamicData.Copy(found);
+         return (CustomizationSpecItem)DynamicData.Copy(Invoke<CustomizationSpecManager, CustomizationSpecItem>(manager => manager.Items.FirstOrDefault(item => item.Info.Name == name)
+            ?? throw new VimFaultException("NotFound", $"The customization specification '{name}' was not found.")));
       }
    }
 
@@ -129,7 +126,6 @@ namespace EvteTo.Vim
    public partial class CustomizationSpecInfo : DynamicData
    {
       public string Name { get; set; }
-      public string Description { get; set; }
       // "Windows" or "Linux".
       public string Type { get; set; }
    }
@@ -290,8 +286,8 @@ namespace EvteTo.Vim
       private readonly ManagedObjectReference customizationSpecManager = new ManagedObjectReference("CustomizationSpecManager", "CustomizationSpecManager");
 
       // The managers that new VMs need: the storage resource manager, and the customization specifications of the
-      // <customizationSpec name="..." type="Windows|Linux" description="..." hostName="..." domain="..."/> elements of
-      // a <server> (without hostName the guest takes the VM's name).
+      // <customizationSpec name="..." type="Windows|Linux" hostName="..." domain="..."/> elements of a <server>
+      // (without hostName the guest takes the VM's name).
       private void AddProvisioningManagers(XElement server)
       {
          Add(new StorageResourceManager(null, storageResourceManager));
@@ -299,7 +295,7 @@ namespace EvteTo.Vim
          {
             Items = server.Elements("customizationSpec").Select(s => new CustomizationSpecItem
             {
-               Info = new CustomizationSpecInfo { Name = Text(s, "name"), Type = Text(s, "type"), Description = Text(s, "description") },
+               Info = new CustomizationSpecInfo { Name = Text(s, "name"), Type = Text(s, "type") },
                Spec = new CustomizationSpec { HostName = Text(s, "hostName"), Domain = Text(s, "domain") },
             }).ToArray(),
          });
@@ -322,7 +318,7 @@ namespace EvteTo.Vim
          return null;
       }
 
-      // <question id="..." text="..." choices="label|label|..." default="index"/> inside a <vm>.
+      // <question id="..." text="..." choices="label|label|..."/> inside a <vm>.
       private static VirtualMachineQuestionInfo Question(XElement q) =>
          q == null ? null : new VirtualMachineQuestionInfo
          {
@@ -330,8 +326,7 @@ namespace EvteTo.Vim
             Text = Text(q, "text"),
             Choice = new ChoiceOption
             {
-               ChoiceInfo = Text(q, "choices").Split('|').Select((label, i) => new ElementDescription { Key = i.ToString(), Label = label, Summary = label }).ToArray(),
-               DefaultIndex = (int)Number(q, "default"),
+               ChoiceInfo = Text(q, "choices").Split('|').Select(label => new ElementDescription { Label = label, Summary = label }).ToArray(),
             },
          };
 
@@ -351,7 +346,6 @@ namespace EvteTo.Vim
             GuestHeartbeatStatus = ManagedEntityStatus.gray,
             Config = new VirtualMachineConfigInfo
             {
-               Name = config.Name,
                Uuid = Guid.NewGuid().ToString(),
                SwapPlacement = "inherit",
                Version = "vmx-19",
@@ -391,7 +385,7 @@ namespace EvteTo.Vim
          var vm = (VirtualMachine)DynamicData.Copy(source);
          vm.MoRef = Ref("VirtualMachine", "vm-" + NewId());
          vm.Config = (VirtualMachineConfigInfo)DynamicData.Copy(snapshot?.Config ?? source.Config);
-         vm.Name = vm.Config.Name = name;
+         vm.Name = name;
          vm.Config.Uuid = Guid.NewGuid().ToString();
          vm.Config.Template = spec.Template;
          vm.Config.Files = new VirtualMachineFileInfo { VmPathName = VmxPath(place.Datastore, name) };
@@ -440,7 +434,7 @@ namespace EvteTo.Vim
          }
          var vm = (VirtualMachine)DynamicData.Copy(described);
          vm.MoRef = Ref("VirtualMachine", "vm-" + NewId());
-         vm.Name = vm.Config.Name = name ?? described.Name;
+         vm.Name = name ?? described.Name;
          vm.Config.Template = asTemplate;
          return AddVm(vm, Place(folder, vm.Name, pool, host, file.Datastore));
       }
@@ -454,8 +448,7 @@ namespace EvteTo.Vim
          links.Add(() =>
          {
             ReadDevices(vm, v, dc);
-            var datastore = Datastore(Text(v, "path"));
-            Files(datastore)[Text(v, "path").Substring(datastore.Name.Length + 2).TrimStart()] = 0;
+            Files(Datastore(Text(v, "path")))[DatastorePath(Text(v, "path")).Path] = 0;
             vmFiles[Text(v, "path")] = vm;
          });
       }
@@ -468,7 +461,7 @@ namespace EvteTo.Vim
          config.AlternateGuestName = spec.AlternateGuestName ?? config.AlternateGuestName;
          if (spec.GuestId != null || spec.AlternateGuestName != null)
          {
-            config.GuestFullName = vm.Guest.GuestFullName = config.AlternateGuestName ?? config.GuestId;
+            config.GuestFullName = config.AlternateGuestName ?? config.GuestId;
          }
          config.Hardware.NumCPU = spec.NumCPUs ?? config.Hardware.NumCPU;
          config.Hardware.MemoryMB = (int?)spec.MemoryMB ?? config.Hardware.MemoryMB;
@@ -480,18 +473,9 @@ namespace EvteTo.Vim
       // "[name] ..." of a datastore among all.
       private Datastore Datastore(string path)
       {
-         string name = path?.StartsWith("[") == true && path.Contains("]") ? path.Substring(1, path.IndexOf(']') - 1) : null;
+         string name = DatastorePath(path).Datastore;
          return objects.Values.OfType<Datastore>().FirstOrDefault(d => d.Name == name)
             ?? throw new VimFaultException("InvalidDatastorePath", $"Invalid datastore path '{path}'.");
-      }
-
-      private Dictionary<string, long> Files(Datastore datastore)
-      {
-         if (!datastoreFiles.TryGetValue(datastore.MoRef, out var files))
-         {
-            datastoreFiles[datastore.MoRef] = files = new Dictionary<string, long>(StringComparer.OrdinalIgnoreCase);
-         }
-         return files;
       }
 
       // The file of a new VM of the name on the datastore, which must not be there already.
@@ -553,7 +537,6 @@ namespace EvteTo.Vim
          {
             Files(file.Datastore)[file.Path] = file.Size;
             file.Datastore.Summary.FreeSpace -= file.Size;
-            file.Datastore.Info.FreeSpace = file.Datastore.Summary.FreeSpace;
          }
       }
 
@@ -571,7 +554,7 @@ namespace EvteTo.Vim
       {
          if (folder.ChildEntity.Any(child => ((ManagedEntity)objects[child]).Name == name))
          {
-            throw new VimFaultException("DuplicateName", $"The name '{name}' already exists.");
+            throw DuplicateName(name);
          }
          var resourcePool = Lookup(pool) as ResourcePool ?? throw new VimFaultException("InvalidArgument", $"'{pool}' is not a resource pool.");
          var resource = (ComputeResource)Ancestor(resourcePool, e => e is ComputeResource);
@@ -599,21 +582,12 @@ namespace EvteTo.Vim
       private VirtualMachine AddVm(VirtualMachine vm, Placement place)
       {
          vm.Runtime.Host = place.Host.MoRef;
-         Files(place.Datastore)[vm.Config.Files.VmPathName.Substring(place.Datastore.Name.Length + 2).TrimStart()] = 0;
+         Files(place.Datastore)[DatastorePath(vm.Config.Files.VmPathName).Path] = 0;
          vm.Datastore = new[] { place.Datastore.MoRef }.Concat(vm.Config.Hardware.Device.Select(d => (d.Backing as VirtualDiskFlatVer2BackingInfo)?.Datastore))
             .Where(d => d != null).Distinct().ToArray();
          AddEntity(vm, place.Folder);
          place.Pool.Vm = place.Pool.Vm.Append(vm.MoRef).ToArray();
          return vm;
-      }
-
-      private ManagedEntity Ancestor(ManagedEntity entity, Func<ManagedEntity, bool> match)
-      {
-         while (entity != null && !match(entity))
-         {
-            entity = entity.Parent == null ? null : (ManagedEntity)objects[entity.Parent];
-         }
-         return entity;
       }
 
       // Settings of the cluster's VMs, keyed by VM: "add" a VM's entry, "edit" (replace) it.
