@@ -2,17 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using EvteTo.VimAutomation.Sdk.Types.V1;
-using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10;
-using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
-using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Tagging;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Tagging;
 using EvteTo.VimAutomation.ViCore.Types.V1;
-using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
-using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 using SharedParameterHelper = EvteTo.VimAutomation.ViCore.Util10.SharedParameterHelper;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
@@ -107,7 +102,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public void RemoveTagCategory(TagCategoryInterop category)
       {
-         Run(() => Client.VimClient.DeleteCategory(category.Id));
+         Call(() => Client.VimClient.DeleteCategory(category.Id));
       }
 
       public IEnumerable<TagInterop> GetTag(string[] name, TagCategoryInterop[] category)
@@ -134,7 +129,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public void RemoveTag(TagInterop tag)
       {
-         Run(() => Client.VimClient.DeleteTag(tag.Id));
+         Call(() => Client.VimClient.DeleteTag(tag.Id));
       }
 
       /// <summary>
@@ -160,13 +155,13 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public TagAssignmentInterop NewTagAssignment(VIObjectCoreInterop entity, TagInterop tag)
       {
-         Run(() => Client.VimClient.AttachTag(tag.Id, ViewConverter.ToMoRef(entity.Id)));
+         Call(() => Client.VimClient.AttachTag(tag.Id, ViewConverter.ToMoRef(entity.Id)));
          return new TagAssignmentImpl(Client, tag, entity);
       }
 
       public void RemoveTagAssignment(TagAssignmentInterop tagAssignment)
       {
-         Run(() => Client.VimClient.DetachTag(tagAssignment.Tag.Id, ViewConverter.ToMoRef(tagAssignment.Entity.Id)));
+         Call(() => Client.VimClient.DetachTag(tagAssignment.Tag.Id, ViewConverter.ToMoRef(tagAssignment.Entity.Id)));
       }
 
       private List<TagCategoryInterop> Categories()
@@ -214,20 +209,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return found;
       }
 
-      private static void Run(Action call)
-      {
-         Call(() =>
-         {
-            call();
-            return true;
-         });
-      }
-
       private static string ToServer(Cardinality cardinality)
       {
          if (cardinality == Cardinality.Undefined)
          {
-            throw InvalidArgument("ViCore_SetTagCategory_TryValidateParameterList_OnBeginProcessing_InvalidCardinality", cardinality);
+            throw Util10.ExceptionHelper.NewInvalidArgument("ViCore_SetTagCategory_TryValidateParameterList_OnBeginProcessing_InvalidCardinality", cardinality);
          }
          return cardinality == Cardinality.Single ? "SINGLE" : "MULTIPLE";
       }
@@ -246,17 +232,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             }
             if (!EntityTypes.TryGetValue(name, out var type))
             {
-               throw InvalidArgument("ViCore_TaggingService_InvalidEntityType", name, name, string.Join(", ", EntityTypes.Keys.Append(AllEntityTypes)));
+               throw Util10.ExceptionHelper.NewInvalidArgument("ViCore_TaggingService_InvalidEntityType", name, name, string.Join(", ", EntityTypes.Keys.Append(AllEntityTypes)));
             }
             types.Add(type);
          }
          return types.Distinct().ToArray();
-      }
-
-      private static VimException InvalidArgument(string errorId, object target, params object[] args)
-      {
-         return ExceptionHelper.CreateClientSideException(errorId, ErrorCategory.InvalidArgument, target, null, typeof(InvalidArgument),
-            ResourceHelper.ResourceService, null, args);
       }
    }
 }

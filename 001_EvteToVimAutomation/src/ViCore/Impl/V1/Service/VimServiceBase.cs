@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Management.Automation;
 using EvteTo.VimAutomation.Sdk.Interop.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10;
@@ -11,6 +10,7 @@ using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
 using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
+using Matcher = EvteTo.VimAutomation.Sdk.Util10Ps.CommonUtil;
 using MoRef = EvteTo.Vim.ManagedObjectReference;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
@@ -88,7 +88,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       protected Vim.ManagedEntity GetView(MoRef moRef)
       {
-         return Call(() => (Vim.ManagedEntity)Client.VimClient.GetView(moRef, null));
+         return GetView<Vim.ManagedEntity>(moRef);
       }
 
       protected Vim.ManagedEntity GetView(VIObjectInterop obj)
@@ -101,8 +101,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       protected T HostManager<T>(VIObjectInterop host, Func<Vim.HostConfigManager, MoRef> manager) where T : Vim.ViewBase
       {
-         var moRef = manager(((Vim.HostSystem)GetView(host)).ConfigManager);
-         return (T)Call(() => Client.VimClient.GetView(moRef, null));
+         return GetView<T>(manager(((Vim.HostSystem)GetView(host)).ConfigManager));
       }
 
       /// <summary>
@@ -144,8 +143,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// </summary>
       protected static IEnumerable<T> Named<T>(IEnumerable<T> objects, string[] names) where T : VIObjectInterop
       {
-         var patterns = names?.Select(name => WildcardPattern.Get(name, WildcardOptions.IgnoreCase)).ToList();
-         return objects.Where(obj => patterns == null || patterns.Any(pattern => pattern.IsMatch(obj.Name)));
+         var patterns = names == null ? null : Matcher.CreateMatcher(names);
+         return objects.Where(obj => patterns == null || Matcher.MatchAny(patterns, obj.Name));
       }
 
       protected IEnumerable<T> ToObjects<T>(IEnumerable<MoRef> moRefs) where T : class
@@ -199,6 +198,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
             default:
                return Enumerable.Empty<MoRef>();
          }
+      }
+
+      /// <summary>
+      /// The snapshots of the trees, each before those taken from it.
+      /// </summary>
+      protected static IEnumerable<Vim.VirtualMachineSnapshotTree> Snapshots(IEnumerable<Vim.VirtualMachineSnapshotTree> trees)
+      {
+         return (trees ?? Enumerable.Empty<Vim.VirtualMachineSnapshotTree>()).SelectMany(tree => Snapshots(tree.ChildSnapshotList).Prepend(tree));
       }
 
       private IEnumerable<T> Under<T>(Type viewType, IEnumerable<VIObjectInterop> locations, bool recursive) where T : class

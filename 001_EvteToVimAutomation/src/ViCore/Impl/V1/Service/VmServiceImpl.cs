@@ -62,7 +62,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public IEnumerable<OSCustomizationSpecInterop> GetOSCustomizationSpec(string[] name)
       {
-         var manager = (Vim.CustomizationSpecManager)Call(() => Client.VimClient.GetView(Client.VimClient.ServiceContent.CustomizationSpecManager, null));
+         var manager = GetView<Vim.CustomizationSpecManager>(Client.VimClient.ServiceContent.CustomizationSpecManager);
          return Named(manager.Info.Select(info => (OSCustomizationSpecInterop)new OSCustomizationSpecImpl(Client, info)), name);
       }
 
@@ -194,8 +194,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       {
          if (customization != null && IsWindows(source) != (customization.OSType == "Windows"))
          {
-            throw ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_TryValidateCustomization", ErrorCategory.InvalidArgument,
-               customization, null, typeof(InvalidArgument), ResourceHelper.ResourceService, null, customization.Name, customization.OSType, source.Name);
+            throw Util10.ExceptionHelper.NewInvalidArgument("ViCore_VmServiceImpl_TryValidateCustomization", customization, customization.Name,
+               customization.OSType, source.Name);
          }
          var disks = source.Config.Hardware.Device.OfType<Vim.VirtualDisk>().ToList();
          var place = datastore == null ? default : DiskDatastores(datastore, target.Host, options, disks.Count, disks.Select(disk => disk.DeviceInfo.Label).ToArray());
@@ -393,14 +393,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
                   },
                },
             };
-            var manager = (Vim.StorageResourceManager)Call(() => Client.VimClient.GetView(Client.VimClient.ServiceContent.StorageResourceManager, null));
+            var manager = GetView<Vim.StorageResourceManager>(Client.VimClient.ServiceContent.StorageResourceManager);
             Call(() => Client.VimClient.WaitForTask(manager.ConfigureStorageDrsForPod_Task(ViewConverter.ToMoRef(storage.Id), spec, true)));
          };
       }
 
       private Vim.CustomizationSpec CustomizationSpec(string name)
       {
-         var manager = (Vim.CustomizationSpecManager)Call(() => Client.VimClient.GetView(Client.VimClient.ServiceContent.CustomizationSpecManager, null));
+         var manager = GetView<Vim.CustomizationSpecManager>(Client.VimClient.ServiceContent.CustomizationSpecManager);
          return Call(() => manager.GetCustomizationSpec(name)).Spec;
       }
 
@@ -412,11 +412,6 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       private static string LowerFirst(string text)
       {
          return char.ToLowerInvariant(text[0]) + text.Substring(1);
-      }
-
-      private static IEnumerable<Vim.VirtualMachineSnapshotTree> Snapshots(Vim.VirtualMachineSnapshotTree[] trees)
-      {
-         return (trees ?? new Vim.VirtualMachineSnapshotTree[0]).SelectMany(tree => new[] { tree }.Concat(Snapshots(tree.ChildSnapshotList)));
       }
    }
 }
