@@ -146,6 +146,17 @@ namespace EvteTo.VimAutomation.Tests
             "Test DSwitch01", "Test local1", "Test Production" }, Lines(Run(session, Assignments)));
       }
 
+      [Fact]
+      public void AHostsPortGroupIsTaggedAsItsHostsNetworkOfThatName()
+      {
+         var session = Tagged();
+         Run(session, "$pg = (Get-SecurityPolicy -VirtualPortGroup 'VM Network').VirtualPortGroup; New-TagAssignment Prod $pg");
+
+         Assert.Equal(new[] { "Prod VM Network" }, Lines(Run(session, "Get-TagAssignment -Entity $pg | % { $_.Tag.Name + ' ' + $_.Entity.Name }")));
+         Run(session, "Get-TagAssignment -Entity $pg | Remove-TagAssignment -Confirm:$false");
+         Assert.Empty(Run(session, "Get-TagAssignment -Entity $pg").Output);
+      }
+
       [Theory]
       [InlineData("Get-TagAssignment -Entity solo-vm, solo.lab", new[] { "Alice solo-vm", "Bob solo.lab", "Prod solo-vm" })]
       [InlineData("Get-TagAssignment -Category Env", new[] { "Prod Paris", "Prod solo-vm" })]

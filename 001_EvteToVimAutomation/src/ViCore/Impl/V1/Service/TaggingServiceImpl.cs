@@ -8,6 +8,7 @@ using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Tagging;
 using EvteTo.VimAutomation.ViCore.Types.V1;
+using EvteTo.VimAutomation.ViCore.Types.V1.Host.Networking;
 using SharedParameterHelper = EvteTo.VimAutomation.ViCore.Util10.SharedParameterHelper;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
@@ -139,7 +140,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       public IEnumerable<TagAssignmentInterop> GetTagAssignment(VIObjectCoreInterop[] entity, TagCategoryInterop[] category)
       {
          var tags = GetTag(null, category).ToDictionary(tag => tag.Id);
-         var entities = entity.IsEmpty() ? null : entity.GroupBy(e => ViewConverter.ToMoRef(e.Id)).ToDictionary(g => g.Key, g => (VIObjectCore)g.First());
+         var entities = entity.IsEmpty() ? null : entity.GroupBy(ToMoRef).ToDictionary(g => g.Key, g => (VIObjectCore)g.First());
          var assignments = new List<TagAssignmentInterop>();
          foreach (var attachment in Call(() => Client.VimClient.ListAttachments()))
          {
@@ -155,13 +156,28 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public TagAssignmentInterop NewTagAssignment(VIObjectCoreInterop entity, TagInterop tag)
       {
-         Call(() => Client.VimClient.AttachTag(tag.Id, ViewConverter.ToMoRef(entity.Id)));
+         Call(() => Client.VimClient.AttachTag(tag.Id, ToMoRef(entity)));
          return new TagAssignmentImpl(Client, tag, entity);
       }
 
       public void RemoveTagAssignment(TagAssignmentInterop tagAssignment)
       {
-         Call(() => Client.VimClient.DetachTag(tagAssignment.Tag.Id, ViewConverter.ToMoRef(tagAssignment.Entity.Id)));
+         Call(() => Client.VimClient.DetachTag(tagAssignment.Tag.Id, ToMoRef(tagAssignment.Entity)));
+      }
+
+      /// <summary>
+      /// The server's reference of an entity; a host's port group is on the server its host's network of that name.
+      /// </summary>
+      private Vim.ManagedObjectReference ToMoRef(VIObjectCore entity)
+      {
+         if (!(entity is VirtualPortGroup portGroup))
+         {
+            return ViewConverter.ToMoRef(entity.Id);
+         }
+         var host = ViewConverter.ToMoRef(((VirtualSwitch)portGroup.VirtualSwitch).VMHost.Id);
+         return FindViews(typeof(Vim.Network), null).OfType<Vim.Network>()
+            .FirstOrDefault(network => !(network is Vim.DistributedVirtualPortgroup) && network.Name == portGroup.Name && network.Host.Contains(host))?.MoRef
+            ?? throw NotFound("VirtualPortGroup", portGroup.Name);
       }
 
       private List<TagCategoryInterop> Categories()
