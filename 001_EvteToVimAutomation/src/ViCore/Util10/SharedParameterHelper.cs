@@ -3,6 +3,7 @@ using System.Text.RegularExpressions;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
+using EvteTo.VimAutomation.ViCore.Impl.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 
@@ -14,14 +15,14 @@ namespace EvteTo.VimAutomation.ViCore.Util10
    public static partial class SharedParameterHelper
    {
       /// <summary>
-      /// Datastores can go into a datacenter, a datastore cluster or a folder of datastores.
+      /// Datastores can go into a datacenter, a datastore cluster or a folder of datastores, and into nothing else.
       /// </summary>
       public static void TryValidateDatastoreParentContainer(VIObjectInterop container)
       {
-         if (container is FolderImpl folder && !folder.View.ChildType.Contains("Datastore"))
+         if (container is FolderImpl folder ? !folder.View.ChildType.Contains("Datastore") : !(container is DatacenterImpl || container is DatastoreClusterImpl))
          {
             throw ExceptionHelper.NewInvalidArgument("Core_SharedParameterHelper_TryValidateDatastoreParentContainer_InvalidFolder",
-               "Destination", folder.Name);
+               "Destination", container.Name);
          }
       }
 
