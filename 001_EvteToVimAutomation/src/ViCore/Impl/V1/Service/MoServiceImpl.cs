@@ -28,7 +28,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          return Call(() => Client.VimClient.FindEntityViews(ViewTypes.Find(viewType), begin, filter, properties));
       }
 
-      private static Vim.ManagedObjectReference ToMoRef(string id)
+      /// <summary>
+      /// The reference of an id; a bare value (also "-value", a reference of no type as text) is both type and value.
+      /// </summary>
+      internal static Vim.ManagedObjectReference ToMoRef(string id)
       {
          return ViewConverter.ToMoRef(id) ?? new Vim.ManagedObjectReference(id.TrimStart('-'), id.TrimStart('-'));
       }
