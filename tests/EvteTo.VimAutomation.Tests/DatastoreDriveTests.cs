@@ -54,9 +54,18 @@ namespace EvteTo.VimAutomation.Tests
       [InlineData("dir store:\\Europe -Recurse", new[] { "store:/Europe/Paris" })]
       public void ChildItemsKeepThePathsOfTheirFolders(string command, string[] paths)
       {
-         var result = RunInDrives(command + " | % { $_.PSDrive.Name + ':/' + ($_.PSPath -replace '^.*::', '' -replace '\\\\', '/') }");
+         var result = RunInDrives(command + " | % { $_.PSPath -replace '^.*::', '' -replace '\\\\', '/' }");
 
          Assert.Equal(paths.OrderBy(p => p), Lines(result).OrderBy(p => p));
+      }
+
+      [Fact]
+      public void PipedItemsAndTheirPathsFindTheirDrive()
+      {
+         var result = RunInDrives("dir store:\\Lab\\local1\\vm1 | Get-Item | % Name; Get-Item ds:\\vm1 | dir | % Name; " +
+            "Test-Path -LiteralPath (Get-Item store:\\Lab\\local1).PSPath");
+
+         Assert.Equal(new[] { "logs", "vm1.vmdk", "logs", "vm1.vmdk", "True" }, Lines(result));
       }
 
       [Theory]

@@ -20,9 +20,14 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider.DatastoreProvider
    [CmdletProvider("Datastore", ProviderCapabilities.Filter)]
    public class DatastoreCmdletProvider : NavigationCmdletProvider
    {
-      private DatastoreDriveInfo Drive
+      /// <summary>
+      /// The drive of the path. For a provider path ("Datastore::store:\Lab") PowerShell hands no drive of the
+      /// provider; the root of each drive is its name ("store:"), so the path tells its drive.
+      /// </summary>
+      private DatastoreDriveInfo Drive(string path)
       {
-         get { return (DatastoreDriveInfo) PSDriveInfo; }
+         return PSDriveInfo as DatastoreDriveInfo ?? ProviderInfo.Drives.OfType<DatastoreDriveInfo>()
+            .FirstOrDefault(drive => path.StartsWith(drive.Root, System.StringComparison.OrdinalIgnoreCase));
       }
 
       protected override object NewDriveDynamicParameters()
@@ -43,8 +48,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider.DatastoreProvider
             }
             root = InventoryViewService.GetServerRootFolder(server);
          }
-         // Here the separator of paths is "/": a root of "\" becomes "/", which PowerShell takes for the drive's root.
-         return new DatastoreDriveInfo(drive.Name, drive.Provider, drive.Root.Replace('\\', '/'), drive.Description, drive.Credential, root);
+         // The root names the drive ("store:"), so that the provider paths of the items tell their drive.
+         return new DatastoreDriveInfo(drive.Name, drive.Provider, drive.Name + ":", drive.Description, drive.Credential, root);
       }
 
       protected override bool IsValidPath(string path)
@@ -54,27 +59,27 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider.DatastoreProvider
 
       protected override bool ItemExists(string path)
       {
-         return Drive.IsItemExists(path);
+         return Drive(path).IsItemExists(path);
       }
 
       protected override bool IsItemContainer(string path)
       {
-         return Drive.IsItemContainer(path);
+         return Drive(path).IsItemContainer(path);
       }
 
       protected override bool HasChildItems(string path)
       {
-         return Drive.GetChildItems(path, false, true, null).Count > 0;
+         return Drive(path).GetChildItems(path, false, true, null).Count > 0;
       }
 
       protected override void GetItem(string path)
       {
-         WriteItemObject(Drive.GetItem(path), path, Drive.IsItemContainer(path));
+         WriteItemObject(Drive(path).GetItem(path), path, Drive(path).IsItemContainer(path));
       }
 
       protected override void GetChildItems(string path, bool recurse)
       {
-         foreach (var child in Drive.GetChildItems(path, recurse, false, Filter))
+         foreach (var child in Drive(path).GetChildItems(path, recurse, false, Filter))
          {
             WriteItemObject(child.Value, child.Key, !(child.Value is DatastoreFile));
          }
@@ -82,7 +87,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider.DatastoreProvider
 
       protected override void GetChildNames(string path, ReturnContainers returnContainers)
       {
-         foreach (var child in Drive.GetChildItems(path, false, true, Filter))
+         foreach (var child in Drive(path).GetChildItems(path, false, true, Filter))
          {
             WriteItemObject(InventoryViewService.Parts(child.Key).Last(), child.Key, !(child.Value is DatastoreFile));
          }
