@@ -68,6 +68,14 @@ namespace EvteTo.VimAutomation.Tests
          Assert.Equal(new[] { "logs", "vm1.vmdk", "logs", "vm1.vmdk", "True" }, Lines(result));
       }
 
+      [Fact]
+      public void AFilterAboveDatastoresKeepsTheItemsOfMatchingNames()
+      {
+         var result = RunInDrives("dir store:\\Lab -Filter s* | % Name; dir store:\\ -Recurse -Filter *.log | % Name");
+
+         Assert.Equal(new[] { "shared1", "run.log" }, Lines(result));
+      }
+
       [Theory]
       [InlineData("cd store:\\Lab; (Get-VMHost -NoRecursion).Name", new[] { "solo.lab" })]
       [InlineData("cd store:\\Europe; (Get-Datacenter).Name", new[] { "Paris" })]

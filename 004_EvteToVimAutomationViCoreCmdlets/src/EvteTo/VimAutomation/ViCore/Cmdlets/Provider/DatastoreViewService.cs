@@ -70,9 +70,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
 
       private static List<VIObjectCoreInterop> Filtered(DatastoreInterop datastore, string datastorePath, bool recurse, string filter)
       {
-         var pattern = filter == null ? null : WildcardPattern.Get(filter, WildcardOptions.IgnoreCase);
          return datastore.Client.StorageService.GetDatastoreItems(datastore, datastorePath, recurse)
-            .Where(item => pattern == null || pattern.IsMatch(((DatastoreItem) item).Name)).ToList();
+            .Where(item => InventoryViewService.IsMatch(((DatastoreItem) item).Name, filter)).ToList();
       }
    }
 }

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Management.Automation;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 
@@ -42,7 +43,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
       public List<KeyValuePair<string, VIObjectCoreInterop>> GetChildItems(string path, bool recurse, bool namesOnly, string filter)
       {
          var parent = new KeyValuePair<string, VIObjectCoreInterop>(path, GetItem(path));
-         return GetFilteredChildItems(new List<KeyValuePair<string, VIObjectCoreInterop>> { parent }, recurse, namesOnly, filter);
+         // Above datastores the kinds of drive write every child: the names are matched here.
+         return GetFilteredChildItems(new List<KeyValuePair<string, VIObjectCoreInterop>> { parent }, recurse, namesOnly, filter)
+            .Where(child => InventoryViewService.IsMatch(InventoryViewService.Parts(child.Key).Last(), filter)).ToList();
       }
 
       /// <summary>

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Management.Automation;
 using EvteTo.VimAutomation.ViCore.Impl.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
@@ -32,6 +33,14 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
       public static string[] Parts(string path)
       {
          return (path ?? string.Empty).Split(Delimiters, StringSplitOptions.RemoveEmptyEntries);
+      }
+
+      /// <summary>
+      /// Whether the name matches the filter (with wildcards, in any case); every name matches no filter.
+      /// </summary>
+      public static bool IsMatch(string name, string filter)
+      {
+         return filter == null || WildcardPattern.Get(filter, WildcardOptions.IgnoreCase).IsMatch(name);
       }
 
       public static VIObjectInterop GetServerRootFolder(VIServerInterop server)
