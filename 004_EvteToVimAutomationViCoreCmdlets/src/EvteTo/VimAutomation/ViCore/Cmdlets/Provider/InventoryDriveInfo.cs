@@ -43,7 +43,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
       public List<KeyValuePair<string, VIObjectCoreInterop>> GetChildItems(string path, bool recurse, bool namesOnly, string filter)
       {
          var parent = new KeyValuePair<string, VIObjectCoreInterop>(path, GetItem(path));
-         // Above datastores the kinds of drive write every child: the names are matched here.
+         // A kind of drive may match names only in part (a datastore drive inside datastores): they are matched here.
          return GetFilteredChildItems(new List<KeyValuePair<string, VIObjectCoreInterop>> { parent }, recurse, namesOnly, filter)
             .Where(child => InventoryViewService.IsMatch(InventoryViewService.Parts(child.Key).Last(), filter)).ToList();
       }
