@@ -52,6 +52,7 @@ $snapshot = [EvteTo.VimAutomation.ViCore.Impl.V1.VM.SnapshotImpl]::new($client, 
       [InlineData("Get-ScsiController -VM solo-vm -Name *1", "solo-vm/SCSI controller 1")]
       [InlineData("Get-ScsiController -Id VirtualMachine-vm-1/1000", "solo-vm/SCSI controller 0")]
       [InlineData("Get-ScsiController -Id (Get-ScsiController -Template tpl01).Uid", "tpl01/SCSI controller 0")]
+      [InlineData("Get-HardDisk -VM solo-vm | Get-ScsiController", "solo-vm/SCSI controller 0,solo-vm/SCSI controller 1")]
       public void GetScsiControllerFindsTheControllersOfParentsDisksAndIds(string command, string expected)
       {
          var result = Run(Connected(), command);
