@@ -145,19 +145,19 @@ $snapshot = [EvteTo.VimAutomation.ViCore.Impl.V1.VM.SnapshotImpl]::new($client, 
          Assert.Equal(new[] { "solo-vm/Network adapter 1", "app01/Network adapter 1" }, Names(Run(session, "Get-NetworkAdapter -VM solo-vm, app01")));
       }
 
-      // Set-NetworkAdapter writes nothing: the adapters are read again.
+      // New-NetworkAdapter and Set-NetworkAdapter write the adapters as the server holds them now.
       [Theory]
       [InlineData("New-NetworkAdapter -VM solo-vm -Portgroup DPortGroup01", "DPortGroup01", "")]
       [InlineData("New-NetworkAdapter -VM solo-vm -DistributedSwitch DSwitch01 -PortId 3", "DPortGroup01", "")]
       [InlineData("New-NetworkAdapter -VM solo-vm -DistributedSwitch DSwitch01 -PortId 4", "", "Core_VimService_NotFound")]
-      [InlineData("Get-NetworkAdapter -VM solo-vm | Set-NetworkAdapter -Portgroup DPortGroup01 -Confirm:$false", "DPortGroup01,DPortGroup01", "")]
-      [InlineData("Get-NetworkAdapter -VM app01 | Set-NetworkAdapter -NetworkName 'VM Network' -Confirm:$false", "VM Network,VM Network", "")]
-      [InlineData("Get-NetworkAdapter -VM solo-vm | Set-NetworkAdapter -DistributedSwitch DSwitch01 -PortId 0 -Confirm:$false", "DPortGroup01,DPortGroup01", "")]
+      [InlineData("Get-NetworkAdapter -VM solo-vm | Set-NetworkAdapter -Portgroup DPortGroup01 -Confirm:$false", "DPortGroup01", "")]
+      [InlineData("Get-NetworkAdapter -VM app01 | Set-NetworkAdapter -NetworkName 'VM Network' -Confirm:$false", "VM Network", "")]
+      [InlineData("Get-NetworkAdapter -VM solo-vm | Set-NetworkAdapter -DistributedSwitch DSwitch01 -PortId 0 -Confirm:$false", "DPortGroup01", "")]
       public void AdaptersConnectToNetworksPortGroupsAndPortsOfSwitches(string command, string networks, string errors)
       {
          var session = Connected();
 
-         var result = Run(session, command + (command.StartsWith("Get") ? "; Get-NetworkAdapter -VM solo-vm, app01" : "") + " | % NetworkName");
+         var result = Run(session, command + " | % NetworkName");
 
          Assert.Equal(List(errors), result.ErrorIds);
          Assert.Equal(List(networks), Names(result));

@@ -42,7 +42,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       }
 
       /// <summary>
-      /// Types of the task results that are written out; null writes every result.
+      /// Types of the objects the cmdlet changes or reads; the base does not filter its output by them.
       /// </summary>
       protected virtual Type[] AffectedObjectTypes
       {
@@ -364,8 +364,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       }
 
       /// <summary>
-      /// With RunAsync the tasks are written; otherwise each is waited for and its results of the
-      /// affected types are written.
+      /// With RunAsync the tasks are written; otherwise each is waited for and its results are written.
       /// </summary>
       private void WriteTaskResults(List<TaskInterop> tasks)
       {
@@ -392,11 +391,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
                : new[] { task.Result };
             foreach (var result in results.Where(r => r != null))
             {
-               if (AffectedObjectTypes == null || AffectedObjectTypes.Any(t => t.IsInstanceOfType(result)))
-               {
-                  _outputHelper.Add(result);
-                  DoWrite(result, DistinguishedName.GetConnectionDn(task.Uid));
-               }
+               _outputHelper.Add(result);
+               DoWrite(result, DistinguishedName.GetConnectionDn(task.Uid));
             }
          }
       }

@@ -216,7 +216,15 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          var card = NewCard(backing, macAddress, startConnected, wakeOnLan, type);
          var before = vm.Config.Hardware.Device.Select(device => device.Key).ToList();
          return Reconfigure(vm.MoRef, new[] { new Vim.VirtualDeviceConfigSpec { Operation = Operation.add, Device = card } },
-            () => GetVirtualDevice<NetworkAdapterImpl>(new[] { vm.MoRef.ToString() }, null, null).First(nic => !before.Contains(nic.Device.Key)));
+            NetworkAdapterOf(vm.MoRef, nic => !before.Contains(nic.Device.Key)));
+      }
+
+      /// <summary>
+      /// Reads, once the task succeeded, the VM's adapter that matches.
+      /// </summary>
+      private Func<object> NetworkAdapterOf(MoRef vm, Func<NetworkAdapterImpl, bool> match)
+      {
+         return () => GetVirtualDevice<NetworkAdapterImpl>(new[] { vm.ToString() }, null, null).First(match);
       }
 
       /// <summary>
@@ -237,7 +245,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       /// <summary>
       /// An edit carries the whole adapter: a copy of the one read (of the new type, if any) with the
-      /// changes made.
+      /// changes made. The task's result is the adapter as changed.
       /// </summary>
       private TaskInterop EditNetworkAdapter(NetworkAdapterInterop networkAdapter, VirtualNetworkAdapterType? type,
          Action<Vim.VirtualMachine, Vim.VirtualEthernetCard> change)
@@ -247,7 +255,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          card.Connectable = CopyOf(old.Connectable, new Vim.VirtualDeviceConnectInfo());
          var vm = ViewConverter.ToMoRef(networkAdapter.Parent.Id);
          change((Vim.VirtualMachine)GetView(vm), card);
-         return Reconfigure(vm, new[] { new Vim.VirtualDeviceConfigSpec { Operation = Operation.edit, Device = card } });
+         return Reconfigure(vm, new[] { new Vim.VirtualDeviceConfigSpec { Operation = Operation.edit, Device = card } },
+            NetworkAdapterOf(vm, nic => nic.Device.Key == old.Key));
       }
 
       private static T CopyOf<T>(T from, T to)
