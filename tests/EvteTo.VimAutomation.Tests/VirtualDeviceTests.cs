@@ -11,12 +11,8 @@ namespace EvteTo.VimAutomation.Tests
    /// </summary>
    public class VirtualDeviceTests : TestSession
    {
-      // The snapshot "Base" of solo-vm, which no command of the module hands out.
-      private const string Snapshot = @"
-$client = ([EvteTo.VimAutomation.ViCore.Interop.V1.VIObjectCoreInterop]$global:DefaultVIServer).Client
-$vm = $client.VimClient.GetView([EvteTo.Vim.ManagedObjectReference]::new('VirtualMachine', 'vm-1'), $null)
-$snapshot = [EvteTo.VimAutomation.ViCore.Impl.V1.VM.SnapshotImpl]::new($client, $vm.Snapshot.RootSnapshotList[0])
-";
+      // The snapshot "Base" of solo-vm.
+      private const string Snapshot = "$snapshot = (Get-View -Id VirtualMachine-vm-1).Snapshot.RootSnapshotList[0].Snapshot | Get-VIObjectByVIView; ";
 
       private const string Settings = "% { '{0} {1} {2} {3} {4} {5}' -f $_.Name, $_.NetworkName, $_.Type, $_.MacAddress, $_.Connected, $_.StartConnected }";
 

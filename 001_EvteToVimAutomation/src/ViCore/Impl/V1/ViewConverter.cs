@@ -1,18 +1,21 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using EvteTo.VimAutomation.ViCore.Impl.V1.ContentLibrary;
 using EvteTo.VimAutomation.ViCore.Impl.V1.DatastoreManagement;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Host.Networking;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Service;
+using EvteTo.VimAutomation.ViCore.Impl.V1.VM;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 
 namespace EvteTo.VimAutomation.ViCore.Impl.V1
 {
    /// <summary>
    /// The one place where the server's views become the module's objects, and ids managed object
-   /// references again: one entry for each kind of view the module hands out. The inventory's queries
-   /// and name lookups (ObnArgumentTransformation) find every kind listed here.
+   /// references again: one entry for each kind of view the module hands out. The inventory finds every
+   /// kind listed here by id, and the entities also by name and location; name lookups
+   /// (ObnArgumentTransformation) find the others, such as snapshots, through finders of their own.
    /// </summary>
    public static class ViewConverter
    {
@@ -33,7 +36,17 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1
             [typeof(Vim.DistributedVirtualPortgroup)] = (client, view) => new DistributedPortGroupImpl(client, (Vim.DistributedVirtualPortgroup)view),
             [typeof(Vim.ContentLibrary)] = (client, view) => new ContentLibraryImpl(client, (Vim.ContentLibrary)view),
             [typeof(Vim.ContentLibraryItem)] = (client, view) => new ContentLibraryItemImpl(client, (Vim.ContentLibraryItem)view),
+            [typeof(Vim.VirtualMachineSnapshot)] = (client, view) => new SnapshotImpl(client, TreeOf(client, (Vim.VirtualMachineSnapshot)view)),
          };
+
+      /// <summary>
+      /// The snapshot's tree among its VM's snapshots.
+      /// </summary>
+      private static Vim.VirtualMachineSnapshotTree TreeOf(VIAutomation client, Vim.VirtualMachineSnapshot snapshot)
+      {
+         var vm = (Vim.VirtualMachine)VimServiceBase.Call(() => client.VimClient.GetView(snapshot.Vm, null));
+         return VimServiceBase.Snapshots(vm.Snapshot.RootSnapshotList).First(tree => tree.Snapshot.Equals(snapshot.MoRef));
+      }
 
       /// <summary>
       /// The module's object of the view; null for a kind the module does not hand out (such as a

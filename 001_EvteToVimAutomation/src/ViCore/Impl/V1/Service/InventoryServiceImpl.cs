@@ -21,7 +21,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       public List<VIObjectInterop> GetInventory(string[] id, string[] name, IEnumerable<VIObjectInterop> location, bool recursive)
       {
-         return Find<VIObjectInterop>(typeof(Vim.ManagedEntity), id, name, location, recursive).ToList();
+         // By id also the objects of the kinds outside the inventory (such as snapshots).
+         return Find<VIObjectInterop>(id.IsEmpty() ? typeof(Vim.ManagedEntity) : typeof(Vim.ViewBase), id, name, location, recursive).ToList();
       }
 
       /// <summary>

@@ -203,7 +203,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       /// <summary>
       /// The snapshots of the trees, each before those taken from it.
       /// </summary>
-      protected static IEnumerable<Vim.VirtualMachineSnapshotTree> Snapshots(IEnumerable<Vim.VirtualMachineSnapshotTree> trees)
+      internal static IEnumerable<Vim.VirtualMachineSnapshotTree> Snapshots(IEnumerable<Vim.VirtualMachineSnapshotTree> trees)
       {
          return (trees ?? Enumerable.Empty<Vim.VirtualMachineSnapshotTree>()).SelectMany(tree => Snapshots(tree.ChildSnapshotList).Prepend(tree));
       }

@@ -9,7 +9,6 @@ using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Task;
 using EvteTo.VimAutomation.ViCore.Impl.V1.VirtualDevice;
-using EvteTo.VimAutomation.ViCore.Impl.V1.VM;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
@@ -140,19 +139,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       {
          var moRef = ViewConverter.ToMoRef(DistinguishedName.GetRdnValue(parentId));
          var view = GetView<Vim.ViewBase>(moRef);
-         VIObjectInterop parent;
-         Vim.VirtualMachineConfigInfo config;
-         if (view is Vim.VirtualMachineSnapshot snapshot)
-         {
-            var trees = ((Vim.VirtualMachine)GetView(snapshot.Vm)).Snapshot.RootSnapshotList;
-            parent = new SnapshotImpl(Client, Snapshots(trees).First(tree => tree.Snapshot.Equals(moRef)));
-            config = snapshot.Config;
-         }
-         else
-         {
-            parent = ViewConverter.ToObject(Client, view);
-            config = ((Vim.VirtualMachine)view).Config;
-         }
+         var parent = ViewConverter.ToObject(Client, view);
+         var config = view is Vim.VirtualMachineSnapshot snapshot ? snapshot.Config : ((Vim.VirtualMachine)view).Config;
          return config.Hardware.Device.Select(device => ToDevice(parent, device)).Where(device => device != null).ToList();
       }
 
