@@ -14,6 +14,7 @@ using EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
+using EvteTo.VimAutomation.ViCore.Interop.V1.VM;
 using EvteTo.VimAutomation.ViCore.Interop.V1.VirtualDevice;
 using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Types.V1.VirtualDevice;
@@ -179,14 +180,27 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       private List<TaskInterop> Remove(IEnumerable<VirtualDeviceInterop> devices, Vim.VirtualDeviceConfigSpecFileOperation? fileOperation)
       {
-         return devices.GroupBy(device => device.Parent.Id)
-            .Select(parent => Reconfigure(ViewConverter.ToMoRef(parent.Key), parent.Select(device => new Vim.VirtualDeviceConfigSpec
+         return devices.GroupBy(VmOf)
+            .Select(parent => Reconfigure(parent.Key, parent.Select(device => new Vim.VirtualDeviceConfigSpec
             {
                Operation = Operation.remove,
                FileOperation = fileOperation,
                Device = ((VirtualDeviceImpl)device).Device,
             })))
             .ToList();
+      }
+
+      /// <summary>
+      /// The VM whose device it is; the devices of a snapshot cannot be changed.
+      /// </summary>
+      private static MoRef VmOf(VirtualDeviceInterop device)
+      {
+         if (device.Parent is SnapshotInterop)
+         {
+            throw new VimException("Core_VirtualDeviceService_SnapshotDevice", ErrorCategory.InvalidOperation,
+               string.Format(Strings.Core_VirtualDeviceService_SnapshotDevice, device.Name, device.Parent.Name), targetObject: device);
+         }
+         return ViewConverter.ToMoRef(device.Parent.Id);
       }
 
       private TaskInterop Reconfigure(MoRef vm, IEnumerable<Vim.VirtualDeviceConfigSpec> changes, Func<object> result = null)
@@ -241,7 +255,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          var old = (Vim.VirtualEthernetCard)((VirtualDeviceImpl)networkAdapter).Device;
          var card = CopyOf(old, (Vim.VirtualEthernetCard)Activator.CreateInstance(type == null ? old.GetType() : NetworkAdapterImpl.CardTypes[type.Value]));
          card.Connectable = CopyOf(old.Connectable, new Vim.VirtualDeviceConnectInfo());
-         var vm = ViewConverter.ToMoRef(networkAdapter.Parent.Id);
+         var vm = VmOf(networkAdapter);
          change((Vim.VirtualMachine)GetView(vm), card);
          return Reconfigure(vm, new[] { new Vim.VirtualDeviceConfigSpec { Operation = Operation.edit, Device = card } },
             NetworkAdapterOf(vm, nic => nic.Device.Key == old.Key));
