@@ -273,6 +273,13 @@ namespace EvteTo.Vim
          devices.Add(device);
       }
 
+      // A new address that the server generates.
+      private string NewMacAddress()
+      {
+         int n = NewId();
+         return $"00:50:56:{0x80 | ((n >> 16) & 0x3f):x2}:{(n >> 8) & 0xff:x2}:{n & 0xff:x2}";
+      }
+
       // A device of a VM that is not running is not connected; an adapter gets a generated address unless it has a
       // manual one, and a distributed port is looked up for its port group.
       private void Connect(VirtualMachine vm, VirtualDevice device)
@@ -287,8 +294,7 @@ namespace EvteTo.Vim
          }
          if (card.AddressType != "manual" && card.MacAddress == null)
          {
-            int n = NewId();
-            card.MacAddress = $"00:50:56:{0x80 | ((n >> 16) & 0x3f):x2}:{(n >> 8) & 0xff:x2}:{n & 0xff:x2}";
+            card.MacAddress = NewMacAddress();
          }
          if (card.Backing is VirtualEthernetCardDistributedVirtualPortBackingInfo distributed)
          {

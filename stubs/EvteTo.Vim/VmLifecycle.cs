@@ -368,8 +368,9 @@ namespace EvteTo.Vim
 
       // A powered-off copy of the VM (or template) under the new name, of the state of the spec's snapshot if given: in the
       // folder, on the relocate spec's pool, host and datastore (else the source's), its guest customized by the spec's
-      // customization. Each disk gets a file of its own in the new VM's folder (on the datastore and in the format of its
-      // locator): a copy of the source's, or for a linked clone an empty child of the snapshot's disk.
+      // customization. Its adapters get new addresses, but for manual ones. Each disk gets a file of its own in the new
+      // VM's folder (on the datastore and in the format of its locator): a copy of the source's, or for a linked clone an
+      // empty child of the snapshot's disk.
       internal VirtualMachine CloneVm(VirtualMachine source, ManagedObjectReference folder, string name, VirtualMachineCloneSpec spec)
       {
          var location = spec.Location ?? new VirtualMachineRelocateSpec();
@@ -385,6 +386,10 @@ namespace EvteTo.Vim
          var vm = (VirtualMachine)DynamicData.Copy(source);
          vm.MoRef = Ref("VirtualMachine", "vm-" + NewId());
          vm.Config = (VirtualMachineConfigInfo)DynamicData.Copy(snapshot?.Config ?? source.Config);
+         foreach (var card in vm.Config.Hardware.Device.OfType<VirtualEthernetCard>().Where(card => card.AddressType != "manual"))
+         {
+            card.MacAddress = NewMacAddress();
+         }
          vm.Name = name;
          vm.Config.Uuid = Guid.NewGuid().ToString();
          vm.Config.Template = spec.Template;

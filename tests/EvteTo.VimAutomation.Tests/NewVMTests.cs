@@ -72,6 +72,16 @@ namespace EvteTo.VimAutomation.Tests
       }
 
       [Fact]
+      public void AClonesAdaptersGetNewAddressesButManualOnes()
+      {
+         var result = Run(Connected(), "New-VM -Name c1 -VM solo-vm -VMHost solo.lab | Out-Null; " +
+            "Get-NetworkAdapter -VM solo-vm | Set-NetworkAdapter -MacAddress 00:50:56:00:00:09 -Confirm:$false | Out-Null; " +
+            "New-VM -Name c2 -VM solo-vm -VMHost solo.lab | Out-Null; Get-NetworkAdapter -VM c1, c2 | % MacAddress");
+
+         Assert.Matches("^00:50:56:[89ab].:..:.. 00:50:56:00:00:09$", string.Join(" ", Lines(result)));
+      }
+
+      [Fact]
       public void NewVMRegistersAVMFileOnADatastoreOnce()
       {
          var session = Connected();
