@@ -279,11 +279,14 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
                typeof(NotInClusterException), ResourceHelper.ResourceService, null, host.Name, target.Resource.Name);
          }
          var mounting = mounted == null ? null : ((Vim.Datastore)GetView(mounted)).Host.Select(mount => mount.Key).ToList();
-         target.Host ??= target.Resource.Host.FirstOrDefault(h => GetView(h) is Vim.HostSystem candidate
-               && candidate.Runtime.ConnectionState == Vim.HostSystemConnectionState.connected && !candidate.Runtime.InMaintenanceMode
-               && mounting?.Contains(h) != false)
-            ?? throw ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_NoUsableHost", ErrorCategory.InvalidOperation, container, null,
-               typeof(VimException), ResourceHelper.ResourceService, null, target.Resource.Name);
+         var usable = target.Resource.Host.Where(h => GetView(h) is Vim.HostSystem candidate
+               && candidate.Runtime.ConnectionState == Vim.HostSystemConnectionState.connected && !candidate.Runtime.InMaintenanceMode).ToList();
+         target.Host ??= usable.FirstOrDefault(h => mounting?.Contains(h) != false)
+            ?? throw (usable.Count == 0
+               ? ExceptionHelper.CreateClientSideException("ViCore_VmServiceImpl_NoUsableHost", ErrorCategory.InvalidOperation, container, null,
+                  typeof(VimException), ResourceHelper.ResourceService, null, target.Resource.Name)
+               : ExceptionHelper.CreateClientSideException("Core_VimService_InvalidDatastore", ErrorCategory.InvalidOperation, container, null,
+                  typeof(VimException), ResourceHelper.ResourceService, null, GetView(mounted).Name, target.Resource.Name));
          target.Folder = folder == null ? ancestors.OfType<Vim.Datacenter>().First().VmFolder : ViewConverter.ToMoRef(folder.Id);
          return target;
       }
