@@ -11,12 +11,8 @@ namespace EvteTo.VimAutomation.Tests
    /// </summary>
    public class VirtualDeviceTests : TestSession
    {
-      // The snapshot "Base" of solo-vm, which no command of the module hands out.
-      private const string Snapshot = @"
-$client = ([EvteTo.VimAutomation.ViCore.Interop.V1.VIObjectCoreInterop]$global:DefaultVIServer).Client
-$vm = $client.VimClient.GetView([EvteTo.Vim.ManagedObjectReference]::new('VirtualMachine', 'vm-1'), $null)
-$snapshot = [EvteTo.VimAutomation.ViCore.Impl.V1.VM.SnapshotImpl]::new($client, $vm.Snapshot.RootSnapshotList[0])
-";
+      // The snapshot "Base" of solo-vm.
+      private const string Snapshot = "$snapshot = (Get-View -Id VirtualMachine-vm-1).Snapshot.RootSnapshotList[0].Snapshot | Get-VIObjectByVIView; ";
 
       private const string Settings = "% { '{0} {1} {2} {3} {4} {5}' -f $_.Name, $_.NetworkName, $_.Type, $_.MacAddress, $_.Connected, $_.StartConnected }";
 
@@ -52,6 +48,7 @@ $snapshot = [EvteTo.VimAutomation.ViCore.Impl.V1.VM.SnapshotImpl]::new($client, 
       [InlineData("Get-ScsiController -VM solo-vm -Name *1", "solo-vm/SCSI controller 1")]
       [InlineData("Get-ScsiController -Id VirtualMachine-vm-1/1000", "solo-vm/SCSI controller 0")]
       [InlineData("Get-ScsiController -Id (Get-ScsiController -Template tpl01).Uid", "tpl01/SCSI controller 0")]
+      [InlineData("Get-HardDisk -VM solo-vm | Get-ScsiController", "solo-vm/SCSI controller 0,solo-vm/SCSI controller 1")]
       public void GetScsiControllerFindsTheControllersOfParentsDisksAndIds(string command, string expected)
       {
          var result = Run(Connected(), command);
@@ -144,19 +141,19 @@ $snapshot = [EvteTo.VimAutomation.ViCore.Impl.V1.VM.SnapshotImpl]::new($client, 
          Assert.Equal(new[] { "solo-vm/Network adapter 1", "app01/Network adapter 1" }, Names(Run(session, "Get-NetworkAdapter -VM solo-vm, app01")));
       }
 
-      // Set-NetworkAdapter writes nothing: the adapters are read again.
+      // New-NetworkAdapter and Set-NetworkAdapter write the adapters as the server holds them now.
       [Theory]
       [InlineData("New-NetworkAdapter -VM solo-vm -Portgroup DPortGroup01", "DPortGroup01", "")]
       [InlineData("New-NetworkAdapter -VM solo-vm -DistributedSwitch DSwitch01 -PortId 3", "DPortGroup01", "")]
       [InlineData("New-NetworkAdapter -VM solo-vm -DistributedSwitch DSwitch01 -PortId 4", "", "Core_VimService_NotFound")]
-      [InlineData("Get-NetworkAdapter -VM solo-vm | Set-NetworkAdapter -Portgroup DPortGroup01 -Confirm:$false", "DPortGroup01,DPortGroup01", "")]
-      [InlineData("Get-NetworkAdapter -VM app01 | Set-NetworkAdapter -NetworkName 'VM Network' -Confirm:$false", "VM Network,VM Network", "")]
-      [InlineData("Get-NetworkAdapter -VM solo-vm | Set-NetworkAdapter -DistributedSwitch DSwitch01 -PortId 0 -Confirm:$false", "DPortGroup01,DPortGroup01", "")]
+      [InlineData("Get-NetworkAdapter -VM solo-vm | Set-NetworkAdapter -Portgroup DPortGroup01 -Confirm:$false", "DPortGroup01", "")]
+      [InlineData("Get-NetworkAdapter -VM app01 | Set-NetworkAdapter -NetworkName 'VM Network' -Confirm:$false", "VM Network", "")]
+      [InlineData("Get-NetworkAdapter -VM solo-vm | Set-NetworkAdapter -DistributedSwitch DSwitch01 -PortId 0 -Confirm:$false", "DPortGroup01", "")]
       public void AdaptersConnectToNetworksPortGroupsAndPortsOfSwitches(string command, string networks, string errors)
       {
          var session = Connected();
 
-         var result = Run(session, command + (command.StartsWith("Get") ? "; Get-NetworkAdapter -VM solo-vm, app01" : "") + " | % NetworkName");
+         var result = Run(session, command + " | % NetworkName");
 
          Assert.Equal(List(errors), result.ErrorIds);
          Assert.Equal(List(networks), Names(result));

@@ -9,12 +9,12 @@ using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Impl.V1.Task;
 using EvteTo.VimAutomation.ViCore.Impl.V1.VirtualDevice;
-using EvteTo.VimAutomation.ViCore.Impl.V1.VM;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
+using EvteTo.VimAutomation.ViCore.Interop.V1.VM;
 using EvteTo.VimAutomation.ViCore.Interop.V1.VirtualDevice;
 using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Types.V1.VirtualDevice;
@@ -140,19 +140,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
       {
          var moRef = ViewConverter.ToMoRef(DistinguishedName.GetRdnValue(parentId));
          var view = GetView<Vim.ViewBase>(moRef);
-         VIObjectInterop parent;
-         Vim.VirtualMachineConfigInfo config;
-         if (view is Vim.VirtualMachineSnapshot snapshot)
-         {
-            var trees = ((Vim.VirtualMachine)GetView(snapshot.Vm)).Snapshot.RootSnapshotList;
-            parent = new SnapshotImpl(Client, Snapshots(trees).First(tree => tree.Snapshot.Equals(moRef)));
-            config = snapshot.Config;
-         }
-         else
-         {
-            parent = ViewConverter.ToObject(Client, view);
-            config = ((Vim.VirtualMachine)view).Config;
-         }
+         var parent = ViewConverter.ToObject(Client, view);
+         var config = view is Vim.VirtualMachineSnapshot snapshot ? snapshot.Config : ((Vim.VirtualMachine)view).Config;
          return config.Hardware.Device.Select(device => ToDevice(parent, device)).Where(device => device != null).ToList();
       }
 
@@ -191,14 +180,27 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       private List<TaskInterop> Remove(IEnumerable<VirtualDeviceInterop> devices, Vim.VirtualDeviceConfigSpecFileOperation? fileOperation)
       {
-         return devices.GroupBy(device => device.Parent.Id)
-            .Select(parent => Reconfigure(ViewConverter.ToMoRef(parent.Key), parent.Select(device => new Vim.VirtualDeviceConfigSpec
+         return devices.GroupBy(VmOf)
+            .Select(parent => Reconfigure(parent.Key, parent.Select(device => new Vim.VirtualDeviceConfigSpec
             {
                Operation = Operation.remove,
                FileOperation = fileOperation,
                Device = ((VirtualDeviceImpl)device).Device,
             })))
             .ToList();
+      }
+
+      /// <summary>
+      /// The VM whose device it is; the devices of a snapshot cannot be changed.
+      /// </summary>
+      private static MoRef VmOf(VirtualDeviceInterop device)
+      {
+         if (device.Parent is SnapshotInterop)
+         {
+            throw new VimException("Core_VirtualDeviceService_SnapshotDevice", ErrorCategory.InvalidOperation,
+               string.Format(Strings.Core_VirtualDeviceService_SnapshotDevice, device.Name, device.Parent.Name), targetObject: device);
+         }
+         return ViewConverter.ToMoRef(device.Parent.Id);
       }
 
       private TaskInterop Reconfigure(MoRef vm, IEnumerable<Vim.VirtualDeviceConfigSpec> changes, Func<object> result = null)
@@ -216,7 +218,15 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          var card = NewCard(backing, macAddress, startConnected, wakeOnLan, type);
          var before = vm.Config.Hardware.Device.Select(device => device.Key).ToList();
          return Reconfigure(vm.MoRef, new[] { new Vim.VirtualDeviceConfigSpec { Operation = Operation.add, Device = card } },
-            () => GetVirtualDevice<NetworkAdapterImpl>(new[] { vm.MoRef.ToString() }, null, null).First(nic => !before.Contains(nic.Device.Key)));
+            NetworkAdapterOf(vm.MoRef, nic => !before.Contains(nic.Device.Key)));
+      }
+
+      /// <summary>
+      /// Reads, once the task succeeded, the VM's adapter that matches.
+      /// </summary>
+      private Func<object> NetworkAdapterOf(MoRef vm, Func<NetworkAdapterImpl, bool> match)
+      {
+         return () => GetVirtualDevice<NetworkAdapterImpl>(new[] { vm.ToString() }, null, null).First(match);
       }
 
       /// <summary>
@@ -237,7 +247,7 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       /// <summary>
       /// An edit carries the whole adapter: a copy of the one read (of the new type, if any) with the
-      /// changes made.
+      /// changes made. The task's result is the adapter as changed.
       /// </summary>
       private TaskInterop EditNetworkAdapter(NetworkAdapterInterop networkAdapter, VirtualNetworkAdapterType? type,
          Action<Vim.VirtualMachine, Vim.VirtualEthernetCard> change)
@@ -245,9 +255,10 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          var old = (Vim.VirtualEthernetCard)((VirtualDeviceImpl)networkAdapter).Device;
          var card = CopyOf(old, (Vim.VirtualEthernetCard)Activator.CreateInstance(type == null ? old.GetType() : NetworkAdapterImpl.CardTypes[type.Value]));
          card.Connectable = CopyOf(old.Connectable, new Vim.VirtualDeviceConnectInfo());
-         var vm = ViewConverter.ToMoRef(networkAdapter.Parent.Id);
+         var vm = VmOf(networkAdapter);
          change((Vim.VirtualMachine)GetView(vm), card);
-         return Reconfigure(vm, new[] { new Vim.VirtualDeviceConfigSpec { Operation = Operation.edit, Device = card } });
+         return Reconfigure(vm, new[] { new Vim.VirtualDeviceConfigSpec { Operation = Operation.edit, Device = card } },
+            NetworkAdapterOf(vm, nic => nic.Device.Key == old.Key));
       }
 
       private static T CopyOf<T>(T from, T to)
