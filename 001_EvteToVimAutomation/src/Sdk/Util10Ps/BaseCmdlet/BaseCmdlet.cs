@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using System.Management.Automation;
+using System.Reflection;
 using System.Runtime.ExceptionServices;
 using EvteTo.VimAutomation.Sdk.Impl.V1;
 using EvteTo.VimAutomation.Sdk.Interop.V1;
@@ -144,6 +145,16 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
             }
          }
          _obsoleteWarnings.Clear();
+      }
+
+      /// <summary>
+      /// Sets a parameter as the base settles it or puts it back; a warning its setter queues is not the user's.
+      /// </summary>
+      internal void SetParameter(PropertyInfo property, object value)
+      {
+         int queued = _obsoleteWarnings.Count;
+         property.SetValue(this, value);
+         _obsoleteWarnings.RemoveRange(queued, _obsoleteWarnings.Count - queued);
       }
 
       protected virtual void DoWrite(object obj, string connectionId)

@@ -15,11 +15,11 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    /// </summary>
    public class ParameterBackupHelper
    {
-      private readonly Cmdlet _cmdlet;
+      private readonly BaseCmdlet _cmdlet;
       private readonly HashSet<string> _skipList = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
       private Dictionary<PropertyInfo, object> _values = new Dictionary<PropertyInfo, object>();
 
-      public ParameterBackupHelper(Cmdlet cmdlet)
+      public ParameterBackupHelper(BaseCmdlet cmdlet)
       {
          _cmdlet = cmdlet;
       }
@@ -40,7 +40,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          foreach (var saved in _values.Where(saved => !Equals(saved.Key.GetValue(_cmdlet), saved.Value)))
          {
-            saved.Key.SetValue(_cmdlet, saved.Value);
+            _cmdlet.SetParameter(saved.Key, saved.Value);
          }
       }
    }

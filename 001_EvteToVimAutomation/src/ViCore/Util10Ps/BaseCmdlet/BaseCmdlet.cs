@@ -60,7 +60,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
             if (value is DefaultMoValue || value is DefaultMoValue[])
             {
                value = inSet ? ContextValue(property) : null;
-               property.SetValue(this, value);
+               SetParameter(property, value);
             }
             if (viParameter?.Critical == true && value is IEnumerable given && given.IsEmpty() && MyInvocation.BoundParameters.ContainsKey(property.Name))
             {
