@@ -71,15 +71,18 @@ namespace EvteTo.VimAutomation.Tests
          Assert.Equal(new[] { "localhost" }, Names(Run(session, command + " -Server $global:DefaultVIServers[0]")));
       }
 
-      [Fact]
-      public void UidsGivenAsIdsNameTheirObjects()
+      [Theory]
+      [InlineData("Get-VMHost -Id (Get-VMHost solo.lab).Uid", "solo.lab")]
+      [InlineData("Get-VMHostNetworkAdapter -Id (Get-VMHostNetworkAdapter -VMHost solo.lab -Name vmk0).Uid", "vmk0")]
+      [InlineData("Get-VMHostHardware -Id (Get-VMHost solo.lab).Uid -SkipCACheck", "solo.lab")]
+      public void UidsGivenAsIdsNameTheirObjects(string command, string name)
       {
          var session = NewSession();
          Run(session, Connect);
 
-         var result = Run(session, "Get-VMHost -Id (Get-VMHost solo.lab).Uid | % Name");
+         var result = Run(session, command + " | % Name");
 
-         Assert.Equal(new[] { "solo.lab" }, result.Output.Select(o => (string)o.BaseObject));
+         Assert.Equal(new[] { name }, result.Output.Select(o => (string)o.BaseObject));
          Assert.Empty(result.ErrorIds);
       }
    }

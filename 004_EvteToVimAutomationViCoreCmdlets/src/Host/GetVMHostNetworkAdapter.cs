@@ -65,6 +65,12 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       [ObnArgumentTransformation(typeof(VIServer), Critical = true)]
       public VIServer[] Server { get; set; }
 
+      public GetVMHostNetworkAdapter()
+      {
+         // The worker reads the host of an id given as a Uid.
+         _uidDispatchHelper.SimplifyIds = false;
+      }
+
       /// <summary>
       /// The hosts, switches and port groups, so that each server's worker gets its own.
       /// </summary>
@@ -97,6 +103,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       protected override void EndProcessingErrorHandled()
       {
          _outputHelper.ReportErrorIfNotFound(Name);
+         _outputHelper.ReportErrorIfNotFound(Id, typeof(VIObject).GetProperty(nameof(VIObject.Id)));
          base.EndProcessingErrorHandled();
       }
    }

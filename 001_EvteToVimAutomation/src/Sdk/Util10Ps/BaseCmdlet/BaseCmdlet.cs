@@ -11,6 +11,7 @@ using EvteTo.VimAutomation.Sdk.Interop.V1.Task;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10;
+using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
 
 namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 {
@@ -258,6 +259,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       void IErrorWriter.WriteError(VimException exception)
       {
+         if (exception is ManagedObjectNotFound)
+         {
+            _outputHelper.ReportedNotFound.Add(exception.ErrorRecord.TargetObject);
+         }
          WriteError(exception.ErrorRecord);
       }
 

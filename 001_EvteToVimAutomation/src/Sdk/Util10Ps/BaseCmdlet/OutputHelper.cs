@@ -26,6 +26,11 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       public Dictionary<string, VIObjectCore> OutputCache { get; } = new Dictionary<string, VIObjectCore>();
 
+      /// <summary>
+      /// The ids the server already reported as not found, which are not reported again.
+      /// </summary>
+      internal HashSet<object> ReportedNotFound { get; } = new HashSet<object>();
+
       internal void Add(object obj)
       {
          if (obj is VIObjectCore written && written.Uid != null)
@@ -36,7 +41,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       /// <summary>
       /// Writes an error for each value (with wildcards) that matches the property (Name when null) of
-      /// no object written.
+      /// no object written; a Uid counts as the Id it ends with.
       /// </summary>
       public void ReportErrorIfNotFound(string[] values, PropertyInfo property = null)
       {
@@ -44,8 +49,9 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          string noun = _cmdlet.GetType().GetCustomAttribute<CmdletAttribute>()?.NounName;
          foreach (var value in values ?? new string[0])
          {
-            var pattern = WildcardPattern.Get(value, WildcardOptions.IgnoreCase);
-            if (!OutputCache.Values.Any(o => property.DeclaringType.IsInstanceOfType(o) && pattern.IsMatch(property.GetValue(o) as string ?? "")))
+            string id = DistinguishedName.GetRdnValue(value);
+            var pattern = WildcardPattern.Get(id, WildcardOptions.IgnoreCase);
+            if (!ReportedNotFound.Contains(id) && !OutputCache.Values.Any(o => property.DeclaringType.IsInstanceOfType(o) && pattern.IsMatch(property.GetValue(o) as string ?? "")))
             {
                CoreServiceFactory.CoreService.ErrorService.ProcessError(ExceptionHelper.CreateClientSideException(
                   "Core_OutputHelper_ReportErrorIfNotFound_ObjectNotFound", ErrorCategory.ObjectNotFound, value, null,
