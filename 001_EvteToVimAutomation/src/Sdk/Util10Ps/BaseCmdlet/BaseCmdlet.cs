@@ -11,7 +11,10 @@ using EvteTo.VimAutomation.Sdk.Interop.V1.Task;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10;
+using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
 using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
+using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 
 namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 {
@@ -202,6 +205,12 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          GetMoListFromCmdletParameter(out var moList, out _, out _);
          var connections = ConnectionListFromParameter ?? TryGetDefaultConnectionList();
          var onConnections = ObnArgumentTransformationAttribute.OnConnections(moList, connections);
+         foreach (var mo in moList?.Except(onConnections) ?? Enumerable.Empty<VIObjectCoreInterop>())
+         {
+            CoreServiceFactory.CoreService.ErrorService.ProcessError(ExceptionHelper.CreateClientSideException(
+               "Core_BaseCmdlet_NotOnServers", ErrorCategory.ObjectNotFound, mo, null, typeof(VimException), ResourceHelper.ResourceService,
+               null, (mo as NamedObject)?.Name ?? mo.Uid, string.Join(", ", connections.Select(c => c.Name))));
+         }
          if (moList?.Count > 0 && onConnections.Count == 0)
          {
             // Every object was found by name on other servers: there is nothing to work on.
