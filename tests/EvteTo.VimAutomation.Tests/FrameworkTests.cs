@@ -8,7 +8,8 @@ namespace EvteTo.VimAutomation.Tests
 {
    /// <summary>
    /// The rules of the base pipeline, through the module's sequential Get-VMHostPciDevice and
-   /// parallel Get-Datacenter (the hosts of both test servers hold PCI devices and a datacenter Lab).
+   /// parallel Get-Datacenter (the hosts of both test servers hold PCI devices and a datacenter Lab),
+   /// and of names and Uids given for objects.
    /// </summary>
    public class FrameworkTests : TestSession
    {
@@ -84,6 +85,23 @@ namespace EvteTo.VimAutomation.Tests
 
          Assert.Equal(new[] { name }, result.Output.Select(o => (string)o.BaseObject));
          Assert.Empty(result.ErrorIds);
+      }
+
+      // vSwitch0 is on two hosts; app01 waits on a question.
+      [Theory]
+      [InlineData("New-VirtualPortGroup -VirtualSwitch nosuch -Name X", "", "Could not find VirtualSwitch with name 'nosuch'.")]
+      [InlineData("New-VirtualPortGroup -VirtualSwitch vSwitch0 -Name X", "", "The name 'vSwitch0' stands for more than one VirtualSwitch")]
+      [InlineData("Get-VMQuestion -VM nosuchvm, app01 | % Id", "vm-2-question-1", "Could not find VirtualMachine with name 'nosuchvm'.")]
+      [InlineData("Get-VMQuestion -VM nosuchvm", "", "Could not find VirtualMachine with name 'nosuchvm'.")]
+      public void NamesThatMatchNoneOrSeveralObjectsAreReported(string command, string output, string error)
+      {
+         var session = NewSession();
+         Run(session, Connect);
+
+         var result = Run(session, command);
+
+         Assert.Equal(output, string.Join(",", result.Output));
+         Assert.Contains(error, result.Streams.Error.Single().ToString());
       }
    }
 }

@@ -34,6 +34,11 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       private readonly List<string> _obsoleteWarnings = new List<string>();
       private readonly HashSet<string> _obsoleteWarningsShown = new HashSet<string>();
 
+      /// <summary>
+      /// The names that the binding of the parameters did not find, written before the work.
+      /// </summary>
+      internal readonly List<VimException> BindingErrors = new List<VimException>();
+
       protected BaseCmdlet()
       {
          _messageHelper = new MessageHelper(this);
@@ -151,6 +156,13 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          _obsoleteWarnings.Clear();
       }
 
+      private void WriteBindingErrors()
+      {
+         // PowerShell may transform a positional argument more than once.
+         BindingErrors.DistinctBy(e => e.Message).ToList().ForEach(CoreServiceFactory.CoreService.ErrorService.ProcessError);
+         BindingErrors.Clear();
+      }
+
       /// <summary>
       /// Sets a parameter as the base settles it or puts it back; a warning its setter queues is not the user's.
       /// </summary>
@@ -234,6 +246,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
+            WriteBindingErrors();
             BeginProcessingErrorHandled();
             WriteObsoleteWarnings();
             _uidDispatchHelper.Simplify(this);
@@ -247,6 +260,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             try
             {
+               WriteBindingErrors();
                WriteObsoleteWarnings();
                _uidDispatchHelper.Simplify(this);
                ProcessRecordErrorHandled();

@@ -2,10 +2,15 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Management.Automation;
+using System.Reflection;
 using System.Runtime.CompilerServices;
 using EvteTo.VimAutomation.Sdk.Types.V1;
+using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
+using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Resources;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
+using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 using VIObjectCoreInterop = EvteTo.VimAutomation.Sdk.Interop.V1.VIObjectCoreInterop;
 
 namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
@@ -17,8 +22,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
    /// alarm definitions, host profiles, customization specifications, snapshots, the hosts' switches, port
    /// groups and NICs, tags and tag categories, content library items), and the base keeps the objects on
    /// the command's servers (OnConnections).
-   /// A plain name (no wildcard) that matches nothing stops the command when Critical is set and is
-   /// dropped otherwise; a pattern that matches nothing gives nothing.
+   /// A plain name (no wildcard) that matches nothing stops the command when Critical is set, or when
+   /// nothing matched and the parameter cannot be left empty; otherwise the command writes it as an error
+   /// before its work, which skips a parameter none of whose names matched. A pattern that matches nothing
+   /// gives nothing. A parameter that takes one object stops the command when its names match none or several.
    /// </summary>
    [AttributeUsage(AttributeTargets.Property | AttributeTargets.Field)]
    public class ObnArgumentTransformationAttribute : ArgumentTransformationAttribute
@@ -53,44 +60,100 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       /// <summary>
       /// The parameter whose object the names are looked up in: a name that matches nothing on the servers is left
-      /// as it is, for the command to look up there.
+      /// as it is when a later transformation of the parameter takes names, for the command to look up there.
       /// </summary>
       public string ContextPrincipalName { get; set; }
 
       public override object Transform(EngineIntrinsics engineIntrinsics, object inputData)
       {
+         var (command, property) = BoundParameter(engineIntrinsics);
          var items = LanguagePrimitives.GetEnumerable(inputData)?.Cast<object>() ?? new[] { inputData };
          var result = new List<object>();
+         var names = new List<string>();
+         var notFound = new List<string>();
          foreach (var item in items)
          {
             object value = item is PSObject psObject ? psObject.BaseObject : item;
             if (value is string name)
             {
-               result.AddRange(FindByName(name, engineIntrinsics.SessionState));
+               var found = FindByName(name, engineIntrinsics.SessionState);
+               names.Add(name);
+               if (found.Count == 0 && (ContextPrincipalName != null && !Critical
+                   && (property == null || property.GetCustomAttributes<ArgumentTransformationAttribute>().Count() > 1)
+                   || FoundForAnother(command, property, name, engineIntrinsics.SessionState)))
+               {
+                  // Left as it is, for a later transformation or for another parameter at this position.
+                  found.Add(name);
+               }
+               else if (found.Count == 0 && !WildcardPattern.ContainsWildcardCharacters(name))
+               {
+                  notFound.Add(name);
+               }
+               result.AddRange(found);
             }
             else
             {
                result.Add(value);
             }
          }
+         bool one = property?.PropertyType.IsArray == false;
+         bool mayBeEmpty = property != null && !one && !property.GetCustomAttributes<ParameterAttribute>().Any(p => p.Mandatory)
+            && !property.IsDefined(typeof(ValidateNotNullOrEmptyAttribute));
+         if (notFound.Count > 0 && (Critical || result.Count == 0 && !mayBeEmpty) || one && result.Count == 0 && names.Count > 0)
+         {
+            throw Error(Strings.Core_ObnArgumentTransformation_NotFound, notFound.Count > 0 ? notFound : names);
+         }
+         if (one && result.Count > 1 && names.Count > 0)
+         {
+            throw Error(Strings.Core_ObnArgumentTransformation_MoreThanOne, names);
+         }
+         (command as BaseCmdlet)?.BindingErrors.AddRange(notFound.Select(name => ExceptionHelper.CreateClientSideException(
+            "Core_ObnArgumentTransformation_NotFound", ErrorCategory.ObjectNotFound, name, null, typeof(VimException),
+            ResourceHelper.ResourceService, null, TypeNames, name)));
          // One object also binds to a parameter that takes one.
          return result.Count == 1 ? result[0] : result.ToArray();
       }
 
-      private IEnumerable<object> FindByName(string name, SessionState sessionState)
+      private string TypeNames => string.Join(", ", _types.Select(t => t.Name));
+
+      private ArgumentTransformationMetadataException Error(string text, IEnumerable<string> names)
+      {
+         return new ArgumentTransformationMetadataException(string.Format(text, TypeNames, string.Join(", ", names)));
+      }
+
+      /// <summary>
+      /// The command whose parameter is bound and that parameter, the command's property with this attribute.
+      /// PowerShell hands a transformation neither, nor do its public command metadata hold this instance; the
+      /// command is its engine's current command processor's. Nulls where that cannot be read.
+      /// </summary>
+      private (object Command, PropertyInfo Property) BoundParameter(EngineIntrinsics engineIntrinsics)
+      {
+         const BindingFlags nonPublic = BindingFlags.NonPublic | BindingFlags.Instance;
+         object context = typeof(EngineIntrinsics).GetField("_context", nonPublic)?.GetValue(engineIntrinsics);
+         object processor = context?.GetType().GetProperty("CurrentCommandProcessor", nonPublic)?.GetValue(context);
+         object command = processor?.GetType().GetProperty("Command", nonPublic)?.GetValue(processor);
+         var property = command?.GetType().GetProperties().FirstOrDefault(p =>
+            p.GetCustomAttribute<ObnArgumentTransformationAttribute>() is { } other && other._types.SequenceEqual(_types)
+            && other.Critical == Critical && other.ContextPrincipalName == ContextPrincipalName);
+         return (command, property);
+      }
+
+      /// <summary>
+      /// Whether another parameter at the position of this one finds the name: PowerShell's positional binding
+      /// tries each parameter there and binds that one, as this one does not take the name.
+      /// </summary>
+      private static bool FoundForAnother(object command, PropertyInfo property, string name, SessionState sessionState)
+      {
+         var positions = property?.GetCustomAttributes<ParameterAttribute>().Select(p => p.Position).Where(p => p >= 0).ToList();
+         return positions?.Count > 0 && command.GetType().GetProperties().Any(other => other.Name != property.Name
+            && other.GetCustomAttributes<ParameterAttribute>().Any(p => positions.Contains(p.Position))
+            && other.GetCustomAttribute<ObnArgumentTransformationAttribute>()?.FindByName(name, sessionState).Count > 0);
+      }
+
+      private List<object> FindByName(string name, SessionState sessionState)
       {
          var pattern = WildcardPattern.Get(name, WildcardOptions.IgnoreCase);
-         var found = Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(FoundObjects(name, sessionState)).ToList();
-         if (found.Count == 0 && ContextPrincipalName != null)
-         {
-            return new object[] { name };
-         }
-         if (found.Count == 0 && Critical && !WildcardPattern.ContainsWildcardCharacters(name))
-         {
-            throw new ArgumentTransformationMetadataException(string.Format(
-               Strings.Core_ObnArgumentTransformation_NotFound, string.Join(", ", _types.Select(t => t.Name)), name));
-         }
-         return found;
+         return Candidates().Where(c => pattern.IsMatch(c.Name)).Cast<object>().Concat(FoundObjects(name, sessionState)).ToList();
       }
 
       private IEnumerable<VIConnection> Candidates()
