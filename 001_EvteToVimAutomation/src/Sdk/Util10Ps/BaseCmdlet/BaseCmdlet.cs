@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using System.Management.Automation;
+using System.Reflection;
 using System.Runtime.ExceptionServices;
 using EvteTo.VimAutomation.Sdk.Impl.V1;
 using EvteTo.VimAutomation.Sdk.Interop.V1;
@@ -10,6 +11,10 @@ using EvteTo.VimAutomation.Sdk.Interop.V1.Task;
 using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10;
+using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
+using EvteTo.VimAutomation.ViCore.Cmdlets.Commands;
+using EvteTo.VimAutomation.ViCore.Types.V1.ErrorHandling;
+using ErrorCategory = EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory;
 
 namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 {
@@ -28,6 +33,11 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       protected readonly UidDispatchHelper _uidDispatchHelper = new UidDispatchHelper();
       private readonly List<string> _obsoleteWarnings = new List<string>();
       private readonly HashSet<string> _obsoleteWarningsShown = new HashSet<string>();
+
+      /// <summary>
+      /// The names that the binding of the parameters did not find, written before the work.
+      /// </summary>
+      internal readonly List<VimException> BindingErrors = new List<VimException>();
 
       protected BaseCmdlet()
       {
@@ -146,6 +156,23 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          _obsoleteWarnings.Clear();
       }
 
+      private void WriteBindingErrors()
+      {
+         // PowerShell may transform a positional argument more than once.
+         BindingErrors.DistinctBy(e => e.Message).ToList().ForEach(CoreServiceFactory.CoreService.ErrorService.ProcessError);
+         BindingErrors.Clear();
+      }
+
+      /// <summary>
+      /// Sets a parameter as the base settles it or puts it back; a warning its setter queues is not the user's.
+      /// </summary>
+      internal void SetParameter(PropertyInfo property, object value)
+      {
+         int queued = _obsoleteWarnings.Count;
+         property.SetValue(this, value);
+         _obsoleteWarnings.RemoveRange(queued, _obsoleteWarnings.Count - queued);
+      }
+
       protected virtual void DoWrite(object obj, string connectionId)
       {
          WriteObject(obj, true);
@@ -190,6 +217,12 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          GetMoListFromCmdletParameter(out var moList, out _, out _);
          var connections = ConnectionListFromParameter ?? TryGetDefaultConnectionList();
          var onConnections = ObnArgumentTransformationAttribute.OnConnections(moList, connections);
+         foreach (var mo in moList?.Except(onConnections) ?? Enumerable.Empty<VIObjectCoreInterop>())
+         {
+            CoreServiceFactory.CoreService.ErrorService.ProcessError(ExceptionHelper.CreateClientSideException(
+               "Core_BaseCmdlet_NotOnServers", ErrorCategory.ObjectNotFound, mo, null, typeof(VimException), ResourceHelper.ResourceService,
+               null, (mo as NamedObject)?.Name ?? mo.Uid, string.Join(", ", connections.Select(c => c.Name))));
+         }
          if (moList?.Count > 0 && onConnections.Count == 0)
          {
             // Every object was found by name on other servers: there is nothing to work on.
@@ -213,6 +246,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       {
          using (ErrorServiceImpl.Enter(this))
          {
+            WriteBindingErrors();
             BeginProcessingErrorHandled();
             WriteObsoleteWarnings();
             _uidDispatchHelper.Simplify(this);
@@ -226,6 +260,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             try
             {
+               WriteBindingErrors();
                WriteObsoleteWarnings();
                _uidDispatchHelper.Simplify(this);
                ProcessRecordErrorHandled();
@@ -247,6 +282,10 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       void IErrorWriter.WriteError(VimException exception)
       {
+         if (exception is ManagedObjectNotFound)
+         {
+            _outputHelper.ReportedNotFound.Add(exception.ErrorRecord.TargetObject);
+         }
          WriteError(exception.ErrorRecord);
       }
 
