@@ -103,5 +103,23 @@ namespace EvteTo.VimAutomation.Tests
          Assert.Equal(output, string.Join(",", result.Output));
          Assert.Contains(error, result.Streams.Error.Single().ToString());
       }
+
+      // -VM and -Template of the device getters, -VM and -VMHost of Get-VMStartPolicy take names from the pipeline;
+      // an empty list given to one of them leaves the other's objects to work on. solo.lab starts solo-vm.
+      [Theory]
+      [InlineData("'solo-vm', 'tpl01' | Get-HardDisk | % { $_.Parent.Name + ' ' + $_.Name }", "solo-vm Hard disk 1,solo-vm Hard disk 2,tpl01 Hard disk 1", null)]
+      [InlineData("'solo.lab' | Get-VMStartPolicy | % VMId", "VirtualMachine-vm-1", null)]
+      [InlineData("Get-NetworkAdapter -VM solo-vm -Template @() | % Name", "Network adapter 1", null)]
+      [InlineData("'nosuchvm' | Get-HardDisk", "", "Could not find VirtualMachine, Template with name 'nosuchvm'.")]
+      public void APipedNameGoesToTheParameterThatFindsIt(string command, string output, string error)
+      {
+         var session = NewSession();
+         Run(session, Connect);
+
+         var result = Run(session, command);
+
+         Assert.Equal(output, string.Join(",", result.Output));
+         Assert.Equal(error == null ? new string[0] : new[] { error }, result.Streams.Error.Select(e => e.ToString()));
+      }
    }
 }

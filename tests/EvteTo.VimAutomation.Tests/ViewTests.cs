@@ -39,6 +39,8 @@ class Mirror : EvteTo.VimAutomation.ViCore.Types.V1.ViewBaseMirroredObject {
       [InlineData("Get-View -VIObject Lab, 127.0.0.1 | % MoRef", new[] { "Datacenter-datacenter-1", "ServiceInstance-ServiceInstance" })]
       [InlineData("Get-View -Id HostSystem-host-4, ServiceInstance | % MoRef", new[] { "HostSystem-host-4", "ServiceInstance-ServiceInstance" })]
       [InlineData("Get-View -Id Datastore-datastore-1 | % { $_.GetType().FullName + ' ' + $_.Name }", new[] { "EvteTo.Vim.Datastore local1" })]
+      [InlineData("Get-View solo-vm | % MoRef", new[] { "VirtualMachine-vm-1" })]
+      [InlineData("Get-View HostSystem-host-4 | % MoRef", new[] { "HostSystem-host-4" })]
       public void GetViewGetsTheViewsOfObjectsAndIds(string command, string[] expected)
       {
          var result = Run(Connected(), command);

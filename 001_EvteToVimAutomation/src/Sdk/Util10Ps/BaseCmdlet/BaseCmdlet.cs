@@ -39,6 +39,11 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       /// </summary>
       internal readonly List<VimException> BindingErrors = new List<VimException>();
 
+      /// <summary>
+      /// The parameters the command line gave, known from BeginProcessing on; a parameter bound after it takes a pipeline object.
+      /// </summary>
+      internal ICollection<string> CommandLineParameters { get; private set; }
+
       protected BaseCmdlet()
       {
          _messageHelper = new MessageHelper(this);
@@ -247,6 +252,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          using (ErrorServiceImpl.Enter(this))
          {
             WriteBindingErrors();
+            CommandLineParameters = MyInvocation.BoundParameters.Keys.ToList();
             BeginProcessingErrorHandled();
             WriteObsoleteWarnings();
             _uidDispatchHelper.Simplify(this);

@@ -33,6 +33,9 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       // The objects found by name, which the base keeps only on the command's servers.
       private static readonly ConditionalWeakTable<object, object> FoundByName = new ConditionalWeakTable<object, object>();
 
+      // The empty lists of names that matched nothing, which leave the command nothing to work on.
+      private static readonly ConditionalWeakTable<object, object> NoneMatched = new ConditionalWeakTable<object, object>();
+
       /// <summary>
       /// What looks up the objects of a name (with wildcards) on one server; the objects of the
       /// parameter's types are kept. A family whose objects are not in the inventory adds its finder.
@@ -67,6 +70,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       public override object Transform(EngineIntrinsics engineIntrinsics, object inputData)
       {
          var (command, property) = BoundParameter(engineIntrinsics);
+         var takers = Takers(command, property, out bool piped);
          var items = LanguagePrimitives.GetEnumerable(inputData)?.Cast<object>() ?? new[] { inputData };
          var result = new List<object>();
          var names = new List<string>();
@@ -80,9 +84,9 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
                names.Add(name);
                if (found.Count == 0 && (ContextPrincipalName != null && !Critical
                    && (property == null || property.GetCustomAttributes<ArgumentTransformationAttribute>().Count() > 1)
-                   || FoundForAnother(command, property, name, engineIntrinsics.SessionState)))
+                   || takers.Any(other => other.Name != property.Name && TakesName(other, name, piped, engineIntrinsics.SessionState))))
                {
-                  // Left as it is, for a later transformation or for another parameter at this position.
+                  // Left as it is, for a later transformation or for another parameter that takes it.
                   found.Add(name);
                }
                else if (found.Count == 0 && !WildcardPattern.ContainsWildcardCharacters(name))
@@ -107,11 +111,35 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             throw Error(Strings.Core_ObnArgumentTransformation_MoreThanOne, names);
          }
+         // A piped name that none of the parameters taking it finds is reported once, with the types of them all.
+         string typeNames = piped && takers.Count > 0 ? string.Join(", ", takers.Select(p => p.GetCustomAttribute<ObnArgumentTransformationAttribute>())
+            .Where(lookup => lookup != null).SelectMany(lookup => lookup._types).Select(t => t.Name).Distinct()) : TypeNames;
          (command as BaseCmdlet)?.BindingErrors.AddRange(notFound.Select(name => ExceptionHelper.CreateClientSideException(
             "Core_ObnArgumentTransformation_NotFound", ErrorCategory.ObjectNotFound, name, null, typeof(VimException),
-            ResourceHelper.ResourceService, null, TypeNames, name)));
+            ResourceHelper.ResourceService, null, typeNames, name)));
+         var elementType = property?.PropertyType.GetElementType();
+         if (elementType != null && result.All(elementType.IsInstanceOfType))
+         {
+            // A list of the parameter's own type binds in PowerShell's first pass, which converts nothing, before another
+            // parameter at its position takes the text its own way (Get-View's Id).
+            var list = Array.CreateInstance(elementType, result.Count);
+            Array.Copy(result.ToArray(), list, result.Count);
+            if (result.Count == 0 && names.Count > 0)
+            {
+               NoneMatched.AddOrUpdate(list, null);
+            }
+            return list;
+         }
          // One object also binds to a parameter that takes one.
          return result.Count == 1 ? result[0] : result.ToArray();
+      }
+
+      /// <summary>
+      /// Whether the value of a parameter is the list of names that matched nothing.
+      /// </summary>
+      public static bool MatchedNothing(object value)
+      {
+         return value != null && NoneMatched.TryGetValue(value, out _);
       }
 
       private string TypeNames => string.Join(", ", _types.Select(t => t.Name));
@@ -139,15 +167,28 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       }
 
       /// <summary>
-      /// Whether another parameter at the position of this one finds the name: PowerShell's positional binding
-      /// tries each parameter there and binds that one, as this one does not take the name.
+      /// The parameter and those PowerShell tries its argument on as well, in the command's order: from the command line,
+      /// those at its position, of which it binds one; a pipeline object (piped), those that take the pipeline and that
+      /// the command line did not give, of which it binds each that takes the object.
       /// </summary>
-      private static bool FoundForAnother(object command, PropertyInfo property, string name, SessionState sessionState)
+      private static List<PropertyInfo> Takers(object command, PropertyInfo property, out bool piped)
       {
+         var commandLine = (command as BaseCmdlet)?.CommandLineParameters;
+         piped = commandLine != null;
          var positions = property?.GetCustomAttributes<ParameterAttribute>().Select(p => p.Position).Where(p => p >= 0).ToList();
-         return positions?.Count > 0 && command.GetType().GetProperties().Any(other => other.Name != property.Name
-            && other.GetCustomAttributes<ParameterAttribute>().Any(p => positions.Contains(p.Position))
-            && other.GetCustomAttribute<ObnArgumentTransformationAttribute>()?.FindByName(name, sessionState).Count > 0);
+         return property == null ? new List<PropertyInfo>() : command.GetType().GetProperties().Where(other => other.Name == property.Name
+            || other.GetCustomAttributes<ParameterAttribute>().Any(p => commandLine == null ? positions.Contains(p.Position)
+               : p.ValueFromPipeline && !commandLine.Contains(other.Name))).ToList();
+      }
+
+      /// <summary>
+      /// Whether another parameter takes the name in place of this one: it finds the name, or, at the same position,
+      /// reads the text its own way (a transformation that is no lookup by name).
+      /// </summary>
+      private static bool TakesName(PropertyInfo other, string name, bool piped, SessionState sessionState)
+      {
+         var lookup = other.GetCustomAttribute<ObnArgumentTransformationAttribute>();
+         return lookup != null ? lookup.FindByName(name, sessionState).Count > 0 : !piped && other.IsDefined(typeof(ArgumentTransformationAttribute));
       }
 
       private List<object> FindByName(string name, SessionState sessionState)

@@ -41,8 +41,8 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       /// Settles the ViParameter parameters first: a placeholder of Framework.DefaultValue becomes the
       /// value of the context (for a parameter of the current parameter set) or nothing (all
       /// objects); a Mandatory one of the current set that is then empty ends the command, a Critical
-      /// one or one that takes names (ObnArgumentTransformation) that was given and is empty ends the
-      /// pipeline object's work. A ProviderContext parameter's placeholder is settled the same way.
+      /// one that was given and is empty, or one given names (ObnArgumentTransformation) none of which
+      /// matched, ends the pipeline object's work. A ProviderContext parameter's placeholder is settled the same way.
       /// </summary>
       protected override void ProcessRecordErrorHandled()
       {
@@ -63,7 +63,8 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
                value = inSet ? ContextValue(property) : null;
                SetParameter(property, value);
             }
-            if ((viParameter?.Critical == true || byName) && value is IEnumerable given && given.IsEmpty() && MyInvocation.BoundParameters.ContainsKey(property.Name))
+            if ((viParameter?.Critical == true && value is IEnumerable given && given.IsEmpty() || ObnArgumentTransformationAttribute.MatchedNothing(value))
+                && MyInvocation.BoundParameters.ContainsKey(property.Name))
             {
                // Names that matched nothing leave nothing to work on.
                return;
