@@ -153,6 +153,7 @@ namespace EvteTo.VimAutomation.Tests
          Run(session, "$pg = (Get-SecurityPolicy -VirtualPortGroup 'VM Network').VirtualPortGroup; New-TagAssignment Prod $pg");
 
          Assert.Equal(new[] { "Prod VM Network" }, Lines(Run(session, "Get-TagAssignment -Entity $pg | % { $_.Tag.Name + ' ' + $_.Entity.Name }")));
+         Assert.Equal(new[] { "Prod VM Network" }, Lines(Run(session, "Get-TagAssignment -Category Env | % { $_.Tag.Name + ' ' + $_.Entity.Name }")));
          Run(session, "Get-TagAssignment -Entity $pg | Remove-TagAssignment -Confirm:$false");
          Assert.Empty(Run(session, "Get-TagAssignment -Entity $pg").Output);
       }

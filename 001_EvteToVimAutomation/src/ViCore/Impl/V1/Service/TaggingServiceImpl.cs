@@ -135,7 +135,8 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
 
       /// <summary>
       /// The given entities stand for themselves in their assignments; without them each assigned
-      /// entity becomes the module's object of its kind.
+      /// entity becomes the module's object of its kind, and a host's network the port groups of that
+      /// name on its hosts (ToMoRef).
       /// </summary>
       public IEnumerable<TagAssignmentInterop> GetTagAssignment(VIObjectCoreInterop[] entity, TagCategoryInterop[] category)
       {
@@ -146,12 +147,21 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
          {
             VIObjectCore target = null;
             if (tags.TryGetValue(attachment.TagId, out var tag)
-                && (entities == null ? (target = ViewConverter.ToObject(Client, GetView(attachment.Object))) != null : entities.TryGetValue(attachment.Object, out target)))
+                && (entities == null || entities.TryGetValue(attachment.Object, out target)))
             {
-               assignments.Add(new TagAssignmentImpl(Client, tag, target));
+               assignments.AddRange((target != null ? new[] { target } : ToObjects(attachment.Object)).Select(t => new TagAssignmentImpl(Client, tag, t)));
             }
          }
          return assignments;
+      }
+
+      private IEnumerable<VIObjectCore> ToObjects(Vim.ManagedObjectReference moRef)
+      {
+         var view = GetView(moRef);
+         var obj = ViewConverter.ToObject(Client, view);
+         return obj != null ? new[] { obj } : view is Vim.Network network
+            ? Client.VirtualNetworkService.GetHostNetworkObjects(network.Name).OfType<VirtualPortGroup>().Where(portGroup => ToMoRef(portGroup).Equals(moRef))
+            : Enumerable.Empty<VIObjectCore>();
       }
 
       public TagAssignmentInterop NewTagAssignment(VIObjectCoreInterop entity, TagInterop tag)
