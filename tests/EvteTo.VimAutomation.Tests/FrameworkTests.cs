@@ -93,6 +93,7 @@ namespace EvteTo.VimAutomation.Tests
       [InlineData("New-VirtualPortGroup -VirtualSwitch vSwitch0 -Name X", "", "The name 'vSwitch0' stands for more than one VirtualSwitch")]
       [InlineData("Get-VMQuestion -VM nosuchvm, app01 | % Id", "vm-2-question-1", "Could not find VirtualMachine with name 'nosuchvm'.")]
       [InlineData("Get-VMQuestion -VM nosuchvm", "", "Could not find VirtualMachine with name 'nosuchvm'.")]
+      [InlineData("Get-View -VIObject solo-vm, nosuch | % Name", "solo-vm", "DistributedPortGroup with name 'nosuch'.")]
       public void NamesThatMatchNoneOrSeveralObjectsAreReported(string command, string output, string error)
       {
          var session = NewSession();

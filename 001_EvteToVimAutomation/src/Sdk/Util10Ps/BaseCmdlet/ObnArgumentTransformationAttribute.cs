@@ -69,8 +69,8 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
 
       public override object Transform(EngineIntrinsics engineIntrinsics, object inputData)
       {
-         var (command, property) = BoundParameter(engineIntrinsics);
-         var takers = Takers(command, property, out bool piped);
+         var (command, property, named) = BoundParameter(engineIntrinsics);
+         var takers = Takers(command, property, named, out bool piped);
          var items = LanguagePrimitives.GetEnumerable(inputData)?.Cast<object>() ?? new[] { inputData };
          var result = new List<object>();
          var names = new List<string>();
@@ -150,11 +150,13 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       }
 
       /// <summary>
-      /// The command whose parameter is bound and that parameter, the command's property with this attribute.
-      /// PowerShell hands a transformation neither, nor do its public command metadata hold this instance; the
-      /// command is its engine's current command processor's. Nulls where that cannot be read.
+      /// The command whose parameter is bound and that parameter, the command's property with this attribute, and
+      /// whether the command line names the argument: PowerShell binds the named arguments before the others, and
+      /// keeps them among its unbound ones while it does. PowerShell hands a transformation none of these, nor do its
+      /// public command metadata hold this instance; the command is its engine's current command processor's. Nulls
+      /// (and not named) where that cannot be read.
       /// </summary>
-      private (object Command, PropertyInfo Property) BoundParameter(EngineIntrinsics engineIntrinsics)
+      private (object Command, PropertyInfo Property, bool Named) BoundParameter(EngineIntrinsics engineIntrinsics)
       {
          const BindingFlags nonPublic = BindingFlags.NonPublic | BindingFlags.Instance;
          object context = typeof(EngineIntrinsics).GetField("_context", nonPublic)?.GetValue(engineIntrinsics);
@@ -163,21 +165,24 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          var property = command?.GetType().GetProperties().FirstOrDefault(p =>
             p.GetCustomAttribute<ObnArgumentTransformationAttribute>() is { } other && other._types.SequenceEqual(_types)
             && other.Critical == Critical && other.ContextPrincipalName == ContextPrincipalName);
-         return (command, property);
+         object binder = processor?.GetType().GetProperty("CmdletParameterBinderController", nonPublic)?.GetValue(processor);
+         bool named = (binder?.GetType().GetProperty("UnboundArguments", nonPublic)?.GetValue(binder) as System.Collections.IEnumerable)?
+            .Cast<object>().Any(argument => argument.GetType().GetProperty("ParameterNameSpecified", nonPublic)?.GetValue(argument) is true) == true;
+         return (command, property, named);
       }
 
       /// <summary>
       /// The parameter and those PowerShell tries its argument on as well, in the command's order: from the command line,
-      /// those at its position, of which it binds one; a pipeline object (piped), those that take the pipeline and that
-      /// the command line did not give, of which it binds each that takes the object.
+      /// for an argument it does not name, those at its position, of which it binds one; a pipeline object (piped), those
+      /// that take the pipeline and that the command line did not give, of which it binds each that takes the object.
       /// </summary>
-      private static List<PropertyInfo> Takers(object command, PropertyInfo property, out bool piped)
+      private static List<PropertyInfo> Takers(object command, PropertyInfo property, bool named, out bool piped)
       {
          var commandLine = (command as BaseCmdlet)?.CommandLineParameters;
          piped = commandLine != null;
          var positions = property?.GetCustomAttributes<ParameterAttribute>().Select(p => p.Position).Where(p => p >= 0).ToList();
          return property == null ? new List<PropertyInfo>() : command.GetType().GetProperties().Where(other => other.Name == property.Name
-            || other.GetCustomAttributes<ParameterAttribute>().Any(p => commandLine == null ? positions.Contains(p.Position)
+            || other.GetCustomAttributes<ParameterAttribute>().Any(p => commandLine == null ? !named && positions.Contains(p.Position)
                : p.ValueFromPipeline && !commandLine.Contains(other.Name))).ToList();
       }
 
