@@ -159,8 +159,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
       {
          base.BeginProcessing();
 
-         // check for empty configuration
-         if (!_proxyPolicySpecified &&
+         // check for empty configuration; a proxy policy may still come from the pipeline
+         if (!MyInvocation.ExpectingInput &&
+             !_proxyPolicySpecified &&
              !_defaultServerModeSpecified &&
              !_participateInCeip.HasValue &&
              !_ceipProxyPolicySpecified &&

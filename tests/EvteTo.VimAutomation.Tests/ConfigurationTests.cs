@@ -30,9 +30,10 @@ namespace EvteTo.VimAutomation.Tests
          string before = File.Exists(file) ? File.ReadAllText(file) : null;
          try
          {
-            Run(NewSession(), "& $SetConfig -WebOperationTimeoutSeconds 45 -Confirm:$false");
+            Run(NewSession(), "& $SetConfig -WebOperationTimeoutSeconds 45 -Confirm:$false; 'NoProxy' | & $SetConfig -Confirm:$false");
 
             Assert.Contains("<WebOperationTimeoutSeconds>45</WebOperationTimeoutSeconds>", File.ReadAllText(file));
+            Assert.Contains("<ProxyPolicy>NoProxy</ProxyPolicy>", File.ReadAllText(file));
          }
          finally
          {
