@@ -28,6 +28,7 @@ namespace EvteTo.VimAutomation.Tests
          Assert.True(server.IsConnected);
          Assert.Equal("/SrmServer=tester@localhost:443/", server.Uid);
          Assert.Same(server, result.Output[1].BaseObject);
+         Assert.Equal(new object[] { true }, Values(Run(session, "Connect-SrmServer | Select-Object -First 1 | Out-Null; $null -eq [Net.ServicePointManager]::ServerCertificateValidationCallback")));
       }
 
       [Theory]

@@ -28,7 +28,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Srm
    [Cmdlet(VerbsCommunications.Connect, "SrmServer", DefaultParameterSetName = ViParamSet,
       ConfirmImpact = ConfirmImpact.None)]
    [OutputType(typeof(SrmServer))]
-   public class ConnectSrmServer : BaseCmdlet
+   public class ConnectSrmServer : BaseCmdlet, IDisposable
    {
       /// <summary>
       /// The global variable is named after this, and BaseSrmCmdlet builds the same "global:" name
@@ -295,8 +295,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Srm
 
       protected override void EndProcessingErrorHandled()
       {
-         // The previous process-wide callback is restored first; if EndProcessing is never
-         // reached, this cmdlet's handler stays in place.
+         // The previous process-wide callback is restored first; Dispose restores it when
+         // EndProcessing is never reached.
          EndCertificateHandlingScope();
          base.EndProcessingErrorHandled();
       }
@@ -333,6 +333,14 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Srm
       private void EndCertificateHandlingScope()
       {
          System.Net.ServicePointManager.ServerCertificateValidationCallback = _previousHandler;
+      }
+
+      /// <summary>
+      /// Called also when the pipeline is stopped or a terminating error ends the cmdlet.
+      /// </summary>
+      public void Dispose()
+      {
+         EndCertificateHandlingScope();
       }
 
       /// <summary>
