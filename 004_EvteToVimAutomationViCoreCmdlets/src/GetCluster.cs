@@ -319,10 +319,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
                }
             }
             
-            // Both fields are replaced even when no host was found, so _vmHost becomes an empty
-            // array instead of null. GetMoListFromCmdletParameter still reports ",VMHost" for it.
+            // _vmHost is left as it was when no host was found, so a null one is not reported as ",VMHost".
             _containers = containersList.ToArray();
-            _vmHost = vmHostsList.ToArray();
+            _vmHost = vmHostsList.Count > 0 ? vmHostsList.ToArray() : _vmHost;
          }
 
          return base.TryValidateParameterListEx_OnProcessRecord();

@@ -252,7 +252,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
 				   if (CommonUtil.HasValue(this._portGroup))
 				   {
 					   var portGroupList = new List<VirtualPortGroupBaseInterop>(this._portGroup);
-					   virtualPortGroup = portGroupList.FindAll(pg => pg.VirtualSwitch.Uid == virtualSwitch.Uid);
+					   virtualPortGroup = portGroupList.FindAll(pg => pg.VirtualSwitch != null && pg.VirtualSwitch.Uid == virtualSwitch.Uid);
 				   }
 
 				   // if virtualPortGroup == null means no portGroups were provided. If PortGroups were provided they

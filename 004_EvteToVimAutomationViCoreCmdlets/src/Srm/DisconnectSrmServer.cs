@@ -57,6 +57,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Srm
          // Reset for each connection so a value left from the previous one cannot block or allow
          // disconnection.
          _isInUse = false;
+         _shouldProceed = false;
          try
          {
             SrmServerInterop server;
