@@ -16,10 +16,10 @@ Module modDataInAndOut
             Dim strMyWhereClause As String = ""
             strMyWhereClause += " SELECT `gr_esx_server`.*, `gr_esx_server_accounts_c`.`id` AS `AccountRelationID`, `gr_esx_server_accounts_c`.`gr_esx_server_accountsaccounts_ida` "
             strMyWhereClause += " FROM `sugarcrm`.`gr_esx_server` "
-            ' With the inner join, a server with no account relation row is not found. The
-            ' function then returns False and leaves id, AccountID and AccountRelationID as the
-            ' caller passed them.
-            strMyWhereClause += " inner JOIN `sugarcrm`.`gr_esx_server_accounts_c` ON (`gr_esx_server`.`id` = `gr_esx_server_accounts_c`.`gr_esx_server_accountsgr_esx_server_idb`) "
+            ' With the left join, a server with no account relation row is found too; its
+            ' AccountRelationID is then empty. With no server row the function returns False and
+            ' leaves id, AccountID and AccountRelationID as the caller passed them.
+            strMyWhereClause += " LEFT JOIN `sugarcrm`.`gr_esx_server_accounts_c` ON (`gr_esx_server`.`id` = `gr_esx_server_accounts_c`.`gr_esx_server_accountsgr_esx_server_idb`) "
             strMyWhereClause += " WHERE (`gr_esx_server`.`uuid` = '" & EscapeSqlValue(MyStructure.uuid) & "'); "
 
             Dim dt As DataTable
@@ -155,9 +155,8 @@ Module modDataInAndOut
             If RetVal Then
 
                 ' This second load after the write refreshes AccountRelationID and the stored
-                ' fields. For a server with no account relation yet, the inner join finds nothing
-                ' and AccountRelationID stays as passed, normally empty, so InsertOrUpdateRelation
-                ' inserts a new relation row.
+                ' fields. For a server with no account relation yet, AccountRelationID comes back
+                ' empty, so InsertOrUpdateRelation inserts a new relation row.
                 If LoadEsxiServer(MyStructure, True) = True Then
 
                 Else

@@ -62,6 +62,17 @@ Public Class CrmDatabaseTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SendTakesOverTheServerRowSavedEarlierWithoutAnAccount()
+        Dim sUuid As String = ""
+        Using f As frmMain = HostWithNewUuid(sUuid)
+            Assert.False(InsertOrUpdateEsxiServer(New Esxi_Server With {.uuid = sUuid, .Name = f.txtHostName.Text}))
+            f.txtAccountID.Text = "a0000000-0000-4000-8000-000000000001"
+            f.cmdSendToServer.PerformClick()
+            Assert.Equal({f.txtServerID.Text, "1", "1", "4/4", "2/2", "5/5"}, SavedRows(sUuid))
+        End Using
+    End Sub
+
     ' Pumps the window's messages, as the running program does, until bDone holds or ten seconds have passed.
     Private Function WaitFor(bDone As Func(Of Boolean)) As Boolean
         Dim sw As Stopwatch = Stopwatch.StartNew()
