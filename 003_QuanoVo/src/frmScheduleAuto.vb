@@ -141,7 +141,9 @@ Public Class frmScheduleAuto
 
             ' schtasks /create /RU Administrator /RP "Password" /sc DAILY /st 16:14 /RI 5 /du 24:00 /RL HIGHEST /F /TN "MyCmdHourlyTask" /tr "\"%WinDir%\System32\notepad.exe\"
 
-            sArgs = sExe & " auto "
+            ' The path is quoted inside the task's command (schtasks reads \" as a quote), so a
+            ' folder with spaces, such as the program files folder, does not cut it short.
+            sArgs = "\" & Chr(34) & sExe & "\" & Chr(34) & " auto "
 
             If rbUseSystem.Checked Then
 
@@ -153,8 +155,8 @@ Public Class frmScheduleAuto
             If ValidateControls() Then
                 ' The task runs daily from the chosen time and repeats every /RI minutes for 24
                 ' hours, so it covers the whole day. /F replaces any task with the same name. The
-                ' ♥ marks are turned into quotes on the next line, so a program path with spaces
-                ' stays one /tr value.
+                ' ♥ marks are turned into quotes on the next line, so the whole command stays one
+                ' /tr value.
                 sCmd = " /Create " & sAccount & " /sc DAILY /st " & Format(dpDate.Value, "HH:mm") & " /RI " & cboRunEvery.Text & " /du 24:00 /RL HIGHEST /F /TN " & gsScheduledTaskName & " /tr " & "♥" & sArgs & "♥"
                 sCmd = sCmd.Replace("♥", Chr(34))
 

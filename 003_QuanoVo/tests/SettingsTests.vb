@@ -126,7 +126,7 @@ Public Class SettingsTests
     Public Sub ScheduleDialogCreatesThenDeletesTheTask()
         Dim sTask As String = IO.Path.Combine(NewTaskFolder(), gsScheduledTaskName)
         Assert.True(ClickAndAnswer(ShownScheduleDialog().cmdCreateScheduledTask))
-        Assert.Contains("QuanoVo.exe auto", IO.File.ReadAllText(sTask))
+        Assert.Matches("TR="".*\\QuanoVo\.exe"" auto", IO.File.ReadAllText(sTask))
         Assert.Contains("RU=SYSTEM", IO.File.ReadAllText(sTask))
         Assert.True(ClickAndAnswer(ShownScheduleDialog().cmdDeleteTask))
         Assert.False(IO.File.Exists(sTask))
