@@ -36,12 +36,6 @@ Public Class frmScheduleAuto
             ' Populate the Users combo box 
             cboRepetition.SelectedIndex = 0
 
-            Dim sDomain As String = GetDomainName
-            If sDomain = "" Then
-                sDomain = My.User.Name.Substring(0, InStr(My.User.Name, "\") - 1)
-
-            End If
-
             ' Create a ManagementObjectSearcher object 
             Dim searcher As New System.Management.ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_UserAccount")
 
@@ -49,7 +43,7 @@ Public Class frmScheduleAuto
             ' Get the user accounts 
             For Each userAccount As System.Management.ManagementObject In searcher.Get()
                 ' Add the user name to the combo box 
-                cboUserName.Items.Add(sDomain & "\" & userAccount("Name").ToString())
+                cboUserName.Items.Add(userAccount("Domain").ToString() & "\" & userAccount("Name").ToString())
             Next
 
             ' The current user is preselected only on an exact text match. Otherwise nothing is
