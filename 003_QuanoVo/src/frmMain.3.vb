@@ -80,9 +80,9 @@ Partial Public Class frmMain
                 Next
 
             Next
-            lblListCount.Text = CStr(lstVMs.Items.Count)
-            ColorTheList(lstVMs)
-            SetStatus("Loaded VM Info")
+            lblEvenCount.Text = CStr(lstEvents.Items.Count)
+            ColorTheList(lstEvents)
+            SetStatus("Loaded Events")
 
         Catch ex As Exception
             WriteToErrorLog(msModuleName, "LoadTheList", ex.Message, Erl())
