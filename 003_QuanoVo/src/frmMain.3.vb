@@ -271,6 +271,7 @@ Partial Public Class frmMain
             sTextReturned = proCmd.StandardOutput.ReadToEnd
             proCmd.WaitForExit(CInt(TimeOutInSeconds))
 
+            proCmd.Dispose()
             proCmd = Nothing
 
             bReturn = True

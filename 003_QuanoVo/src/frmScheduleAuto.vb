@@ -295,6 +295,7 @@ Public Class frmScheduleAuto
             ' the child process. ReadToEnd itself has no timeout.
             sTextReturned = instance.StandardOutput.ReadToEnd
             instance.WaitForExit(CInt(TimeOutInSeconds))
+            instance.Dispose()
             instance = Nothing
             ' True only means the process started and exited or timed out. The caller has to judge
             ' success from the returned text.

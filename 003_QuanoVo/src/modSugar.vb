@@ -72,7 +72,7 @@ Module modSugar
             End If
 
         Catch ex As Exception
-            Debug.Print(ex.Message)
+            WriteToErrorLog(msModuleName, "LogonToSugar", ex.Message, Erl)
         Finally
             'keep
         End Try
