@@ -36,12 +36,6 @@ Public Class frmScheduleAuto
             ' Populate the Users combo box 
             cboRepetition.SelectedIndex = 0
 
-            Dim sDomain As String = GetDomainName
-            If sDomain = "" Then
-                sDomain = My.User.Name.Substring(0, InStr(My.User.Name, "\") - 1)
-
-            End If
-
             ' Create a ManagementObjectSearcher object 
             Dim searcher As New System.Management.ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_UserAccount")
 
