@@ -319,7 +319,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
                }
             }
             
-            // _vmHost is left as it was when no host was found, so a null one is not reported as ",VMHost".
+            // _vmHost is left as it was when no host was found, so a null one is not reported as
+            // ",VMHost".
             _containers = containersList.ToArray();
             _vmHost = vmHostsList.Count > 0 ? vmHostsList.ToArray() : _vmHost;
          }
