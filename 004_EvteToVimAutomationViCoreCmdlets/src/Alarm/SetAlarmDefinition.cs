@@ -177,10 +177,11 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Alarm
             description.AppendFormat("Enabled = {0}, ", _enabled);
          }
 
-         // Drops the trailing ", ". If every value is an empty string, this instead removes the
-         // final two characters of the header, ":" becoming "wit" plus "h the following
-         // parameters" minus the colon.
-         description.Remove(description.Length - 2, 2);
+         // Drops the trailing ", ". If every value is an empty string, only the header is left.
+         if (description.ToString().EndsWith(", "))
+         {
+            description.Remove(description.Length - 2, 2);
+         }
          return description.ToString();
       }
 
