@@ -27,10 +27,10 @@ Partial Public Class frmMain
                 Case ActionToDo.PowerOff_VM : sQuestion = "Are you sure you want to Power OFF"
                 Case ActionToDo.PowerOn_VM : sQuestion = "Are you sure you want to Power ON"
                 Case ActionToDo.Reboot_VM : sQuestion = "Are you sure you want to Reboot"
-                Case ActionToDo.GracefulShowDown_VM : sQuestion = "Are you sure you want to Gracefull Shut Down"
+                Case ActionToDo.GracefulShutDown_VM : sQuestion = "Are you sure you want to Gracefull Shut Down"
                 Case ActionToDo.MountEvteToTools_VM : sQuestion = "Are you sure you want to Mount EvteTo Tools"
                 Case ActionToDo.UnMountEvteToTools_VM : sQuestion = "Are you sure you want to UnMount EvteTo Tools"
-                Case ActionToDo.Standy_VM : sQuestion = "Are you sure you want to Standby (Sleep)"
+                Case ActionToDo.Standby_VM : sQuestion = "Are you sure you want to Standby (Sleep)"
                 Case ActionToDo.ColdBoot_VM : sQuestion = "Are you sure you want to Cold Boot (Hard Reboot)"
             End Select
 
@@ -49,7 +49,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub PutInStandbySleepToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles PutInStandbySleepToolStripMenuItem.Click
-        DoSomethingWithSelectedRow(ActionToDo.Standy_VM)
+        DoSomethingWithSelectedRow(ActionToDo.Standby_VM)
     End Sub
 
     Private Sub RestartVMToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RestartVMToolStripMenuItem.Click

@@ -41,10 +41,10 @@ Partial Public Class frmMain
         PowerOn_VM
         PowerOff_VM
         Reboot_VM
-        GracefulShowDown_VM
+        GracefulShutDown_VM
         MountEvteToTools_VM
         UnMountEvteToTools_VM
-        Standy_VM
+        Standby_VM
         ColdBoot_VM
     End Enum
 
@@ -69,7 +69,7 @@ Partial Public Class frmMain
         GuestHeartBeatStatus
         OverallStatus
         ConfigStatus
-        OpenratingSystem
+        OperatingSystem
         ServerMemory
         Memory
         ServerCores

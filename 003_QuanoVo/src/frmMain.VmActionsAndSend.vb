@@ -175,7 +175,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub ShutdownGracefullyToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ShutdownGracefullyToolStripMenuItem.Click
-        DoSomethingWithSelectedRow(ActionToDo.GracefulShowDown_VM)
+        DoSomethingWithSelectedRow(ActionToDo.GracefulShutDown_VM)
     End Sub
 
     Private Sub cmdDisconnect_Click(sender As Object, e As EventArgs) Handles cmdDisconnect.Click
@@ -485,13 +485,13 @@ Partial Public Class frmMain
                             ' EvteTo Tools. Without running tools they fail, and the error is only
                             ' logged.
                             _vm.RebootGuest()
-                        Case ActionToDo.GracefulShowDown_VM
+                        Case ActionToDo.GracefulShutDown_VM
                             _vm.ShutdownGuest()
                         Case ActionToDo.MountEvteToTools_VM
                             _vm.MountToolsInstaller()
                         Case ActionToDo.UnMountEvteToTools_VM
                             _vm.UnmountToolsInstaller()
-                        Case ActionToDo.Standy_VM
+                        Case ActionToDo.Standby_VM
                             _vm.StandbyGuest()
                         Case ActionToDo.ColdBoot_VM
                             _vm.ResetVM_Task()

@@ -7,7 +7,7 @@ Module modErrorHandling
     ''' statement is numbered.
     ''' </summary>
     Public Function WriteToErrorLog( _
-ByVal sModulemName As String, _
+ByVal sModuleName As String, _
 ByVal sRoutine As String, _
 ByVal sText As String, _
 Optional ByVal ERL As Long = 0) As Boolean
@@ -16,7 +16,7 @@ Optional ByVal ERL As Long = 0) As Boolean
             Dim sTmpText As String
             sTmpText = ""
             sTmpText = sTmpText & "Date/Time: " & Format(Now(), "yyyy-MM-dd HH:mm:ss") & vbCrLf
-            sTmpText = sTmpText & "Module Name: " & sModulemName & vbCrLf
+            sTmpText = sTmpText & "Module Name: " & sModuleName & vbCrLf
             sTmpText = sTmpText & "Routine: " & sRoutine & vbCrLf
             sTmpText = sTmpText & "Line Number: " & CStr(ERL) & vbCrLf
             sTmpText = sTmpText & "Message: " & sText & vbCrLf
