@@ -72,7 +72,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         SaveFormPosition(Me)
     End Sub
 
@@ -206,7 +206,7 @@ Partial Public Class frmMain
         DoSomething(DoSomething_e.DeleteSnapshot_e)
     End Sub
 
-    Private Sub lstSystem_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles lstSensors.ColumnClick
+    Private Sub lstSensors_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles lstSensors.ColumnClick
         SortMyListViewByColumn(lstSensors, e.Column, False)
     End Sub
 
