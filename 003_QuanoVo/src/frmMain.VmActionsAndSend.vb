@@ -1,4 +1,3 @@
-Imports System.Collections.Specialized
 Imports EvteTo.Vim
 Imports Microsoft.Win32
 
@@ -78,11 +77,9 @@ Partial Public Class frmMain
 
     Private Sub ShutDownVM(sName As String, bForcefully As Boolean)
         Try
-            Dim filter As NameValueCollection = New NameValueCollection()
-            filter.Add("Datastore", "datastore-27422")
             Dim vms As List(Of EntityViewBase) = moClient.FindEntityViews(GetType(VirtualMachine), Nothing, Nothing, Nothing)
             For Each _vm As VirtualMachine In vms
-                If CType(_vm, ManagedEntity).Name = sName Then
+                If _vm.Name = sName Then
                     ' PowerOffVM cuts power at once. ShutdownGuest asks the guest OS to shut down
                     ' and needs EvteTo Tools running.
                     If bForcefully Then
@@ -104,11 +101,9 @@ Partial Public Class frmMain
             ' every selected row.
             If lstVMs.SelectedItems.Count > 0 Then
                 Dim VmName As String = lstVMs.SelectedItems(0).Text
-                Dim filter As NameValueCollection = New NameValueCollection()
-                filter.Add("Datastore", "datastore-27422")
                 Dim vms As List(Of EntityViewBase) = moClient.FindEntityViews(GetType(VirtualMachine), Nothing, Nothing, Nothing)
                 For Each _vm As VirtualMachine In vms
-                    If CType(_vm, ManagedEntity).Name = VmName Then
+                    If _vm.Name = VmName Then
                         Select Case WhatToDo
                             Case frmMain.DoSomething_e.CreateSnapshot_e
                                 ' The arguments are name, description, include memory (True) and
@@ -128,12 +123,10 @@ Partial Public Class frmMain
     End Sub
     Private Sub PowerUpVM(sName As String)
         Try
-            Dim filter As NameValueCollection = New NameValueCollection()
-            filter.Add("Datastore", "datastore-27422")
             Dim vms As List(Of EntityViewBase) = moClient.FindEntityViews(GetType(VirtualMachine), Nothing, Nothing, Nothing)
             For Each _vm As VirtualMachine In vms
                 ' Nothing is passed as the host, so no target host is named for the power-on.
-                If CType(_vm, ManagedEntity).Name = sName Then _vm.PowerOnVM(Nothing)
+                If _vm.Name = sName Then _vm.PowerOnVM(Nothing)
             Next
         Catch ex As Exception
             WriteToErrorLog(msModuleName, "Button2_Click", ex.Message, Erl)
@@ -441,11 +434,9 @@ Partial Public Class frmMain
     End Sub
     Private Sub MountEvteToTools(sName As String, bDoMount As Boolean)
         Try
-            Dim filter As NameValueCollection = New NameValueCollection()
-            filter.Add("Datastore", "datastore-27422")
             Dim vms As List(Of EntityViewBase) = moClient.FindEntityViews(GetType(VirtualMachine), Nothing, Nothing, Nothing)
             For Each _vm As VirtualMachine In vms
-                If CType(_vm, ManagedEntity).Name = sName Then
+                If _vm.Name = sName Then
                     If bDoMount Then
                         _vm.MountToolsInstaller()
                     Else
@@ -471,7 +462,7 @@ Partial Public Class frmMain
             For Each _vm As VirtualMachine In vms
                 ' Matching is by display name, and the loop does not stop at the first hit, so
                 ' every VM with this name gets the action.
-                If CType(_vm, ManagedEntity).Name = sName Then
+                If _vm.Name = sName Then
                     Dim sStageReturnStatus As String = ""
                     Select Case WhatToDo
                         Case ActionToDo.PowerOff_VM                         'Cause power on/off here for error correlation.

@@ -38,7 +38,7 @@ Module modProgram
         Dim pGuid As Guid = New Guid("{374DE290-123F-4565-9164-39C4925E467B}")
         ' The shell allocates the returned string. It is copied first, then freed; if the call
         ' fails, "" is returned.
-        If SHGetKnownFolderPath(pGuid, CUInt(0UI), CType(0, IntPtr), pOutPath) = 0 Then
+        If SHGetKnownFolderPath(pGuid, 0UI, IntPtr.Zero, pOutPath) = 0 Then
             retval = Marshal.PtrToStringUni(pOutPath)
             Marshal.FreeCoTaskMem(pOutPath)
         End If
