@@ -38,27 +38,27 @@ Partial Public Class frmMain
                 ' Only the VM list (13 columns, 14 with the UUID) gets the tools-state pass. It
                 ' overrides whatever colour the first pass gave column 12, and a state not listed
                 ' below stays uncoloured.
-                If MyList.Columns.Count >= 13 Then
-                    myItem.SubItems(12).BackColor = SystemColors.Window                             'Default vm ware tools state to no color
-                    Select Case myItem.SubItems(12).Text
+                If MyList.Columns.Count > ListCol_VM.Tools_e Then
+                    myItem.SubItems(ListCol_VM.Tools_e).BackColor = SystemColors.Window                             'Default vm ware tools state to no color
+                    Select Case myItem.SubItems(ListCol_VM.Tools_e).Text
                         Case "BlkLst"
-                            myItem.SubItems(12).BackColor = Color.LightPink
+                            myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.LightPink
                         Case "Current"
-                            myItem.SubItems(12).BackColor = Color.LightGreen
+                            myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.LightGreen
                         Case "NotInst"
-                            myItem.SubItems(12).BackColor = Color.LightPink
+                            myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.LightPink
                         Case "New"
-                            myItem.SubItems(12).BackColor = Color.Yellow
+                            myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.Yellow
                         Case "Old"
-                            myItem.SubItems(12).BackColor = Color.Yellow
+                            myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.Yellow
                         Case "TooNew"
-                            myItem.SubItems(12).BackColor = Color.LightPink
+                            myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.LightPink
                         Case "TooOld"
-                            myItem.SubItems(12).BackColor = Color.LightPink
+                            myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.LightPink
                         Case "UnMng"
-                            myItem.SubItems(12).BackColor = Color.LightGreen
+                            myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.LightGreen
                         Case "Need Uprg"
-                            myItem.SubItems(12).BackColor = Color.Yellow
+                            myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.Yellow
                     End Select
                     If myItem.SubItems(12).Text = "" Then
                     End If
@@ -259,21 +259,21 @@ Partial Public Class frmMain
                     SetStatus("Sending VMs to Server...", Color.Yellow)
                     For Each myItem As ListViewItem In lstVMs.Items
                         Dim MyVM As New Esxi_VM
-                        MyVM.Name = myItem.SubItems(0).Text                 ' Name
+                        MyVM.Name = myItem.SubItems(ListCol_VM.Name).Text
                         MyVM.ServerID = MyServer.id
-                        MyVM.configstat = myItem.SubItems(4).Text
-                        MyVM.cpu_core = myItem.SubItems(9).Text
-                        MyVM.heartbeat = myItem.SubItems(2).Text
-                        MyVM.memory = myItem.SubItems(7).Text
-                        MyVM.operatingsystem = myItem.SubItems(5).Text
-                        MyVM.overall = myItem.SubItems(3).Text
-                        MyVM.powerstate = myItem.SubItems(11).Text
-                        MyVM.snapshot = myItem.SubItems(10).Text
-                        MyVM.vmwaretools = myItem.SubItems(12).Text
+                        MyVM.configstat = myItem.SubItems(ListCol_VM.ConfigStatus).Text
+                        MyVM.cpu_core = myItem.SubItems(ListCol_VM.CpuCores).Text
+                        MyVM.heartbeat = myItem.SubItems(ListCol_VM.GuestHeartBeatStatus).Text
+                        MyVM.memory = myItem.SubItems(ListCol_VM.Memory).Text
+                        MyVM.operatingsystem = myItem.SubItems(ListCol_VM.OperatingSystem).Text
+                        MyVM.overall = myItem.SubItems(ListCol_VM.OverallStatus).Text
+                        MyVM.powerstate = myItem.SubItems(ListCol_VM.Power_e).Text
+                        MyVM.snapshot = myItem.SubItems(ListCol_VM.SnapshotInfo).Text
+                        MyVM.vmwaretools = myItem.SubItems(ListCol_VM.Tools_e).Text
                         ' Reads sub-item 13, so every VM row must carry at least fourteen
                         ' sub-items. A shorter row throws, and the catch ends the whole upload
                         ' with the server row and any earlier rows already saved.
-                        MyVM.uuid = myItem.SubItems(13).Text
+                        MyVM.uuid = myItem.SubItems(ListCol_VM.Uuid).Text
                         ' A failed row is neither retried nor reported, and the loop moves on. The
                         ' datastore and sensor loops below behave the same way.
                         If InsertOrUpdateEsxiVM(MyVM) Then
@@ -287,16 +287,16 @@ Partial Public Class frmMain
                     SetStatus("Sending DataStores to Server...", Color.Yellow)
                     For Each myItem As ListViewItem In lstDataStore.Items
                         Dim Myds As New Esxi_DataStore
-                        Myds.Name = myItem.SubItems(0).Text                 ' Name
-                        Myds.Health = myItem.SubItems(1).Text
-                        Myds.Capacity = myItem.SubItems(2).Text
-                        Myds.Free = myItem.SubItems(3).Text
-                        Myds.UnUsed = myItem.SubItems(4).Text
-                        Myds.Type_e = myItem.SubItems(5).Text
-                        Myds.LasUpdate = myItem.SubItems(6).Text
+                        Myds.Name = myItem.SubItems(ListCol_DataStore.Name).Text
+                        Myds.Health = myItem.SubItems(ListCol_DataStore.Health).Text
+                        Myds.Capacity = myItem.SubItems(ListCol_DataStore.Capacity).Text
+                        Myds.Free = myItem.SubItems(ListCol_DataStore.Free).Text
+                        Myds.UnUsed = myItem.SubItems(ListCol_DataStore.UnUsed).Text
+                        Myds.Type_e = myItem.SubItems(ListCol_DataStore.Type_e).Text
+                        Myds.LasUpdate = myItem.SubItems(ListCol_DataStore.LastUpdate).Text
                         ' Datastore rows must carry at least eight sub-items, and index 7 is the
                         ' datastore ID.
-                        Myds.DataStore_ID = myItem.SubItems(7).Text
+                        Myds.DataStore_ID = myItem.SubItems(ListCol_DataStore.DataStore_ID).Text
                         Myds.ServerID = MyServer.id
                         If InsertOrUpdateEsxiDataStore(Myds, "") Then
                             ' All good here.
@@ -310,12 +310,12 @@ Partial Public Class frmMain
                     For Each myItem As ListViewItem In lstSensors.Items
                         ' Only rows typed HARDWARE, in any case, are uploaded. Other sensor rows
                         ' stay local.
-                        If myItem.SubItems(0).Text.ToUpper = "HARDWARE" Then
+                        If myItem.SubItems(ListCol_Sensor.Type).Text.ToUpper = "HARDWARE" Then
                             Dim MySensor As New Esxi_Sensor
-                            MySensor.Type = myItem.SubItems(0).Text
-                            MySensor.Health = myItem.SubItems(1).Text
-                            MySensor.Name = myItem.SubItems(2).Text
-                            MySensor.Value = myItem.SubItems(3).Text
+                            MySensor.Type = myItem.SubItems(ListCol_Sensor.Type).Text
+                            MySensor.Health = myItem.SubItems(ListCol_Sensor.Health).Text
+                            MySensor.Name = myItem.SubItems(ListCol_Sensor.Name).Text
+                            MySensor.Value = myItem.SubItems(ListCol_Sensor.Value).Text
                             MySensor.ServerID = MyServer.id
                             If InsertOrUpdateEsxiSensor(MySensor) Then
                                 ' All good here.

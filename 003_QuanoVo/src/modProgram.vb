@@ -125,8 +125,8 @@ Module modProgram
     End Function
 
     ''' <summary>
-    ''' The enum is compared as 0 to 3, and the largest unit shown is not capped. 90061 seconds with
-    ''' Days gives "1 d, 1 h, 1 m, 1 s".
+    ''' Every unit from ShowUpTo down is shown, and the largest unit shown is not capped. 90061
+    ''' seconds with Days gives "1 d, 1 h, 1 m, 1 s".
     ''' </summary>
     Public Function SecondsToText(ByVal lSeconds As Long, ByVal ShowUpTo As UpToUnit) As String
         Dim retval As String = ""
@@ -137,25 +137,25 @@ Module modProgram
             Dim lMins As Long
             Dim lSecs As Long
             Dim totalsecs = lSeconds
-            If ShowUpTo <= 0 Then
+            If ShowUpTo <= UpToUnit.Weeks Then
                 Const WeeksInSecs As Long = (7 * 24 * 60 * 60)
                 lWeeks = totalsecs \ WeeksInSecs
                 totalsecs = totalsecs Mod WeeksInSecs
                 retval &= lWeeks & " w, "
             End If
-            If ShowUpTo <= 1 Then
+            If ShowUpTo <= UpToUnit.Days Then
                 Const DaysInSecs As Long = (24 * 60 * 60)
                 lDays = totalsecs \ DaysInSecs
                 totalsecs = totalsecs Mod DaysInSecs
                 retval &= lDays & " d, "
             End If
-            If ShowUpTo <= 2 Then
+            If ShowUpTo <= UpToUnit.Hours Then
                 Const HoursInSecs As Long = (60 * 60)
                 lHours = totalsecs \ HoursInSecs
                 totalsecs = totalsecs Mod HoursInSecs
                 retval &= lHours & " h, "
             End If
-            If ShowUpTo <= 3 Then
+            If ShowUpTo <= UpToUnit.Minutes Then
                 Const MinsInSecs As Long = (60)
                 ' totalsecs is not reduced here; the Mod 60 below takes the remaining seconds.
                 lMins = totalsecs \ MinsInSecs
