@@ -298,7 +298,7 @@ Partial Public Class frmMain
                         ' datastore ID.
                         Myds.DataStore_ID = myItem.SubItems(ListCol_DataStore.DataStore_ID).Text
                         Myds.ServerID = MyServer.id
-                        If InsertOrUpdateEsxiDataStore(Myds, "") Then
+                        If InsertOrUpdateEsxiDataStore(Myds) Then
                             ' All good here.
                         Else
                         End If

@@ -279,8 +279,7 @@ Module modDataInAndOut
         Return RetVal
 
     End Function
-    Function InsertOrUpdateEsxiDataStore(ByRef MyStructure As Esxi_DataStore _
-                          , Optional ServerID As String = "") As Boolean
+    Function InsertOrUpdateEsxiDataStore(ByRef MyStructure As Esxi_DataStore) As Boolean
 
         Dim RetVal As Boolean = False
         Try
