@@ -13,18 +13,18 @@ Module modDataInAndOut
         Try
 
 
-            Dim strMyWhereClause As String = ""
-            strMyWhereClause += " SELECT `gr_esx_server`.*, `gr_esx_server_accounts_c`.`id` AS `AccountRelationID`, `gr_esx_server_accounts_c`.`gr_esx_server_accountsaccounts_ida` "
-            strMyWhereClause += " FROM `sugarcrm`.`gr_esx_server` "
+            Dim sSql As String = ""
+            sSql += " SELECT `gr_esx_server`.*, `gr_esx_server_accounts_c`.`id` AS `AccountRelationID`, `gr_esx_server_accounts_c`.`gr_esx_server_accountsaccounts_ida` "
+            sSql += " FROM `sugarcrm`.`gr_esx_server` "
             ' With the left join, a server with no account relation row is found too; its
             ' AccountRelationID is then empty. With no server row the function returns False and
             ' leaves id, AccountID and AccountRelationID as the caller passed them.
-            strMyWhereClause += " LEFT JOIN `sugarcrm`.`gr_esx_server_accounts_c` ON (`gr_esx_server`.`id` = `gr_esx_server_accounts_c`.`gr_esx_server_accountsgr_esx_server_idb`) "
-            strMyWhereClause += " WHERE (`gr_esx_server`.`uuid` = '" & EscapeSqlValue(MyStructure.uuid) & "'); "
+            sSql += " LEFT JOIN `sugarcrm`.`gr_esx_server_accounts_c` ON (`gr_esx_server`.`id` = `gr_esx_server_accounts_c`.`gr_esx_server_accountsgr_esx_server_idb`) "
+            sSql += " WHERE (`gr_esx_server`.`uuid` = '" & EscapeSqlValue(MyStructure.uuid) & "'); "
 
             Dim dt As DataTable
 
-            dt = RESTBigGet(strMyWhereClause)
+            dt = RESTBigGet(sSql)
             If dt.Rows.Count > 0 Then
 
                 ' A non-empty AccountID from the caller wins over the stored one. On save, the
@@ -359,21 +359,21 @@ Module modDataInAndOut
         Try
 
 
-            Dim strMyWhereClause As String = ""
-            strMyWhereClause += "SELECT `gr_esx_datastore`.`id`, `gr_esx_datastore`.`name`, `gr_esx_datastore`.`health`, `gr_esx_datastore`.`capacity`    "
-            strMyWhereClause += "     , `gr_esx_datastore`.`free`, `gr_esx_datastore`.`unused`, `gr_esx_datastore`.`type`, `gr_esx_datastore`.`lastupdate`    "
-            strMyWhereClause += "     , `gr_esx_datastore`.`datastore`, `gr_esx_datastore`.`datastore_id`, `gr_esx_datastore_gr_esx_server_c`.`id` AS `Relation_ID`    "
-            strMyWhereClause += "     , `gr_esx_datastore_gr_esx_server_c`.`gr_esx_datastore_gr_esx_servergr_esx_server_ida` AS `Server_ID`   "
-            strMyWhereClause += "FROM `sugarcrm`.`gr_esx_datastore`    "
-            strMyWhereClause += "LEFT JOIN `sugarcrm`.`gr_esx_datastore_gr_esx_server_c` ON (`gr_esx_datastore`.`id` = `gr_esx_datastore_gr_esx_server_c`.`gr_esx_datastore_gr_esx_servergr_esx_datastore_idb`)    "
+            Dim sSql As String = ""
+            sSql += "SELECT `gr_esx_datastore`.`id`, `gr_esx_datastore`.`name`, `gr_esx_datastore`.`health`, `gr_esx_datastore`.`capacity`    "
+            sSql += "     , `gr_esx_datastore`.`free`, `gr_esx_datastore`.`unused`, `gr_esx_datastore`.`type`, `gr_esx_datastore`.`lastupdate`    "
+            sSql += "     , `gr_esx_datastore`.`datastore`, `gr_esx_datastore`.`datastore_id`, `gr_esx_datastore_gr_esx_server_c`.`id` AS `Relation_ID`    "
+            sSql += "     , `gr_esx_datastore_gr_esx_server_c`.`gr_esx_datastore_gr_esx_servergr_esx_server_ida` AS `Server_ID`   "
+            sSql += "FROM `sugarcrm`.`gr_esx_datastore`    "
+            sSql += "LEFT JOIN `sugarcrm`.`gr_esx_datastore_gr_esx_server_c` ON (`gr_esx_datastore`.`id` = `gr_esx_datastore_gr_esx_server_c`.`gr_esx_datastore_gr_esx_servergr_esx_datastore_idb`)    "
             ' The condition on the relation column in WHERE drops datastores without a server
             ' relation, so the LEFT JOIN behaves as an inner join. A match needs both Name and
             ' ServerID.
-            strMyWhereClause += "WHERE (`gr_esx_datastore`.`name` = '" & EscapeSqlValue(MyStructure.Name) & "') AND (`gr_esx_datastore_gr_esx_server_c`.`gr_esx_datastore_gr_esx_servergr_esx_server_ida` = '" & EscapeSqlValue(MyStructure.ServerID) & "');    "
+            sSql += "WHERE (`gr_esx_datastore`.`name` = '" & EscapeSqlValue(MyStructure.Name) & "') AND (`gr_esx_datastore_gr_esx_server_c`.`gr_esx_datastore_gr_esx_servergr_esx_server_ida` = '" & EscapeSqlValue(MyStructure.ServerID) & "');    "
 
             Dim dt As DataTable
 
-            dt = RESTBigGet(strMyWhereClause)
+            dt = RESTBigGet(sSql)
             If dt.Rows.Count > 0 Then
 
                 MyStructure.id = dt.Rows(0).Item("id").ToString
@@ -483,19 +483,19 @@ Module modDataInAndOut
         Try
 
 
-            Dim strMyWhereClause As String = ""
-            strMyWhereClause += " SELECT `gr_esx_sensors`.`id`, `gr_esx_sensors`.`name`, `gr_esx_sensors`.`type`, `gr_esx_sensors`.`health`  "
-            strMyWhereClause += "         , `gr_esx_sensors`.`value`, `gr_esx_sensors_gr_esx_server_c`.`id` AS `Relation_ID`  "
-            strMyWhereClause += "         , `gr_esx_sensors_gr_esx_server_c`.`gr_esx_sensors_gr_esx_servergr_esx_server_ida` AS `ServerID`  "
-            strMyWhereClause += " FROM `sugarcrm`.`gr_esx_sensors`  "
-            strMyWhereClause += " LEFT JOIN `sugarcrm`.`gr_esx_sensors_gr_esx_server_c` ON (`gr_esx_sensors`.`id` = `gr_esx_sensors_gr_esx_server_c`.`gr_esx_sensors_gr_esx_servergr_esx_sensors_idb`)  "
-            strMyWhereClause += " WHERE (`gr_esx_sensors`.`name` = '" & EscapeSqlValue(MyStructure.Name) & "'   "
+            Dim sSql As String = ""
+            sSql += " SELECT `gr_esx_sensors`.`id`, `gr_esx_sensors`.`name`, `gr_esx_sensors`.`type`, `gr_esx_sensors`.`health`  "
+            sSql += "         , `gr_esx_sensors`.`value`, `gr_esx_sensors_gr_esx_server_c`.`id` AS `Relation_ID`  "
+            sSql += "         , `gr_esx_sensors_gr_esx_server_c`.`gr_esx_sensors_gr_esx_servergr_esx_server_ida` AS `ServerID`  "
+            sSql += " FROM `sugarcrm`.`gr_esx_sensors`  "
+            sSql += " LEFT JOIN `sugarcrm`.`gr_esx_sensors_gr_esx_server_c` ON (`gr_esx_sensors`.`id` = `gr_esx_sensors_gr_esx_server_c`.`gr_esx_sensors_gr_esx_servergr_esx_sensors_idb`)  "
+            sSql += " WHERE (`gr_esx_sensors`.`name` = '" & EscapeSqlValue(MyStructure.Name) & "'   "
             ' As for datastores, sensors without a server relation are never matched.
-            strMyWhereClause += "    AND `gr_esx_sensors_gr_esx_server_c`.`gr_esx_sensors_gr_esx_servergr_esx_server_ida` = '" & EscapeSqlValue(MyStructure.ServerID) & "');  "
+            sSql += "    AND `gr_esx_sensors_gr_esx_server_c`.`gr_esx_sensors_gr_esx_servergr_esx_server_ida` = '" & EscapeSqlValue(MyStructure.ServerID) & "');  "
 
             Dim dt As DataTable
 
-            dt = RESTBigGet(strMyWhereClause)
+            dt = RESTBigGet(sSql)
             ' Only the first matching row is used. Duplicate sensors with the same name on one
             ' server are not removed here, unlike VMs.
             If dt.Rows.Count > 0 Then
@@ -525,19 +525,19 @@ Module modDataInAndOut
         Try
 
 
-            Dim strMyWhereClause As String = ""
-            strMyWhereClause += "SELECT `gr_esx_vm`.`id`, `gr_esx_vm`.`name`, `gr_esx_vm`.`heartbeat`, `gr_esx_vm`.`overall`, `gr_esx_vm`.`config_stat` "
-            strMyWhereClause += vbTab & "    , `gr_esx_vm`.`operating_system`, `gr_esx_vm`.`memory`, `gr_esx_vm`.`cpu_cores`, `gr_esx_vm`.`snapshot`  "
-            strMyWhereClause += vbTab & "    , `gr_esx_vm`.`pwr`, `gr_esx_vm`.`tools`, `gr_esx_vm`.`uuid`, `gr_esx_vm_gr_esx_server_c`.`id` AS `RelationID`, `gr_esx_vm_gr_esx_server_c`.`gr_esx_vm_gr_esx_servergr_esx_server_ida` AS `ServerID`  "
-            strMyWhereClause += "FROM `sugarcrm`.`gr_esx_vm`  "
-            strMyWhereClause += "LEFT JOIN `sugarcrm`.`gr_esx_vm_gr_esx_server_c` ON (`gr_esx_vm`.`id` = `gr_esx_vm_gr_esx_server_c`.`gr_esx_vm_gr_esx_servergr_esx_vm_idb`)  "
+            Dim sSql As String = ""
+            sSql += "SELECT `gr_esx_vm`.`id`, `gr_esx_vm`.`name`, `gr_esx_vm`.`heartbeat`, `gr_esx_vm`.`overall`, `gr_esx_vm`.`config_stat` "
+            sSql += vbTab & "    , `gr_esx_vm`.`operating_system`, `gr_esx_vm`.`memory`, `gr_esx_vm`.`cpu_cores`, `gr_esx_vm`.`snapshot`  "
+            sSql += vbTab & "    , `gr_esx_vm`.`pwr`, `gr_esx_vm`.`tools`, `gr_esx_vm`.`uuid`, `gr_esx_vm_gr_esx_server_c`.`id` AS `RelationID`, `gr_esx_vm_gr_esx_server_c`.`gr_esx_vm_gr_esx_servergr_esx_server_ida` AS `ServerID`  "
+            sSql += "FROM `sugarcrm`.`gr_esx_vm`  "
+            sSql += "LEFT JOIN `sugarcrm`.`gr_esx_vm_gr_esx_server_c` ON (`gr_esx_vm`.`id` = `gr_esx_vm_gr_esx_server_c`.`gr_esx_vm_gr_esx_servergr_esx_vm_idb`)  "
             ' As for datastores, VMs without a server relation are never matched and end up
             ' inserted again.
-            strMyWhereClause += "WHERE (`gr_esx_vm`.`name` = '" & EscapeSqlValue(MyStructure.Name) & "') AND (`gr_esx_vm_gr_esx_server_c`.`gr_esx_vm_gr_esx_servergr_esx_server_ida` = '" & EscapeSqlValue(MyStructure.ServerID) & "'); "
+            sSql += "WHERE (`gr_esx_vm`.`name` = '" & EscapeSqlValue(MyStructure.Name) & "') AND (`gr_esx_vm_gr_esx_server_c`.`gr_esx_vm_gr_esx_servergr_esx_server_ida` = '" & EscapeSqlValue(MyStructure.ServerID) & "'); "
 
             Dim dt As DataTable
 
-            dt = RESTBigGet(strMyWhereClause)
+            dt = RESTBigGet(sSql)
             ' More than one VM with this name on this server: every matching VM row and its
             ' relation row are deleted, id and ServerRelationID are cleared, and the function
             ' returns False, so the caller inserts one fresh record.

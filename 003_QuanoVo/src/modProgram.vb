@@ -250,11 +250,11 @@ Module modProgram
 
             info.WindowStyle = ProcessWindowStyle.Normal
             info.WorkingDirectory = sWorkingFolder
-            Dim swInstall As Process = Process.Start(info)
+            Dim oProcess As Process = Process.Start(info)
             ' With bWait the calling thread blocks, and the form stops responding until the
             ' program exits.
             If bWait Then
-                swInstall.WaitForExit()
+                oProcess.WaitForExit()
             End If
             bSucces = True
 

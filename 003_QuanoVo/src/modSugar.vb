@@ -205,15 +205,15 @@ Module modSugar
         Dim dt As DataTable = New DataTable
         Try
             'set return to default
-            Dim b As String = ""
+            Dim sSql As String = ""
             'create sql 
-            b = b & " Select " & sIdFieldName & " "
-            b = b & " from " & sTableName & " "
-            b = b & " where " & sFieldName & " = '" & sValue.Replace("\", "\\").Replace("'", "''") & "' "
-            b = b & "  "
+            sSql = sSql & " Select " & sIdFieldName & " "
+            sSql = sSql & " from " & sTableName & " "
+            sSql = sSql & " where " & sFieldName & " = '" & sValue.Replace("\", "\\").Replace("'", "''") & "' "
+            sSql = sSql & "  "
 
             'perform under used version of rest get 
-            dt = modREST.RESTBigGet(b)
+            dt = modREST.RESTBigGet(sSql)
 
             'evaluate returned date table
             If dt.Rows.Count > 0 Then

@@ -14,18 +14,18 @@ Module modVersion
 
     Public Function CheckForNewVersion() As Boolean
         Dim bReturn As Boolean = False
-        Dim x As DataTable = New DataTable
+        Dim dt As DataTable = New DataTable
 
         Try
-            x = modREST.RESTBigGet("SELECT `name`, `major`, `minor`, `revision`, `build`, `file_to_download` FROM `sugarcrm`.`gr_addon_versions` WHERE (`name` = '" & My.Application.Info.AssemblyName.Replace("\", "\\").Replace("'", "''") & "');")
+            dt = modREST.RESTBigGet("SELECT `name`, `major`, `minor`, `revision`, `build`, `file_to_download` FROM `sugarcrm`.`gr_addon_versions` WHERE (`name` = '" & My.Application.Info.AssemblyName.Replace("\", "\\").Replace("'", "''") & "');")
 
-            If x.Rows.Count > 0 Then
-                For i As Integer = 0 To x.Rows.Count - 1
-                    goLatestVersion.a_Major = MakeZeroIfNull(x.Rows(i)("major"), "")
-                    goLatestVersion.b_Minor = MakeZeroIfNull(x.Rows(i)("minor"), "")
-                    goLatestVersion.c_Build = MakeZeroIfNull(x.Rows(i)("build"), "")
-                    goLatestVersion.d_Revision = MakeZeroIfNull(x.Rows(i)("revision"), "")
-                    goLatestVersion.LatestExeLocation = x.Rows(i)("file_to_download").ToString
+            If dt.Rows.Count > 0 Then
+                For i As Integer = 0 To dt.Rows.Count - 1
+                    goLatestVersion.a_Major = MakeZeroIfNull(dt.Rows(i)("major"), "")
+                    goLatestVersion.b_Minor = MakeZeroIfNull(dt.Rows(i)("minor"), "")
+                    goLatestVersion.c_Build = MakeZeroIfNull(dt.Rows(i)("build"), "")
+                    goLatestVersion.d_Revision = MakeZeroIfNull(dt.Rows(i)("revision"), "")
+                    goLatestVersion.LatestExeLocation = dt.Rows(i)("file_to_download").ToString
                     Exit For
                 Next
 
@@ -55,8 +55,8 @@ Module modVersion
         Catch ex As Exception
             WriteToErrorLog(msModuleName, "ThereIsNewVersion", ex.Message, Erl)
         Finally
-            x.Dispose()
-            x = Nothing
+            dt.Dispose()
+            dt = Nothing
         End Try
 
         CheckForNewVersion = bReturn
