@@ -17,8 +17,6 @@ Imports Microsoft.Win32.TaskScheduler
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    'Required by the Windows Form Designer
-
     Private Sub DoSomethingWithSelectedRow(WhatToDo As ActionToDo)
         Dim sQuestion As String
         Try
@@ -37,9 +35,7 @@ Partial Public Class frmMain
             If MsgBox(sQuestion, MsgBoxStyle.YesNoCancel) = MsgBoxResult.Yes Then
                 If lstVMs.SelectedItems.Count > 0 Then
                     For Each itm As ListViewItem In lstVMs.SelectedItems
-                        Dim sSelection As String
-                        sSelection = itm.Text
-                        DoSomethingToVM(sSelection, WhatToDo)
+                        DoSomethingToVM(itm.Text, WhatToDo)
                     Next
                 End If
             End If
@@ -100,7 +96,6 @@ Partial Public Class frmMain
 
     Private Function DownloadAndUpdate() As Boolean
         Dim DoUpdate As Boolean
-        Dim Exists As Boolean
         Dim sSavedAs As String
 
 
@@ -108,8 +103,6 @@ Partial Public Class frmMain
 
         Try
 
-
-            Exists = False
 
             Me.Cursor = Cursors.WaitCursor
 
@@ -119,19 +112,11 @@ Partial Public Class frmMain
                 File.Delete(sSavedAs)
             End If
 
-            Exists = True
-
-            If Exists Then
-                SetStatus("Downloading Update...", Color.Yellow)
-                Exists = False
-                Dim client As System.Net.WebClient
-                client = New System.Net.WebClient
-                client.DownloadFile(System.Configuration.ConfigurationManager.OpenExeConfiguration(GetType(frmMain).Assembly.Location).AppSettings.Settings("UpdateUrl").Value, sSavedAs)
-                client.Dispose()
-                client = Nothing
-                Wait(1)
-                Exists = True
-            End If
+            SetStatus("Downloading Update...", Color.Yellow)
+            Dim client As New System.Net.WebClient
+            client.DownloadFile(System.Configuration.ConfigurationManager.OpenExeConfiguration(GetType(frmMain).Assembly.Location).AppSettings.Settings("UpdateUrl").Value, sSavedAs)
+            client.Dispose()
+            Wait(1)
 
             If File.Exists(sSavedAs) Then
                 SetStatus("Running Downloaded File...", Color.Yellow)

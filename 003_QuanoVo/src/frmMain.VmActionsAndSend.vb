@@ -9,17 +9,12 @@ Partial Public Class frmMain
     ''' light gray, red or Off pink, anything else the window colour.
     ''' </summary>
     Private Sub ColorTheList(ByRef MyList As ListView)
-        Dim lnID As Integer
         Try
             For Each myItem As ListViewItem In MyList.Items
-                lnID += 1
-                Dim lnCol As Integer = 0
-
                 myItem.UseItemStyleForSubItems = False   ' This allows color in sub items, when false it makes it the same color as the main column which is the first one.
                 ' Walks one sub-item per column. A row with fewer sub-items than columns throws,
                 ' and the catch leaves the remaining rows uncoloured.
                 For n As Integer = 0 To MyList.Columns.Count - 1
-                    lnCol += 1
                     ' The colour words match in any case, but On, StBy, UnKn and Off must match
                     ' exactly.
                     If myItem.SubItems(n).Text.ToLower.Trim = "green" Or myItem.SubItems(n).Text.Trim = "On" Then
@@ -60,8 +55,6 @@ Partial Public Class frmMain
                         Case "Need Uprg"
                             myItem.SubItems(ListCol_VM.Tools_e).BackColor = Color.Yellow
                     End Select
-                    If myItem.SubItems(12).Text = "" Then
-                    End If
 
                 End If
 
@@ -148,8 +141,7 @@ Partial Public Class frmMain
             If MsgBox("Are you sure you want to SHUT DOWN?", vbYesNoCancel) = vbYes Then
                 If lstVMs.SelectedItems.Count > 0 Then
                     For Each selecteditem As ListViewItem In lstVMs.SelectedItems
-                        Dim sName As String = selecteditem.Text
-                        ShutDownVM(sName, bForcefully)
+                        ShutDownVM(selecteditem.Text, bForcefully)
                     Next
                 End If
             End If
@@ -184,7 +176,7 @@ Partial Public Class frmMain
 
     Private Sub CloneVMToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CloneVMToolStripMenuItem.Click
         Try
-            Dim NewVmName As String = InputBox("Name of New VM")
+            InputBox("Name of New VM")
         Catch ex As Exception
             WriteToErrorLog(msModuleName, "CloneVMToolStripMenuItem_Click", ex.Message, Erl)
         End Try
@@ -221,7 +213,6 @@ Partial Public Class frmMain
 
             Dim MyServer As Esxi_Server
             MyServer.QuanoVo_Version = My.Application.Info.Version.ToString
-            MyServer.socket_cores = txtCpu.Text
             MyServer.cpu_name = txtCpuDescription.Text
             MyServer.version = txtEsxiVersion.Text
             MyServer.ip_address = cboIP.Text
@@ -276,10 +267,7 @@ Partial Public Class frmMain
                         MyVM.uuid = myItem.SubItems(ListCol_VM.Uuid).Text
                         ' A failed row is neither retried nor reported, and the loop moves on. The
                         ' datastore and sensor loops below behave the same way.
-                        If InsertOrUpdateEsxiVM(MyVM) Then
-                            ' All good here.
-                        Else
-                        End If
+                        InsertOrUpdateEsxiVM(MyVM)
                     Next
                 End If
                 ' Here we will send the DataStore
@@ -298,10 +286,7 @@ Partial Public Class frmMain
                         ' datastore ID.
                         Myds.DataStore_ID = myItem.SubItems(ListCol_DataStore.DataStore_ID).Text
                         Myds.ServerID = MyServer.id
-                        If InsertOrUpdateEsxiDataStore(Myds) Then
-                            ' All good here.
-                        Else
-                        End If
+                        InsertOrUpdateEsxiDataStore(Myds)
                     Next
                 End If
                 ' This is where we send the sensors.
@@ -317,10 +302,7 @@ Partial Public Class frmMain
                             MySensor.Name = myItem.SubItems(ListCol_Sensor.Name).Text
                             MySensor.Value = myItem.SubItems(ListCol_Sensor.Value).Text
                             MySensor.ServerID = MyServer.id
-                            If InsertOrUpdateEsxiSensor(MySensor) Then
-                                ' All good here.
-                            Else
-                            End If
+                            InsertOrUpdateEsxiSensor(MySensor)
                         End If
                     Next
 
@@ -421,9 +403,8 @@ Partial Public Class frmMain
             If MsgBox("Are you sure you want to " & IIf(bDoMount, "", "Un") & "Mount EvteTo Tools?", vbYesNoCancel) = vbYes Then
                 If lstVMs.SelectedItems.Count > 0 Then
                     For Each selecteditem As ListViewItem In lstVMs.SelectedItems
-                        Dim sName As String = selecteditem.Text
                         ' Each selected row does its own full VM lookup by name.
-                        MountEvteToTools(sName, bDoMount)
+                        MountEvteToTools(selecteditem.Text, bDoMount)
                     Next
                 End If
             End If
@@ -463,7 +444,6 @@ Partial Public Class frmMain
                 ' Matching is by display name, and the loop does not stop at the first hit, so
                 ' every VM with this name gets the action.
                 If _vm.Name = sName Then
-                    Dim sStageReturnStatus As String = ""
                     Select Case WhatToDo
                         Case ActionToDo.PowerOff_VM                         'Cause power on/off here for error correlation.
                             ' The _Task calls return once the task has started, so the reload
