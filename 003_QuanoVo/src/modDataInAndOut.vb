@@ -82,11 +82,7 @@ Module modDataInAndOut
 10:
             ' The result is ignored. The call matters only for what it writes back through ByRef:
             ' id, AccountRelationID and, if it was empty, AccountID.
-            If LoadEsxiServer(MyStructure) = True Then
-
-            Else
-
-            End If
+            LoadEsxiServer(MyStructure)
 
 20:
 
@@ -133,13 +129,9 @@ Module modDataInAndOut
                 NVC.Add("date_entered", Format(Date.UtcNow, "yyyy-MM-dd HH:mm:ss"))
                 NVC.Add("created_by", 1)
 
-                Dim newRECORDID As String
-                newRECORDID = RESTInsert("`sugarcrm`.`gr_esx_server`", NVC)
                 ' An insert counts as a success only when RestInsert returns "0"; any other value
                 ' is treated as failure.
-                If newRECORDID = "0" Then
-                    RetVal = True
-                End If
+                RetVal = RESTInsert("`sugarcrm`.`gr_esx_server`", NVC) = "0"
             Else
                 ' An update counts as a success only when it reports exactly 1. A null or
                 ' non-numeric result becomes 0 through MakeZeroIfNull and counts as failure.
@@ -157,18 +149,13 @@ Module modDataInAndOut
                 ' This second load after the write refreshes AccountRelationID and the stored
                 ' fields. For a server with no account relation yet, AccountRelationID comes back
                 ' empty, so InsertOrUpdateRelation inserts a new relation row.
-                If LoadEsxiServer(MyStructure, True) = True Then
-
-                Else
-
-                End If
+                LoadEsxiServer(MyStructure, True)
 
 
                 ' Without an account the server record stays written, but no relation is made and
                 ' False is returned.
                 If MyStructure.AccountID = "" Then
-                    RetVal = False
-                    Exit Function
+                    Return False
                 End If
 
                 Dim MyRelation As Relation_Structure = New Relation_Structure
@@ -204,9 +191,7 @@ Module modDataInAndOut
 
             ' ServerID must be set before this call, because the lookup matches on it. An
             ' unmatched or duplicated VM leaves id empty and is inserted as new.
-            If LoadEsxiVM(MyStructure) = True Then
-
-            End If
+            LoadEsxiVM(MyStructure)
 
 
             If MyStructure.id = "" Then
@@ -237,11 +222,7 @@ Module modDataInAndOut
                 NVC.Add("date_entered", Format(Date.UtcNow, "yyyy-MM-dd HH:mm:ss"))
                 NVC.Add("created_by", 1)
 
-                Dim newRECORDID As String
-                newRECORDID = RESTInsert("`sugarcrm`.`gr_esx_vm`", NVC)
-                If newRECORDID = "0" Then
-                    RetVal = True
-                End If
+                RetVal = RESTInsert("`sugarcrm`.`gr_esx_vm`", NVC) = "0"
             Else
                 RetVal = MakeZeroIfNull(RESTUpdate("`sugarcrm`.`gr_esx_vm`" _
                                                                  , MyStructure.id _
@@ -254,8 +235,7 @@ Module modDataInAndOut
                 ' As with servers, the VM row is already written when ServerID is empty; no
                 ' relation is made and False is returned.
                 If MyStructure.ServerID = "" Then
-                    RetVal = False
-                    Exit Function
+                    Return False
                 End If
 
                 Dim MyRelation As Relation_Structure = New Relation_Structure
@@ -286,9 +266,7 @@ Module modDataInAndOut
 
             Dim InsertNew As Boolean = False
 
-            If LoadEsxiDataStore(MyStructure) = True Then
-
-            End If
+            LoadEsxiDataStore(MyStructure)
 
             If MyStructure.id = "" Then
 
@@ -315,11 +293,7 @@ Module modDataInAndOut
                 NVC.Add("date_entered", Format(Date.UtcNow, "yyyy-MM-dd HH:mm:ss"))
                 NVC.Add("created_by", 1)
 
-                Dim newRECORDID As String
-                newRECORDID = RESTInsert("`sugarcrm`.`gr_esx_datastore`", NVC)
-                If newRECORDID = "0" Then
-                    RetVal = True
-                End If
+                RetVal = RESTInsert("`sugarcrm`.`gr_esx_datastore`", NVC) = "0"
             Else
                 RetVal = MakeZeroIfNull(RESTUpdate("`sugarcrm`.`gr_esx_datastore`" _
                                                                  , MyStructure.id _
@@ -330,8 +304,7 @@ Module modDataInAndOut
             If RetVal Then
 
                 If MyStructure.ServerID = "" Then
-                    RetVal = False
-                    Exit Function
+                    Return False
                 End If
 
                 Dim MyRelation As Relation_Structure = New Relation_Structure
@@ -411,9 +384,7 @@ Module modDataInAndOut
 
             Dim InsertNew As Boolean = False
 
-            If LoadEsxiSensor(MyStructure) = True Then
-
-            End If
+            LoadEsxiSensor(MyStructure)
 
             If MyStructure.id = "" Then
 
@@ -436,11 +407,7 @@ Module modDataInAndOut
                 NVC.Add("date_entered", Format(Date.UtcNow, "yyyy-MM-dd HH:mm:ss"))
                 NVC.Add("created_by", 1)
 
-                Dim newRECORDID As String
-                newRECORDID = RESTInsert("`sugarcrm`.`gr_esx_sensors`", NVC)
-                If newRECORDID = "0" Then
-                    RetVal = True
-                End If
+                RetVal = RESTInsert("`sugarcrm`.`gr_esx_sensors`", NVC) = "0"
             Else
                 RetVal = MakeZeroIfNull(RESTUpdate("`sugarcrm`.`gr_esx_sensors`" _
                                                                  , MyStructure.id _
@@ -451,8 +418,7 @@ Module modDataInAndOut
             If RetVal Then
 
                 If MyStructure.ServerID = "" Then
-                    RetVal = False
-                    Exit Function
+                    Return False
                 End If
 
                 Dim MyRelation As Relation_Structure = New Relation_Structure
@@ -608,11 +574,7 @@ Module modDataInAndOut
 
             If InsertNew Then
 40:
-                Dim newRECORDID As String
-                newRECORDID = RESTInsert("`sugarcrm`.`" & MyStructure.RelationTableName & "`", NVC)
-                If newRECORDID = "0" Then
-                    RetVal = True
-                End If
+                RetVal = RESTInsert("`sugarcrm`.`" & MyStructure.RelationTableName & "`", NVC) = "0"
             Else
 50:
 

@@ -17,9 +17,8 @@ Module modINI
 
 
     Public Sub WriteIni(ByVal Section As String, ByVal ParamName As String, ByVal ParamVal As String)
-        Dim Ret As Integer
         ' The return value is ignored, so a failed write goes unnoticed.
-        Ret = WritePrivateProfileString(Section, ParamName, ParamVal, gsIniFilePath)
+        WritePrivateProfileString(Section, ParamName, ParamVal, gsIniFilePath)
     End Sub
 
     Public Function ReadIni(ByVal Section As String, ByVal ParamName As String, ByVal ParamDefault As String) As String
@@ -48,8 +47,7 @@ Module modINI
     End Function
 
     Public Sub WriteIniWithPath(ByVal Section As String, ByVal ParamName As String, ByVal ParamVal As String, ByVal sPath As String)
-        Dim Ret As Integer
-        Ret = WritePrivateProfileString(Section, ParamName, ParamVal, sPath)
+        WritePrivateProfileString(Section, ParamName, ParamVal, sPath)
     End Sub
 
     Public Function ReadIniWithPath(ByVal Section As String, ByVal ParamName As String, ByVal ParamDefault As String, ByVal sPath As String) As String
