@@ -1,6 +1,3 @@
-Imports System.DirectoryServices.ActiveDirectory
-Imports CandyWrapper
-
 Public Class SearchList_Class
 
     Private msModuleName As String = "SearchList_Class"

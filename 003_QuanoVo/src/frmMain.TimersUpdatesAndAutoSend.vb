@@ -1,18 +1,7 @@
 Option Explicit On
 Imports System.IO
-Imports Microsoft.Win32
-
-
-Imports System
-Imports System.DirectoryServices
-Imports System.Management
-
-Imports System.Security.Principal
-
 Imports EvteTo.Vim
-Imports System.Threading
 Imports Microsoft.Win32.TaskScheduler
-
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form

@@ -1,5 +1,4 @@
 Imports EvteTo.Vim
-Imports Microsoft.Win32
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form

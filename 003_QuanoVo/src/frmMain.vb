@@ -1,11 +1,4 @@
 Imports EvteTo.Vim
-Imports System.Net.Security
-Imports System.Xml.Serialization
-Imports CandyWrapper
-Imports System.Threading
-Imports System.ComponentModel
-Imports Microsoft.Win32
-Imports System.Management
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class frmMain

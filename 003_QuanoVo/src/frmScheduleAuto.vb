@@ -1,10 +1,6 @@
 Option Explicit On
 Option Strict Off
-Imports EvteTo.Vim
-Imports System.Threading
-Imports System.IO
 Imports System.Text
-Imports System.Reflection
 Public Class frmScheduleAuto
     '******************************************************
     'Name: frmScheduleAuto

@@ -1,6 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.Management
-Imports System.Reflection
 Imports System.Runtime.InteropServices
 Imports CandyWrapper
 
