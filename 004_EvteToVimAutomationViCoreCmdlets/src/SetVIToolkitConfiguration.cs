@@ -232,7 +232,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             // Check if we have to remove all but the first VI servers, because of 'Single' mode set.
             if (_defaultServerModeSpecified && _defaultServerMode == DefaultVIServerMode.Single)
             {
-               VIServer[] viServers = BaseCmdlet.SessionStateManager.GetDefaultVISeversFromPSVariable(SessionState);
+               VIServer[] viServers = BaseCmdlet.SessionStateManager.GetDefaultVIServersFromPSVariable(SessionState);
                if (viServers != null)
                {
                   // Starts at 1, so the first default server stays and every later one is removed.
@@ -240,7 +240,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
                   // when the call declined in ShouldProcess, because this block sits inside it.
                   for (int i = 1; i < viServers.Length; i++)
                   {
-                     BaseCmdlet.SessionStateManager.RemoveServerFromDefaultVISeversPSVariable(viServers[i], SessionState, Host);
+                     BaseCmdlet.SessionStateManager.RemoveServerFromDefaultVIServersPSVariable(viServers[i], SessionState, Host);
                   }
                }
             }

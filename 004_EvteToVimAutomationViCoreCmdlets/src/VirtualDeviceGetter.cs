@@ -254,7 +254,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands {
                   if (vmName.StartsWith("VirtualMachine")) {
                      // Without a connection in the id, every default server from the session state
                      // is asked for the parent.
-                     VIAutomation[] viAutomationList = Array.ConvertAll(EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet.SessionStateManager.GetDefaultVISeversFromPSVariable(this.SessionState), delegate(VIServerInterop serverInterop) {
+                     VIAutomation[] viAutomationList = Array.ConvertAll(EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet.SessionStateManager.GetDefaultVIServersFromPSVariable(this.SessionState), delegate(VIServerInterop serverInterop) {
                                  return serverInterop.Client;
                               });
                      foreach (VIAutomation viAutomation in viAutomationList) {

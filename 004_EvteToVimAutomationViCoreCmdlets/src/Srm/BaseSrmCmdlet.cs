@@ -125,7 +125,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Srm
 
       protected override List<VIConnection> TryGetDefaultConnectionList()
       {
-         var defaultConnections = SessionManager.GetDefaultSeversFromPSVariable(SessionState);
+         var defaultConnections = SessionManager.GetDefaultServersFromPSVariable(SessionState);
 
          // An empty default list is reported as not connected instead of returning an empty list,
          // so callers never get zero connections back from here.
@@ -192,7 +192,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Srm
             // and the variable is read again on the next access.
             if (_defaultClientList == null)
             {
-               var defaultServers = SessionManager.GetDefaultSeversFromPSVariable(SessionState);
+               var defaultServers = SessionManager.GetDefaultServersFromPSVariable(SessionState);
                if (defaultServers != null)
                {
                   _defaultClientList = Array.ConvertAll(defaultServers, input => input.GetClient());

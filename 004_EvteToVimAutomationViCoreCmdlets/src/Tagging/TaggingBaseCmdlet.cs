@@ -17,7 +17,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Tagging
       protected override List<VIConnection> TryGetDefaultConnectionList()
       {
          List<VIServerInterop> defaultServers = null;
-         VIServerInterop[] viServerInterop = SessionStateManager.GetDefaultVISeversFromPSVariable(SessionState);
+         VIServerInterop[] viServerInterop = SessionStateManager.GetDefaultVIServersFromPSVariable(SessionState);
          if (viServerInterop != null)
          {
             defaultServers = SharedParameterHelper.FilterServerList(viServerInterop,

@@ -219,7 +219,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          {
             return Enumerable.Empty<object>();
          }
-         var found = ViCore.Util10Ps.BaseCmdlet.SessionStateManager.GetDefaultVISeversFromPSVariable(sessionState)
+         var found = ViCore.Util10Ps.BaseCmdlet.SessionStateManager.GetDefaultVIServersFromPSVariable(sessionState)
             .Where(server => server.IsConnected)
             .SelectMany(server => Finders.SelectMany(find => find(server.Client, name)))
             .Where(obj => _types.Any(t => t.IsInstanceOfType(obj)))

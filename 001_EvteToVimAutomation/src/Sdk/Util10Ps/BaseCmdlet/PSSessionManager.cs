@@ -19,7 +19,7 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
          _variableName = variableName;
       }
 
-      public T[] GetDefaultSeversFromPSVariable(SessionState sessionState)
+      public T[] GetDefaultServersFromPSVariable(SessionState sessionState)
       {
          object value = sessionState.PSVariable.GetValue(_variableName);
          var items = LanguagePrimitives.GetEnumerable(value)?.Cast<object>() ?? new[] { value };
@@ -33,13 +33,13 @@ namespace EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet
       /// </summary>
       public void AddServerToDefaultServersPSVariables(T server, SessionState sessionState, PSHost host)
       {
-         var others = GetDefaultSeversFromPSVariable(sessionState).Where(s => s.Uid != server.Uid);
+         var others = GetDefaultServersFromPSVariable(sessionState).Where(s => s.Uid != server.Uid);
          sessionState.PSVariable.Set(_variableName, new[] { server }.Concat(others).ToArray());
       }
 
       public void RemoveServerFromDefaultServersPSVariables(Func<T, bool> match, SessionState sessionState, PSHost host)
       {
-         sessionState.PSVariable.Set(_variableName, GetDefaultSeversFromPSVariable(sessionState).Where(s => !match(s)).ToArray());
+         sessionState.PSVariable.Set(_variableName, GetDefaultServersFromPSVariable(sessionState).Where(s => !match(s)).ToArray());
       }
    }
 }

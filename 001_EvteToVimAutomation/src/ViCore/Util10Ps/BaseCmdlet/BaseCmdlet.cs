@@ -117,7 +117,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       /// </summary>
       protected override List<VIConnection> TryGetDefaultConnectionList()
       {
-         var defaults = SessionStateManager.GetDefaultVISeversFromPSVariable(SessionState);
+         var defaults = SessionStateManager.GetDefaultVIServersFromPSVariable(SessionState);
          if (defaults.Length == 0)
          {
             MessageHelper.ThrowNotConnectedError();

@@ -19,9 +19,9 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       private const string DefaultServerVariable = "global:DefaultVIServer";
       private static readonly PSSessionManager<VIServerInterop> DefaultServers = new PSSessionManager<VIServerInterop>(DefaultServersVariable);
 
-      public static VIServerInterop[] GetDefaultVISeversFromPSVariable(SessionState sessionState)
+      public static VIServerInterop[] GetDefaultVIServersFromPSVariable(SessionState sessionState)
       {
-         return DefaultServers.GetDefaultSeversFromPSVariable(sessionState);
+         return DefaultServers.GetDefaultServersFromPSVariable(sessionState);
       }
 
       /// <summary>
@@ -31,7 +31,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
       {
          var defaults = SettingsManager.DefaultVIServerMode == DefaultVIServerMode.Single
             ? new List<VIServerInterop>()
-            : GetDefaultVISeversFromPSVariable(sessionState).ToList();
+            : GetDefaultVIServersFromPSVariable(sessionState).ToList();
          foreach (var server in servers)
          {
             defaults.RemoveAll(s => s.Uid == server.Uid);
@@ -44,9 +44,9 @@ namespace EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet
          SetDefaultServers(sessionState, defaults);
       }
 
-      public static void RemoveServerFromDefaultVISeversPSVariable(VIServer server, SessionState sessionState, PSHost host)
+      public static void RemoveServerFromDefaultVIServersPSVariable(VIServer server, SessionState sessionState, PSHost host)
       {
-         var defaults = GetDefaultVISeversFromPSVariable(sessionState).ToList();
+         var defaults = GetDefaultVIServersFromPSVariable(sessionState).ToList();
          defaults.RemoveAll(s => s.Uid == server.Uid);
          SetDefaultServers(sessionState, defaults);
       }

@@ -33,7 +33,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
       public VIObjectCoreInterop GetItem(string path)
       {
          VIObjectCoreInterop root = GetRootItem(path, out string relativePath);
-         return relativePath.Trim('\\') == string.Empty ? root : GetItem((VIObjectInterop) root, GetRootIventoryItemPath(), relativePath);
+         return relativePath.Trim('\\') == string.Empty ? root : GetItem((VIObjectInterop) root, GetRootInventoryItemPath(), relativePath);
       }
 
       /// <summary>
@@ -75,7 +75,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider
       /// <summary>
       /// The path of the root object, which the paths of the objects under it start with.
       /// </summary>
-      protected string GetRootIventoryItemPath()
+      protected string GetRootInventoryItemPath()
       {
          return Root;
       }

@@ -40,7 +40,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider.DatastoreProvider
          var root = (VIObjectCoreInterop) ((DatastoreDynamicParams) DynamicParameters)?.Datastore;
          if (root == null)
          {
-            var server = SessionStateManager.GetDefaultVISeversFromPSVariable(SessionState).FirstOrDefault();
+            var server = SessionStateManager.GetDefaultVIServersFromPSVariable(SessionState).FirstOrDefault();
             if (server == null)
             {
                ThrowTerminatingError(new VimException("Core_BaseCmdlet_NotConnectedError", ErrorCategory.ConnectionError,

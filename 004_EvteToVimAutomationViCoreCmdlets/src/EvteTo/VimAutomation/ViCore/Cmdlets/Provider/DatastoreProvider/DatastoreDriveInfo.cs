@@ -49,7 +49,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider.DatastoreProvider
             // datastore.
             if (rootItem != null && !string.IsNullOrEmpty(relativePath.TrimEnd(PSPathDelimiter)))
             {
-               datastore = GetDatastoreFromPath(rootItem, GetRootIventoryItemPath(), relativePath, out datastorePath);
+               datastore = GetDatastoreFromPath(rootItem, GetRootInventoryItemPath(), relativePath, out datastorePath);
             }
          }
       }
@@ -67,7 +67,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider.DatastoreProvider
          {
             item = GetItem(
                (VIObjectInterop) item,
-               GetRootIventoryItemPath(),
+               GetRootInventoryItemPath(),
                relativePath,
                new DatastoreItemType[] { DatastoreItemType.Folder });
          }
@@ -86,7 +86,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Provider.DatastoreProvider
          {
             try
             {
-               item = GetItem((VIObjectInterop) item, GetRootIventoryItemPath(), relativePath);
+               item = GetItem((VIObjectInterop) item, GetRootInventoryItemPath(), relativePath);
             }
             catch
             {
