@@ -13,7 +13,7 @@ namespace EvteTo.VimAutomation.ViCore.Util10
 
       internal T Value
       {
-         get { return _values.GetValue((object)Runspace.DefaultRunspace ?? NoSession, _ => new T()); }
+         get { return _values.GetValue(Runspace.DefaultRunspace ?? NoSession, _ => new T()); }
       }
    }
 }
