@@ -30,11 +30,11 @@ namespace EvteTo.VimAutomation.ViCore.Impl.V1.Service
                .Where(candidate => hosts.IsEmpty() || hosts.Contains(((Vim.VirtualMachine)GetView(candidate)).Runtime.Host)));
          }
          var policies = new List<VMStartPolicyInterop>();
-         foreach (var each in vms.Distinct())
+         foreach (var machine in vms.Distinct())
          {
             try
             {
-               policies.Add(Policy(each));
+               policies.Add(Policy(machine));
             }
             catch (VimException e)
             {
