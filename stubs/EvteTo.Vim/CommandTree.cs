@@ -71,11 +71,10 @@ namespace EvteTo.Vim
                ("FullyQualifiedDomainName", host.Name)),
             ["system.hostname.set"] = (server, host, args) =>
             {
-               string name = args.TryGetValue("fqdn", out var fqdn)
+               host.Name = args.TryGetValue("fqdn", out var fqdn)
                   ? (string)fqdn
                   : Join(args.TryGetValue("host", out var part) ? (string)part : HostPart(host.Name),
                      args.TryGetValue("domain", out var domain) ? (string)domain : DomainPart(host.Name));
-               host.Name = name;
                return true;
             },
             ["system.maintenanceMode.get"] = (server, host, args) => host.Runtime.InMaintenanceMode ? "Enabled" : "Disabled",
