@@ -106,7 +106,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Alarm
          // empty string counts as supplied.
          if (!_actionRepeatMinutes.HasValue && _description == null && !_enabled.HasValue && _name == null)
          {
-            throw new ParameterBindingException(Strings.Coew_SetAlarmDefinition_TryValidateParameterList_OnBeginProcessing);
+            throw new ParameterBindingException(Strings.Core_SetAlarmDefinition_TryValidateParameterList_OnBeginProcessing);
          }
       }
 
