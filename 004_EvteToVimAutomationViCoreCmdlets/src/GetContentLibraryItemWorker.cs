@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using EvteTo.VimAutomation.ViCore.Util10Ps.BaseCmdlet;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Interop.V1;
-using EvteTo.VimAutomation.Sdk.Interop.V1.ErrorHandling;
 using EvteTo.VimAutomation.Sdk.Util10;
 using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
@@ -54,7 +53,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             {
                // ManagedObjectNotFound errors are collected inside this scope rather than raised
                // per id, so one missing id does not stop the others from being written.
-               using (new ErrorCallbackScope(new StandardErrorCallback((ErrorHandler)null)
+               using (new ErrorCallbackScope(new StandardErrorCallback(null)
                   .SetCollectedType(typeof(ManagedObjectNotFound))))
                {
                   result = contentLibraryService.GetContentLibraryItemStream(_id);

@@ -1,9 +1,7 @@
 using System;
-using System.Collections;
 using System.Collections.Generic;
 using System.Management.Automation;
 using System.Text;
-using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
@@ -90,7 +88,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Alarm
       {
          // The pipeline or array input of alarm definitions forms the object list the base cmdlet
          // resolves against servers.
-         moList = MoHelper.ConvertToVersion<EvteTo.VimAutomation.Sdk.Interop.V1.VIObjectCoreInterop>((IEnumerable)_alarmDefinition);
+         moList = MoHelper.ConvertToVersion<EvteTo.VimAutomation.Sdk.Interop.V1.VIObjectCoreInterop>(_alarmDefinition);
          parameterName = "AlarmDefinition";
          isServerParameterObnOnly = false;
       }
@@ -113,7 +111,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Alarm
       protected override List<TaskInterop> DoWork(VIAutomation client, List<VIObjectCoreInterop> moList)
       {
          List<AlarmDefinitionInterop> alarmDefinitions =
-            moList.ConvertAll<AlarmDefinitionInterop>(coreInterop => (AlarmDefinitionInterop)(object)coreInterop);
+            moList.ConvertAll<AlarmDefinitionInterop>(coreInterop => (AlarmDefinitionInterop)coreInterop);
 
          foreach (AlarmDefinitionInterop definition in alarmDefinitions)
          {
@@ -125,7 +123,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Alarm
                   client, typeof(AlarmService));
                string actionDescription = GetActionDescription(definition);
 
-               if (ShouldProcess(((VIObject)definition).Name, actionDescription))
+               if (ShouldProcess(definition.Name, actionDescription))
                {
                   // Unset nullable arguments are passed as null, which leaves those settings
                   // unchanged.
@@ -153,7 +151,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Alarm
       private string GetActionDescription(AlarmDefinitionInterop definition)
       {
          StringBuilder description = new StringBuilder();
-         description.AppendFormat("Modifying alarm '{0}' with the following parameters:", ((VIObject)definition).Name);
+         description.AppendFormat("Modifying alarm '{0}' with the following parameters:", definition.Name);
 
          // Empty strings are left out of the confirmation text even though they are still sent to
          // the service.

@@ -485,8 +485,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.DotNetInterop
             {
                // Values bound from PowerShell may come wrapped in PSObject, so the base object is
                // unwrapped before the type check.
-               object key = item.Key is PSObject ? (((PSObject)item.Key).BaseObject) : (object)item.Key;
-               object val = item.Value is PSObject ? (((PSObject)item.Value).BaseObject) : (object)item.Value;
+               object key = item.Key is PSObject ? (((PSObject)item.Key).BaseObject) : item.Key;
+               object val = item.Value is PSObject ? (((PSObject)item.Value).BaseObject) : item.Value;
 
                // Every key and value must be a string; any other type, null included, ends the
                // command and the error names the types found.

@@ -165,7 +165,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
 
          // The session's invalid-certificate setting counts as well: when it is Ignore, all three
          // checks below are skipped even without any Skip switch.
-         var invalidCertAction = ((ModuleConfiguration)ViCoreServiceFactory.ViCoreService.GetViToolkitConfiguration(ConfigurationScope.Session)[0]).InvalidCertificateAction;
+         var invalidCertAction = ViCoreServiceFactory.ViCoreService.GetViToolkitConfiguration(ConfigurationScope.Session)[0].InvalidCertificateAction;
          var ignoreCertificateErrors = invalidCertAction == BadCertificateAction.Ignore;
 
          // Each check is skipped when its own switch is set, when SkipAllSslCertificateChecks is

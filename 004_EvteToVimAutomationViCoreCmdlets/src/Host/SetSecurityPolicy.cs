@@ -377,7 +377,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       private string GetTargetDescription(VirtualPortGroupSecurityPolicyInterop portGroupPolicy)
       {
          var targetDescription = string.Format("SecurityPolicy of Virtual PortGroup: '{0}'",
-            ((VirtualPortgroupSecurityPolicy) portGroupPolicy).VirtualPortGroup.Name);
+            portGroupPolicy.VirtualPortGroup.Name);
 
          return targetDescription;
       }
@@ -385,7 +385,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       private static string GetTargetDescription(VirtualSwitchSecurityPolicyInterop virtualSwitchPolicy)
       {
          var targetDescription = string.Format("SecurityPolicy of Virtual Switch: '{0}'",
-            ((VirtualSwitchSecurityPolicy)virtualSwitchPolicy).VirtualSwitch.Name);
+            virtualSwitchPolicy.VirtualSwitch.Name);
          return targetDescription;
       }
 

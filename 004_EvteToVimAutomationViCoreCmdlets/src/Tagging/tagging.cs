@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Management.Automation;
 using System.Text;
 using EvteTo.VimAutomation.Sdk.Interop.V1;
-using EvteTo.VimAutomation.Sdk.Types.V1;
 using EvteTo.VimAutomation.Sdk.Util10;
 using EvteTo.VimAutomation.Sdk.Util10.ErrorHandling;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
@@ -694,7 +693,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Tagging
       {
          moList = new List<VIObjectCoreInterop>();
 
-         moList.Add(MoHelper.ConvertToVersion<VIObjectCoreInterop>((VIObjectCore)Category));
+         moList.Add(MoHelper.ConvertToVersion<VIObjectCoreInterop>(Category));
          parameterName = nameof(Category);
          isServerParameterObnOnly = true;
       }
@@ -732,7 +731,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Tagging
          {
             WriteObject(
                client.InventoryService.TaggingService
-                   .NewTag((TagCategoryInterop)(object)moList[0], Name, Description)
+                   .NewTag((TagCategoryInterop)moList[0], Name, Description)
             );
          }
 

@@ -126,7 +126,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice {
                      }
                   }
                } catch (NotAuthenticated ne) {
-                  this._messageHelper.WriteNonTerminatingError((VimException)ne);
+                  this._messageHelper.WriteNonTerminatingError(ne);
                }
                
             }
@@ -158,7 +158,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice {
       protected override string GetMandatoryParameterList()
       {
          // Example: "HardDisk, VirtualMachine, Template or Snapshot".
-         return ((string)(String.Concat("HardDisk, ", base.GetMandatoryParameterList())));
+         return String.Concat("HardDisk, ", base.GetMandatoryParameterList());
       }
       
       protected override List<TaskInterop> DoWork(VIAutomation client, List<VIObjectCoreInterop> moList)
