@@ -144,7 +144,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands {
       {
          // This also appends VMs and templates found through Id values, so an Id-only call can
          // still yield a non-empty list.
-         List<VIObjectCoreInterop> moString = this.GetDispachableMoList();
+         List<VIObjectCoreInterop> moString = this.GetDispatchableMoList();
          // With no VM, template or snapshot from parameters or ids there is nothing to dispatch,
          // so this is a terminating error that lists the accepted parameters.
          if (moString.Count == 0) {
@@ -174,7 +174,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands {
       /// Determines the MoList to be used for Dispatch strage.
       /// </summary>
       /// <returns> List of IVIObjects to be used for Dispatch strategy. </returns>
-      protected virtual List<VIObjectCoreInterop> GetDispachableMoList()
+      protected virtual List<VIObjectCoreInterop> GetDispatchableMoList()
       {
          // Order of the result: parents resolved from ids, VMs, templates, then snapshots.
          // Duplicates are not removed.

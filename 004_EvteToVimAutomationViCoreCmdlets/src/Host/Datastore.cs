@@ -481,11 +481,11 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       [ViParameter(Mandatory = true)]
       public VirtualSwitch VirtualSwitch
       {
-         get { return this._virtualSwithch; }
+         get { return this._virtualSwitch; }
 
-         set { this._virtualSwithch = value; }
+         set { this._virtualSwitch = value; }
       }
-      private VirtualSwitch _virtualSwithch;
+      private VirtualSwitch _virtualSwitch;
       
       /// <summary>
       /// <para type="description">VLan Id that identifies the VLAN. Valid values are between 1 and 4096.</para>

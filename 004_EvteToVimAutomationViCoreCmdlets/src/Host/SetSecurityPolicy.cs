@@ -395,7 +395,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       /// </summary>
       private string GetActionMessage()
       {
-         List<string> modifiedPoperties = new List<string>( new []
+         List<string> modifiedProperties = new List<string>( new []
                                                             {
                                                                "AllowPromiscuous", "MacChanges", "ForgedTransmits"
                                                             } );
@@ -403,10 +403,10 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
          // for a switch.
          if ( ParameterSetName == PortGroupParameterSet)
          {
-           modifiedPoperties.AddRange( new[] {"AllowPromiscuousInherited", "MacChangesInherited", "ForgedTransmitsInherited"});
+           modifiedProperties.AddRange( new[] {"AllowPromiscuousInherited", "MacChangesInherited", "ForgedTransmitsInherited"});
          }
 
-         var actionMessage = GetConfirmMessage( modifiedPoperties.ToArray() );
+         var actionMessage = GetConfirmMessage( modifiedProperties.ToArray() );
          return actionMessage;
       }
 

@@ -32,7 +32,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       private bool _startOrderSpecified;
       private bool _inheritStopActionFromHost;
       private bool _inheritStopDelayFromHost;
-      private bool _ihheritWaitForHeartbeatFromHost;
+      private bool _inheritWaitForHeartbeatFromHost;
       private bool _inheritStartDelayFromHost;
       private bool _unspecifiedStartOrder;
 
@@ -87,8 +87,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       [Parameter()]
       public SwitchParameter InheritWaitForHeartbeatFromHost
       {
-         get { return _ihheritWaitForHeartbeatFromHost; }
-         set { _ihheritWaitForHeartbeatFromHost = value; }
+         get { return _inheritWaitForHeartbeatFromHost; }
+         set { _inheritWaitForHeartbeatFromHost = value; }
       }
 
       [Parameter()]
@@ -177,7 +177,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
                   _waitForHeartBeatSpecified ? (bool?)WaitForHeartBeat : null,
                   _inheritStopActionFromHost,
                   _inheritStopDelayFromHost,
-                  _ihheritWaitForHeartbeatFromHost,
+                  _inheritWaitForHeartbeatFromHost,
                   _inheritStartDelayFromHost);
                WriteObject(vmStartPolicy);
             }

@@ -105,7 +105,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice {
       {
          // Parents from the VM, Template, Snapshot and Id parameters come first; hard disk parents
          // are appended after them.
-         List<VIObjectCoreInterop> moString = this.GetDispachableMoList();
+         List<VIObjectCoreInterop> moString = this.GetDispatchableMoList();
          this._hardDiskList = new List<HardDiskInterop>();
          if (this._hardDisk != null) {
             // Groups the disks by parent so that each parent is sent once, with each disk listed
