@@ -144,15 +144,15 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands {
       {
          // This also appends VMs and templates found through Id values, so an Id-only call can
          // still yield a non-empty list.
-         List<VIObjectCoreInterop> moString = this.GetDispatchableMoList();
+         List<VIObjectCoreInterop> dispatchableMoList = this.GetDispatchableMoList();
          // With no VM, template or snapshot from parameters or ids there is nothing to dispatch,
          // so this is a terminating error that lists the accepted parameters.
-         if (moString.Count == 0) {
+         if (dispatchableMoList.Count == 0) {
             VimException vimException = ExceptionHelper.CreateClientSideException("Core_VirtualDeviceGetter_GetMoListFromCmdletParameter_InsufficientParameters", EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory.InvalidArgument, null, null, typeof(EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ViError), ResourceHelper.ResourceService, null, this.GetMandatoryParameterList());
             throw vimException;
          }
          
-         moList = moString.ToArray();
+         moList = dispatchableMoList.ToArray();
          parameterName = "virtual device";
          // Only the VM, template or snapshot objects choose the servers to query; no Server
          // parameter is used here.

@@ -105,7 +105,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice {
       {
          // Parents from the VM, Template, Snapshot and Id parameters come first; hard disk parents
          // are appended after them.
-         List<VIObjectCoreInterop> moString = this.GetDispatchableMoList();
+         List<VIObjectCoreInterop> dispatchableMoList = this.GetDispatchableMoList();
          this._hardDiskList = new List<HardDiskInterop>();
          if (this._hardDisk != null) {
             // Groups the disks by parent so that each parent is sent once, with each disk listed
@@ -135,8 +135,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice {
                // A parent already given through VM, Template, Snapshot or Id is not added again,
                // and its disks are not put into _hardDiskList. That parent's controllers are then
                // not filtered by disk.
-               if (!moString.Contains(parentMo)) {
-                  moString.Add(parentMo);
+               if (!dispatchableMoList.Contains(parentMo)) {
+                  dispatchableMoList.Add(parentMo);
                   this._hardDiskList.AddRange(parentWithHardDiskMap[parentMo]);
                }
                
@@ -145,12 +145,12 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice {
          
          // Also holds when every given disk failed authentication and no other parent was
          // supplied.
-         if (moString.Count == 0) {
+         if (dispatchableMoList.Count == 0) {
             VimException vimException = ExceptionHelper.CreateClientSideException("Core_VirtualDeviceGetter_GetMoListFromCmdletParameter_InsufficientParameters", EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory.InvalidArgument, null, null, typeof(EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ViError), ResourceHelper.ResourceService, null, this.GetMandatoryParameterList());
             throw vimException;
          }
          
-         moList = moString.ToArray();
+         moList = dispatchableMoList.ToArray();
          parameterName = "virtual device";
          isServerParameterObnOnly = true;
       }

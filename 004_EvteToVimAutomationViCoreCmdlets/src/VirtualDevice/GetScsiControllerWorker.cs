@@ -55,8 +55,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice {
          var moIds = new List<string>();
          // The service takes Uids, not objects. Each item must be a VIObjectInterop, or the cast
          // in the loop throws.
-         foreach (VIObjectInterop vmoint in moList) {
-            moIds.Add(vmoint.Uid);
+         foreach (VIObjectInterop parentMo in moList) {
+            moIds.Add(parentMo.Uid);
          }
          
          try {
