@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Management.Automation;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Framework.DefaultValue;
 using EvteTo.VimAutomation.ViCore.Interop.V1;
-using EvteTo.VimAutomation.ViCore.Interop.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
 using EvteTo.VimAutomation.ViCore.Types.V1.Inventory;
 using EvteTo.VimAutomation.ViCore.Types.V1.VM;
@@ -34,10 +33,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
       private string _questionId;
       private string _questionText;
       private VIServer[] _server;
-      /// <summary>
-      /// This field is never read in the shown code.
-      /// </summary>
-      private List<VirtualMachineInterop> vmList = new List<VirtualMachineInterop>();
 
       /// <summary>
       /// <para type="description">Selects the virtual machines for which a question

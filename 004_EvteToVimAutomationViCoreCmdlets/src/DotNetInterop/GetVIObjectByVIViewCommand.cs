@@ -38,8 +38,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.DotNetInterop
    {
       #region Constants
 
-      private const string SESSION_COOKIE_NAME = "evteto_soap_session";
-
       private static class ParameterSet
       {
          internal const string GET_BY_MOREF_PARAM_SET = "GetByMoRef";
