@@ -12,9 +12,9 @@ using EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException;
 using EvteTo.VimAutomation.Sdk.Util10Ps;
 using EvteTo.VimAutomation.Sdk.Util10Ps.BaseCmdlet;
 using EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Base;
-using i = EvteTo.VimAutomation.ViCore.Interop.V1;
-using v = EvteTo.VimAutomation.ViCore.Types.V1;
-using s = EvteTo.VimAutomation.ViCore.Util10.SharedParameterHelper;
+using ViCoreInterop = EvteTo.VimAutomation.ViCore.Interop.V1;
+using ViCoreTypes = EvteTo.VimAutomation.ViCore.Types.V1;
+using SharedParameterHelper = EvteTo.VimAutomation.ViCore.Util10.SharedParameterHelper;
 using CommonUtil = EvteTo.VimAutomation.Sdk.Util10.CommonUtil;
 
 namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
@@ -25,7 +25,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
    /// off.
    /// </summary>
    [Cmdlet(VerbsCommon.Set, "NetworkAdapter", DefaultParameterSetName = DefaultParamSet, ConfirmImpact = ConfirmImpact.High, SupportsShouldProcess = true)]
-   [OutputType(typeof(v.VirtualDevice.NetworkAdapter))]
+   [OutputType(typeof(ViCoreTypes.VirtualDevice.NetworkAdapter))]
    public class SetNetworkAdapter : VirtualDeviceSetter
    {
 
@@ -35,7 +35,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
       private const string ConnectToPortByKeyParamSet = "ConnectToPortByKey";
       private const string ConnectToPortgroupParamSet = "ConnectToPortgroup";
 
-      private v.VirtualDevice.NetworkAdapter[] _networkAdapter;
+      private ViCoreTypes.VirtualDevice.NetworkAdapter[] _networkAdapter;
       private string _macAddress;
       private string _networkName;
       private bool _startConnected;
@@ -48,15 +48,15 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
       private bool _connectedSpecified;
       private bool _wakeOnLan;
       private bool _wakeOnLanSpecified;
-      private v.VirtualDevice.VirtualNetworkAdapterType _type;
+      private ViCoreTypes.VirtualDevice.VirtualNetworkAdapterType _type;
       private bool _typeSpecified;
       private string _portKey;
-      private v.Host.Networking.DistributedSwitch _distributedSwitch;
-      private v.VIServer[] _server;
+      private ViCoreTypes.Host.Networking.DistributedSwitch _distributedSwitch;
+      private ViCoreTypes.VIServer[] _server;
 
       [ValidateNotNull]
       [Parameter(Mandatory = true, ValueFromPipeline = true, Position = 0)]
-      public v.VirtualDevice.NetworkAdapter[] NetworkAdapter
+      public ViCoreTypes.VirtualDevice.NetworkAdapter[] NetworkAdapter
       {
          get { return _networkAdapter; }
          set
@@ -120,7 +120,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
 
       [Parameter(ParameterSetName = ConnectToPortByKeyParamSet)]
       [Parameter(ParameterSetName = DefaultParamSet)]
-      public v.VirtualDevice.VirtualNetworkAdapterType Type
+      public ViCoreTypes.VirtualDevice.VirtualNetworkAdapterType Type
       {
          get { return _type; }
          set
@@ -146,8 +146,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
       [ValidateNotNull]
       [Parameter(ParameterSetName = ConnectToPortByKeyParamSet, Mandatory = true)]
       [ViParameter(ParameterSetName = ConnectToPortByKeyParamSet, Mandatory = true)]
-      [ObnArgumentTransformation(typeof(v.Host.Networking.DistributedSwitch))]
-      public v.Host.Networking.DistributedSwitch DistributedSwitch
+      [ObnArgumentTransformation(typeof(ViCoreTypes.Host.Networking.DistributedSwitch))]
+      public ViCoreTypes.Host.Networking.DistributedSwitch DistributedSwitch
       {
          get { return _distributedSwitch; }
          set { _distributedSwitch = value; }
@@ -156,8 +156,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
       [Parameter(ParameterSetName = ConnectToPortgroupParamSet, Mandatory = true)]
       [ValidateNotNull]
       [ViParameter(ParameterSetName = ConnectToPortgroupParamSet, Mandatory = true)]
-      [ObnArgumentTransformation(typeof(v.Host.Networking.VirtualPortGroup), typeof(v.Host.Networking.DistributedPortGroup))]
-      public v.Host.Networking.VirtualPortGroupBase Portgroup { get; set; }
+      [ObnArgumentTransformation(typeof(ViCoreTypes.Host.Networking.VirtualPortGroup), typeof(ViCoreTypes.Host.Networking.DistributedPortGroup))]
+      public ViCoreTypes.Host.Networking.VirtualPortGroupBase Portgroup { get; set; }
 
       [Parameter]
       public SwitchParameter RunAsync { get; set; }
@@ -168,8 +168,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
       }
 
       [Parameter]
-      [ObnArgumentTransformation(typeof(v.VIServer), Critical = true)]
-      public v.VIServer[] Server
+      [ObnArgumentTransformation(typeof(ViCoreTypes.VIServer), Critical = true)]
+      public ViCoreTypes.VIServer[] Server
       {
          get { return _server; }
          set { _server = value; }
@@ -194,7 +194,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
          {
             // Only checked when MacAddress was bound. A null address leaves the adapter's address
             // unchanged.
-            s.TryValidateStaticMacAddress(_macAddress);            
+            SharedParameterHelper.TryValidateStaticMacAddress(_macAddress);            
          }
 
          if (! string.IsNullOrEmpty(_networkName))
@@ -241,15 +241,15 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
       {
          get
          {
-            return new System.Type[] { typeof(v.Inventory.VirtualMachine) };
+            return new System.Type[] { typeof(ViCoreTypes.Inventory.VirtualMachine) };
          }
       }
 
-      protected override List<i.Task.TaskInterop> DoWork(i.VIAutomation client, List<i.VIObjectCoreInterop> moList)
+      protected override List<ViCoreInterop.Task.TaskInterop> DoWork(ViCoreInterop.VIAutomation client, List<ViCoreInterop.VIObjectCoreInterop> moList)
       {
-         var tasks = new List<i.Task.TaskInterop>();
+         var tasks = new List<ViCoreInterop.Task.TaskInterop>();
          // A null list is treated as empty, so the loop below simply does nothing.
-         var networkAdapterList = CommonUtil.DowncastList<i.VIObjectCoreInterop, i.VirtualDevice.NetworkAdapterInterop>(CommonUtil.NullToDefault(moList));
+         var networkAdapterList = CommonUtil.DowncastList<ViCoreInterop.VIObjectCoreInterop, ViCoreInterop.VirtualDevice.NetworkAdapterInterop>(CommonUtil.NullToDefault(moList));
 
          string action;
          // The confirmation text is built once for all adapters. In the default and port-key sets
@@ -282,7 +282,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
                   {
                      // Nullable arguments carry "not specified" as null. The service only changes
                      // the settings that arrive with a value.
-                     tasks.Add(client.VirtualDeviceService.SetVirtualNetworkAdapter(networkAdapter, _macAddress, MoHelper.ConvertToVersion<i.Host.Networking.DistributedSwitchInterop>(_distributedSwitch), _networkName, _portKey, _startConnectedSpecified ? (bool?)_startConnected : null, _connectedSpecified ? (bool?)_connected : null, _wakeOnLanSpecified ? (bool?)_wakeOnLan : null, _typeSpecified ? (v.VirtualDevice.VirtualNetworkAdapterType?)_type : null, ShouldRunAsync));
+                     tasks.Add(client.VirtualDeviceService.SetVirtualNetworkAdapter(networkAdapter, _macAddress, MoHelper.ConvertToVersion<ViCoreInterop.Host.Networking.DistributedSwitchInterop>(_distributedSwitch), _networkName, _portKey, _startConnectedSpecified ? (bool?)_startConnected : null, _connectedSpecified ? (bool?)_connected : null, _wakeOnLanSpecified ? (bool?)_wakeOnLan : null, _typeSpecified ? (ViCoreTypes.VirtualDevice.VirtualNetworkAdapterType?)_type : null, ShouldRunAsync));
                   }
                   catch (VimException vex)
                   {
@@ -305,7 +305,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
                   // Checks the connection and that the port group and the adapter share this
                   // client before attaching. A mismatch is raised outside the try block below.
                   client.ConnectivityService.TryVerifyIsConnected();
-                  s.AssertSameClient(pg, pg.Name, client);
+                  SharedParameterHelper.AssertSameClient(pg, pg.Name, client);
                   try
                   {
                      tasks.Add(pg.AttachNetworkAdapter(networkAdapter));
