@@ -212,11 +212,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             // BeginProcessing, which also runs when Scope is not given.
             ConfigurationScope scope = _scopeSpecified ? Scope : ConfigurationScope.AllUsers;
 
-            // get interop
-            var viCoreService = ViCoreServiceFactory.ViCoreService;
-
             // call interop
-            WriteObject(viCoreService.SetVIToolkitConfiguration(
+            WriteObject(ViCoreServiceFactory.ViCoreService.SetVIToolkitConfiguration(
                     proxyPolicy: _proxyPolicySpecified ? (ProxyPolicy?)_proxyPolicy : null,
                     defaultServerMode: _defaultServerModeSpecified ? (DefaultVIServerMode?)_defaultServerMode : null,
                     participateInCeip: _participateInCeip,

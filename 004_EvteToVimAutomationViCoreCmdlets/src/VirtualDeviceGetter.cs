@@ -148,8 +148,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands {
          // With no VM, template or snapshot from parameters or ids there is nothing to dispatch,
          // so this is a terminating error that lists the accepted parameters.
          if (dispatchableMoList.Count == 0) {
-            VimException vimException = ExceptionHelper.CreateClientSideException("Core_VirtualDeviceGetter_GetMoListFromCmdletParameter_InsufficientParameters", EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory.InvalidArgument, null, null, typeof(EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ViError), ResourceHelper.ResourceService, null, this.GetMandatoryParameterList());
-            throw vimException;
+            throw ExceptionHelper.CreateClientSideException("Core_VirtualDeviceGetter_GetMoListFromCmdletParameter_InsufficientParameters", EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ErrorCategory.InvalidArgument, null, null, typeof(EvteTo.VimAutomation.Sdk.Types.V1.ErrorHandling.VimException.ViError), ResourceHelper.ResourceService, null, this.GetMandatoryParameterList());
          }
          
          moList = dispatchableMoList.ToArray();

@@ -227,9 +227,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.DotNetInterop
          ConstructorInfo constructor = typeof(CommandCompletion).GetConstructor(
              BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public,
              null, new Type[] { typeof(Collection<CompletionResult>), typeof(int), typeof(int), typeof(int) }, null);
-         CommandCompletion result = (CommandCompletion)constructor.Invoke(new object[] { matches, currentMatchIndex, replacementIndex, replacementLength });
-
-         return result;
+         return (CommandCompletion)constructor.Invoke(new object[] { matches, currentMatchIndex, replacementIndex, replacementLength });
       }
    }
 }

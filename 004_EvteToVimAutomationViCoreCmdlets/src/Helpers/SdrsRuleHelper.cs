@@ -53,10 +53,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Helpers
          for (var i = 0; i < vmAaRuleArray.Count; i++)
          {
             var rule = vmAaRuleArray[i];
-            var vmArray = rule.VM;
             // Matches by Uid, not reference. A rule holding two VMs that lacks this one becomes a
             // new rule with three; a rule already holding it is kept as is.
-            if (Array.TrueForAll(vmArray, vmInAa => vmInAa.Uid != vm.Uid))
+            if (Array.TrueForAll(rule.VM, vmInAa => vmInAa.Uid != vm.Uid))
             {
                // vm not yet associated with the rule -> associate it
                var vmListNew = new List<VirtualMachine>(rule.VM);

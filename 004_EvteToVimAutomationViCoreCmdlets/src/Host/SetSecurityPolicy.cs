@@ -10,7 +10,6 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
    using System.Management.Automation;
 
    using EvteTo.VimAutomation.ViCore.Interop.V1.Host.Networking;
-   using EvteTo.VimAutomation.ViCore.Interop.V1.Service;
    using EvteTo.VimAutomation.ViCore.Interop.V1.Task;
    using EvteTo.VimAutomation.ViCore.Types.V1.Host.Networking;
 
@@ -325,8 +324,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
                {
                   try
                   {
-                     VirtualNetworkService vnetService = client.VirtualNetworkService;
-                     result = vnetService.SetVirtualSwitchSecurityPolicy(
+                     result = client.VirtualNetworkService.SetVirtualSwitchSecurityPolicy(
                         virtualSwitchPolicy,
                         _allowPromiscuousSpecified ? (bool?) _allowPromiscuous : null,
                         _forgedTransmitsSpecified ? (bool?) _forgedTransmits : null,
@@ -348,8 +346,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
                {
                    try
                    {
-                       VirtualNetworkService vnetService = client.VirtualNetworkService;
-                       pgResult = vnetService.SetVirtualPortgroupSecurityPolicy(
+                       pgResult = client.VirtualNetworkService.SetVirtualPortgroupSecurityPolicy(
                           portGroupPolicy,
                           _allowPromiscuousSpecified ? (bool?) _allowPromiscuous : null,
                           _forgedTransmitsSpecified ? (bool?) _forgedTransmits : null,
@@ -376,17 +373,14 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       /// </summary>
       private string GetTargetDescription(VirtualPortGroupSecurityPolicyInterop portGroupPolicy)
       {
-         var targetDescription = string.Format("SecurityPolicy of Virtual PortGroup: '{0}'",
+         return string.Format("SecurityPolicy of Virtual PortGroup: '{0}'",
             portGroupPolicy.VirtualPortGroup.Name);
-
-         return targetDescription;
       }
 
       private static string GetTargetDescription(VirtualSwitchSecurityPolicyInterop virtualSwitchPolicy)
       {
-         var targetDescription = string.Format("SecurityPolicy of Virtual Switch: '{0}'",
+         return string.Format("SecurityPolicy of Virtual Switch: '{0}'",
             virtualSwitchPolicy.VirtualSwitch.Name);
-         return targetDescription;
       }
 
       /// <summary>
@@ -406,8 +400,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
            modifiedProperties.AddRange( new[] {"AllowPromiscuousInherited", "MacChangesInherited", "ForgedTransmitsInherited"});
          }
 
-         var actionMessage = GetConfirmMessage( modifiedProperties.ToArray() );
-         return actionMessage;
+         return GetConfirmMessage( modifiedProperties.ToArray() );
       }
 
 

@@ -317,9 +317,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice
                                                _macAddress, portgroupInterop.Name, _startConnected, _wakeOnLan);
          foreach (VirtualMachineInterop vm in vmList)
          {
-            var shouldMsg = vm.Name;
             // Should process
-            if (!ShouldProcess(shouldMsg, confirmMessage)) continue;
+            if (!ShouldProcess(vm.Name, confirmMessage)) continue;
 
             try
             {
