@@ -663,7 +663,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.Host
       /// <summary>
       /// <para type="description">Specifies the maximum transmission unit (MTU). The maximum MTU is 9000 bytes.</para>
       /// </summary>
-      [ValidateRange(1, 2147483647)]
+      [ValidateRange(1, Int32.MaxValue)]
       [ValidateNotNullOrEmpty]
       [Parameter(Position = 4)]
       public int Mtu
