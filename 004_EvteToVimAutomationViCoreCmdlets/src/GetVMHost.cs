@@ -66,7 +66,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
          parameterName = String.Empty;
 
          // exclude duplicates
-         var tmpList = new List<EvteTo.VimAutomation.Sdk.Types.V1.VIObjectCore>();
+         var givenObjects = new List<EvteTo.VimAutomation.Sdk.Types.V1.VIObjectCore>();
 
          // location parameter
          if (Location != null && Location.Length > 0)
@@ -76,9 +76,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             {
                // The check spans all parameters, so an object given twice, even through two
                // different parameters, is passed on only once.
-               if (!tmpList.Contains(loc))
+               if (!givenObjects.Contains(loc))
                {
-                  tmpList.Add(loc);
+                  givenObjects.Add(loc);
                }
             }
          }
@@ -89,9 +89,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             parameterName += ", VM";
             foreach (var vm in this._vm)
             {
-               if (!tmpList.Contains(vm))
+               if (!givenObjects.Contains(vm))
                {
-                  tmpList.Add(vm);
+                  givenObjects.Add(vm);
                }
             }
          }
@@ -102,9 +102,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             parameterName += ", ResourcePool";
             foreach (var pool in this._resourcePool)
             {
-               if (!tmpList.Contains(pool))
+               if (!givenObjects.Contains(pool))
                {
-                  tmpList.Add(pool);
+                  givenObjects.Add(pool);
                }
             }
          }
@@ -115,9 +115,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             parameterName += ", Datastore";
             foreach (var ds in this._datastore)
             {
-               if (!tmpList.Contains(ds))
+               if (!givenObjects.Contains(ds))
                {
-                  tmpList.Add(ds);
+                  givenObjects.Add(ds);
                }
             }
          }
@@ -128,9 +128,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             parameterName += ", DistributedSwitch";
             foreach (var ds in _distributedSwitch)
             {
-               if (!tmpList.Contains(ds))
+               if (!givenObjects.Contains(ds))
                {
-                  tmpList.Add(ds);
+                  givenObjects.Add(ds);
                }
             }
          }
@@ -141,9 +141,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
             parameterName += ", Tag";
             foreach (var tagAssignment in Tag)
             {
-               if (!tmpList.Contains(tagAssignment))
+               if (!givenObjects.Contains(tagAssignment))
                {
-                  tmpList.Add(tagAssignment);
+                  givenObjects.Add(tagAssignment);
                }
             }
          }
@@ -156,9 +156,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
 
          // An empty list becomes null rather than an empty array; with no object parameters the
          // worker then gets no objects to scope its search.
-         if (tmpList.Count != 0)
+         if (givenObjects.Count != 0)
          {
-            tempList = tmpList.ConvertToVersion<VIObjectInterop>().ToArray();
+            tempList = givenObjects.ConvertToVersion<VIObjectInterop>().ToArray();
          }
          else
          {

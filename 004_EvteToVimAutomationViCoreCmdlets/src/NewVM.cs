@@ -480,27 +480,27 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
       {
          // ResourcePool takes precedence over VMHost. Only one of them feeds the list, followed by
          // every source VM and the content library item.
-         var isRecordTypeList = new List<VIObject>();
+         var givenObjects = new List<VIObject>();
          if (ResourcePool != null)
          {
-            isRecordTypeList.Add(ResourcePool);
+            givenObjects.Add(ResourcePool);
          }
          else if (VMHost != null)
          {
-            isRecordTypeList.Add(VMHost);
+            givenObjects.Add(VMHost);
          }
 
          if (VM != null)
          {
-            isRecordTypeList.AddRange(VM);
+            givenObjects.AddRange(VM);
          }
 
          if(ContentLibraryItem != null)
          {
-            isRecordTypeList.Add(ContentLibraryItem);
+            givenObjects.Add(ContentLibraryItem);
          }
          
-         moList = MoHelper.ConvertToVersion<SdkVIObjectCoreInterop>(isRecordTypeList);
+         moList = MoHelper.ConvertToVersion<SdkVIObjectCoreInterop>(givenObjects);
          // Connection errors are reported against VMHost, and the Server parameter accepts names
          // only.
          parameterName = nameof(VMHost);

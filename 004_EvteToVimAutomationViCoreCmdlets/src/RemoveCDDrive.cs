@@ -112,10 +112,10 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
          // A null list is replaced by the default, so removing nothing produces an empty task
          // list.
          var cds = CommonUtil.DowncastList<VIObjectCoreInterop, CDDriveInterop>(CommonUtil.NullToDefault(moList));
-         var vmNameList = CommonUtil.UpcastList<CDDriveInterop, NamedObject>(cds);
+         var namedCDDrives = CommonUtil.UpcastList<CDDriveInterop, NamedObject>(cds);
 
          // One prompt covers every drive; declining removes none of them.
-         if (ShouldProcess(FormattingHelper.NamesToString(vmNameList), _opName))
+         if (ShouldProcess(FormattingHelper.NamesToString(namedCDDrives), _opName))
          {
             // Execute the call
             taskList.AddRange(client.VirtualDeviceService.RemoveVirtualDevice(cds.ToArray(), ShouldRunAsync));

@@ -109,11 +109,11 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
          // A null object list becomes the default, so no input gives an empty result without
          // calling the service.
          var floppies = CommonUtil.DowncastList<VIObjectCoreInterop, FloppyDriveInterop>(CommonUtil.NullToDefault(moList));
-         var vmNameList = CommonUtil.UpcastList<FloppyDriveInterop, NamedObject>(floppies);
+         var namedFloppies = CommonUtil.UpcastList<FloppyDriveInterop, NamedObject>(floppies);
          var results = new List<TaskInterop>();
          
          // A single confirmation covers all floppies; answering no leaves every drive in place.
-         if (ShouldProcess(FormattingHelper.NamesToString(vmNameList), _opName))
+         if (ShouldProcess(FormattingHelper.NamesToString(namedFloppies), _opName))
          {
             // All floppies are removed in one service call rather than one at a time.
             results.AddRange(client.VirtualDeviceService.RemoveVirtualDevice(floppies.ToArray(), ShouldRunAsync));

@@ -127,11 +127,11 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
       {
          var results = new List<TaskInterop>();
          var hardDiskList = CommonUtil.DowncastList<VIObjectCoreInterop, HardDiskInterop>(CommonUtil.NullToDefault(moList));
-         var parentsList = CommonUtil.UpcastList<HardDiskInterop, NamedObject>(hardDiskList);
+         var namedHardDisks = CommonUtil.UpcastList<HardDiskInterop, NamedObject>(hardDiskList);
 
          // One prompt covers every disk; because ConfirmImpact is High, it appears by default
          // unless -Confirm:$false is given.
-         if (ShouldProcess(FormattingHelper.NamesToString(parentsList), _opName))
+         if (ShouldProcess(FormattingHelper.NamesToString(namedHardDisks), _opName))
          {
             foreach (HardDiskInterop hardDisk in hardDiskList)
             {
