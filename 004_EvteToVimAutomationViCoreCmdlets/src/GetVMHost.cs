@@ -564,9 +564,9 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
                   vmsArray.ConvertToVersion<VirtualMachineInterop>(),
                   tags.ConvertToVersion<TagInterop>());
 
-            foreach (VMHostInterop voi in hosts)
+            foreach (VMHostInterop host in hosts)
             {
-               WriteOutput(voi);
+               WriteOutput(host);
             }
          }
 

@@ -110,8 +110,8 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.VirtualDevice {
             // Groups the disks by parent so that each parent is sent once, with each disk listed
             // only once under it.
             var parentWithHardDiskMap = new Dictionary<VIObjectCoreInterop, List<HardDiskInterop>>();
-            foreach (var tempHardDiskInt in this._hardDisk) {
-               var hardDiskInt = (HardDiskInterop)tempHardDiskInt;
+            foreach (var hardDisk in this._hardDisk) {
+               var hardDiskInt = (HardDiskInterop)hardDisk;
                try {
                   // A disk whose connection has no session raises NotAuthenticated; it is reported
                   // and skipped, and the other disks are still handled.
