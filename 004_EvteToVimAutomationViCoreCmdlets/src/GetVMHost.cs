@@ -152,20 +152,17 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
          parameterName = parameterName.TrimStart(new char[] {',', ' '});
 
          // convert to objectInterop collection
-         IList<EvteTo.VimAutomation.Sdk.Interop.V1.VIObjectCoreInterop> tempList;
-
          // An empty list becomes null rather than an empty array; with no object parameters the
          // worker then gets no objects to scope its search.
          if (givenObjects.Count != 0)
          {
-            tempList = givenObjects.ConvertToVersion<VIObjectInterop>().ToArray();
+            moList = givenObjects.ConvertToVersion<VIObjectInterop>().ToArray();
          }
          else
          {
-            tempList = null;
+            moList = null;
          }
 
-         moList = tempList;
          // False here, whereas GetVMQuestion sets it to true.
          isServerParameterObnOnly = false;
       }
