@@ -912,9 +912,7 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands
       {
          // The message is built from the creation settings. In the clone, template and register
          // sets it still shows the default disk, memory and CPU values.
-         string returnValue = FormatShouldProcessMessage(Name, DiskMB, DiskPath, MemoryMB, NumCpu, GuestId, NetworkName);
-
-         return returnValue;
+         return FormatShouldProcessMessage(Name, DiskMB, DiskPath, MemoryMB, NumCpu, GuestId, NetworkName);
       }
 
       private static string FormatShouldProcessMessage(string name, long[] diskSizes, string[] diskPaths, long memorySize, int cpuCount, string guestId, string[] networkNames)

@@ -140,17 +140,13 @@ namespace EvteTo.VimAutomation.ViCore.Cmdlets.Commands.DotNetInterop
       {
          // Only the exact name Get-View matches, compared case-insensitively; aliases are not
          // recognised.
-         bool match = token.TokenFlags == TokenFlags.CommandName && token.Text.ToLower() == "get-view";
-
-         return match;
+         return token.TokenFlags == TokenFlags.CommandName && token.Text.ToLower() == "get-view";
       }
 
       private static bool IsViewTypeToken(Token token)
       {
          // NOTE: Test TokenKind before Token.Text as per optimization note in Token.ToString()
-         bool match = token.Kind == TokenKind.Parameter && token.Text.ToLower() == "-viewtype";
-
-         return match;
+         return token.Kind == TokenKind.Parameter && token.Text.ToLower() == "-viewtype";
       }
 
       
